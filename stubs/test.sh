@@ -1,0 +1,13 @@
+#!/usr/bin/env bash
+# Builds the solution and runs every test (the README's test command).
+set -euo pipefail
+cd "$(dirname "$0")/.."
+export MONO_IOMAP=all
+if [ -z "${DISPLAY:-}" ]; then
+  Xvfb :98 -screen 0 1280x1024x24 >/dev/null 2>&1 & XPID=$!
+  export DISPLAY=:98
+  trap 'kill $XPID 2>/dev/null || true' EXIT
+  sleep 2
+fi
+dotnet build CardSystem.slnx
+dotnet test CardSystem.slnx --no-build
