@@ -9,5 +9,6 @@ if [ -z "${DISPLAY:-}" ]; then
   trap 'kill $XPID 2>/dev/null || true' EXIT
   sleep 2
 fi
+bash stubs/SerialPty/pair.sh
 dotnet build CardSystem.slnx
-dotnet test CardSystem.slnx --no-build
+LD_PRELOAD=$PWD/stubs/SerialPty/libserialpty.so dotnet test CardSystem.slnx --no-build

@@ -339,7 +339,7 @@ Public Class FrmDB
     Private Sub DeleteTmpCol()
         ' Drops every Access_ column, plus SystemValueByte, only after the last remap, because the
         ' remaps read them. Each drop is tried on its own and its failure ignored, since a column
-        ' exists only if its table was imported with a key. The loop bound 30 must equal the last
+        ' exists only if its table was imported with a key. The loop bound 33 must equal the last
         ' filled index.
         Dim oCmd As SqlCommand
         oCmd = mDBSQL.CreateCommand()
@@ -382,8 +382,11 @@ Public Class FrmDB
         sCmd(28) = "ALTER TABLE [EleIntercomProtocol] DROP COLUMN [Access_ProtocolID]  "
         sCmd(29) = "ALTER TABLE [AreaCheckInOut]      DROP COLUMN [Access_AreaID]      "
         sCmd(30) = "ALTER TABLE [AreaLockInteraction] DROP COLUMN [Access_AreaID]      "
+        sCmd(31) = "ALTER TABLE [EmplOfEqupt]         DROP COLUMN [Access_EmplOfEquptID]"
+        sCmd(32) = "ALTER TABLE [CardRecord]          DROP COLUMN [Access_CardRecordID]"
+        sCmd(33) = "ALTER TABLE [LEDSubordinate]      DROP COLUMN [Access_LEDSubID]"
         Dim i As Integer
-        For i = 0 To 30
+        For i = 0 To 33
             Try
                 oCmd.CommandText = sCmd(i)
                 oCmd.ExecuteNonQuery()

@@ -95,7 +95,8 @@ Public Class FrmUploadTest
     Private Sub FrmUploadTest_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' This is set on load, before any button can post. Every endpoint path below is passed
         ' relative to it.
-        UploadUtility.URL = "http://203.0.113.10:8081/testXMDJGInterface/Pages/SMZ/"
+        UploadUtility.URL = GetXMLSettring("WebURL")
+        If String.IsNullOrEmpty(UploadUtility.URL) Then UploadUtility.URL = "http://203.0.113.10:8081/testXMDJGInterface/Pages/SMZ/"
     End Sub
     Private Sub MsgboxTip(ByVal sTip As String)
 

@@ -7,6 +7,7 @@ Imports System.Web.Script.Serialization
 Module ModMain
     Public gXMLSettingFile As String
     Public gDBDetial As DBDetial
+    Public gIsPOSSoftware As Boolean
 
     Public Function ToJSON(ByVal obj As Object) As String
         Dim ser As New JavaScriptSerializer
@@ -30,6 +31,12 @@ Module ModMain
         ' or saved.
         gXMLSettingFile = Application.StartupPath & "\Setting.xml"
         gDBDetial = GetDBDetialBySetting()
+        ' The login reads the database through DBFactory: it gets the connection that SqlServer
+        ' checks for the database Setting.xml names (Nothing when that fails).
+        Using oSql As New SqlServer
+            oSql.Connection(CType(gDBDetial.CheckType - 1, DBLogMode), gDBDetial.User, gDBDetial.Password, gDBDetial.DBName, gDBDetial.ServerIP)
+        End Using
+        DBFactory.connectionString = SqlServer.connectionString
 
         Dim loginForm As New FrmLogin
         loginForm.ShowDialog()

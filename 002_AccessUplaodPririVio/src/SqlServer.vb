@@ -234,7 +234,7 @@ Public Class SqlServer : Implements IDisposable
         ' database name. Because the whole string passes through String.Format, the server, user
         ' name and password must not contain braces.
         loginValue("database") = "{0}"
-        If lLogMode = DBLogMode.NTAuthentication Then
+        If lLogMode = DBLogMode.OnWindows Then
             'Windows身份验证
             loginValue("Integrated Security") = "SSPI"
             loginValue("Persist Security Info") = "true"
@@ -299,7 +299,7 @@ Public Class SqlServer : Implements IDisposable
         Try
             ' The first batch that throws stops the loop. The batches after it never run, and the
             ' error is swallowed.
-            For Each str In strList
+            For Each str As String In strList
                 ClownFish.DbHelper.ExecuteNonQuery(str, Nothing, oDB)
             Next
         Catch ex As Exception

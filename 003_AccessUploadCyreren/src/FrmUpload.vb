@@ -17,13 +17,13 @@ Public Class FrmUpload
     ''' </summary>
     Dim mLoginCookies As CookieCollection
     ''' <summary>
-    ''' Every endpoint URL is built from this base as a constant.
+    ''' Every endpoint URL is built from this base: the setting WebURL, by default the address below.
     ''' </summary>
-    Const mWebURL As String = "https://203.0.113.10:8444/dataRecv/"
+    ReadOnly mWebURL As String = If(String.IsNullOrEmpty(GetXMLSettring("WebURL")), "https://203.0.113.10:8444/dataRecv/", GetXMLSettring("WebURL"))
 
 #Region "登录"
     Private Sub ButLogin_Click(sender As Object, e As EventArgs) Handles ButLogin.Click
-        Const url As String = mWebURL & "login.json"
+        Dim url As String = mWebURL & "login.json"
         Const loginId As String = "<login-id>"
         Const loginPwd As String = "<password>"
 
@@ -72,6 +72,7 @@ Public Class FrmUpload
                             ' Only the first "=" splits the name from the value, so a value that
                             ' itself contains "=" stays whole.
                             Dim indexPos As Integer = Cook.IndexOf("=")
+                            If indexPos < 0 Then Continue For
                             Dim CookKey As String = Cook.Substring(0, indexPos)
                             Dim CookValue As String = Cook.Substring(CookKey.Length + 1)
                             CookKey = CookKey.Trim
@@ -80,7 +81,7 @@ Public Class FrmUpload
                             End If
                             ' Each cookie is rebuilt for path "/" on the service host, so it is
                             ' sent with every endpoint under mWebURL.
-                            Dim nCook As New Cookie(CookKey, CookValue, "/", "203.0.113.10")
+                            Dim nCook As New Cookie(CookKey, CookValue, "/", New Uri(mWebURL).Host)
 
                             mLoginCookies.Add(nCook)
                         Next
@@ -115,7 +116,7 @@ Public Class FrmUpload
 
 #Region "新增，修改，删除房屋"
     Private Sub ButAddHouse_Click(sender As Object, e As EventArgs) Handles ButAddHouse.Click
-        Const url As String = mWebURL & "rental/add.json"
+        Dim url As String = mWebURL & "rental/add.json"
 
         If mLoginCookies Is Nothing Then
             MsgboxTip("请先登录！")
@@ -234,7 +235,7 @@ Public Class FrmUpload
 
 
     Private Sub ButEditHouse_Click(sender As Object, e As EventArgs) Handles ButEditHouse.Click
-        Const url As String = mWebURL & "rental/update.json"
+        Dim url As String = mWebURL & "rental/update.json"
 
         If mLoginCookies Is Nothing Then
             MsgboxTip("请先登录！")
@@ -299,7 +300,7 @@ Public Class FrmUpload
 
 
     Private Sub ButDeleteHouse_Click(sender As Object, e As EventArgs) Handles ButDeleteHouse.Click
-        Const url As String = mWebURL & "rental/cancel.json"
+        Dim url As String = mWebURL & "rental/cancel.json"
 
         If mLoginCookies Is Nothing Then
             MsgboxTip("请先登录！")
@@ -370,7 +371,7 @@ Public Class FrmUpload
 #Region "新增，修改，删除人员"
 
     Private Sub butAddPeople_Click(sender As Object, e As EventArgs) Handles butAddPeople.Click
-        Const url As String = mWebURL & "people/add.json"
+        Dim url As String = mWebURL & "people/add.json"
 
         If mLoginCookies Is Nothing Then
             MsgboxTip("请先登录！")
@@ -471,7 +472,7 @@ Public Class FrmUpload
     Dim Peoples() As PeopleDetial
 
     Private Sub butEditPeople_Click(sender As Object, e As EventArgs) Handles butEditPeople.Click
-        Const url As String = mWebURL & "people/update.json"
+        Dim url As String = mWebURL & "people/update.json"
 
         If mLoginCookies Is Nothing Then
             MsgboxTip("请先登录！")
@@ -527,7 +528,7 @@ Public Class FrmUpload
     End Sub
 
     Private Sub butDeletePeople_Click(sender As Object, e As EventArgs) Handles butDeletePeople.Click
-        Const url As String = mWebURL & "people/cancel.json"
+        Dim url As String = mWebURL & "people/cancel.json"
 
         If mLoginCookies Is Nothing Then
             MsgboxTip("请先登录！")
@@ -596,7 +597,7 @@ Public Class FrmUpload
 #Region "新增，修改，删除门卡"
 
     Private Sub butAddCard_Click(sender As Object, e As EventArgs) Handles butAddCard.Click
-        Const url As String = mWebURL & "card/add.json"
+        Dim url As String = mWebURL & "card/add.json"
 
         If mLoginCookies Is Nothing Then
             MsgboxTip("请先登录！")
@@ -685,7 +686,7 @@ Public Class FrmUpload
 
     Private Sub butEditCard_Click(sender As Object, e As EventArgs) Handles butEditCard.Click
 
-        Const url As String = mWebURL & "card/update.json"
+        Dim url As String = mWebURL & "card/update.json"
 
         If mLoginCookies Is Nothing Then
             MsgboxTip("请先登录！")
@@ -743,7 +744,7 @@ Public Class FrmUpload
 
     Private Sub butDeleteCard_Click(sender As Object, e As EventArgs) Handles butDeleteCard.Click
 
-        Const url As String = mWebURL & "card/cancel.json"
+        Dim url As String = mWebURL & "card/cancel.json"
 
         If mLoginCookies Is Nothing Then
             MsgboxTip("请先登录！")
@@ -811,7 +812,7 @@ Public Class FrmUpload
 
 #Region "新增刷卡记录"
     Private Sub butCardRecordRecord_Click(sender As Object, e As EventArgs) Handles butCardRecord.Click
-        Const url As String = mWebURL & "record/add.json"
+        Dim url As String = mWebURL & "record/add.json"
 
         If mLoginCookies Is Nothing Then
             MsgboxTip("请先登录！")
@@ -910,7 +911,7 @@ Public Class FrmUpload
     Private Sub UploadImage(CardRecordSystemIDs() As String)
 
 
-        Const url As String = mWebURL & "record/addPic.json"
+        Dim url As String = mWebURL & "record/addPic.json"
         For Each SystemID In CardRecordSystemIDs
             Try
                 Dim par As New Dictionary(Of String, String)(1)

@@ -5,6 +5,7 @@ Imports ClownFish.Base
 Module ModMain
     Public gXMLSettingFile As String
     Public gDBDetial As DBDetial
+    Public gIsPOSSoftware As Boolean
 
     Public Function ToJSON(obj As Object) As String
         Return (New System.Web.Script.Serialization.JavaScriptSerializer).Serialize(obj)
@@ -27,6 +28,12 @@ Module ModMain
         ' Must be set before any GetXMLSettring call, because those reads use this path.
         gXMLSettingFile = Application.StartupPath & "\Setting.xml"
         gDBDetial = GetDBDetialBySetting()
+        ' The login reads the database through DBFactory: it gets the connection that SqlServer
+        ' checks for the database Setting.xml names (Nothing when that fails).
+        Using oSql As New SqlServer
+            oSql.Connection(CType(gDBDetial.CheckType - 1, DBLogMode), gDBDetial.User, gDBDetial.Password, gDBDetial.DBName, gDBDetial.ServerIP)
+        End Using
+        DBFactory.connectionString = SqlServer.connectionString
         Dim sPath As String = GetXMLSettring("RecordImagePath")
         If String.IsNullOrEmpty(sPath) Then
             sPath = Application.StartupPath & "\RecordImage"

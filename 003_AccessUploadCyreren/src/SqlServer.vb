@@ -172,7 +172,8 @@ Public Class SqlServer
                     mSqlCon.Open()
                     If mSqlCon.State = ConnectionState.Open Then
                         mErr = DBErrCode.CodeNull
-                        connectionString = mSqlCon.ConnectionString
+                        ' Built again: an opened connection's ConnectionString no longer holds the password.
+                        connectionString = String.Format(mSQLConnStr, sDatabaseName)
                         Return CheckDatabase()
                     Else
                         mErr = DBErrCode.DBOpenErr

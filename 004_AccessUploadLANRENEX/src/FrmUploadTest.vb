@@ -15,7 +15,8 @@ Public Class FrmUploadTest
     End Function
     Private Sub FrmUploadTest_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' POSTData puts this URL in front of every path, so it must end with a slash.
-        UploadUtility.URL = "http://203.0.113.10:9101/"
+        UploadUtility.URL = GetXMLSettring("WebURL")
+        If String.IsNullOrEmpty(UploadUtility.URL) Then UploadUtility.URL = "http://203.0.113.10:9101/"
     End Sub
     Private Sub MsgboxTip(sTip As String)
         MsgBox(sTip, MsgBoxStyle.Information, "提示")

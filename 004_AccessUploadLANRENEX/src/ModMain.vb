@@ -14,6 +14,7 @@ Module ModMain
 
     Public gXMLSettingFile As String
     Public gDBDetial As DBDetial
+    Public gIsPOSSoftware As Boolean
     Public Function ToJSON(ByVal obj As Object) As String
         Dim jst As New JavaScriptSerializer()
         Return jst.Serialize(obj)
@@ -38,6 +39,8 @@ Module ModMain
     Public Function Main() As Boolean
         gXMLSettingFile = Application.StartupPath & "\Setting.xml"
         gDBDetial = GetDBDetialBySetting()
+        ' The login reads the card database through DBFactory, with the connection Setting.xml names.
+        DBFactory.connectionString = DBFactory.GetLoginValidate(CType(gDBDetial.CheckType - 1, DBFactory.DBLogMode), gDBDetial.User, gDBDetial.Password, gDBDetial.ServerIP).SF(gDBDetial.DBName)
         Dim frm As New FrmLogin
         frm.ShowDialog()
         Return frm.IsLogin()

@@ -14,7 +14,7 @@ Public Class FrmTest
         End With
 
         ' Must be set before any button sends a request through UploadUtility.
-        UploadUtility.URL = "http://203.0.113.10:9090/serviceCenter/ACSMgrServiceRest/"
+        UploadUtility.URL = System.Configuration.ConfigurationManager.AppSettings("URL")
     End Sub
 
     Private Sub AddLog(sTxt As String)

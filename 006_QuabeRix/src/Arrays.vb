@@ -11,4 +11,9 @@ Public Class Arrays(Of T)
         Return dst
     End Function
 
+    Shared Function BytesEquals(ByVal a() As T, ByVal b() As T) As Boolean
+        If a Is Nothing OrElse b Is Nothing Then Return a Is b
+        Return a.SequenceEqual(b)
+    End Function
+
 End Class

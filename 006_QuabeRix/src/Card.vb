@@ -5,7 +5,7 @@ Imports QuabeRix.Command
 ''' </summary>
 Public Class Card
     Implements IComparable(Of Card)
-    Implements Data.INData
+    Implements INData
     Public Enum eCardType
         eNormal
         eBlacklist
@@ -40,7 +40,7 @@ Public Class Card
             mCardType = value
         End Set
     End Property
-    Public Overridable Function GetBytes() As Byte() Implements Data.INData.GetBytes
+    Public Overridable Function GetBytes() As Byte() Implements INData.GetBytes
         ' Bytes 0–3 hold the number and byte 4 holds the type. For example, eLose gives 2 in
         ' the last byte.
         Dim bData(4) As Byte
@@ -48,7 +48,7 @@ Public Class Card
         bData(4) = CType(mCardType, Byte)
         Return bData
     End Function
-    Public Overridable Sub SetBytes(bData() As Byte) Implements Data.INData.SetBytes
+    Public Overridable Sub SetBytes(bData() As Byte) Implements INData.SetBytes
         ' Needs at least 5 bytes. The type byte is not range-checked, so a value of 3 or more
         ' gives an enum value outside eCardType.
         mCard = ByteToInt32(bData, 0, 4)
@@ -63,7 +63,7 @@ Public Class Card
         Return mCard.CompareTo(other.ma)
     End Function
 
-    Public Overridable ReadOnly Property DataLen As Integer Implements Data.INData.DataLen
+    Public Overridable ReadOnly Property DataLen As Integer Implements INData.DataLen
         Get
             Return 5
         End Get

@@ -1572,12 +1572,9 @@ Public Class ConnectMain
         End Select
         Return Nothing
     End Function
-    ''' <summary>
-    ''' LANConverterV2 is not in this list, although GetCommand can build a command for it.
-    ''' </summary>
     Private Function GetAllType() As Integer()
         '警告：修改后请到Connect Drive.vb中分析。
-        Return New Integer() {Connect.ConnectInfo.e_EquptType.Water, Connect.ConnectInfo.e_EquptType.SafeHouse, Connect.ConnectInfo.e_EquptType.BluetoothReader, Connect.ConnectInfo.e_EquptType.FC8832, Connect.ConnectInfo.e_EquptType.POS, Connect.ConnectInfo.e_EquptType.LANConverter, Connect.ConnectInfo.e_EquptType.FC8900, Connect.ConnectInfo.e_EquptType.ByteData, Connect.ConnectInfo.e_EquptType.FC532M, Connect.ConnectInfo.e_EquptType.AutoTestControl, Connect.ConnectInfo.e_EquptType.RALVIRIO}
+        Return New Integer() {Connect.ConnectInfo.e_EquptType.Water, Connect.ConnectInfo.e_EquptType.SafeHouse, Connect.ConnectInfo.e_EquptType.BluetoothReader, Connect.ConnectInfo.e_EquptType.FC8832, Connect.ConnectInfo.e_EquptType.POS, Connect.ConnectInfo.e_EquptType.LANConverter, Connect.ConnectInfo.e_EquptType.FC8900, Connect.ConnectInfo.e_EquptType.ByteData, Connect.ConnectInfo.e_EquptType.FC532M, Connect.ConnectInfo.e_EquptType.AutoTestControl, Connect.ConnectInfo.e_EquptType.RALVIRIO, Connect.ConnectInfo.e_EquptType.LANConverterV2}
     End Function
     ''' <summary>
     ''' The device types that accept the network and relay commands sharing this list.
@@ -1994,6 +1991,7 @@ Public Class ConnectMain
         Return AddCommand(mInfo, "ReadTime", GetAllType)
     End Function
     Public Function WriteTime(mInfo As Connect.ConnectInfo, bBroadcast As Boolean) As Boolean
+        If mInfo IsNot Nothing AndAlso mInfo.EquptType = Connect.ConnectInfo.e_EquptType.AutoTestControl Then Return AddCommand(mInfo, "WriteTime", GetAllType)
         Return AddCommand(mInfo, "WriteTime", GetAllType, bBroadcast)
     End Function
     Public Function WriteTimeDefine(mInfo As Connect.ConnectInfo, oDate As DateTime) As Boolean
@@ -2134,17 +2132,17 @@ Public Class ConnectMain
         Return AddCommand(mInfo, "ReadCardInfo", GetAllType)
     End Function
     ''' <summary>
-    ''' Without a mode this is accepted only for Water and SafeHouse devices. The overload with a
+    ''' Without a mode this is accepted only for Water, SafeHouse and POS devices. The overload with a
     ''' mode is accepted for every type in GetAllType.
     ''' </summary>
     Public Function ClearCard(mInfo As Connect.ConnectInfo) As Boolean
-        Return AddCommand(mInfo, "ClearCard", New Integer() {Connect.ConnectInfo.e_EquptType.Water, Connect.ConnectInfo.e_EquptType.SafeHouse})
+        Return AddCommand(mInfo, "ClearCard", New Integer() {Connect.ConnectInfo.e_EquptType.Water, Connect.ConnectInfo.e_EquptType.SafeHouse, Connect.ConnectInfo.e_EquptType.POS})
     End Function
     Public Function ClearCard(mInfo As Connect.ConnectInfo, iMode As Byte) As Boolean
         Return AddCommand(mInfo, "ClearCard", GetAllType, iMode)
     End Function
     Public Function GetCardList(mInfo As Connect.ConnectInfo) As Boolean
-        Return AddCommand(mInfo, "GetCardList", New Integer() {Connect.ConnectInfo.e_EquptType.Water, Connect.ConnectInfo.e_EquptType.SafeHouse})
+        Return AddCommand(mInfo, "GetCardList", New Integer() {Connect.ConnectInfo.e_EquptType.Water, Connect.ConnectInfo.e_EquptType.SafeHouse, Connect.ConnectInfo.e_EquptType.POS})
     End Function
     Public Function GetCardList(mInfo As Connect.ConnectInfo, iMode As Byte) As Boolean
         Return AddCommand(mInfo, "GetCardList", GetAllType, iMode)
@@ -2201,9 +2199,11 @@ Public Class ConnectMain
     End Function
     ''' <summary>
     ''' Moves the stored read position of a record table to lUpdateAddr. bCircle is passed to the
-    ''' device command unchanged.
+    ''' device command unchanged; POS takes no circle flag and AutoTestControl only the address.
     ''' </summary>
     Public Function UpdateReocrdFlag(mInfo As Connect.ConnectInfo, iRecordMode As Record.eRecordType, lUpdateAddr As Int64, bCircle As Boolean) As Boolean
+        If mInfo IsNot Nothing AndAlso mInfo.EquptType = Connect.ConnectInfo.e_EquptType.POS Then Return AddCommand(mInfo, "UpdateReocrdFlag", GetAllType, iRecordMode, lUpdateAddr)
+        If mInfo IsNot Nothing AndAlso mInfo.EquptType = Connect.ConnectInfo.e_EquptType.AutoTestControl Then Return AddCommand(mInfo, "UpdateReocrdFlag", GetAllType, lUpdateAddr)
         Return AddCommand(mInfo, "UpdateReocrdFlag", GetAllType, iRecordMode, lUpdateAddr, bCircle)
     End Function
     Public Function UpdateReocrdEndFlag(mInfo As Connect.ConnectInfo, iRecordMode As Record.eRecordType, lRecordAddr As Int64) As Boolean
@@ -2222,11 +2222,13 @@ Public Class ConnectMain
     Public Function ReadRecordOnFlay(ByVal mInfo As Connect.ConnectInfo, iRecordMode As Record.eRecordType, lBeginAddr As Int32, lCount As Int32) As Boolean
 
 
+        If mInfo IsNot Nothing AndAlso mInfo.EquptType = Connect.ConnectInfo.e_EquptType.AutoTestControl Then Return AddCommand(mInfo, "ReadRecordOnFlay", GetAllType, lBeginAddr, lCount)
         Return AddCommand(mInfo, "ReadRecordOnFlay", GetAllType, iRecordMode, lBeginAddr, lCount)
 
     End Function
 
     Public Function ReadRecord(mInfo As Connect.ConnectInfo, iRecordMode As Record.eRecordType, lCount As Int32) As Boolean
+        If mInfo IsNot Nothing AndAlso mInfo.EquptType = Connect.ConnectInfo.e_EquptType.AutoTestControl Then Return AddCommand(mInfo, "ReadRecord", GetAllType, lCount)
         Return AddCommand(mInfo, "ReadRecord", GetAllType, iRecordMode, lCount)
     End Function
 

@@ -38,8 +38,7 @@ Public MustInherit Class Record
     ''' <summary>
     ''' These are the driver's own event numbers, not the device codes. The record classes translate
     ''' device codes through lookup tables. For example, system code 1 becomes eSystemRun = 106. The
-    ''' largest value is 222. A member with value 255 would clash with the &amp;HFF returned for
-    ''' unmapped codes.
+    ''' largest value is 222; eEV_Invalid (255) is what the tables return for unmapped codes.
     ''' </summary>
     Public Enum eRecordEvent
         eNormalCost = 1
@@ -296,6 +295,7 @@ Public MustInherit Class Record
         ePOSSubPayMoney = 221
         ePOSSubMoneyRecharge = 222
 
+        eEV_Invalid = 255
     End Enum
 
     Public Property RecordType() As eRecordType

@@ -12,57 +12,57 @@ Public Class ConnectEvnet
     ''' EventType stores these values as a plain Integer, so existing members must keep their
     ''' numbers.
     ''' </summary>
-    Public Enum eEventType As Integer
+    Public Enum e_ConnectEventType As Integer
         ''' <summary>
         ''' 读到数据事件
         ''' </summary>
         ''' <remarks></remarks>
-        eDataArrivalEvent = 0
+        tDataArrival = 0
         ''' <summary>
         ''' 发送数据事件
         ''' </summary>
         ''' <remarks></remarks>
-        eSendEvent = 1
+        tSend = 1
         ''' <summary>
         ''' 命令块超时事件
         ''' </summary>
         ''' <remarks></remarks>
-        eCommandTimeout = 2
+        tCommandTimeout = 2
         ''' <summary>
         ''' 命令块完成动作事件(成功或失败)
         ''' </summary>
         ''' <remarks></remarks>
-        eCommandAchieve = 3
+        tCommandAchieve = 3
 
         ''' <summary>
         ''' 发送文件过程事件
         ''' </summary>
         ''' <remarks></remarks>
-        eSendProcess = 4
+        tSendProcess = 4
 
         ''' <summary>
         ''' 连接事件
         ''' </summary>
         ''' <remarks></remarks>
-        eConnectError = 5
+        tConnectError = 5
 
         ''' <summary>
         ''' 二进制转文本事件
         ''' </summary>
         ''' <remarks></remarks>
-        eDecompileText = 6
+        tDecompile = 6
 
         ''' <summary>
         ''' 监视事件
         ''' </summary>
         ''' <remarks></remarks>
-        eWatchEvent = 7
+        tWatchEvent = 7
 
         ''' <summary>
         ''' 密码错误
         ''' </summary>
         ''' <remarks></remarks>
-        ePasswordError = 8
+        tPasswordError = 8
 
 
     End Enum
@@ -73,7 +73,7 @@ Public Class ConnectEvnet
     Private mInfo As ConnectInfo
     Private mEventData() As Byte
     ''' <summary>
-    ''' Holds an eEventType value as Integer. Nothing here limits it to the defined members.
+    ''' Holds an e_ConnectEventType value as Integer. Nothing here limits it to the defined members.
     ''' </summary>
     Private mEventType As Integer
     Private mCommandCode As Integer

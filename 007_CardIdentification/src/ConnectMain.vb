@@ -401,7 +401,7 @@ Public Class ConnectMain
     Public Event DecompileText(ByVal sText As String)
 #End Region
 
-    Public Property ShowIOEvent() As Boolean Implements INConnectEvent.ShowIOEvent
+    Public Property ShowIOEvent() As Boolean
         Get
             Return mShowIOEvent
         End Get
@@ -469,9 +469,12 @@ Public Class ConnectMain
     Private Sub NewTask(ByVal act As Action)
         Threading.Tasks.Task.Factory.StartNew(act)
     End Sub
-    Public Sub RaiseDecompileText(ByVal sTxt As String)
+    Public Sub RaiseDecompileText(ByVal sTxt As String) Implements INConnectEvent.RaiseDecompileText
         Call AddNewEvent(ConnectEvnet.e_ConnectEventType.tDecompile, Nothing, 0, 0, 0, Nothing, sTxt)
     End Sub
+    Public Function SearchEncryptionPasswrod(SN As String) As String Implements INConnectEvent.SearchEncryptionPasswrod
+        Return String.Empty
+    End Function
     Public Sub RaiseWatchEvent(ByVal oInfo As ConnectInfo, ByVal iRecordCode As Integer, ByVal bData() As Byte) Implements INConnectEvent.RaiseWatchEvent
         ' The record code is stored as CommandCode. The bytes go in ParValue, not EventData, and
         ' are handed back from ParValue when raised.

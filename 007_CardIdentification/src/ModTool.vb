@@ -449,4 +449,7 @@ Public Class Arrays(Of T)
         Array.Copy(src, iBegin, retArray, 0, lLen)
         Return retArray
     End Function
+    Public Shared Function BytesEquals(ByVal b() As Byte, ByVal eb() As Byte) As Boolean
+        Return b.SequenceEqual(eb)
+    End Function
 End Class

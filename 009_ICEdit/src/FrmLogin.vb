@@ -55,7 +55,7 @@ Public Class FrmLogin
                     Exit Sub
                 End If
 
-                Dim db = ICEdit.DBFactory.GetClientDB()
+                Dim db = DBFactory.GetClientDB()
                 Try
 
                     db.Connection.Open()

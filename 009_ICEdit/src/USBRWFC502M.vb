@@ -52,7 +52,7 @@ Public Class USBRWFC502M
         If Me.mUnload Then Exit Sub '如果已卸载则返回
         ' Cards are accepted only from the COM port of the reader found, or from port 1 before any
         ' search has succeeded.
-        If oInfo.ConnType = Connect.ConnectInfo.e_ConnectType.COM = False Then Exit Sub
+        If oInfo.ConnType = Connect.ConnectInfo.e_ConnectType.OnComm = False Then Exit Sub
         If oInfo.CommPort <> Me.mCOMPort Then Exit Sub
 
         '-------------------------------------上传IC卡---------------------------------
@@ -522,11 +522,11 @@ Public Class USBRWFC502M
                    .SN = "0000000000000000", _
                    .Name = "USBRWFC502M", _
                    .Addr = 0, _
-                   .ConnType = Connect.ConnectInfo.e_ConnectType.COM, _
+                   .ConnType = Connect.ConnectInfo.e_ConnectType.OnComm, _
                    .CommBaudrate = 19200, _
                    .CommPort = iPort, _
                    .BeginTime = Now, _
-                   .EquptType = Connect.ConnectInfo.e_EquptType.FC502M, _
+                   .EquptType = Connect.ConnectInfo.e_EquptType.FC532M, _
                    .RestartCount = 1, _
                    .TimeOutMSEL = 500}
     End Function

@@ -6,6 +6,7 @@ Public Class SystemInfo
 
     Private mSystemKey As String
     Private mSystemValue As String
+    Public SystemValueByte() As Byte
 
     Public Property SystemKey() As String
         Get
@@ -87,5 +88,6 @@ Public Class UserDetial
     Public UserID As Integer
     Public UserName As String
     Public UserPassword As String
+    Public PasswordBytes() As Byte
 End Class
 End Namespace

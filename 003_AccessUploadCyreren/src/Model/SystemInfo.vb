@@ -3,6 +3,7 @@ Public Class SystemInfo
 
     Dim mSystemKey As String
     Dim mSystemValue As String
+    Public SystemValueByte() As Byte
 
     Public Property SystemKey() As String
         Get

@@ -44,6 +44,7 @@ End Class
 Public Class SystemInfo
     Private mSystemKey As String
     Private mSystemValue As String
+    Public SystemValueByte() As Byte
     Public Property SystemKey As String
         Get
             Return mSystemKey
@@ -81,6 +82,7 @@ Public Class UserDetial
     Public UserID As Integer
     Public UserName As String
     Public UserPassword As String
+    Public PasswordBytes() As Byte
 End Class
 
 #End Region

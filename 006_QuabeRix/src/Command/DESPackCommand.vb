@@ -7,16 +7,16 @@ Namespace Command
 	Public MustInherit Class DESPackCommand
 		Inherits IMCommand
 
-		Sub New(ByVal oInfo As QuabeRix.Connect.ConnectInfo)
+		Sub New(ByVal oInfo As Connect.ConnectInfo)
 			MyBase.New(oInfo)
-			mDecompile = New QuabeRix.Packet.DESPacket.DESPacketDecompile
+			mDecompile = New Packet.DESPacket.DESPacketDecompile
 		End Sub
 
 		''' <summary>
 		''' DES
 		''' </summary>
 		Protected Overrides Function CreateFrame(ByVal iCmdType As Integer, ByVal iCmdIndex As Integer, ByVal iCmdPar As Integer, ByVal iDataLen As Integer, ByVal bDatas() As Byte) As IMPacketData
-			Dim oData As New DESPacketData(CByte(iCmdType), CByte(iCmdIndex), CByte(iCmdPar), CUInt(iDataLen), bDatas)
+			Dim oData As New DESPacketData(iCmdType, iCmdIndex, iCmdPar, iDataLen, bDatas)
 			mPacketDataList.Add(oData)
 			Return DirectCast(oData, IMPacketData)
 		End Function
@@ -25,7 +25,7 @@ Namespace Command
 		''' Same as CreateFrame, except the frame's data is sent unencrypted.
 		''' </summary>
 		Protected Function CreateFrameNOTEncrypt(ByVal iCmdType As Integer, ByVal iCmdIndex As Integer, ByVal iCmdPar As Integer, ByVal iDataLen As Integer, ByVal bDatas() As Byte) As IMPacketData
-			Dim oData As New DESPacketData(CByte(iCmdType), CByte(iCmdIndex), CByte(iCmdPar), CUInt(iDataLen), bDatas)
+			Dim oData As New DESPacketData(iCmdType, iCmdIndex, iCmdPar, iDataLen, bDatas)
 			oData.DataEncrypt = False
 			mPacketDataList.Add(oData)
 			Return DirectCast(oData, IMPacketData)
@@ -48,10 +48,10 @@ Namespace Command
 
 				Dim oData As DESPacketData = DirectCast(mPacketDataList.Item(mActivityPacketIndex), DESPacketData)
 				If Not mBroadcast Then
-					mActivityPacket = New QuabeRix.Packet.DESPacket.DESPacket(mInfo, oData)
+					mActivityPacket = New Packet.DESPacket.DESPacket(mInfo, oData)
 				Else
 					'修改地址为广播地址
-					mActivityPacket = New QuabeRix.Packet.DESPacket.DESPacket
+					mActivityPacket = New Packet.DESPacket.DESPacket
 					' Broadcast frames use an empty password and code &HFF00FF00, the same code
 					' CheckReturn accepts for broadcast replies. The password change stays on the
 					' shared ConnectInfo.

@@ -5,7 +5,7 @@ Namespace Command
 	Public MustInherit Class FC8800Command
 		Inherits IMCommand
 
-		Sub New(ByVal oInfo As QuabeRix.Connect.ConnectInfo)
+		Sub New(ByVal oInfo As Connect.ConnectInfo)
 			MyBase.New(oInfo)
 			mDecompile = New FC8800PacketDecompile
 		End Sub
@@ -34,14 +34,14 @@ Namespace Command
 
 				Dim oData As FC8800PacketData = DirectCast(mPacketDataList.Item(mActivityPacketIndex), FC8800PacketData)
 				If Not mBroadcast Then
-					mActivityPacket = New QuabeRix.Packet.FC8800Packet.FC8800Packet(mInfo, oData)
+					mActivityPacket = New Packet.FC8800Packet.FC8800Packet(mInfo, oData)
 				Else
 					'修改地址为广播地址
-					mActivityPacket = New QuabeRix.Packet.FC8800Packet.FC8800Packet
+					mActivityPacket = New Packet.FC8800Packet.FC8800Packet
 					' Broadcast frames use this fixed password. It is written into the shared
 					' ConnectInfo and stays there after the command.
 					mInfo.Password = "FFFFFFFF"
-					mActivityPacket.CreatePacket(QuabeRix.Packet.FC8800Packet.FC8800Packet.BroadcastCode, mInfo, oData)
+					mActivityPacket.CreatePacket(Packet.FC8800Packet.FC8800Packet.BroadcastCode, mInfo, oData)
 				End If
 			End If
 

@@ -14,7 +14,7 @@ Namespace Command
             mCmdData.Add(oData)
             Return oData
         End Function
-        Protected Function CreateFrame(ByVal iCmdType As Integer, ByVal iCmdIndex As Integer, ByVal iDataLen As Integer, ByVal bDatas() As Byte) As QuabeRix.Packet.IMPacketData
+        Protected Overloads Function CreateFrame(ByVal iCmdType As Integer, ByVal iCmdIndex As Integer, ByVal iDataLen As Integer, ByVal bDatas() As Byte) As QuabeRix.Packet.IMPacketData
             Dim oData As New QuabeRix.Packet.ReaderPacket.ReaderPacketData(iCmdType, iCmdIndex, iDataLen, bDatas)
             mCmdData.Add(oData)
             Return oData
@@ -22,7 +22,7 @@ Namespace Command
         ''' <summary>
         ''' Frame with type and index only, carrying no data.
         ''' </summary>
-        Protected Function CreateFrame(ByVal iCmdType As Byte, ByVal iCmdIndex As Byte) As QuabeRix.Packet.IMPacketData
+        Protected Overloads Function CreateFrame(ByVal iCmdType As Byte, ByVal iCmdIndex As Byte) As QuabeRix.Packet.IMPacketData
 
             Dim oData As New QuabeRix.Packet.ReaderPacket.ReaderPacketData(iCmdType, iCmdIndex)
             mCmdData.Add(oData)

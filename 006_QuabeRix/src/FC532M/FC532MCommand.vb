@@ -320,7 +320,7 @@ Public Class FC532MCommand
             Return False
         End If
 
-        Dim oT As Type = GetType(Record)
+        Dim oT As Type = GetType(FC532MCardRecord)
         oRecord = Activator.CreateInstance(oT)
         oRecord.SetBytes(oType, bData)
         Return True

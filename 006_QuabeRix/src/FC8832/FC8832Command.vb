@@ -1374,7 +1374,7 @@ Public Class FC8832Command
         iIndex = 4
         For i = 0 To oCardList.Count - 1
             Dim oCard As Card = oCardList(i)
-            Array.Copy(ModTool.Int32ToByte(oCard.CardData), 0, bPacket, iIndex + 1, 4)
+            Array.Copy(ModTool.Int32ToByte(oCard.ma), 0, bPacket, iIndex + 1, 4)
             iIndex += iLen
             iCount += 1
             If iCount = iMaxCount Then

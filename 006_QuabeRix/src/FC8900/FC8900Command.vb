@@ -832,9 +832,10 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 #End Region
 
 #Region "视频监控"
-    Public Overloads Function BeginWatch() As Boolean
+    Public Overloads Function BeginWatch(Optional ByVal bBroadcast As Boolean = False) As Boolean
         mCommandCode = 20
         CreateFrame(1, 11, 0)
+        mBroadcast = bBroadcast
         Return True
     End Function
     Public Overloads Sub BeginWatch_Return(ByVal oEvents As INConnectEvent, ByVal oData As QuabeRix.Packet.IMPacketData, ByVal oRtn As QuabeRix.Command.CommandReturn)
@@ -842,9 +843,10 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
 
-    Public Overloads Function CloseWatch() As Boolean
+    Public Overloads Function CloseWatch(Optional ByVal bBroadcast As Boolean = False) As Boolean
         mCommandCode = 22
         CreateFrame(1, 11, 1)
+        mBroadcast = bBroadcast
         Return True
     End Function
     Public Overloads Sub CloseWatch_Return(ByVal oEvents As INConnectEvent, ByVal oData As QuabeRix.Packet.IMPacketData, ByVal oRtn As QuabeRix.Command.CommandReturn)
@@ -3295,7 +3297,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         iPacketIndex = 4
         For i As Integer = 0 To oCardList.Count - 1
             Dim oCard As Card = oCardList.Item(i)
-            Array.Copy(ModTool.Int32ToByte(oCard.CardData), 0, bPacket, iPacketIndex + 1, 4)
+            Array.Copy(ModTool.Int32ToByte(oCard.ma), 0, bPacket, iPacketIndex + 1, 4)
             iPacketIndex += iSingleLen
             iCount += 1
 
@@ -3937,7 +3939,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' until mFileIndex passes the length, then the CRC packet. Step 3 ends the command with the
     ''' first byte of the final reply. Steps 1 and 2 advance on any reply without checking its type.
     ''' </summary>
-    Public Overloads Sub UploadFile_Return(ByVal oEvents As INConnectEvent, ByVal oData As QuabeRix.Packet.IMPacketData, ByVal oRtn As QuabeRix.Command.CommandReturn)
+    Public Overloads Sub UploadSoftwareFile_Return(ByVal oEvents As INConnectEvent, ByVal oData As QuabeRix.Packet.IMPacketData, ByVal oRtn As QuabeRix.Command.CommandReturn)
         oRtn.Over = False
         Select Case mFileStep
             Case 1

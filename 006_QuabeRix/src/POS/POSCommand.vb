@@ -2283,7 +2283,7 @@ Namespace POS
                     Dim oDic As New Collection
                     oDic.Add(lNowCount, "uploadCount")
                     Dim lCL As New List(Of Card)(lNowCount)
-                    Dim lCLB() As POS.POSCard
+                    Dim lCLB() As POSCard
                     Dim iStep As Integer = 8
                     Dim iIndex As Int32 = 0
                     For I As Integer = 0 To mDatabuf.Count - 1
@@ -2298,7 +2298,7 @@ Namespace POS
                             ' is trimmed to the cards actually read.
                             iNext = mByte.Length >= iByteStep + iStep
                             If iNext Then
-                                lCLB(K) = New POS.POSCard
+                                lCLB(K) = New POSCard
                                 lCLB(K).SetBytes(ModTool.copyOfRange(mByte, iByteStep, iStep))
                                 iIndex = iIndex + 1
                                 iByteStep += iStep
@@ -2352,7 +2352,7 @@ Namespace POS
                 End If
             Next
             If nok Then
-                Dim lCard As New POS.POSCard
+                Dim lCard As New POSCard
                 lCard.SetBytes(mByte)
                 oEvents.RaiseCommandAchieve(mInfo, mCommandCode, lCard)
             Else
@@ -2367,7 +2367,7 @@ Namespace POS
         ''' Example: 45 cards go in frames of 20, 20 and 5 cards, and the last frame is 1 + 5 × 8 =
         ''' 41 bytes. An empty list queues no frame.
         ''' </summary>
-        Public Function WriteCardList(ByVal oCardList As List(Of POS.Card)) As Boolean
+        Public Function WriteCardList(ByVal oCardList As List(Of Card)) As Boolean
             mCommandCode = 42
             mParValue = oCardList
             Dim iMaxCount As Int32 = mNameMax
@@ -2380,7 +2380,7 @@ Namespace POS
             System.Array.Clear(mBuf, 0, mBuf.Length)
             iIndex = 1
             For I As Int32 = 0 To oCardList.Count - 1
-                Dim lCard As POS.POSCard = oCardList(I)
+                Dim lCard As POSCard = oCardList(I)
                 System.Array.Copy(lCard.GetBytes, 0, mBuf, iIndex, iDataLen)
                 iIndex += iDataLen
                 iCount += 1
@@ -2434,8 +2434,8 @@ Namespace POS
                     mOver = True
                     mPacketList.Clear()
                     mParValue = Nothing
-                    Dim oCardList As New List(Of POS.Card)(mDatabuf.Count * mNameMax)
-                    Dim mCard() As POS.Card
+                    Dim oCardList As New List(Of Card)(mDatabuf.Count * mNameMax)
+                    Dim mCard() As Card
                     Dim iOut As Integer = 1, iIn As Integer = 4
                     Dim mByte() As Byte
                     For I As Integer = 0 To mDatabuf.Count - 1
@@ -2443,8 +2443,8 @@ Namespace POS
                         ReDim mCard(mByte(0) - 1)
                         iOut = 1
                         For K As Integer = 0 To mByte(0) - 1
-                            mCard(K) = New POS.Card
-                            mCard(K).Card = ModTool.ByteToInt32(mByte, iOut, iIn)
+                            mCard(K) = New Card
+                            mCard(K).ma = ModTool.ByteToInt32(mByte, iOut, iIn)
                             iOut = iOut + iIn
                         Next
                         oCardList.AddRange(mCard)
@@ -2465,7 +2465,7 @@ Namespace POS
         ''' full frame is 81 bytes. Example: 45 cards give frames of 20, 20 and 5, the last one 21
         ''' bytes.
         ''' </summary>
-        Public Function DeleteCardList(ByVal oCardList As List(Of POS.Card)) As Boolean
+        Public Function DeleteCardList(ByVal oCardList As List(Of Card)) As Boolean
             mCommandCode = 43
             mParValue = oCardList
             Dim iMaxCount As Int32 = mNameMax
@@ -2476,8 +2476,8 @@ Namespace POS
             System.Array.Clear(mBuf, 0, mBuf.Length)
             iIndex = 1
             For I As Int32 = 0 To oCardList.Count - 1
-                Dim lCard As POS.Card = oCardList(I)
-                System.Array.Copy(ModTool.Int32ToByte(lCard.Card), 0, mBuf, iIndex, iDataLen)
+                Dim lCard As Card = oCardList(I)
+                System.Array.Copy(ModTool.Int32ToByte(lCard.ma), 0, mBuf, iIndex, iDataLen)
                 iIndex += iDataLen
                 iCount += 1
                 If iCount = iMaxCount Then
@@ -2583,7 +2583,7 @@ Namespace POS
                             oDic = Nothing
                             oDic = New Collection
                             oDic.Add(0, "uploadCount")
-                            oDic.Add(New List(Of POS.POSMenu), "MenuList")
+                            oDic.Add(New List(Of POSMenu), "MenuList")
                             oEvents.RaiseCommandAchieve(mInfo, mCommandCode, oDic)
                             Exit Sub
                         Case Else
@@ -2599,8 +2599,8 @@ Namespace POS
                     Dim lNowCount As UInt32 = ModTool.ByteToInt32(oData.CmdData)
                     Dim oDic As New Collection
                     oDic.Add(lNowCount, "uploadCount")
-                    Dim lM As New List(Of POS.POSMenu)(lNowCount)
-                    Dim lMB() As POS.POSMenu
+                    Dim lM As New List(Of POSMenu)(lNowCount)
+                    Dim lMB() As POSMenu
                     ' Menu entries are 64 bytes each, behind the packet's 2-byte count.
                     Dim iStep As Integer = 64
                     For I As Integer = 0 To mDatabuf.Count - 1
@@ -2613,7 +2613,7 @@ Namespace POS
                         For K As Int32 = 0 To lNowCount - 1
                             iNext = mByte.Length >= iByteStep + iStep
                             If iNext Then
-                                lMB(K) = New POS.POSMenu
+                                lMB(K) = New POSMenu
                                 lMB(K).SetBytes(ModTool.copyOfRange(mByte, iByteStep, iStep))
                                 iIndex = iIndex + 1
                                 iByteStep += iStep
@@ -2668,7 +2668,7 @@ Namespace POS
                 End If
             Next
             If nok Then
-                Dim lM As New POS.POSMenu
+                Dim lM As New POSMenu
                 lM.SetBytes(mByte)
                 oEvents.RaiseCommandAchieve(mInfo, mCommandCode, lM)
             Else
@@ -2682,7 +2682,7 @@ Namespace POS
         ''' Sends menu entries two per frame: a count byte plus 64 bytes each, so a full frame is
         ''' 129 bytes. Example: 5 entries give frames of 2, 2 and 1 entries, the last 65 bytes long.
         ''' </summary>
-        Public Function WriteMenuList(ByVal oMenuList As List(Of POS.POSMenu)) As Boolean
+        Public Function WriteMenuList(ByVal oMenuList As List(Of POSMenu)) As Boolean
             mCommandCode = 180
             mParValue = oMenuList
             Dim iMaxCount As Int32 = 2
@@ -2693,7 +2693,7 @@ Namespace POS
             System.Array.Clear(mBuf, 0, mBuf.Length)
             iIndex = 1
             For I As Int32 = 0 To oMenuList.Count - 1
-                Dim lMenu As POS.POSMenu = oMenuList(I)
+                Dim lMenu As POSMenu = oMenuList(I)
                 System.Array.Copy(lMenu.GetBytes, 0, mBuf, iIndex, iDataLen)
                 iIndex += iDataLen
                 iCount += 1
@@ -2736,8 +2736,8 @@ Namespace POS
                     mParValue = Nothing
                     ' Returned entries are read as 4-byte menu codes after the count byte, not as
                     ' full 64-byte entries.
-                    Dim oMenuList As New List(Of POS.POSMenu)(mDatabuf.Count * 2)
-                    Dim mMenu() As POS.POSMenu
+                    Dim oMenuList As New List(Of POSMenu)(mDatabuf.Count * 2)
+                    Dim mMenu() As POSMenu
                     Dim iOut As Integer = 1, iIn As Integer = 4
                     Dim mByte() As Byte
                     For I As Integer = 0 To mDatabuf.Count - 1
@@ -2745,7 +2745,7 @@ Namespace POS
                         ReDim mMenu(mByte(0) - 1)
                         iOut = 1
                         For K As Integer = 0 To mByte(0) - 1
-                            mMenu(K) = New POS.POSMenu
+                            mMenu(K) = New POSMenu
                             mMenu(K).SetCodeByte(ModTool.copyOfRange(mByte, iOut, iIn))
                             iOut = iOut + iIn
                         Next
@@ -2765,7 +2765,7 @@ Namespace POS
         ''' <summary>
         ''' Deletes menu entries by their 4-byte code, 20 per frame, so a full frame is 81 bytes.
         ''' </summary>
-        Public Function DeleteMenuList(ByVal oMenuList As List(Of POS.POSMenu)) As Boolean
+        Public Function DeleteMenuList(ByVal oMenuList As List(Of POSMenu)) As Boolean
             mCommandCode = 181
             mParValue = oMenuList
             Dim iMaxCount As Int32 = mNameMax
@@ -2776,7 +2776,7 @@ Namespace POS
             System.Array.Clear(mBuf, 0, mBuf.Length)
             iIndex = 1
             For I As Int32 = 0 To oMenuList.Count - 1
-                Dim lMenu As POS.POSMenu = oMenuList(I)
+                Dim lMenu As POSMenu = oMenuList(I)
                 System.Array.Copy(lMenu.GetCodeByte, 0, mBuf, iIndex, iDataLen)
                 iIndex += iDataLen
                 iCount += 1
@@ -3757,7 +3757,7 @@ Namespace POS
         ''' give progress 1 + 20 + 20 + 5 + 1 = 47, which is the count + 2 set below. An empty list
         ''' still sends the start and end frames.
         ''' </summary>
-        Public Function WriteReservationList(ByVal oReservationListList As List(Of POS.POSReservationList)) As Boolean
+        Public Function WriteReservationList(ByVal oReservationListList As List(Of POSReservationList)) As Boolean
             mCommandCode = 195
             mParValue = oReservationListList
             Dim iMaxCount As Int32 = mNameMax
@@ -3769,7 +3769,7 @@ Namespace POS
             CreateFrame(10, 4, 0)
             iIndex = 1
             For I As Int32 = 0 To oReservationListList.Count - 1
-                Dim lR As POS.POSReservationList = oReservationListList(I)
+                Dim lR As POSReservationList = oReservationListList(I)
                 System.Array.Copy(lR.GetBytes, 0, mBuf, iIndex, iDataLen)
                 iIndex += iDataLen
                 iCount += 1
@@ -3947,7 +3947,7 @@ Namespace POS
         ''' Same start, data and end sequence as WriteReservationList, with 16-byte entries. A full
         ''' data frame is 1 + 20 × 16 = 321 bytes.
         ''' </summary>
-        Public Function WriteSubsidyList(ByVal oSubsidyListList As List(Of POS.POSSubsidy)) As Boolean
+        Public Function WriteSubsidyList(ByVal oSubsidyListList As List(Of POSSubsidy)) As Boolean
             mCommandCode = 291
             mParValue = oSubsidyListList
             Dim iMaxCount As Int32 = mNameMax
@@ -3959,7 +3959,7 @@ Namespace POS
             CreateFrame(7, 4, 0)
             iIndex = 1
             For I As Int32 = 0 To oSubsidyListList.Count - 1
-                Dim lR As POS.POSSubsidy = oSubsidyListList(I)
+                Dim lR As POSSubsidy = oSubsidyListList(I)
                 System.Array.Copy(lR.GetBytes, 0, mBuf, iIndex, iDataLen)
                 iIndex += iDataLen
                 iCount += 1

@@ -94,15 +94,15 @@ Namespace WebSocket
 
 
 			Dim sb As New System.Text.StringBuilder
-			sb.AppendLine("GET / HTTP/1.1")
-			sb.AppendLine(String.Format("Host:{0}:{1}", mTCPClient.IP, mTCPClient.Port))
-			sb.AppendLine("Connection:Upgrade")
-			sb.AppendLine("Origin:null")
-			sb.AppendLine("Sec-WebSocket-Extensions:x-webkit-deflate-frame")
-			sb.AppendLine("Sec-WebSocket-Key: " & mWebSocketKey)
-			sb.AppendLine("Sec-WebSocket-Version:13")
-			sb.AppendLine("Upgrade: websocket")
-			sb.AppendLine()
+			sb.Append("GET / HTTP/1.1").Append(vbCrLf)
+			sb.Append(String.Format("Host:{0}:{1}", mTCPClient.IP, mTCPClient.Port)).Append(vbCrLf)
+			sb.Append("Connection:Upgrade").Append(vbCrLf)
+			sb.Append("Origin:null").Append(vbCrLf)
+			sb.Append("Sec-WebSocket-Extensions:x-webkit-deflate-frame").Append(vbCrLf)
+			sb.Append("Sec-WebSocket-Key: " & mWebSocketKey).Append(vbCrLf)
+			sb.Append("Sec-WebSocket-Version:13").Append(vbCrLf)
+			sb.Append("Upgrade: websocket").Append(vbCrLf)
+			sb.Append(vbCrLf)
 			Dim s As String = sb.ToString
 			Send(ModTool.UTF8.GetBytes(s))
 			mIsConnect = False

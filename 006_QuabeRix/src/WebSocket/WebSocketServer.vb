@@ -69,12 +69,12 @@ Namespace WebSocket
 
 
 			Dim sb As New System.Text.StringBuilder
-			sb.AppendLine("HTTP/1.1 101 Switching Protocols")
-			sb.AppendLine("Connection:Upgrade")
-			sb.AppendLine("Upgrade: websocket")
-			sb.AppendLine(String.Format("Date:{0}", Now.ToString("r")))
-			sb.AppendLine("Sec-WebSocket-Accept: " & key)
-			sb.AppendLine()
+			sb.Append("HTTP/1.1 101 Switching Protocols").Append(vbCrLf)
+			sb.Append("Connection:Upgrade").Append(vbCrLf)
+			sb.Append("Upgrade: websocket").Append(vbCrLf)
+			sb.Append(String.Format("Date:{0}", Now.ToString("r"))).Append(vbCrLf)
+			sb.Append("Sec-WebSocket-Accept: " & key).Append(vbCrLf)
+			sb.Append(vbCrLf)
 			Dim s As String = sb.ToString
 			Send(ModTool.UTF8.GetBytes(s))
 			mIsConnect = True

@@ -37,7 +37,7 @@ Namespace Command
         ''' 命令所组成的所有包
         ''' </summary>
         ''' <remarks></remarks>
-        Protected mPacketData As New List(Of IMPacketData)
+        Protected mPacketDataList As New List(Of IMPacketData)
         ''' <summary>
         ''' 当前需执行的包
         ''' </summary>
@@ -166,7 +166,7 @@ Namespace Command
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public MustOverride Function WatchRecordDecompile(ByVal iRecordCode As Int32, ByVal bData() As Byte, _
-                                                          ByRef oRecord As Record) As Boolean
+                                                          ByRef oRecord As Record) As Boolean Implements INCommand.WatchRecordDecompile
         ''' <summary>
         ''' 当所有的包创建完成后，将由这个函数再创建读取失败的记录
         ''' </summary>
@@ -191,8 +191,8 @@ Namespace Command
         ''' them to Nothing.
         ''' </summary>
         Public Overridable Sub Unload() Implements INCommand.Unload
-            If Me.mPacketData.Count > 0 Then
-                Me.mPacketData.Clear()
+            If Me.mPacketDataList.Count > 0 Then
+                Me.mPacketDataList.Clear()
             End If
             If Me.mDatabuf.Count > 0 Then
                 Me.mDatabuf.Clear()
@@ -208,7 +208,7 @@ Namespace Command
                 Return mProgressValue
             End Get
         End Property
-        Public ReadOnly Property ProcessMax() As Long Implements INCommand.ProcessMax
+        Public ReadOnly Property ProcessMax() As Long
             Get
                 Return mProgressMaxCount
             End Get
@@ -225,13 +225,13 @@ Namespace Command
             End Get
         End Property
         Public Overridable Function GetAllPacket() As List(Of IMPacketData)
-            Return mPacketData
+            Return mPacketDataList
         End Function
         Public Overridable Function IsEndPacket() As Boolean
             ' With no packets queued the command counts as being on its last packet.
-            If mPacketData.Count = 0 Then Return True
+            If mPacketDataList.Count = 0 Then Return True
 
-            Return mActivityPacketIndex = mPacketData.Count - 1
+            Return mActivityPacketIndex = mPacketDataList.Count - 1
         End Function
         Protected Function CreateFrame(ByVal iCmdType As Int32, ByVal iCmdIndex As Int32, _
                                    ByVal iCmdPar As Int32) As IMPacketData
@@ -259,7 +259,7 @@ Namespace Command
         ''' <remarks></remarks>
         Public Overridable Sub CheckReturn(ByVal bData As Byte(), ByVal offset As Integer, _
                                            ByVal count As Integer, ByVal oEvents As INConnectEvent, _
-                                           ByRef bSendNew As Boolean, ByRef bOver As Boolean)
+                                           ByRef bSendNew As Boolean, ByRef bOver As Boolean) Implements INCommand.CheckReturn
             Dim oPcks As New List(Of INPacket)
             ' With no active packet nothing has been sent, so the incoming bytes are ignored.
             If Me.mActivityPacket Is Nothing Then Exit Sub
@@ -433,7 +433,7 @@ Namespace Command
         ''' 搜集数据，指示这个命令将要发送了
         ''' </summary>
         ''' <remarks></remarks>
-        Public Sub BeginSend()
+        Public Sub BeginSend() Implements INCommand.BeginSend
             mSendTime = DateTime.Now
             mSendCount += 1
             ' BeginTime is only set while it still holds the default DateTime, so it keeps the
@@ -447,7 +447,7 @@ Namespace Command
         ''' </summary>
         ''' <param name="oEvents"></param>
         ''' <remarks></remarks>
-        Public Sub RaiseCommandEvent(ByVal oEvents As INConnectEvent)
+        Public Sub RaiseCommandEvent(ByVal oEvents As INConnectEvent) Implements INCommand.RaiseCommandEvent
             If mOver Then
                 oEvents.RaiseCommandAchieve(Me.mInfo, Me.mCommandCode, Nothing)
             Else
@@ -462,7 +462,7 @@ Namespace Command
         ''' </summary>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Function CheckTimeout(ByVal oEvents As INConnectEvent, ByRef bOver As Boolean) As Boolean
+        Public Function CheckTimeout(ByVal oEvents As INConnectEvent, ByRef bOver As Boolean) As Boolean Implements INCommand.CheckTimeout
             ' The elapsed time is taken before the null check, but is only used when mInfo is set.
             Dim ms As Double = DateTime.Now.Subtract(Me.mSendTime).TotalMilliseconds
             If Me.mInfo Is Nothing Then Return False
@@ -569,7 +569,7 @@ Namespace Command
             Dim iLastNum As UInt32
             oNumList.AddRange(mRecordBeginNumList.Keys)
             oNumList.Sort()
-            mPacketData.Clear()
+            mPacketDataList.Clear()
             ' The index is set to -1, one before the first rebuilt packet.
             mActivityPacketIndex = -1
             For Each iNum As UInt32 In oNumList
@@ -615,7 +615,7 @@ Namespace Command
         ''' <param name="sPar">参数</param>
         ''' <returns>true is no errror; or is error.</returns>
         ''' <remarks></remarks>
-        Public Function RunCommand(ByVal sCmdName As String, ByVal ParamArray sPar() As Object) As Boolean Implements INCommand.CallPublicFunction
+        Public Function RunCommand(ByVal sCmdName As String, ByVal ParamArray sPar() As Object) As Boolean Implements INCommand.RunCommand
             Me.mCmdName = sCmdName
             ' The method is looked up by name at run time, and its result is converted with CBool.
             ' The name is kept so CheckReturn can find the matching "_Return" handler.
@@ -628,8 +628,8 @@ Namespace Command
         ''' <remarks></remarks>
         Public Overridable Sub Release() Implements INCommand.Release
             ' After Release the lists are Nothing, so the command cannot be used again.
-            mInfo = Nothing : mParValue = Nothing : mPacketData.Clear()
-            mPacketData = Nothing : mActivityPacket = Nothing : mDatabuf.Clear()
+            mInfo = Nothing : mParValue = Nothing : mPacketDataList.Clear()
+            mPacketDataList = Nothing : mActivityPacket = Nothing : mDatabuf.Clear()
             mDatabuf = Nothing : Me.mRecordBeginNumList = Nothing
             Me.mDecompile = Nothing
         End Sub
@@ -638,7 +638,7 @@ Namespace Command
         ''' </summary>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Function IsBroadcast() As Boolean
+        Public Function IsBroadcast() As Boolean Implements INCommand.IsBroadcast
             Return mBroadcast
         End Function
     End Class

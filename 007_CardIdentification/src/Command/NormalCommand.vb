@@ -26,7 +26,7 @@ Namespace Command
             Dim oData As NormalData
             oData = New NormalData(iCmdType, iCmdIndex, iCmdPar, iDataLen, bDatas)
             ' Frames are queued in call order, which is the order they are sent.
-            Me.mPacketData.Add(oData)
+            Me.mPacketDataList.Add(oData)
             Return oData
         End Function
         ''' <summary>
@@ -36,7 +36,7 @@ Namespace Command
         ''' <remarks></remarks>
         Public Overrides Function GetPacketBuf() As Byte()
             ' Nothing means there is no packet to send.
-            If Me.mPacketData.Count = 0 Then Return Nothing
+            If Me.mPacketDataList.Count = 0 Then Return Nothing
 
             If Me.mActivityPacket Is Nothing Then
                 ' For UserWrite the time data is refreshed only when a packet is built. Resends
@@ -46,7 +46,7 @@ Namespace Command
                 End If
                 ' mActivityPacketIndex must be a valid index here. The packet is kept until
                 ' CommandNex clears it, so every retry sends the same bytes.
-                Me.mActivityPacket = New NormalPacket(Me.mInfo, CType(Me.mPacketData(Me.mActivityPacketIndex), NormalData))
+                Me.mActivityPacket = New NormalPacket(Me.mInfo, CType(Me.mPacketDataList(Me.mActivityPacketIndex), NormalData))
             End If
             Return Me.mActivityPacket.PacketData
 

@@ -99,7 +99,7 @@ Public MustInherit Class IMConnect
     ''' </summary>
     ''' <returns>连接通道：ConnectInfo.e_ConnectType</returns>
     ''' <remarks>FC989M的命令将会有两个考虑端口，Socket连接通道和COM连接通道</remarks>
-    Public MustOverride Function GetConnectType() As ConnectInfo.e_ConnectType
+    Public MustOverride Function GetConnectType() As ConnectInfo.e_ConnectType Implements INConnect.GetConnectType
     ''' <summary>
     ''' 读取缓冲
     ''' </summary>
@@ -141,7 +141,7 @@ Public MustInherit Class IMConnect
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Property IP As String
+    Public Property IP As String Implements INConnect.IP
         Get
             Return mIP
         End Get
@@ -156,7 +156,7 @@ Public MustInherit Class IMConnect
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Property Port As Long
+    Public Property Port As Long Implements INConnect.Port
         Get
             Return mPort
         End Get
@@ -171,7 +171,7 @@ Public MustInherit Class IMConnect
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Property BaudRate As Long
+    Public Property BaudRate As Long Implements INConnect.BaudRate
         Get
             Return mBaudRete
         End Get
@@ -185,7 +185,7 @@ Public MustInherit Class IMConnect
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function IsForciblyConnect() As Boolean
+    Public Function IsForciblyConnect() As Boolean Implements INConnect.IsForciblyConnect
         ' Also True when watches exist or IsWebSocket is set, not only after OpenConnForcibly.
         Return CheckWatch()
     End Function
@@ -195,7 +195,7 @@ Public MustInherit Class IMConnect
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks>命令个数</remarks>
-    Public Function GetCommandCount() As Long
+    Public Function GetCommandCount() As Long Implements INConnect.GetCommandCount
         Return mCommands.Count
     End Function
 
@@ -204,7 +204,7 @@ Public MustInherit Class IMConnect
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetState() As e_ConnState
+    Public Function GetState() As e_ConnState Implements INConnect.GetState
         Return mState
     End Function
 
@@ -213,7 +213,7 @@ Public MustInherit Class IMConnect
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Overridable Function IsServer() As Boolean
+    Public Overridable Function IsServer() As Boolean Implements INConnect.IsServer
         Return False
     End Function
 
@@ -223,7 +223,7 @@ Public MustInherit Class IMConnect
     ''' </summary>
     ''' <param name="oCmd"></param>
     ''' <remarks></remarks>
-    Public Sub AddCommand(ByVal oCmd As INCommand)
+    Public Sub AddCommand(ByVal oCmd As INCommand) Implements INConnect.AddCommand
         ' The queue is first in, first out, and the head is the command in flight. A command
         ' without ConnInfo is queued but registers no device type with the watcher.
         SyncLock mCommands
@@ -239,7 +239,7 @@ Public MustInherit Class IMConnect
     ''' </summary>
     ''' <param name="iEquptType"></param>
     ''' <remarks></remarks>
-    Public Sub AddWatchDecompile(iEquptType As ConnectInfo.e_EquptType)
+    Public Sub AddWatchDecompile(iEquptType As ConnectInfo.e_EquptType) Implements INConnect.AddWatchDecompile
         mCommandWatch.AddWatchDecompile(iEquptType)
     End Sub
 
@@ -253,7 +253,7 @@ Public MustInherit Class IMConnect
     ''' <remarks></remarks>
     Public Sub StopCommand(ByVal oEvents As INConnectEvent _
                                 , ByVal oInfo As ConnectInfo _
-                                , ByVal lCommandCode As Integer)
+                                , ByVal lCommandCode As Integer) Implements INConnect.StopCommand
         ' A code of -1 fails and removes every queued command whatever oInfo is. For any other
         ' code oInfo must not be Nothing.
         Dim iCount As Long
@@ -310,7 +310,7 @@ Public MustInherit Class IMConnect
     ''' </summary>
     ''' <param name="oEvents">事件绑定复合类 INConnectEvent</param>
     ''' <remarks></remarks>
-    Public Sub CheckState(ByVal oEvents As INConnectEvent)
+    Public Sub CheckState(ByVal oEvents As INConnectEvent) Implements INConnect.CheckState
         ' One step of the channel state machine, meant to be called repeatedly. The whole step
         ' holds the queue lock, and the subclass methods it calls lock the same list again, which
         ' SyncLock allows on the same thread.
@@ -447,7 +447,7 @@ Public MustInherit Class IMConnect
     ''' 强制关闭连接
     ''' </summary>
     ''' <remarks></remarks>
-    Public Sub CloseConnForcibly()
+    Public Sub CloseConnForcibly() Implements INConnect.CloseConnForcibly
         ' The channel actually closes on a later CheckState, and only once no commands are queued
         ' and IsWebSocket is off.
         mOpenForcibly = False
@@ -458,7 +458,7 @@ Public MustInherit Class IMConnect
     ''' 强制打开连接
     ''' </summary>
     ''' <remarks></remarks>
-    Public Sub OpenConnForcibly()
+    Public Sub OpenConnForcibly() Implements INConnect.OpenConnForcibly
         mOpenForcibly = True
     End Sub
 
@@ -540,7 +540,7 @@ Public MustInherit Class IMConnect
     ''' 释放
     ''' </summary>
     ''' <remarks></remarks>
-    Public Overridable Sub Release()
+    Public Overridable Sub Release() Implements INConnect.Release
         mOpenForcibly = False
         mWatchList.Clear()
         ClearCommand()
@@ -576,7 +576,7 @@ Public MustInherit Class IMConnect
     ''' <param name="oInfo">通道信息</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function CheckChannelWatchStatus(ByVal oInfo As ConnectInfo) As Boolean
+    Public Function CheckChannelWatchStatus(ByVal oInfo As ConnectInfo) As Boolean Implements INConnect.CheckChannelWatchStatus
         ' Unlike CheckWatch, this ignores IsWebSocket and tests only one SN or the broadcast key.
         If Me.mOpenForcibly Then
             Return True
@@ -619,6 +619,14 @@ Public MustInherit Class IMConnect
     Protected mReadDataBuf As List(Of DataBuf)
 #End Region
 
+
+    Public Function IsRunTask() As Boolean Implements INConnect.IsRunTask
+        Return False
+    End Function
+    Public Sub BeginTask() Implements INConnect.BeginTask
+    End Sub
+    Public Sub EndTask() Implements INConnect.EndTask
+    End Sub
 
 #Region "User Defined Parameter"
     Private mInvalidConnectCount As Integer

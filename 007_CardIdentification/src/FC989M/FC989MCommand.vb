@@ -158,6 +158,14 @@ Namespace FC989M
         End Sub
 #End Region
 
+        Protected Overrides Sub UpdateWriteCmdTimeData()
+        End Sub
+        Public Overrides Function WatchRecordDecompile(ByVal iRecordCode As Integer, ByVal bData() As Byte, ByRef oRecord As Record) As Boolean
+            Return False
+        End Function
+        Protected Overrides Sub ReReadRecordCommand_CreatePacket(ByRef iBeginNum As UInt32, ByRef iReadCount As UInt16, ByVal iReocrdMode As Byte)
+        End Sub
+
     End Class
 
 End Namespace

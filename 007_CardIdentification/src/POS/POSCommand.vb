@@ -74,7 +74,7 @@ Namespace POS
         ''' <param name="oEvents"></param>
         ''' <param name="oData"></param>
         ''' <remarks></remarks>
-        Public Sub ReadSN_Return(ByVal oEvents As INConnectEvent, ByVal oData As DESPacket.DESPacketData, ByVal oRtn As CommandReturn)
+        Public Sub ReadSN_Return(ByVal oEvents As INConnectEvent, ByVal oData As DESPacketData, ByVal oRtn As CommandReturn)
 
             ' Accepts only a reply carrying the request's 1, 1, 0 triple and 16 data bytes. Those
             ' bytes are then read as ASCII text.
@@ -127,7 +127,7 @@ Namespace POS
         ''' <param name="oEvents"></param>
         ''' <param name="oData"></param>
         ''' <remarks></remarks>
-        Public Sub ReadConnPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As DESPacket.DESPacketData, ByVal oRtn As CommandReturn)
+        Public Sub ReadConnPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As DESPacketData, ByVal oRtn As CommandReturn)
 
             oRtn.Over = CheckDataType(oData, 1, 2, 1, 8)
             mOver = oRtn.Over
@@ -183,7 +183,7 @@ Namespace POS
         ''' <param name="oEvents"></param>
         ''' <param name="oData"></param>
         ''' <remarks></remarks>
-        Public Sub SetICCheckPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As DESPacket.DESPacketData, ByVal oRtn As CommandReturn)
+        Public Sub SetICCheckPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As DESPacketData, ByVal oRtn As CommandReturn)
 
             oRtn.Over = IsOKData(oEvents, oData)
             mOver = oRtn.Over
@@ -212,7 +212,7 @@ Namespace POS
         ''' <param name="oEvents"></param>
         ''' <param name="oData"></param>
         ''' <remarks></remarks>
-        Public Sub GetICCheckPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As DESPacket.DESPacketData, ByVal oRtn As CommandReturn)
+        Public Sub GetICCheckPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As DESPacketData, ByVal oRtn As CommandReturn)
 
             oRtn.Over = CheckDataType(oData, 1, 5, 3, 16)
             mOver = oRtn.Over

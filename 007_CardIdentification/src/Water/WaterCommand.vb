@@ -93,7 +93,7 @@ Namespace Water
         ''' <param name="oEvents"></param>
         ''' <param name="oData"></param>
         ''' <remarks></remarks>
-        Public Sub ReadSN_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalPacket.NormalData, ByVal oRtn As CommandReturn)
+        Public Sub ReadSN_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalData, ByVal oRtn As CommandReturn)
 
             oRtn.Over = CheckDataType(oData, 1, 2, 0, 16)
             mOver = oRtn.Over
@@ -139,7 +139,7 @@ Namespace Water
         ''' <param name="oEvents"></param>
         ''' <param name="oData"></param>
         ''' <remarks></remarks>
-        Public Sub ReadConnPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalPacket.NormalData, ByVal oRtn As CommandReturn)
+        Public Sub ReadConnPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalData, ByVal oRtn As CommandReturn)
 
             ' The reply must carry the request's 1, 4, 0 triple. Its 4 bytes are reported as 8 hex
             ' digits.
@@ -197,7 +197,7 @@ Namespace Water
         ''' <param name="oEvents"></param>
         ''' <param name="oData"></param>
         ''' <remarks></remarks>
-        Public Sub SetICCheckPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalPacket.NormalData, ByVal oRtn As CommandReturn)
+        Public Sub SetICCheckPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalData, ByVal oRtn As CommandReturn)
 
             oRtn.Over = IsOKData(oEvents, oData)
             mOver = oRtn.Over
@@ -229,7 +229,7 @@ Namespace Water
         ''' <param name="oEvents"></param>
         ''' <param name="oData"></param>
         ''' <remarks></remarks>
-        Public Sub GetICCheckPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalPacket.NormalData, ByVal oRtn As CommandReturn)
+        Public Sub GetICCheckPassword_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalData, ByVal oRtn As CommandReturn)
 
             oRtn.Over = CheckDataType(oData, 1, 9, 4, 16)
             mOver = oRtn.Over
@@ -289,7 +289,7 @@ Namespace Water
         ''' <param name="oEvents"></param>
         ''' <param name="oData"></param>
         ''' <remarks></remarks>
-        Public Sub SetDisabledMifare_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalPacket.NormalData, ByVal oRtn As CommandReturn)
+        Public Sub SetDisabledMifare_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalData, ByVal oRtn As CommandReturn)
 
             oRtn.Over = IsOKData(oEvents, oData)
             mOver = oRtn.Over
@@ -318,7 +318,7 @@ Namespace Water
         ''' <param name="oEvents"></param>
         ''' <param name="oData"></param>
         ''' <remarks></remarks>
-        Public Sub GetDisabledMifare_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalPacket.NormalData, ByVal oRtn As CommandReturn)
+        Public Sub GetDisabledMifare_Return(ByVal oEvents As INConnectEvent, ByVal oData As NormalData, ByVal oRtn As CommandReturn)
 
             oRtn.Over = CheckDataType(oData, 1, 16, 1, 1)
             mOver = oRtn.Over

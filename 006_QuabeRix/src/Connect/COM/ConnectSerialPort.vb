@@ -159,7 +159,7 @@ Namespace Connect.COM
             End If
 
             If mCommands.Count = 0 Then Return
-            Dim oComm As INCommand = mCommands(0)
+            Dim oComm As Command.INCommand = mCommands(0)
             Dim oInfo As ConnectInfo = oComm.ConnInfo
 
             '检查命令包发送间隔时间

@@ -185,17 +185,11 @@ Public Class ConnectTCPClient
         ' is reported, after which the count restarts at 0.
         Me.mRestartCount += 1
         Me.mState = e_ConnState.tConnConnecting
-        If Me.mSocketReceiveAsync Is Nothing Then
-            Me.mSocketReceiveAsync = New SocketAsyncEventArgs()
-            AddHandler Me.mSocketReceiveAsync.Completed, AddressOf IO_Completed
-            Me.mSocketReceiveAsync.RemoteEndPoint = oRemoteEP
-        Else
-            If Me.mSocketReceiveAsync.Buffer Is Nothing = False Then
-                ' The shared args are reused on reconnect. Shrinking the buffer to zero length
-                ' means ConnectAsync sends no leftover data along with the connect.
-                Me.mSocketReceiveAsync.SetBuffer(0, 0)
-            End If
-        End If
+        ' New args for every connect: the old ones may still be finishing the closed socket's
+        ' receive, and args in use refuse ConnectAsync.
+        Me.mSocketReceiveAsync = New SocketAsyncEventArgs()
+        AddHandler Me.mSocketReceiveAsync.Completed, AddressOf IO_Completed
+        Me.mSocketReceiveAsync.RemoteEndPoint = oRemoteEP
         ' UserToken ties completions to this socket. CloseSocket clears it, so a late receive
         ' completion finds Nothing and exits instead of touching a new socket.
         Me.mSocketReceiveAsync.UserToken = Me.mClient
@@ -231,8 +225,8 @@ Public Class ConnectTCPClient
             If Me.mReceiveBuf Is Nothing Then
                 mBuffSize = 8192
                 ReDim mReceiveBuf(mBuffSize - 1)
-                e.SetBuffer(Me.mReceiveBuf, 0, Me.mBuffSize)
             End If
+            e.SetBuffer(Me.mReceiveBuf, 0, Me.mBuffSize)
             ' Receiving starts before the handshake is sent, so the server's reply meets a pending
             ' receive.
             ReReceive(e, sckLocal)

@@ -14,7 +14,7 @@ Public Class ConnectTCPServer : Inherits IMConnect
     Private mListening As Boolean
     Private Const OffLineValue As Integer = 36 '离线标记
     Private Const OnLineValue As Integer = 37 '上线标记
-    Private mClientList As List(Of TcpClient) '客户端列表
+    Private mClientList As List(Of Sockets.TcpClient) '客户端列表
 #End Region
 
 
@@ -73,7 +73,7 @@ Public Class ConnectTCPServer : Inherits IMConnect
         mEvents = oEvents
         mListening = True
 
-        mClientList = New List(Of TcpClient)
+        mClientList = New List(Of Sockets.TcpClient)
         mReceivedThr = New System.Threading.Thread(AddressOf CheckAccept)
         mReceivedThr.Name = "Wait Accept"
         mReceivedThr.Start()
@@ -87,7 +87,7 @@ Public Class ConnectTCPServer : Inherits IMConnect
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub CheckAccept()
-        Dim mClient As TcpClient
+        Dim mClient As Sockets.TcpClient
         Dim mClientAddr As System.Net.IPEndPoint
         Dim mNets As NetworkStream
         While mListening

@@ -270,9 +270,10 @@ Namespace Connect.TCPServer
                     End If
                     '开始异步接收socket数据
                     oOtrNetCode.Ini()
+                    ' Set before receiving starts, so a handshake arriving at once is read as one.
+                    oOtrNetCode.IsWebSocket = IsWebSocket
                     oOtrNetCode.BeginReceive()
 
-                    oOtrNetCode.IsWebSocket = IsWebSocket
                     ' Locked because the check thread iterates this list.
                     SyncLock mClientList
                         Me.mClientList.Add(oOtrNetCode)

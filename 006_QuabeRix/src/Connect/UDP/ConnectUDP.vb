@@ -135,8 +135,8 @@ Namespace Connect.UDP
                 Dim buf() As Byte = copyOfRange(e.Buffer, 0, e.BytesTransferred)
                 Dim rep As System.Net.IPEndPoint = e.RemoteEndPoint
                 Dim db As New DataBuf(rep, buf)
-                ' The worker thread is created on the first datagram. It is woken only when it is
-                ' waiting on the auto-reset event.
+                ' The worker thread is created on the first datagram. The auto-reset event stays set
+                ' until the worker next waits, so a datagram queued just before it waits still wakes it.
                 If kq Is Nothing Then kq = New List(Of DataBuf)
                 SyncLock kq
                     kq.Add(db)
@@ -147,7 +147,7 @@ Namespace Connect.UDP
                     mReceivedThr.Name = "Wait UDP Receive"
                     mReceivedThr.Start(Me)
                 Else
-                    If mReceivedThr.ThreadState = Threading.ThreadState.WaitSleepJoin Then mReceivedWaitEvent.Set()
+                    mReceivedWaitEvent.Set()
                 End If
             End If
             Select Case e.SocketError

@@ -1,0 +1,139 @@
+' Stand-in for an FC8900 access controller (FC8800 packet family): identity, clock, cards, record
+' rings, parameters (1,10,p written, 1,10,p+&H80 read), the watch stream and a firmware upload's
+' frames (acknowledged), kept in memory.
+' Any other command is acknowledged with &H21/&H01.
+Public Class FC8900Device
+    Inherits FamilyDevice
+
+    ''' <summary>Cards (CardLen bytes each) by card number.</summary>
+    Private ReadOnly mCards As New SortedDictionary(Of UInteger, Byte())
+    ''' <summary>The six record rings (record number 1..6), records by 1-based address.</summary>
+    Private ReadOnly mRings As New Dictionary(Of Integer, List(Of Byte()))
+    Private ReadOnly mUpload As New Dictionary(Of Integer, UInteger)
+    Private mClockOffset As TimeSpan
+    Private mNextCard As UInteger = 1000
+    Public Const RingSize As Integer = 1000
+    ''' <summary>Bytes of one card.</summary>
+    Protected Overridable ReadOnly Property CardLen As Integer = 33
+
+    Public Sub New()
+        For i As Integer = 1 To 6
+            mRings(i) = New List(Of Byte())
+            mUpload(i) = 0
+        Next
+    End Sub
+
+    Protected Overrides Function NewDecompile() As INPacketDecompile
+        Return New FC8800Packet.FC8800PacketDecompile
+    End Function
+    Protected Overrides Function NewPacket() As INPacket
+        Return New FC8800Packet.FC8800Packet
+    End Function
+    Protected Overrides Function NewData() As IMPacketData
+        Return New FC8800Packet.FC8800PacketData
+    End Function
+    Protected Overrides ReadOnly Property EquptType As Integer
+        Get
+            Return Connect.ConnectInfo.e_EquptType.FC8900
+        End Get
+    End Property
+
+    ''' <summary>Stores a card record (record number 1) of the card, as swiped now.</summary>
+    Private Function AddCardRecord(iCard As UInteger) As Byte()
+        Dim b As Byte() = New Byte(12) {}
+        BE(iCard, 4).CopyTo(b, 1)
+        ToBCD(Clock.ToString("yyMMddHHmmss")).CopyTo(b, 5)
+        b(11) = 1 : b(12) = 1
+        mRings(1).Add(b)
+        Return b
+    End Function
+
+    Public Overrides Sub AddRecords(iCount As Integer)
+        For i As Integer = 1 To iCount
+            AddCardRecord(CUInt(i))
+        Next
+    End Sub
+
+    Private ReadOnly Property Clock As Date
+        Get
+            Return Date.Now + mClockOffset
+        End Get
+    End Property
+
+    Protected Overrides Function NextWatchRecord() As IMPacketData
+        mNextCard += 1UI
+        Return Make(0, 1, 0, AddCardRecord(mNextCard))
+    End Function
+
+    Protected Overrides Function Answer(d As IMPacketData) As IEnumerable(Of IMPacketData)
+        Dim b As Byte() = d.CmdData
+        Select Case $"{d.CmdType}.{d.CmdIndex}.{d.CmdPar}"
+            Case "1.1.0" : SN = Text.Encoding.ASCII.GetString(b, 5, 16) : Return {Ok()}
+            Case "1.2.0" : Return {Reply(d, PacketTool.Fit(Text.Encoding.ASCII.GetBytes(SN), 16))}
+            Case "1.3.0"
+                Password = PacketTool.ToHex(b) : SealWith = Password : Return {Ok()}
+            Case "1.4.0" : Return {Reply(d, PacketTool.PasswordBytes(Password, 4))}
+            Case "1.5.0" : Password = "FFFFFFFF" : Return {Ok()}
+            Case "1.8.0" : Return {Give("Ver", d, 4, Text.Encoding.ASCII.GetBytes("0102"))}
+            Case "1.11.0" : WatchOn = True : Return {Ok()}
+            Case "1.11.1" : WatchOn = False : Return {Ok()}
+            Case "1.11.2" : Return {Reply(d, {CByte(If(WatchOn, 1, 0))})}
+            Case "2.1.0"
+                Dim t As Date = Clock
+                Dim bTime As Byte() = ToBCD(t.ToString("ssmmHHddMM") & "0" & Weekday(t, FirstDayOfWeek.Monday) & t.ToString("yy"))
+                Return {Reply(d, bTime)}
+            Case "2.2.0"
+                Dim s As String = PacketTool.ToHex(b)
+                Dim t As New Date(2000 + CInt(s.Substring(12, 2)), CInt(s.Substring(8, 2)), CInt(s.Substring(6, 2)),
+                                  CInt(s.Substring(4, 2)), CInt(s.Substring(2, 2)), CInt(s.Substring(0, 2)))
+                mClockOffset = t - Date.Now
+                Return {Ok()}
+            Case "7.1.0" : Return {Reply(d, BE(0, 4).Concat(BE(0, 4)).Concat(BE(100000, 4)).Concat(BE(mCards.Count, 4)).ToArray)}
+            Case "7.2.0" : mCards.Clear() : Return {Ok()}
+            Case "7.3.0" ' the whole list, ten cards a packet, then the count
+                Dim oReplies As New List(Of IMPacketData)
+                For i As Integer = 0 To mCards.Count - 1 Step 3
+                    Dim oPart = mCards.Values.Skip(i).Take(3).ToList
+                    oReplies.Add(Make(d.CmdType + &H30, 3, 0, BE(oPart.Count, 4).Concat(oPart.SelectMany(Function(c) c)).ToArray))
+                Next
+                oReplies.Add(Reply(d, BE(mCards.Count, 4), &HFF))
+                Return oReplies
+            Case "7.3.1"
+                Dim bCard As Byte() = Nothing
+                If Not mCards.TryGetValue(CUInt(PacketTool.ReadBE(b, 1, 4)), bCard) Then bCard = Enumerable.Repeat(CByte(255), CardLen).ToArray
+                Return {Reply(d, bCard)}
+            Case "7.4.0"
+                For i As Integer = 0 To CInt(PacketTool.ReadBE(b, 0, 4)) - 1
+                    mCards(CUInt(PacketTool.ReadBE(b, 5 + i * CardLen, 4))) = PacketTool.Slice(b, 4 + i * CardLen, CardLen)
+                Next
+                Return {Ok()}
+            Case "7.5.0"
+                For i As Integer = 0 To CInt(PacketTool.ReadBE(b, 0, 4)) - 1
+                    mCards.Remove(CUInt(PacketTool.ReadBE(b, 5 + i * 5, 4)))
+                Next
+                Return {Ok()}
+            Case "8.1.0" ' per ring: size, record pointer, upload pointer, circular flag
+                Return {Reply(d, Enumerable.Range(1, 6).SelectMany(Function(i) BE(RingSize, 4).Concat(BE(mRings(i).Count, 4)).Concat(BE(mUpload(i), 4)).Concat({CByte(0)})).ToArray)}
+            Case "8.2.0"
+                For i As Integer = 1 To 6
+                    mRings(i).Clear() : mUpload(i) = 0
+                Next
+                Return {Ok()}
+            Case "8.3.0" : mUpload(b(0)) = CUInt(PacketTool.ReadBE(b, 1, 4)) : Return {Ok()}
+            Case "8.4.0" ' records from a 1-based address: count, first address, then number + record each
+                Dim oRing = mRings(b(0))
+                Dim lBegin As Integer = CInt(PacketTool.ReadBE(b, 1, 4)), iCount As Integer = CInt(PacketTool.ReadBE(b, 5, 4))
+                Dim oRecords = Enumerable.Range(lBegin, iCount).Where(Function(a) a <= oRing.Count).ToList
+                Dim bData = BE(oRecords.Count, 4).Concat(oRecords.SelectMany(Function(a) BE(a, 4).Concat(oRing(a - 1)))).ToArray
+                Return {Make(d.CmdType + &H30, 4, 0, bData), Reply(d, BE(oRecords.Count, 4), &HFF)}
+            Case "10.1.0", "3.1.0" : Return {Reply(d, {1})} ' firmware upload start and its closing CRC: accepted
+        End Select
+        If d.CmdType = 1 AndAlso d.CmdIndex = 10 Then
+            If d.CmdPar < &H80 Then Return {Keep("Par" & d.CmdPar, d)}
+            Dim bPar As Byte() = Nothing
+            Store.TryGetValue("Par" & (d.CmdPar - &H80), bPar)
+            Return {Reply(d, If(bPar, New Byte() {0}))}
+        End If
+        Return {Ok()}
+    End Function
+End Class

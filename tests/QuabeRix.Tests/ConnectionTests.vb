@@ -1,0 +1,116 @@
+Imports QuabeRix.Connect
+
+''' <summary>006's connections against the device stand-in (an FC8900 controller).</summary>
+Public Class ConnectionTests
+    Private Const SN As String = "FC-8900A00000002"
+
+    <Fact>
+    Public Sub SerialLine()
+        Using p = SerialPty.Start(), d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --serial " & p.DevicePath), l As New Link
+            Dim oInfo = FC8900Tests.TcpInfo(0)
+            oInfo.SN = SN
+            oInfo.ConnType = ConnectInfo.e_ConnectType.OnComm
+            oInfo.CommPort = p.PortNumber
+            Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Udp()
+        Using d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --udp 0"), l As New Link
+            Dim oInfo = FC8900Tests.TcpInfo(d.Port)
+            oInfo.SN = SN
+            oInfo.ConnType = ConnectInfo.e_ConnectType.OnUDP
+            Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False)))
+        End Using
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim iPort As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Return iPort
+    End Function
+
+    <Fact>
+    Public Sub TcpServerReceivesDevice()
+        Using l As New Link
+            Dim iPort As Integer = FreePort()
+            Assert.True(l.Main.BeginListen(iPort))
+            Using d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --connect 127.0.0.1:" & iPort)
+                Dim e = l.NextEvent()
+                Assert.Equal("Watch", e.Item1)
+                Assert.Equal(ConnectInfo.e_ConnectType.OnTCPServer, CType(e.Item3, Tuple(Of ConnectInfo, Byte())).Item1.ConnType)
+                Assert.Equal(1, l.Main.GetClientCount(iPort))
+            End Using
+            l.Main.StopListen(iPort)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IOCPServerSendsCommandToDevice()
+        Using l As New Link
+            Dim iPort As Integer = FreePort()
+            Assert.True(l.Main.BeginListen_IOCP(New Net.IPEndPoint(Net.IPAddress.Loopback, iPort)))
+            l.Main.RegClientVerificationCallBlack(CUShort(iPort), Function(c, b, n) n = 16)
+            Using d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --connect 127.0.0.1:" & iPort)
+                Dim e = l.NextEvent()
+                Assert.Equal("Watch", e.Item1)
+                Dim oClient As ConnectInfo = CType(e.Item3, Tuple(Of ConnectInfo, Byte())).Item1
+                Dim oInfo = FC8900Tests.TcpInfo(0)
+                oInfo.SN = SN
+                oInfo.ConnType = ConnectInfo.e_ConnectType.OnIOCPClient
+                oInfo.ClientHandle = oClient.ClientHandle
+                Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False)))
+            End Using
+            l.Main.StopListen_IOCP(iPort)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WebSocketClientAndServerConnect()
+        Using l As New Link
+            Dim iPort As Integer = FreePort()
+            Assert.True(l.Main.BeginListen_IOCP(New Net.IPEndPoint(Net.IPAddress.Loopback, iPort)))
+            Dim oServerSide As New Threading.ManualResetEvent(False), oClientSide As New Threading.ManualResetEvent(False)
+            l.Main.SetOpenWebSocketServer(CUShort(iPort), True, Sub(w) oServerSide.Set())
+            l.Main.WebSocketOpen("127.0.0.1", iPort, New WebSocket.WebSocketConnectCallBlack With {.OnOpen = Sub(w) oClientSide.Set()})
+            Assert.True(oServerSide.WaitOne(10000), "server side")
+            Assert.True(oClientSide.WaitOne(10000), "client side")
+            l.Main.StopListen_IOCP(iPort)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OfflineFileGathersCommandBytes()
+        Using l As New Link
+            Dim oInfo = FC8900Tests.TcpInfo(0)
+            oInfo.ConnType = ConnectInfo.e_ConnectType.OnFile
+            Assert.True(l.Main.WriteRecordMode(oInfo, 5))
+            Assert.True(l.Main.WriteConnPassword(oInfo, "0A0B0C0D"))
+            Assert.Equal(New Byte() {5, &HA, &HB, &HC, &HD}, l.Main.GetFileBuffData())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SendByteDataRoundTrip()
+        Using d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --tcp 0"), l As New Link
+            Dim oInfo = FC8900Tests.TcpInfo(d.Port)
+            oInfo.SN = SN
+            Dim oRequest As New Packet.FC8800Packet.FC8800Packet(oInfo, New Packet.FC8800Packet.FC8800PacketData(1, 2, 0, 0, Nothing))
+            Dim oReply As New Concurrent.BlockingCollection(Of Byte())
+            l.Main.SendByteData(oInfo, oRequest.PacketData,
+                Sub(b As Byte(), offset As Integer, count As Integer, ByRef bSendNew As Boolean, ByRef bOver As Boolean, ByRef bNew As Byte())
+                    oReply.Add(b.Skip(offset).Take(count).ToArray)
+                    bOver = True
+                End Sub)
+            Dim bReply As Byte() = Nothing
+            Assert.True(oReply.TryTake(bReply, 10000))
+            Dim oList As New List(Of Packet.INPacket)
+            Assert.True(New Packet.FC8800Packet.FC8800PacketDecompile().DeCompile(bReply, 0, bReply.Length, oList, Nothing))
+            Assert.Equal(oRequest.Code, oList(0).Code)
+            Assert.Equal(SN, Text.Encoding.ASCII.GetString(oList(0).Data.CmdData))
+        End Using
+    End Sub
+End Class

@@ -1,0 +1,62 @@
+Imports QuabeRix.Connect
+
+''' <summary>The auto test control board's jobs through ConnectMain against the device stand-in.</summary>
+Public Class FamiliesTests_AutoTestControl
+    Private Const SN As String = "0000000000000000"
+
+    Private Shared Function Start(Optional sMore As String = "") As DeviceStandIn
+        Return DeviceStandIn.Start("--family AutoTestControl --addr 5 " & sMore & " --tcp 0")
+    End Function
+    Private Shared Function Info(d As DeviceStandIn) As ConnectInfo
+        Dim o = Family.Info(d.Port, SN, ConnectInfo.e_EquptType.AutoTestControl)
+        o.Addr = 5
+        Return o
+    End Function
+
+    <Fact>
+    Public Sub IdentityAddressAndVersion()
+        Using d = Start(), l As New Link
+            Assert.Equal(CByte(5), l.Achieved(l.Main.Command(Info(d), "ReadAddr")))
+            Assert.Equal(1.02, CDbl(l.Achieved(l.Main.ReadEquptVer(Info(d)))), 3)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Clock()
+        Using d = Start(), l As New Link
+            Dim tBefore As Date = Date.Now.AddSeconds(-1)
+            l.Achieved(l.Main.WriteTime(Info(d), False))
+            Dim s As String = BitConverter.ToString(l.Achieved(l.Main.ReadTime(Info(d)))).Replace("-", "")
+            Assert.InRange(Date.ParseExact(s, "yyyyMMddHHmmss", Nothing), tBefore, Date.Now.AddSeconds(1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RecordsAndPointer()
+        Using d = Start("--records 3"), l As New Link
+            Dim oInfo = Info(d)
+            Assert.Equal(3UI, CUInt(l.Achieved(l.Main.GetRecordInfo(oInfo))("NewRecord")))
+            Dim oRecords As List(Of Record) = l.Achieved(l.Main.ReadRecord(oInfo, Record.eRecordType.eCardRecord, 0))("Record")
+            Assert.Equal({"AT000001", "AT000002", "AT000003"}, oRecords.Select(Function(r) CType(r, AutoTestRecord).SN))
+            Assert.Equal(0UI, CUInt(l.Achieved(l.Main.GetRecordInfo(oInfo))("NewRecord")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RecordPointerAndReadFromAddress()
+        Using d = Start("--records 3"), l As New Link
+            l.Achieved(l.Main.UpdateReocrdFlag(Info(d), Record.eRecordType.eCardRecord, 2, False))
+            Assert.Equal(1UI, CUInt(l.Achieved(l.Main.GetRecordInfo(Info(d)))("NewRecord")))
+            Dim oRecords As List(Of Record) = l.Achieved(l.Main.ReadRecordOnFlay(Info(d), Record.eRecordType.eCardRecord, 2, 2))("Record")
+            Assert.Equal({"AT000002", "AT000003"}, oRecords.Select(Function(r) CType(r, AutoTestRecord).SN))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ParameterWriteAndRead()
+        Using d = Start(), l As New Link
+            l.Achieved(l.Main.Command(Info(d), "SetSNTitle", "FC-8900A"))
+            Assert.Equal(Text.Encoding.ASCII.GetBytes("FC-8900A"), l.Achieved(l.Main.Command(Info(d), "GetSNTitle")))
+        End Using
+    End Sub
+End Class

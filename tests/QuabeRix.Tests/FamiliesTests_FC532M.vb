@@ -1,0 +1,56 @@
+Imports QuabeRix.Connect
+
+''' <summary>The FC-532M card reader's jobs through ConnectMain against the device stand-in.</summary>
+Public Class FamiliesTests_FC532M
+    Private Const SN As String = "0000000000000000"
+
+    Private Shared Function Start(Optional sMore As String = "") As DeviceStandIn
+        Return DeviceStandIn.Start("--family FC532M --addr 3 " & sMore & " --tcp 0")
+    End Function
+    Private Shared Function Info(d As DeviceStandIn) As ConnectInfo
+        Dim o = Family.Info(d.Port, SN, ConnectInfo.e_EquptType.FC532M)
+        o.Addr = 3
+        Return o
+    End Function
+
+    <Fact>
+    Public Sub IdentityAddressAndVersion()
+        Using d = Start(), l As New Link
+            Assert.Equal(CByte(3), l.Achieved(l.Main.Command(Info(d), "ReadAddr")))
+            Assert.Equal(1.02, CDbl(l.Achieved(l.Main.ReadEquptVer(Info(d)))), 3)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CardSelectWriteRead()
+        Using d = Start(), l As New Link
+            Dim oInfo = Info(d)
+            Assert.True(l.Achieved(l.Main.Command(oInfo, "IC_SelectCard")).IsSelected)
+            Dim bKey As Byte() = {255, 255, 255, 255, 255, 255}
+            Dim bData As Byte() = Enumerable.Range(1, 32).Select(Function(i) CByte(i)).ToArray
+            Assert.Equal(1, CInt(l.Achieved(l.Main.Command(oInfo, "IC_WriteData", CByte(4), CByte(1), CByte(2), CByte(1), bKey, bData)).IsWrite))
+            Assert.Equal(bData, l.Achieved(l.Main.Command(oInfo, "IC_ReadData", CByte(4), CByte(1), CByte(32), CByte(1), bKey)).ReadData)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BuzzerAndParameterWriteRead()
+        Using d = Start(), l As New Link
+            Dim oInfo = Info(d)
+            l.Achieved(l.Main.Command(oInfo, "ActiveBuzzer", CByte(2)))
+            l.Achieved(l.Main.Command(oInfo, "SetTTLOutput", True, CByte(3), CByte(0), CByte(8), CByte(1)))
+            Dim o = l.Achieved(l.Main.Command(oInfo, "GetTTLOutput"))
+            Assert.True(o.Use)
+            Assert.Equal(CByte(3), o.Baudrate)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CardSeenWatch()
+        Using d = Start("--watch-ms 200"), l As New Link
+            l.Main.OpenConnForcibly(Info(d))
+            l.Achieved(l.Main.Command(Info(d), "ReadAddr"))
+            Assert.Equal(12345678UI, Family.WatchedRecord(l).Card)
+        End Using
+    End Sub
+End Class

@@ -1,0 +1,57 @@
+Imports QuabeRix.Connect
+
+''' <summary>The LAN converters' jobs (V1 and V2) through ConnectMain against the device stand-in.</summary>
+Public Class FamiliesTests_LANConverter
+    Private Const SN As String = "LANCONVERTER0001"
+
+    Private Shared Function Start(sFamily As String) As DeviceStandIn
+        Return DeviceStandIn.Start("--family " & sFamily & " --sn " & SN & " --tcp 0")
+    End Function
+
+    <Fact>
+    Public Sub Identity()
+        Using d = Start("LANConverter"), l As New Link
+            Dim oInfo = Family.Info(d.Port, SN, ConnectInfo.e_EquptType.LANConverter)
+            Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False))("SN"))
+            Assert.Equal(1.02, CDbl(l.Achieved(l.Main.ReadEquptVer(oInfo))("Software")), 3)
+            l.Achieved(l.Main.WriteConnPassword(oInfo, "1122334455667788"))
+            oInfo.Password = "1122334455667788"
+            Assert.Equal("1122334455667788", l.Achieved(l.Main.ReadConnPassword(oInfo, "1122334455667788", False)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ParameterWriteAndRead()
+        Using d = Start("LANConverter"), l As New Link
+            Dim oInfo = Family.Info(d.Port, SN, ConnectInfo.e_EquptType.LANConverter)
+            Dim oWifi As New LANConverter.WifiTCP
+            Dim bWifi As Byte() = Enumerable.Range(0, 92).Select(Function(i) CByte(i)).ToArray
+            oWifi.SetByte(bWifi)
+            l.Achieved(l.Main.Command(oInfo, "SetWIFIInfo", oWifi, False))
+            Assert.Equal(bWifi, CType(l.Achieved(l.Main.Command(oInfo, "GetWIFIInfo", False)), LANConverter.WifiTCP).GetBytes)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub V2IdentityAndLoginPassword()
+        Using d = Start("LANConverterV2"), l As New Link
+            Dim oInfo = Family.Info(d.Port, SN, ConnectInfo.e_EquptType.LANConverterV2)
+            Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False))("SN"))
+            Assert.Equal(1.02, CDbl(l.Achieved(l.Main.ReadEquptVer(oInfo))("Software")), 3)
+            l.Achieved(l.Main.Command(oInfo, "WriteHttpLoginPassword", "1122334455667788"))
+            Assert.Equal("1122334455667788", l.Achieved(l.Main.Command(oInfo, "ReadHttpLoginPassword", "1122334455667788")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub V2ParameterWriteAndRead()
+        Using d = Start("LANConverterV2"), l As New Link
+            Dim oInfo = Family.Info(d.Port, SN, ConnectInfo.e_EquptType.LANConverterV2)
+            Dim oServer As New LANConverter.ServerTCP
+            Dim bServer As Byte() = Enumerable.Range(0, 237).Select(Function(i) CByte(i)).ToArray
+            oServer.SetByte(bServer)
+            l.Achieved(l.Main.Command(oInfo, "SetTCPServer", oServer))
+            Assert.Equal(bServer, CType(l.Achieved(l.Main.Command(oInfo, "GetTCPServer")), LANConverter.ServerTCP).GetBytes)
+        End Using
+    End Sub
+End Class

@@ -1,0 +1,43 @@
+Imports QuabeRix.Connect
+
+''' <summary>The POS's jobs through ConnectMain against the device stand-in: the controller jobs, and its lists.</summary>
+Public Class FamiliesTests_POS
+    Inherits FamilyControllerTests
+    Protected Overrides ReadOnly Property FamilyName As String = "POS"
+    Protected Overrides ReadOnly Property SN As String = "POS0000000000001"
+    Protected Overrides ReadOnly Property EquptType As ConnectInfo.e_EquptType = ConnectInfo.e_EquptType.POS
+    Protected Overrides ReadOnly Property NewPassword As String = "1122334455667788"
+    Protected Overrides Function NewCard(iCard As UInteger) As Card
+        Return New POSCard With {.ma = iCard}
+    End Function
+
+    <Fact>
+    Public Sub MenusWriteReadList()
+        Using d = Start(), l As New Link
+            Dim oInfo = Info(d)
+            l.Achieved(l.Main.Command(oInfo, "WriteMenuList", {New POSMenu("1234") With {.Money = 500}, New POSMenu("5678")}.ToList))
+            Assert.Equal(500UI, CType(l.Achieved(l.Main.Command(oInfo, "GetMenu", "1234")), POSMenu).Money)
+            Dim oMenus As List(Of POSMenu) = l.Achieved(l.Main.Command(oInfo, "GetMenuList"))("MenuList")
+            Assert.Equal({"1234", "5678"}, oMenus.Select(Function(m) m.Code))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReservationAndSubsidyLists()
+        Using d = Start(), l As New Link
+            Dim oInfo = Info(d)
+            l.Achieved(l.Main.Command(oInfo, "WriteReservationList", {New POSReservationList(1001, New Date(2030, 1, 2), New BitArray(8, True))}.ToList))
+            Assert.Equal(1001UI, CType(l.Achieved(l.Main.Command(oInfo, "GetReservationList"))("ReservationList"), List(Of POSReservationList)).Single.Card)
+            l.Achieved(l.Main.Command(oInfo, "WriteSubsidyList", {New POSSubsidy With {.Card = 1002, .Money = 300, .SubsidyDate = New Date(2030, 1, 2)}}.ToList))
+            Assert.Equal(300UI, CType(l.Achieved(l.Main.Command(oInfo, "GetSubsidyList"))("SubsidyList"), List(Of POSSubsidy)).Single.Money)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RecordPointerUpdate()
+        Using d = Start("--records 3"), l As New Link
+            l.Achieved(l.Main.UpdateReocrdFlag(Info(d), Record.eRecordType.eCardRecord, 2, False))
+            Assert.Equal(1UI, CUInt(l.Achieved(l.Main.GetRecordInfo(Info(d)))("CardRecordNewRecord")))
+        End Using
+    End Sub
+End Class
