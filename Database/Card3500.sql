@@ -4,7 +4,7 @@ CREATE TABLE UserList (UserID int IDENTITY(1,1) PRIMARY KEY, UserName nvarchar(5
 CREATE TABLE SystemInfo (SystemKey nvarchar(50) PRIMARY KEY, SystemValue nvarchar(200));
 CREATE TABLE Corporation (CorName nvarchar(100));
 CREATE TABLE CardList (CardID int IDENTITY(1,1) PRIMARY KEY, CardNo nvarchar(30), PersonnelID int);
-INSERT INTO UserList (UserName, UserPassword) VALUES ('admin', '123');
+INSERT INTO UserList (UserName, UserPassword) VALUES ('admin', '1234');
 
 -- 001 conversion tables (FrmDB copies them from the Access database; keys marked IDENTITY are reassigned there)
 CREATE TABLE UserLog (UserID int);

@@ -18,7 +18,7 @@ case "${1:-}" in
   003) PROJ=003_AccessUploadCyreren/src/AccessUploadCyreren.vbproj; EXE=003_AccessUploadCyreren/src/bin/Debug/net48/AccessUpload_Cyreren.exe
        NEED="sql web"; SETUP=setup003 ;;
   004) PROJ=004_AccessUploadLANRENEX/src/AccessUploadLANRENEX.vbproj; EXE=004_AccessUploadLANRENEX/src/bin/Debug/net48/AccessUpload_LANRENEX.exe
-       NEED="sql web"; SETUP=run004 ;;
+       NEED="sql web"; SETUP=setup004 ;;
   005) PROJ=005_AccessUploaddalsarex/src/AccessUploaddalsarex.vbproj; EXE=005_AccessUploaddalsarex/src/bin/Debug/net48/AccessUpload_dalsarex.exe
        NEED="web"; SETUP=setup005 ;;
   006) PROJ=006_QuabeRix/example/Example.vbproj; EXE=006_QuabeRix/example/bin/Debug/net48/Example.exe
@@ -27,6 +27,8 @@ case "${1:-}" in
        NEED="sql"; SETUP=setup007; FAMILY=${2:-FC989M} ;;
   008) PROJ=008_AccessUploadVALROLIO/src/AccessUploadVALROLIO.csproj; EXE=008_AccessUploadVALROLIO/src/bin/Debug/net48/AccessUpload_VALROLIO.exe
        NEED="sql"; SETUP=setup008 ;;
+  009) PROJ=009_ICEdit/src/ICEdit.vbproj; EXE=009_ICEdit/src/bin/Debug/net48/ICEdit.exe
+       NEED="sql"; SETUP=setup009; READER=${2:-FC502M} ;;
   *) echo "usage: bash stubs/start.sh 001"; exit 2 ;;
 esac
 dotnet build "$PROJ"
@@ -53,14 +55,10 @@ setup004() {
   local db; db=$(printf '{"CheckType":2,"ServerIP":"127.0.0.1,%s","DBName":"Card3500","User":"Admin","Password":"123"}' $SQLPORT | base64 -w0)
   printf '<?xml version="1.0" encoding="utf-8"?>\n<Setting><Values><DBDetial>%s</DBDetial><WebURL>http://127.0.0.1:%s/004/</WebURL></Values></Setting>\n' "$db" $WEBPORT > Setting.xml
 }
-# FrmLogin (009's) takes no password under 4 characters: the card database's administrator gets 1234 (the seed has 123).
-admin1234() { csharp -r:System.Data -e "var c = new System.Data.SqlClient.SqlConnection(\"server=127.0.0.1,$SQLPORT;database=Card3500;uid=Admin;password=123\"); c.Open();
-    new System.Data.SqlClient.SqlCommand(\"update UserList set UserPassword = N'1234' where UserID = 1\", c).ExecuteNonQuery();" >/dev/null; }
-run004() { setup004; admin1234; }
 # 002, 003: Setting.xml as 004's with their own web address, and the photos their uploads read (the stand-in's sample).
-setup002() { setup004; admin1234; sed -i "s#/004/#/002/#" Setting.xml; cp "$ROOT/stubs/WebService/Photo.jpg" Record.jpg
+setup002() { setup004; sed -i "s#/004/#/002/#" Setting.xml; cp "$ROOT/stubs/WebService/Photo.jpg" Record.jpg
   mkdir -p Image; for i in 1 2 3; do cp "$ROOT/stubs/WebService/Photo.jpg" Image/$i.jpg; done; }
-setup003() { setup004; admin1234; sed -i "s#/004/#/003/#" Setting.xml; cp "$ROOT/stubs/WebService/Photo.jpg" 095154_214.jpg; }
+setup003() { setup004; sed -i "s#/004/#/003/#" Setting.xml; cp "$ROOT/stubs/WebService/Photo.jpg" 095154_214.jpg; }
 # 005: the web address in the program's .config.
 setup005() { sed -i "s#key=\"URL\" value=\"[^\"]*\"#key=\"URL\" value=\"http://127.0.0.1:$WEBPORT/005/\"#" AccessUpload_dalsarex.exe.config; }
 # 008: Setting.xml as 004's without a web address, and 008's sample rows put once into the card database.
@@ -72,10 +70,21 @@ setup008() { WEBPORT=0 setup004; sed -i "s#<WebURL>[^<]*</WebURL>##" Setting.xml
 # on a serial line: a socat pty pair whose COM3 link sits beside the program, opened through libserialpty.so.
 setup007() {
   printf '<?xml version="1.0" encoding="utf-8"?>\n<Values><Main><DBMode>SQLServer</DBMode><DBAddr>127.0.0.1,%s</DBAddr><DatabaseName>Card3500</DatabaseName><LogMode>2</LogMode><DBName>Admin</DBName><DBPW>123</DBPW></Main></Values>\n' $SQLPORT > System.XML
-  admin1234; dotnet build "$ROOT/stubs/Device/Device.vbproj" >/dev/null
+  dotnet build "$ROOT/stubs/Device/Device.vbproj" >/dev/null
   eval "$(bash "$ROOT/stubs/SerialPty/pair.sh" . COM3)"; PIDS="$PIDS $SOCAT_PID"
   local pw=FFFFFFFF; [ "$FAMILY" = POS ] && pw=FFFFFFFFFFFFFFFF
   mono "$ROOT/stubs/Device/bin/Debug/net48/Device.exe" --family $FAMILY --sn "$(printf '%-15s1' $FAMILY | tr ' ' 0)" --password $pw --serial "$PEER" & PIDS="$PIDS $!"
+  export LD_PRELOAD=$PRELOAD
+}
+# 009: System.XML as 007's, and a card reader (bash stubs/start.sh 009 [FC502M|FC502MS]) with a blank card on it: an
+# FC532M-family reader on a serial line (COM3, as 007's controller), or the FC502MS stand-in stubs/CVAPIV01, whose
+# card is the file COM9 beside the program (kept from start to start).
+setup009() {
+  printf '<?xml version="1.0" encoding="utf-8"?>\n<Values><Main><DBMode>SQLServer</DBMode><DBAddr>127.0.0.1,%s</DBAddr><DatabaseName>Card3500</DatabaseName><LogMode>2</LogMode><DBName>Admin</DBName><DBPW>123</DBPW></Main></Values>\n' $SQLPORT > System.XML
+  if [ "$READER" = FC502MS ]; then [ -f COM9 ] || printf CVAPIV01 > COM9; return; fi
+  dotnet build "$ROOT/stubs/Device/Device.vbproj" >/dev/null
+  eval "$(bash "$ROOT/stubs/SerialPty/pair.sh" . COM3)"; PIDS="$PIDS $SOCAT_PID"
+  mono "$ROOT/stubs/Device/bin/Debug/net48/Device.exe" --family FC532M --serial "$PEER" & PIDS="$PIDS $!"
   export LD_PRELOAD=$PRELOAD
 }
 cd "$(dirname "$EXE")"

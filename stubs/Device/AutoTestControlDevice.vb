@@ -3,32 +3,13 @@
 ' one record ring of 16-byte test records, kept in memory. Any other command is acknowledged with
 ' &H21/&H01. It pushes no records.
 Public Class AutoTestControlDevice
-    Inherits FamilyDevice
+    Inherits ReaderDevice
 
     Private ReadOnly mStore As New RecordRings(1)
     ''' <summary>Reply lengths of the setting reads: controller code, SN title, SN series, MAC series, download time, work status.</summary>
     Private Shared ReadOnly ParLen As New Dictionary(Of Integer, Integer) From {{13, 1}, {15, 8}, {17, 10}, {19, 9}, {23, 2}, {25, 1}}
 
-    Protected Overrides Function NewDecompile() As INPacketDecompile
-        Return New ReaderPacket.ReaderPacketDecompile
-    End Function
-    Protected Overrides Function NewPacket() As INPacket
-        Return New ReaderPacket.ReaderPacket
-    End Function
-    Protected Overrides Function NewData() As IMPacketData
-        Return New ReaderPacket.ReaderPacketData
-    End Function
-    Protected Overrides ReadOnly Property EquptType As Integer
-        Get
-            Return Connect.ConnectInfo.e_EquptType.AutoTestControl
-        End Get
-    End Property
-    Protected Overrides Function IsForMe(p As INPacket) As Boolean
-        Return p.Code = Addr
-    End Function
-    Protected Overrides Function IsBroadcast(p As INPacket) As Boolean
-        Return p.Code = &HFFFF
-    End Function
+    Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.AutoTestControl
 
     ''' <summary>A test record: SN 8 ASCII, MAC number 3, time 4, event 1.</summary>
     Public Overrides Sub AddRecords(iCount As Integer)
@@ -40,9 +21,6 @@ Public Class AutoTestControlDevice
     Protected Overrides Function Answer(d As IMPacketData) As IEnumerable(Of IMPacketData)
         Dim b As Byte() = d.CmdData
         Select Case $"{d.CmdType}.{d.CmdIndex}"
-            Case "1.1" : Return {Reply(d, {CByte(Addr)})}
-            Case "1.241" : Addr = b(0) : Return {Ok()}
-            Case "1.3" : Return {Give("Ver", d, 4, Text.Encoding.ASCII.GetBytes("0102"))}
             Case "1.21" : Return {Give("Time", d, 7, ToBCD(Date.Now.ToString("yyyyMMddHHmmss")))}
             Case "1.22" : Return {Keep("Time", d)}
             Case "4.1" : Return {Reply(d, BE(RecordRings.Size, 4).Concat(BE(0, 4)).Concat(BE(mStore.Rings(1).Count, 4)).Concat(BE(mStore.Upload(1), 4)).ToArray)}
@@ -55,6 +33,6 @@ Public Class AutoTestControlDevice
         End Select
         If d.CmdType = 1 AndAlso ParLen.ContainsKey(d.CmdIndex) Then Return {Give("Par" & d.CmdIndex, d, ParLen(d.CmdIndex))}
         If d.CmdType = 1 AndAlso ParLen.ContainsKey(d.CmdIndex - 1) Then Return {Keep("Par" & (d.CmdIndex - 1), d)}
-        Return {Ok()}
+        Return MyBase.Answer(d)
     End Function
 End Class

@@ -1,9 +1,9 @@
 ' Stand-in for an FC-532M card reader (Reader packet family, addressed by --addr): its address,
 ' version and parameters (1,n written, 1,n+&H80 read), and one IC card lying on it: 40 sectors of
-' 16-byte blocks kept in memory (IC_WriteData stores, IC_ReadData returns), its card number pushed
-' as a card-seen record every --watch-ms. Any other command is acknowledged with &H21/&H01.
+' 16-byte blocks kept in memory (IC_WriteData stores, IC_ReadData returns, each with the key its sector trailer
+' holds), its card number pushed as a card-seen record every --watch-ms. Any other command is acknowledged with &H21/&H01.
 Public Class FC532MDevice
-    Inherits FamilyDevice
+    Inherits ReaderDevice
 
     ''' <summary>The card's blocks by "sector.block".</summary>
     Private ReadOnly mBlocks As New Dictionary(Of String, Byte())
@@ -15,26 +15,7 @@ Public Class FC532MDevice
         WatchOn = True
     End Sub
 
-    Protected Overrides Function NewDecompile() As INPacketDecompile
-        Return New ReaderPacket.ReaderPacketDecompile
-    End Function
-    Protected Overrides Function NewPacket() As INPacket
-        Return New ReaderPacket.ReaderPacket
-    End Function
-    Protected Overrides Function NewData() As IMPacketData
-        Return New ReaderPacket.ReaderPacketData
-    End Function
-    Protected Overrides ReadOnly Property EquptType As Integer
-        Get
-            Return Connect.ConnectInfo.e_EquptType.FC532M
-        End Get
-    End Property
-    Protected Overrides Function IsForMe(p As INPacket) As Boolean
-        Return p.Code = Addr
-    End Function
-    Protected Overrides Function IsBroadcast(p As INPacket) As Boolean
-        Return p.Code = &HFFFF
-    End Function
+    Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.FC532M
 
     ''' <summary>The card seen: card type 1, 4 data bytes (the card number).</summary>
     Protected Overrides Function NextWatchRecord() As IMPacketData
@@ -44,15 +25,22 @@ Public Class FC532MDevice
     Private Function Block(iSector As Integer, iBlock As Integer) As Byte()
         Dim b As Byte() = Nothing
         If Not mBlocks.TryGetValue(iSector & "." & iBlock, b) Then b = New Byte(15) {}
+        ' An unwritten sector trailer (block 3; 15 above sector 31) holds the blank keys FFFFFFFFFFFF and access bits FF078069.
+        If Not mBlocks.ContainsKey(iSector & "." & iBlock) AndAlso iBlock = If(iSector < 32, 3, 15) Then b = {255, 255, 255, 255, 255, 255, 255, 7, 128, 105, 255, 255, 255, 255, 255, 255}
         Return b
+    End Function
+
+    ''' <summary>Whether the request's key (key type b(3): 1 key A, 2 key B; key b(4..9)) opens sector b(0), as its trailer says.</summary>
+    Private Function KeyOk(b As Byte()) As Boolean
+        Dim t As Byte() = Block(b(0), If(b(0) < 32, 3, 15))
+        Return PacketTool.Slice(b, 4, 6).SequenceEqual(PacketTool.Slice(t, If(b(3) = 2, 10, 0), 6))
     End Function
 
     Protected Overrides Function Answer(d As IMPacketData) As IEnumerable(Of IMPacketData)
         Dim b As Byte() = d.CmdData
+        ' Reading or writing blocks with a key the sector's trailer doesn't hold: result 2 (wrong key).
+        If d.CmdType = 2 AndAlso (d.CmdIndex = 1 OrElse d.CmdIndex = 2) AndAlso Not KeyOk(b) Then Return {Reply(d, New Byte() {2, b(0), b(1), b(2)})}
         Select Case $"{d.CmdType}.{d.CmdIndex}"
-            Case "1.1" : Return {Reply(d, {CByte(Addr)})}
-            Case "1.241" : Addr = b(0) : Return {Ok()}
-            Case "1.3" : Return {Give("Ver", d, 4, Text.Encoding.ASCII.GetBytes("0102"))}
             Case "2.0" ' selected, card type, data length, 8 data bytes (number in the last 4), 2 spare
                 Return {Reply(d, New Byte() {1, 1, 8, 0, 0, 0, 0}.Concat(BE(CardNumber, 4)).Concat({CByte(0), CByte(0)}).ToArray)}
             Case "2.1" ' sector, block, byte count: read from the blocks
@@ -66,6 +54,6 @@ Public Class FC532MDevice
         End Select
         If d.CmdType = 1 AndAlso ParLen.ContainsKey(d.CmdIndex) Then Return {Keep("Par" & d.CmdIndex, d)}
         If d.CmdType = 1 AndAlso ParLen.ContainsKey(d.CmdIndex - &H80) Then Return {Give("Par" & (d.CmdIndex - &H80), d, ParLen(d.CmdIndex - &H80))}
-        Return {Ok()}
+        Return MyBase.Answer(d)
     End Function
 End Class

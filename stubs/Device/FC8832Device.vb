@@ -11,9 +11,5 @@ Public Class FC8832Device
         Next
         Return oReplies
     End Function
-    Protected Overrides ReadOnly Property EquptType As Integer
-        Get
-            Return Connect.ConnectInfo.e_EquptType.FC8832
-        End Get
-    End Property
+    Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.FC8832
 End Class

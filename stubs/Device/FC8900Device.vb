@@ -23,20 +23,8 @@ Public Class FC8900Device
         Next
     End Sub
 
-    Protected Overrides Function NewDecompile() As INPacketDecompile
-        Return New FC8800Packet.FC8800PacketDecompile
-    End Function
-    Protected Overrides Function NewPacket() As INPacket
-        Return New FC8800Packet.FC8800Packet
-    End Function
-    Protected Overrides Function NewData() As IMPacketData
-        Return New FC8800Packet.FC8800PacketData
-    End Function
-    Protected Overrides ReadOnly Property EquptType As Integer
-        Get
-            Return Connect.ConnectInfo.e_EquptType.FC8900
-        End Get
-    End Property
+    Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.FC8800
+    Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.FC8900
 
     ''' <summary>Stores a card record (record number 1) of the card, as swiped now.</summary>
     Private Function AddCardRecord(iCard As UInteger) As Byte()
@@ -68,13 +56,13 @@ Public Class FC8900Device
     Protected Overrides Function Answer(d As IMPacketData) As IEnumerable(Of IMPacketData)
         Dim b As Byte() = d.CmdData
         Select Case $"{d.CmdType}.{d.CmdIndex}.{d.CmdPar}"
-            Case "1.1.0" : SN = Text.Encoding.ASCII.GetString(b, 5, 16) : Return {Ok()}
-            Case "1.2.0" : Return {Reply(d, PacketTool.Fit(Text.Encoding.ASCII.GetBytes(SN), 16))}
+            Case "1.1.0" : Return {TakeSN(d, 5)}
+            Case "1.2.0" : Return {ReplySN(d)}
             Case "1.3.0"
                 Password = PacketTool.ToHex(b) : SealWith = Password : Return {Ok()}
             Case "1.4.0" : Return {Reply(d, PacketTool.PasswordBytes(Password, 4))}
             Case "1.5.0" : Password = "FFFFFFFF" : Return {Ok()}
-            Case "1.8.0" : Return {Give("Ver", d, 4, Text.Encoding.ASCII.GetBytes("0102"))}
+            Case "1.8.0" : Return {Version(d)}
             Case "1.11.0" : WatchOn = True : Return {Ok()}
             Case "1.11.1" : WatchOn = False : Return {Ok()}
             Case "1.11.2" : Return {Reply(d, {CByte(If(WatchOn, 1, 0))})}

@@ -1,7 +1,7 @@
 ' Stand-in for a controller or reader (none can be had here): the part every device family shares.
 ' It reads request frames with 006's own packet classes, checks SN and password, lets the family
 ' answer, and seals each reply with the request's Code. A family is one small class (see
-' FC8900Device.vb) that names its packet classes and answers its commands from a store: a write
+' FC8900Device.vb) that names its PacketFamily and answers its commands from a store: a write
 ' keeps its data, the matching read returns it. No device job is rebuilt beyond that store.
 Public MustInherit Class FamilyDevice
     Public SN As String = "0000000000000000"
@@ -14,20 +14,40 @@ Public MustInherit Class FamilyDevice
     ''' <summary>The password that seals the replies; a command setting a new one may change it.</summary>
     Protected SealWith As String
 
-    Protected MustOverride Function NewDecompile() As INPacketDecompile
-    Protected MustOverride Function NewPacket() As INPacket
-    Protected MustOverride Function NewData() As IMPacketData
+    Private mNextCard As UInteger = 1000
+
+    ''' <summary>The family's packet classes.</summary>
+    Protected MustOverride ReadOnly Property Packets As PacketFamily
     ''' <summary>The e_EquptType number a pushed record names.</summary>
     Protected MustOverride ReadOnly Property EquptType As Integer
     ''' <summary>The replies to one request (checked, decrypted), in order.</summary>
     Protected MustOverride Function Answer(d As IMPacketData) As IEnumerable(Of IMPacketData)
-    ''' <summary>The next record to push while watch is on (CmdIndex: record code), or Nothing.</summary>
-    Protected Overridable Function NextWatchRecord() As IMPacketData
+    ''' <summary>The record rings and cards of a family that keeps them in a RecordRings, else Nothing.</summary>
+    Protected Overridable ReadOnly Property Records As RecordRings
+    ''' <summary>The family's record (ring 1 of Records) of card iCard, swiped now.</summary>
+    Protected Overridable Function CardRecord(iCard As UInteger) As Byte()
         Return Nothing
+    End Function
+    ''' <summary>The next record to push while watch is on (CmdIndex: record code), or Nothing; by default
+    ''' the next card swiped, where the family keeps Records.</summary>
+    Protected Overridable Function NextWatchRecord() As IMPacketData
+        If Records Is Nothing Then Return Nothing
+        Return Make(0, 1, 0, NextCardRecord())
     End Function
     ''' <summary>Stores iCount records, as if cards had been swiped.</summary>
     Public Overridable Sub AddRecords(iCount As Integer)
+        If Records Is Nothing Then Return
+        For i As Integer = 1 To iCount
+            Records.Rings(1).Add(CardRecord(CUInt(i)))
+        Next
     End Sub
+    ''' <summary>The next card swiped: its record, kept in ring 1.</summary>
+    Protected Function NextCardRecord() As Byte()
+        mNextCard += 1UI
+        Dim b As Byte() = CardRecord(mNextCard)
+        Records.Rings(1).Add(b)
+        Return b
+    End Function
 
     Protected Overridable Function IsBroadcast(p As INPacket) As Boolean
         Return p.Code = &HFF00FF00UI OrElse p.Code = FC8800Packet.FC8800Packet.BroadcastCode
@@ -40,7 +60,7 @@ Public MustInherit Class FamilyDevice
     Public Function Receive(b As Byte(), iCount As Integer) As List(Of Byte())
         Dim oOut As New List(Of Byte())
         Dim oList As New List(Of INPacket)
-        If mDecompile Is Nothing Then mDecompile = NewDecompile()
+        If mDecompile Is Nothing Then mDecompile = Packets.NewDecompile()
         SyncLock Me
             mDecompile.DeCompile(b, 0, iCount, oList, Nothing)
             For Each p As INPacket In oList
@@ -80,13 +100,13 @@ Public MustInherit Class FamilyDevice
     End Function
 
     Protected Function Seal(lCode As UInteger, r As IMPacketData, sPassword As String) As Byte()
-        Dim p As INPacket = NewPacket()
+        Dim p As INPacket = Packets.NewPacket()
         p.CreatePacket(lCode, New QuabeRix.Connect.ConnectInfo With {.SN = SN, .Password = sPassword, .Addr = Addr}, r)
         Return p.PacketData
     End Function
 
     Protected Function Make(iType As Integer, iIndex As Integer, iPar As Integer, b As Byte()) As IMPacketData
-        Dim r As IMPacketData = NewData()
+        Dim r As IMPacketData = Packets.NewData()
         r.CmdType = CByte(iType) : r.CmdIndex = CByte(iIndex) : r.CmdPar = CByte(iPar)
         r.CmdData = If(b, New Byte() {})
         r.DataLen = CUInt(r.CmdData.Length)
@@ -115,6 +135,42 @@ Public MustInherit Class FamilyDevice
         Return Reply(d, PacketTool.Fit(b, iLen))
     End Function
 
+    ''' <summary>The SN read: 16 ASCII bytes.</summary>
+    Protected Function ReplySN(d As IMPacketData) As IMPacketData
+        Return Reply(d, PacketTool.Fit(Text.Encoding.ASCII.GetBytes(SN), 16))
+    End Function
+
+    ''' <summary>The SN write: 16 ASCII bytes from iAt.</summary>
+    Protected Function TakeSN(d As IMPacketData, Optional iAt As Integer = 0) As IMPacketData
+        SN = Text.Encoding.ASCII.GetString(d.CmdData, iAt, 16)
+        Return Ok()
+    End Function
+
+    ''' <summary>The version read: what a write kept, else sVersion's ASCII, sVersion's length.</summary>
+    Protected Function Version(d As IMPacketData, Optional sVersion As String = "0102") As IMPacketData
+        Return Give("Ver", d, sVersion.Length, Text.Encoding.ASCII.GetBytes(sVersion))
+    End Function
+
+    ''' <summary>The card list (type 7, index 3, par 0) of a family keeping Records: frames of a count
+    ''' (iCountLen bytes) and up to ten cards, then the count (par &amp;HFF).</summary>
+    Protected Function CardList(d As IMPacketData, iCountLen As Integer) As IEnumerable(Of IMPacketData)
+        Return Records.CardFrames(iCountLen).Select(Function(f) Reply(d, f)).Concat({Reply(d, BE(Records.Cards.Count, iCountLen), &HFF)}).ToList
+    End Function
+
+    ''' <summary>The record commands of a family keeping Records, by index: 2 clear, 3 upload pointer (ring,
+    ''' address), 4 read (ring, first address, count 2 bytes; the count, first address and records, then the
+    ''' count). Request addresses are iAddrLen bytes, reply counts iCountLen and reply addresses iReplyAddrLen.</summary>
+    Protected Function RecordAnswer(d As IMPacketData, iAddrLen As Integer, iCountLen As Integer, iReplyAddrLen As Integer) As IEnumerable(Of IMPacketData)
+        Dim b As Byte() = d.CmdData
+        Select Case d.CmdIndex
+            Case 2 : Records.Clear() : Return {Ok()}
+            Case 3 : Records.Upload(b(0)) = CInt(PacketTool.ReadBE(b, 1, iAddrLen)) : Return {Ok()}
+        End Select
+        Dim n As Integer
+        Dim bData As Byte() = Records.RecordData(b(0), PacketTool.ReadBE(b, 1, iAddrLen), PacketTool.ReadBE(b, 1 + iAddrLen, 2), iCountLen, iReplyAddrLen, n)
+        Return {Reply(d, bData), Reply(d, BE(n, 2), &HFF)}
+    End Function
+
     Protected Shared Function ToBCD(s As String) As Byte()
         Return Enumerable.Range(0, s.Length \ 2).Select(Function(i) Convert.ToByte(s.Substring(i * 2, 2), 16)).ToArray
     End Function
@@ -122,4 +178,23 @@ Public MustInherit Class FamilyDevice
     Protected Shared Function BE(l As Long, n As Integer) As Byte()
         Return PacketTool.ToBE(CULng(l), n)
     End Function
+End Class
+
+''' <summary>A packet family's classes (006's): the decompiler that reads request frames, the packet that
+''' seals a reply and the data a reply carries.</summary>
+Public Class PacketFamily
+    Public ReadOnly NewDecompile As Func(Of INPacketDecompile)
+    Public ReadOnly NewPacket As Func(Of INPacket)
+    Public ReadOnly NewData As Func(Of IMPacketData)
+
+    Private Sub New(oDecompile As Func(Of INPacketDecompile), oPacket As Func(Of INPacket), oData As Func(Of IMPacketData))
+        NewDecompile = oDecompile : NewPacket = oPacket : NewData = oData
+    End Sub
+
+    Public Shared ReadOnly FC8800 As New PacketFamily(Function() New FC8800Packet.FC8800PacketDecompile, Function() New FC8800Packet.FC8800Packet, Function() New FC8800Packet.FC8800PacketData)
+    Public Shared ReadOnly DES As New PacketFamily(Function() New DESPacket.DESPacketDecompile, Function() New DESPacket.DESPacket, Function() New DESPacket.DESPacketData)
+    Public Shared ReadOnly Normal As New PacketFamily(Function() New NormalPacket.NormalPacketDecompile, Function() New NormalPacket.NormalPacket, Function() New NormalPacket.NormalData)
+    Public Shared ReadOnly Reader As New PacketFamily(Function() New ReaderPacket.ReaderPacketDecompile, Function() New ReaderPacket.ReaderPacket, Function() New ReaderPacket.ReaderPacketData)
+    Public Shared ReadOnly Encryption As New PacketFamily(Function() New QuabeRix.Packet.Encryption.EncryptionPacketDecompile, Function() New QuabeRix.Packet.Encryption.EncryptionPacket, Function() New QuabeRix.Packet.Encryption.EncryptionPacketData)
+    Public Shared ReadOnly RALVIRIO As New PacketFamily(Function() New DYJPacket.RALVIRIOPacketDecompile, Function() New DYJPacket.RALVIRIOPacket, Function() New DYJPacket.RALVIRIOPacketData)
 End Class

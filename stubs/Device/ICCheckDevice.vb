@@ -18,7 +18,7 @@ Public MustInherit Class ICCheckDevice
 
     Protected Overrides Function Answer(d As IMPacketData) As IEnumerable(Of IMPacketData)
         Select Case Array.IndexOf(Commands, $"{d.CmdType}.{d.CmdIndex}.{d.CmdPar}")
-            Case 0 : Return {Reply(d, PacketTool.Fit(Text.Encoding.ASCII.GetBytes(SN), 16))}
+            Case 0 : Return {ReplySN(d)}
             Case 1 : Return {Reply(d, PacketTool.PasswordBytes(Password, PasswordLen))}
             Case 2 : Return {Keep("IC", d)}
             Case 3 : Return {Give("IC", d, ICLen)}
@@ -32,15 +32,7 @@ Public Class FC989MDevice
     Protected Overrides ReadOnly Property Commands As String() = {"1.2.0", "1.4.0", "1.17.0", "1.17.1"}
     Protected Overrides ReadOnly Property PasswordLen As Integer = 4
     Protected Overrides ReadOnly Property ICLen As Integer = 15
-    Protected Overrides Function NewDecompile() As INPacketDecompile
-        Return New FC8800Packet.FC8800PacketDecompile
-    End Function
-    Protected Overrides Function NewPacket() As INPacket
-        Return New FC8800Packet.FC8800Packet
-    End Function
-    Protected Overrides Function NewData() As IMPacketData
-        Return New FC8800Packet.FC8800PacketData
-    End Function
+    Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.FC8800
     ''' <summary>007's e_EquptType.FC989M (006 has none).</summary>
     Protected Overrides ReadOnly Property EquptType As Integer = 42
 End Class
@@ -50,15 +42,7 @@ Public Class WaterDevice
     Protected Overrides ReadOnly Property Commands As String() = {"1.2.0", "1.4.0", "1.9.3", "1.9.4"}
     Protected Overrides ReadOnly Property PasswordLen As Integer = 4
     Protected Overrides ReadOnly Property ICLen As Integer = 16
-    Protected Overrides Function NewDecompile() As INPacketDecompile
-        Return New NormalPacket.NormalPacketDecompile
-    End Function
-    Protected Overrides Function NewPacket() As INPacket
-        Return New NormalPacket.NormalPacket
-    End Function
-    Protected Overrides Function NewData() As IMPacketData
-        Return New NormalPacket.NormalData
-    End Function
+    Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.Normal
     Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.Water
 End Class
 
@@ -67,14 +51,6 @@ Public Class POSDevice
     Protected Overrides ReadOnly Property Commands As String() = {"1.1.0", "1.2.1", "1.5.2", "1.5.3"}
     Protected Overrides ReadOnly Property PasswordLen As Integer = 8
     Protected Overrides ReadOnly Property ICLen As Integer = 16
-    Protected Overrides Function NewDecompile() As INPacketDecompile
-        Return New DESPacket.DESPacketDecompile
-    End Function
-    Protected Overrides Function NewPacket() As INPacket
-        Return New DESPacket.DESPacket
-    End Function
-    Protected Overrides Function NewData() As IMPacketData
-        Return New DESPacket.DESPacketData
-    End Function
+    Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.DES
     Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.POS
 End Class

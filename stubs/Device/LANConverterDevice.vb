@@ -7,28 +7,16 @@ Public Class LANConverterDevice
     ''' <summary>Reply lengths of the parameter reads 1,n,0.</summary>
     Protected Overridable ReadOnly Property ParLen As Dictionary(Of Integer, Integer) = New Dictionary(Of Integer, Integer) From {{10, 31}, {11, 92}, {12, 237}, {13, 8}, {14, 5}, {15, 65}, {16, 5}}
 
-    Protected Overrides Function NewDecompile() As INPacketDecompile
-        Return New DESPacket.DESPacketDecompile
-    End Function
-    Protected Overrides Function NewPacket() As INPacket
-        Return New DESPacket.DESPacket
-    End Function
-    Protected Overrides Function NewData() As IMPacketData
-        Return New DESPacket.DESPacketData
-    End Function
-    Protected Overrides ReadOnly Property EquptType As Integer
-        Get
-            Return Connect.ConnectInfo.e_EquptType.LANConverter
-        End Get
-    End Property
+    Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.DES
+    Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.LANConverter
 
     Protected Overrides Function Answer(d As IMPacketData) As IEnumerable(Of IMPacketData)
         Select Case $"{d.CmdType}.{d.CmdIndex}.{d.CmdPar}"
-            Case "1.1.0" : Return {Reply(d, PacketTool.Fit(Text.Encoding.ASCII.GetBytes(SN), 16))}
-            Case "1.1.240", "1.1.255" : SN = Text.Encoding.ASCII.GetString(d.CmdData, 0, 16) : Return {Ok()}
+            Case "1.1.0" : Return {ReplySN(d)}
+            Case "1.1.240", "1.1.255" : Return {TakeSN(d)}
             Case "1.2.0" : Return {SetPassword(d)}
             Case "1.2.1" : Return {Give("Password", d, 8, PacketTool.PasswordBytes(Password, 8))}
-            Case "1.4.0" : Return {Give("Ver", d, 4, Text.Encoding.ASCII.GetBytes("0102"))}
+            Case "1.4.0" : Return {Version(d)}
             Case "1.9.0" : Return {Keep("Memory", d)}
             Case "1.9.1" : Return {Give("Memory", d, 30)}
         End Select

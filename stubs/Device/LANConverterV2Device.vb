@@ -6,20 +6,8 @@ Public Class LANConverterV2Device
 
     Protected Overrides ReadOnly Property ParLen As Dictionary(Of Integer, Integer) = New Dictionary(Of Integer, Integer) From {{10, 31}, {11, 92}, {12, 237}, {14, 2}, {15, 65}, {16, 1}, {17, 6}, {18, 9}, {19, 4}}
 
-    Protected Overrides Function NewDecompile() As INPacketDecompile
-        Return New Encryption.EncryptionPacketDecompile
-    End Function
-    Protected Overrides Function NewPacket() As INPacket
-        Return New Encryption.EncryptionPacket
-    End Function
-    Protected Overrides Function NewData() As IMPacketData
-        Return New Encryption.EncryptionPacketData
-    End Function
-    Protected Overrides ReadOnly Property EquptType As Integer
-        Get
-            Return Connect.ConnectInfo.e_EquptType.LANConverterV2
-        End Get
-    End Property
+    Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.Encryption
+    Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.LANConverterV2
 
     Protected Overrides Function SetPassword(d As IMPacketData) As IMPacketData
         Return Keep("Password", d)

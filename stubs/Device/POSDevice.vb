@@ -3,11 +3,10 @@
 ' item keyed by its first 4 bytes), two record rings (card records 35 bytes) and the watch stream.
 ' The IC check sector 007 reads is answered in ICCheckDevice.vb.
 Partial Public Class POSDevice
-    Private ReadOnly mStore As New RecordRings(2)
+    Protected Overrides ReadOnly Property Records As RecordRings = New RecordRings(2)
     ''' <summary>The lists by command type: 5 cards, 6 menus, 7 subsidies, 10 reservations.</summary>
     Private ReadOnly mLists As New Dictionary(Of Integer, SortedDictionary(Of String, Byte()))
     Private Shared ReadOnly ItemLen As New Dictionary(Of Integer, Integer) From {{5, 8}, {6, 64}, {7, 16}, {10, 8}}
-    Private mNextCard As UInteger = 1000
 
     Public Sub New()
         For Each i In ItemLen.Keys
@@ -17,7 +16,7 @@ Partial Public Class POSDevice
 
     ''' <summary>A card record: serial 3, card 8 (number in the last 4), POS type, card type, event 1,
     ''' time 4 (bit fields, little-endian), then zeros to 35 bytes.</summary>
-    Private Function CardRecord(iCard As UInteger) As Byte()
+    Protected Overrides Function CardRecord(iCard As UInteger) As Byte()
         Dim t As Date = Date.Now
         Dim lTime As UInteger = CUInt(t.Year - 2000) Or CUInt(t.Month) << 6 Or CUInt(t.Day) << 10 Or CUInt(t.Hour) << 15 Or CUInt(t.Minute) << 20 Or CUInt(t.Second) << 26
         Dim b As Byte() = New Byte(34) {}
@@ -27,17 +26,10 @@ Partial Public Class POSDevice
         Return b
     End Function
 
-    Public Overrides Sub AddRecords(iCount As Integer)
-        For i As Integer = 1 To iCount
-            mStore.Rings(1).Add(CardRecord(CUInt(i)))
-        Next
-    End Sub
-
+    ''' <summary>The next card swiped: its record, after the ring's record count.</summary>
     Protected Overrides Function NextWatchRecord() As IMPacketData
-        mNextCard += 1UI
-        Dim b As Byte() = CardRecord(mNextCard)
-        mStore.Rings(1).Add(b)
-        Return Make(0, 1, 0, BE(mStore.Rings(1).Count, 4).Concat(b).ToArray)
+        Dim b As Byte() = NextCardRecord()
+        Return Make(0, 1, 0, BE(Records.Rings(1).Count, 4).Concat(b).ToArray)
     End Function
 
     Protected Overrides Function Answer(d As IMPacketData) As IEnumerable(Of IMPacketData)
@@ -45,7 +37,7 @@ Partial Public Class POSDevice
         Select Case $"{d.CmdType}.{d.CmdIndex}.{d.CmdPar}"
             Case "1.2.0" : Password = PacketTool.ToHex(b) : Return {Ok()}
             Case "1.2.2" : Password = "FFFFFFFFFFFFFFFF" : Return {Ok()}
-            Case "1.4.0" : Return {Give("Ver", d, 4, Text.Encoding.ASCII.GetBytes("0102"))}
+            Case "1.4.0" : Return {Version(d)}
             Case "1.10.1" : Return {Keep("RecordMode", d)}
             Case "1.10.129" : Return {Give("RecordMode", d, 1)}
             Case "1.16.0" : WatchOn = True : Return {Ok()}
@@ -53,13 +45,8 @@ Partial Public Class POSDevice
             Case "2.1.0" : Return {Give("Time", d, 7, RecordRings.BCDTime(Date.Now))}
             Case "2.2.0" : Return {Keep("Time", d)}
             Case "9.1.0" ' per ring: size, first kept, record pointer, upload pointer (4 bytes each)
-                Return {Reply(d, mStore.Rings.Keys.SelectMany(Function(i) BE(RecordRings.Size, 4).Concat(BE(0, 4)).Concat(BE(mStore.Rings(i).Count, 4)).Concat(BE(mStore.Upload(i), 4))).ToArray)}
-            Case "9.2.0" : mStore.Clear() : Return {Ok()}
-            Case "9.3.0" : mStore.Upload(b(0)) = CInt(PacketTool.ReadBE(b, 1, 4)) : Return {Ok()}
-            Case "9.4.0" ' count, first address, the records; then the count
-                Dim n As Integer
-                Dim bData As Byte() = mStore.RecordData(b(0), PacketTool.ReadBE(b, 1, 4), PacketTool.ReadBE(b, 5, 2), 1, 4, n)
-                Return {Reply(d, bData), Reply(d, BE(n, 2), &HFF)}
+                Return {Reply(d, Records.Rings.Keys.SelectMany(Function(i) BE(RecordRings.Size, 4).Concat(BE(0, 4)).Concat(BE(Records.Rings(i).Count, 4)).Concat(BE(Records.Upload(i), 4))).ToArray)}
+            Case "9.2.0", "9.3.0", "9.4.0" : Return RecordAnswer(d, 4, 1, 4)
         End Select
         If ItemLen.ContainsKey(d.CmdType) Then Return ListAnswer(d, mLists(d.CmdType), ItemLen(d.CmdType))
         Return MyBase.Answer(d)

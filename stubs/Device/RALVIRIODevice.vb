@@ -7,20 +7,8 @@ Public Class RALVIRIODevice
     Private mCommand As Byte
     Private ReadOnly mFile As New List(Of Byte)
 
-    Protected Overrides Function NewDecompile() As INPacketDecompile
-        Return New DYJPacket.RALVIRIOPacketDecompile
-    End Function
-    Protected Overrides Function NewPacket() As INPacket
-        Return New DYJPacket.RALVIRIOPacket
-    End Function
-    Protected Overrides Function NewData() As IMPacketData
-        Return New DYJPacket.RALVIRIOPacketData
-    End Function
-    Protected Overrides ReadOnly Property EquptType As Integer
-        Get
-            Return Connect.ConnectInfo.e_EquptType.RALVIRIO
-        End Get
-    End Property
+    Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.RALVIRIO
+    Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.RALVIRIO
     ''' <summary>Every frame is for the printer; its command byte is the frame's Code.</summary>
     Protected Overrides Function IsBroadcast(p As INPacket) As Boolean
         mCommand = CByte(p.Code And &HFF)

@@ -37,7 +37,7 @@ Public Class UploaderTests
             DBFactory.connectionString = SqlServer.connectionString
             Using bll As New BLL
                 Dim admin = bll.GetAdminUserDetial()
-                Assert.Equal({"admin", "123"}, {admin.UserName.Trim(), admin.UserPassword.Trim()})
+                Assert.Equal({"admin", "1234"}, {admin.UserName.Trim(), admin.UserPassword.Trim()})
             End Using
             Dim texts = MessageBoxes.Answer(
                 Sub()

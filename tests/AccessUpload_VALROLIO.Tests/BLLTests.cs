@@ -43,7 +43,7 @@ namespace AccessUpload_VALROLIO.Tests
                 UserDetial u = bll.GetAdminUserDetial();
                 Assert.Equal(1, u.UserID);
                 Assert.Equal("admin", u.UserName.Trim());
-                Assert.Equal("123", u.UserPassword.Trim());
+                Assert.Equal("1234", u.UserPassword.Trim());
                 Assert.Equal(20170, bll.GetCard3500Ver());
             }
         }

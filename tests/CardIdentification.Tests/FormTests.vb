@@ -16,16 +16,11 @@ Public Class FormTests
         Return cond()
     End Function
 
-    ''' <summary>Points 007 at the stand-in as ModMain.Main does, with an administrator password the login accepts.</summary>
+    ''' <summary>Points 007 at the stand-in as ModMain.Main does.</summary>
     Friend Shared Sub UseDatabase(s As SqlStandIn)
         ModMain.gIsPOSSoftware = False
         DBFactory.IsAccess = False
         DBFactory.connectionString = s.ConnectionString()
-        Using c As New SqlConnection(s.ConnectionString()), cmd As New SqlCommand("UPDATE UserList SET UserPassword = @p WHERE UserID = 1", c)
-            cmd.Parameters.AddWithValue("@p", "1234")
-            c.Open()
-            cmd.ExecuteNonQuery()
-        End Using
     End Sub
 
     ''' <summary>FrmLogin and FrmMain read SoftData.bin beside the program, which is the test host here.</summary>

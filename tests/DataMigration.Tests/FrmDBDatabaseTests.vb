@@ -6,29 +6,11 @@ Public Class FrmDBDatabaseTests
     ''' <summary>Clicks a button of the form (clicks times in a row) and answers each message box "Yes"/"OK" as a
     ''' user would, pumping the message loop until that many boxes were shown; returns the boxes' texts.</summary>
     Private Shared Function Click(b As Button, Optional boxes As Integer = 1, Optional clicks As Integer = 1) As List(Of String)
-        Dim texts As New List(Of String)
-        Dim seen As New HashSet(Of Form)
-        Using t As New Timer With {.Interval = 50}
-            AddHandler t.Tick,
-                Sub()
-                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                        If f.GetType().Name = "MessageBoxForm" AndAlso seen.Add(f) Then
-                            texts.Add(CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)))
-                            f.DialogResult = DialogResult.Yes
-                        End If
-                    Next
-                End Sub
-            t.Start()
-            For i = 1 To clicks
-                b.PerformClick()
-            Next
-            Dim sw = Stopwatch.StartNew()
-            While texts.Count < boxes AndAlso sw.Elapsed.TotalSeconds < 120
-                Application.DoEvents()
-                Threading.Thread.Sleep(10)
-            End While
-        End Using
-        Return texts
+        Return MessageBoxes.Answer(Sub()
+                                       For i = 1 To clicks
+                                           b.PerformClick()
+                                       Next
+                                   End Sub, DialogResult.Yes, Function(texts) texts.Count >= boxes, 120)
     End Function
 
     Private Shared Function NewAccessFile(sql As String) As String

@@ -16,8 +16,6 @@ Public Class FrmEditTests
         Dim soft = IO.Path.Combine(Application.StartupPath, "SoftData.bin")
         If Not IO.File.Exists(soft) Then IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SoftData.bin"), soft)
         mDB = SqlStandIn.Start()
-        ' FrmLogin takes no password shorter than 4 characters.
-        Sql("Update UserList Set UserPassword = '1234' Where UserID = 1")
         DBFactory.IsAccess = False
         DBFactory.connectionString = mDB.ConnectionString()
     End Sub
@@ -36,28 +34,7 @@ Public Class FrmEditTests
     ''' <summary>Runs act and pumps the message loop until done() holds, answering each message box (and calling
     ''' onTick on every tick, for dialogs); returns the message boxes' texts.</summary>
     Private Shared Function Pump(act As Action, done As Func(Of Boolean), Optional onTick As Action = Nothing) As List(Of String)
-        Dim texts As New List(Of String)
-        Dim seen As New HashSet(Of Form)
-        Using t As New Timer With {.Interval = 50}
-            AddHandler t.Tick,
-                Sub()
-                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                        If f.GetType().Name = "MessageBoxForm" AndAlso seen.Add(f) Then
-                            texts.Add(CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)))
-                            f.DialogResult = DialogResult.Yes
-                        End If
-                    Next
-                    If onTick IsNot Nothing Then onTick()
-                End Sub
-            t.Start()
-            act()
-            Dim sw = Stopwatch.StartNew()
-            While Not done() AndAlso sw.Elapsed.TotalSeconds < 60
-                Application.DoEvents()
-                Threading.Thread.Sleep(10)
-            End While
-        End Using
-        Return texts
+        Return MessageBoxes.Answer(act, DialogResult.Yes, Function(texts) done(), 60, onTick)
     End Function
 
     ''' <summary>Edits a key-table cell as a user does: the cell's editor opens, takes the value and Enter ends it.</summary>
@@ -70,6 +47,13 @@ Public Class FrmEditTests
                         If TypeOf ed Is ComboBox Then CType(ed, ComboBox).SelectedIndex = CInt(value) Else ed.Text = CStr(value)
                         GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ed, {New KeyEventArgs(Keys.Enter)})
                     End Sub, Function() f.sgSection.Controls.Count = 0)
+    End Function
+
+    ''' <summary>Shows FrmEdit (its Load reads the key table), answering any message box it raises.</summary>
+    Private Shared Function Open() As FrmEdit
+        Dim f As New FrmEdit
+        Pump(Sub() f.Show(), Function() True)
+        Return f
     End Function
 
     Private Shared Function Save(f As FrmEdit) As List(Of String)
@@ -89,7 +73,9 @@ Public Class FrmEditTests
                                          result = f.lblStatus.Text
                                          Return result.EndsWith("成功") OrElse result.EndsWith("失败")
                                      End Function)
-        Pump(Sub() f.butStop.PerformClick(), Function() f.ButEncode.Visible)
+        ' A reader request already sent when the loop stops still answers: give it half a second, as a user would.
+        Dim until = DateTime.Now.AddMilliseconds(500)
+        Pump(Sub() f.butStop.PerformClick(), Function() f.ButEncode.Visible AndAlso DateTime.Now > until)
         Return result
     End Function
 
@@ -114,17 +100,18 @@ Public Class FrmEditTests
         Try
             DBFactory.connectionString = Nothing
             Dim tries As New Queue(Of String)({"9999", "1234"})
-            Dim ok As Boolean
+            Dim ok As Boolean, user = ""
             Dim texts = Pump(Sub() ok = ModMain.Main(), Function() True,
                              Sub()
                                  Dim login = Application.OpenForms.OfType(Of FrmLogin)().FirstOrDefault()
                                  If login IsNot Nothing AndAlso login.ButLogin.Enabled AndAlso tries.Count > 0 AndAlso Not Application.OpenForms.Cast(Of Form)().Any(Function(x) x.GetType().Name = "MessageBoxForm") Then
-                                     Assert.Equal("admin", login.TxtUser.Text)
+                                     user = login.TxtUser.Text
                                      login.TxtPassword.Text = tries.Dequeue()
-                                     login.ButLogin.PerformClick()
+                                     login.BeginInvoke(Sub() login.ButLogin.PerformClick())
                                  End If
                              End Sub)
             Assert.True(ok)
+            Assert.Equal("admin", user)
             Assert.Equal({"管理员密码输入错误！"}, texts)
             Assert.Equal(mDB.Server, ModMain.gDBDetial.ServerIP)
             Assert.Equal(2, ModMain.gDBDetial.CheckType)
@@ -136,8 +123,7 @@ Public Class FrmEditTests
 
     <Fact>
     Public Sub KeyTableLoadsFromSoftDataAndDatabaseAndAnEditIsShownAgainAfterARestart()
-        Using f As New FrmEdit
-            f.Show()
+        Using f = Open()
             Assert.Equal(16, f.sgSection.PrimaryGrid.Rows.Count)
             Assert.Equal("系统检验", f.sgSection.PrimaryGrid.Rows(4).Cells(3).Value)
             Assert.Equal("1**********1", f.sgSection.PrimaryGrid.Rows(4).Cells(1).Value)
@@ -147,8 +133,7 @@ Public Class FrmEditTests
             Assert.Equal({"保存成功！"}, Save(f))
             Pump(Sub() f.Close(), Function() True)
         End Using
-        Using f As New FrmEdit
-            f.Show()
+        Using f = Open()
             Assert.Equal("A**********F", f.sgSection.PrimaryGrid.Rows(2).Cells(1).Value)
             Assert.Equal("考勤系统", f.sgSection.PrimaryGrid.Rows(2).Cells(3).Value)
             Assert.Equal("AABBCCDDEEFF", Section(f, 2).SectionPassword)
@@ -158,8 +143,7 @@ Public Class FrmEditTests
 
     <Fact>
     Public Sub TheKeyTableKeepsItsRules()
-        Using f As New FrmEdit
-            f.Show()
+        Using f = Open()
             Dim saved = Sql("Select SystemValue From SystemInfo Where SystemKey = 'ICSection2'")
             Assert.Equal({"扇区密码必须为12位！"}, Edit(f, 3, 1, "ABC"))
             Assert.Equal("131F0353FC11", Section(f, 3).SectionPassword)
@@ -169,7 +153,7 @@ Public Class FrmEditTests
             Edit(f, 12, 3, 0)
             Assert.Equal({"密码表中缺少必选扇区‘水控系统’，请修正！"}, Save(f))
             Assert.Equal(saved, Sql("Select SystemValue From SystemInfo Where SystemKey = 'ICSection2'"))
-            Pump(Sub() Pump(Sub() f.Close(), Function() True), Function() True)
+            Pump(Sub() f.Close(), Function() True)
         End Using
     End Sub
 
@@ -177,8 +161,7 @@ Public Class FrmEditTests
     Public Sub EncryptThenDecryptACardThroughTheFC502MSReader()
         Dim card = NewCardReader()
         Try
-            Using f As New FrmEdit
-                f.Show()
+            Using f = Open()
                 Assert.Equal("加密成功", RunCard(f, f.ButEncode))
                 Assert.Equal("FC502MS", f.lblReaderType.Text)
                 Dim keys = Enumerable.Range(0, 16).Select(Function(s) If(Section(f, s).Use, Section(f, s).SectionPassword, FrmEdit.NULLCardPassword))
@@ -193,11 +176,25 @@ Public Class FrmEditTests
     End Sub
 
     <Fact>
+    Public Sub EncryptThenDecryptACardThroughTheFC502MReader()
+        Using p = SerialPty.Start(), d = DeviceStandIn.Start("--family FC532M --serial " & p.DevicePath)
+            Using f = Open()
+                Assert.Equal("加密成功", RunCard(f, f.ButEncode))
+                Assert.Equal("FC502M", f.lblReaderType.Text)
+                ' The card's keys are the table's now: a blank card's key no longer opens it.
+                Assert.Equal("加密失败", RunCard(f, f.ButEncode))
+                Assert.Equal("解密成功", RunCard(f, f.butDecode))
+                Assert.Equal("加密成功", RunCard(f, f.ButEncode))
+                Pump(Sub() f.Close(), Function() True)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DecryptingACardTheTableNoLongerOpensNeedsTheRightSecondaryPassword()
         Dim card = NewCardReader()
         Try
-            Using f As New FrmEdit
-                f.Show()
+            Using f = Open()
                 Edit(f, 1, 1, "1234FFFFFFFF")
                 Assert.Equal("加密成功", RunCard(f, f.ButEncode))
                 Edit(f, 1, 1, "131F0153FC11")

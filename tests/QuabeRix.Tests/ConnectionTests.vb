@@ -4,12 +4,22 @@ Imports QuabeRix.Connect
 Public Class ConnectionTests
     Private Const SN As String = "FC-8900A00000002"
 
+    ''' <summary>Starts the device stand-in (an FC8900 with SN) reached as sHow says, e.g. "--tcp 0".</summary>
+    Private Shared Function Start(sHow As String) As DeviceStandIn
+        Return DeviceStandIn.Start("--family FC8900 --sn " & SN & " " & sHow)
+    End Function
+
+    ''' <summary>The FC8900 with SN, reached by iType (at iPort where that takes one).</summary>
+    Private Shared Function Info(iPort As Integer, iType As ConnectInfo.e_ConnectType) As ConnectInfo
+        Dim oInfo = Family.Info(iPort, SN, ConnectInfo.e_EquptType.FC8900)
+        oInfo.ConnType = iType
+        Return oInfo
+    End Function
+
     <Fact>
     Public Sub SerialLine()
-        Using p = SerialPty.Start(), d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --serial " & p.DevicePath), l As New Link
-            Dim oInfo = FC8900Tests.TcpInfo(0)
-            oInfo.SN = SN
-            oInfo.ConnType = ConnectInfo.e_ConnectType.OnComm
+        Using p = SerialPty.Start(), d = Start("--serial " & p.DevicePath), l As New Link
+            Dim oInfo = Info(0, ConnectInfo.e_ConnectType.OnComm)
             oInfo.CommPort = p.PortNumber
             Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False)))
         End Using
@@ -17,10 +27,8 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub Udp()
-        Using d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --udp 0"), l As New Link
-            Dim oInfo = FC8900Tests.TcpInfo(d.Port)
-            oInfo.SN = SN
-            oInfo.ConnType = ConnectInfo.e_ConnectType.OnUDP
+        Using d = Start("--udp 0"), l As New Link
+            Dim oInfo = Info(d.Port, ConnectInfo.e_ConnectType.OnUDP)
             Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False)))
         End Using
     End Sub
@@ -38,7 +46,7 @@ Public Class ConnectionTests
         Using l As New Link
             Dim iPort As Integer = FreePort()
             Assert.True(l.Main.BeginListen(iPort))
-            Using d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --connect 127.0.0.1:" & iPort)
+            Using d = Start("--connect 127.0.0.1:" & iPort)
                 Dim e = l.NextEvent()
                 Assert.Equal("Watch", e.Item1)
                 Assert.Equal(ConnectInfo.e_ConnectType.OnTCPServer, CType(e.Item3, Tuple(Of ConnectInfo, Byte())).Item1.ConnType)
@@ -54,13 +62,11 @@ Public Class ConnectionTests
             Dim iPort As Integer = FreePort()
             Assert.True(l.Main.BeginListen_IOCP(New Net.IPEndPoint(Net.IPAddress.Loopback, iPort)))
             l.Main.RegClientVerificationCallBlack(CUShort(iPort), Function(c, b, n) n = 16)
-            Using d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --connect 127.0.0.1:" & iPort)
+            Using d = Start("--connect 127.0.0.1:" & iPort)
                 Dim e = l.NextEvent()
                 Assert.Equal("Watch", e.Item1)
                 Dim oClient As ConnectInfo = CType(e.Item3, Tuple(Of ConnectInfo, Byte())).Item1
-                Dim oInfo = FC8900Tests.TcpInfo(0)
-                oInfo.SN = SN
-                oInfo.ConnType = ConnectInfo.e_ConnectType.OnIOCPClient
+                Dim oInfo = Info(0, ConnectInfo.e_ConnectType.OnIOCPClient)
                 oInfo.ClientHandle = oClient.ClientHandle
                 Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False)))
             End Using
@@ -95,9 +101,8 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub SendByteDataRoundTrip()
-        Using d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --tcp 0"), l As New Link
-            Dim oInfo = FC8900Tests.TcpInfo(d.Port)
-            oInfo.SN = SN
+        Using d = Start("--tcp 0"), l As New Link
+            Dim oInfo = Info(d.Port, ConnectInfo.e_ConnectType.OnTCPClient)
             Dim oRequest As New Packet.FC8800Packet.FC8800Packet(oInfo, New Packet.FC8800Packet.FC8800PacketData(1, 2, 0, 0, Nothing))
             Dim oReply As New Concurrent.BlockingCollection(Of Byte())
             l.Main.SendByteData(oInfo, oRequest.PacketData,

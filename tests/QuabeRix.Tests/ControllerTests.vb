@@ -15,8 +15,7 @@ Public MustInherit Class ControllerTests
     End Function
 
     Protected Function Info(iPort As Integer) As ConnectInfo
-        Return New ConnectInfo With {.ConnType = ConnectInfo.e_ConnectType.OnTCPClient, .IP = "127.0.0.1", .NetPort = CUShort(iPort),
-            .SN = SN, .Password = "FFFFFFFF", .EquptType = EquptType, .TimeOutMSEL = 1000, .RestartCount = 2}
+        Return Global.QuabeRix.Tests.Family.Info(iPort, SN, EquptType)
     End Function
 
     ''' <summary>A member of a result: a Collection's item or an object's property.</summary>

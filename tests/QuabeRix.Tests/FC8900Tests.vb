@@ -12,14 +12,13 @@ Public Class FC8900Tests
     End Function
 
     Friend Shared Function TcpInfo(iPort As Integer) As ConnectInfo
-        Return New ConnectInfo With {.ConnType = ConnectInfo.e_ConnectType.OnTCPClient, .IP = "127.0.0.1", .NetPort = CUShort(iPort),
-            .SN = FC8900SN, .Password = "FFFFFFFF", .EquptType = ConnectInfo.e_EquptType.FC8900, .TimeOutMSEL = 1000, .RestartCount = 2}
+        Return Global.QuabeRix.Tests.Family.Info(iPort, FC8900SN, ConnectInfo.e_EquptType.FC8900)
     End Function
 
     <Fact>
     Public Sub WrongPasswordRaisesPasswordError()
-        Using d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --password 11223344 --tcp 0"), l As New Link
-            Assert.True(l.Main.ReadSN(TcpInfo(d.Port), False))
+        Using d = Start("--password 11223344"), l As New Link
+            Assert.True(l.Main.ReadSN(Info(d.Port), False))
             Assert.Equal("PasswordError", l.NextEvent().Item1)
         End Using
     End Sub
@@ -34,9 +33,9 @@ Public Class FC8900Tests
 
     <Fact>
     Public Sub FirmwareUpload()
-        Using d = DeviceStandIn.Start("--family FC8900 --sn " & SN & " --tcp 0"), l As New Link
+        Using d = Start(), l As New Link
             Dim bFile As Byte() = Enumerable.Range(0, 1500).Select(Function(i) CByte(i And 255)).ToArray
-            Assert.Equal(CByte(1), l.Achieved(l.Main.Command(TcpInfo(d.Port), "UploadSoftwareFile", bFile)))
+            Assert.Equal(CByte(1), l.Achieved(l.Main.Command(Info(d.Port), "UploadSoftwareFile", bFile)))
         End Using
     End Sub
 End Class

@@ -116,3 +116,31 @@ Public MustInherit Class FamilyControllerTests
         End Using
     End Sub
 End Class
+
+''' <summary>
+''' A Reader packet family's jobs through ConnectMain against the device stand-in playing it, addressed by
+''' --addr: each family's class names its family, address and equipment type, and adds its own jobs.
+''' </summary>
+Public MustInherit Class ReaderFamilyTests
+    Private Const SN As String = "0000000000000000"
+    Protected MustOverride ReadOnly Property FamilyName As String
+    Protected MustOverride ReadOnly Property Addr As Integer
+    Protected MustOverride ReadOnly Property EquptType As ConnectInfo.e_EquptType
+
+    Protected Function Start(Optional sMore As String = "") As DeviceStandIn
+        Return DeviceStandIn.Start("--family " & FamilyName & " --addr " & Addr & " " & sMore & " --tcp 0")
+    End Function
+    Protected Function Info(d As DeviceStandIn) As ConnectInfo
+        Dim o = Family.Info(d.Port, SN, EquptType)
+        o.Addr = Addr
+        Return o
+    End Function
+
+    <Fact>
+    Public Sub IdentityAddressAndVersion()
+        Using d = Start(), l As New Link
+            Assert.Equal(CByte(Addr), l.Achieved(l.Main.Command(Info(d), "ReadAddr")))
+            Assert.Equal(1.02, CDbl(l.Achieved(l.Main.ReadEquptVer(Info(d)))), 3)
+        End Using
+    End Sub
+End Class

@@ -2,24 +2,10 @@ Imports QuabeRix.Connect
 
 ''' <summary>The auto test control board's jobs through ConnectMain against the device stand-in.</summary>
 Public Class FamiliesTests_AutoTestControl
-    Private Const SN As String = "0000000000000000"
-
-    Private Shared Function Start(Optional sMore As String = "") As DeviceStandIn
-        Return DeviceStandIn.Start("--family AutoTestControl --addr 5 " & sMore & " --tcp 0")
-    End Function
-    Private Shared Function Info(d As DeviceStandIn) As ConnectInfo
-        Dim o = Family.Info(d.Port, SN, ConnectInfo.e_EquptType.AutoTestControl)
-        o.Addr = 5
-        Return o
-    End Function
-
-    <Fact>
-    Public Sub IdentityAddressAndVersion()
-        Using d = Start(), l As New Link
-            Assert.Equal(CByte(5), l.Achieved(l.Main.Command(Info(d), "ReadAddr")))
-            Assert.Equal(1.02, CDbl(l.Achieved(l.Main.ReadEquptVer(Info(d)))), 3)
-        End Using
-    End Sub
+    Inherits ReaderFamilyTests
+    Protected Overrides ReadOnly Property FamilyName As String = "AutoTestControl"
+    Protected Overrides ReadOnly Property Addr As Integer = 5
+    Protected Overrides ReadOnly Property EquptType As ConnectInfo.e_EquptType = ConnectInfo.e_EquptType.AutoTestControl
 
     <Fact>
     Public Sub Clock()

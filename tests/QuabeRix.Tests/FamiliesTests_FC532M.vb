@@ -2,24 +2,10 @@ Imports QuabeRix.Connect
 
 ''' <summary>The FC-532M card reader's jobs through ConnectMain against the device stand-in.</summary>
 Public Class FamiliesTests_FC532M
-    Private Const SN As String = "0000000000000000"
-
-    Private Shared Function Start(Optional sMore As String = "") As DeviceStandIn
-        Return DeviceStandIn.Start("--family FC532M --addr 3 " & sMore & " --tcp 0")
-    End Function
-    Private Shared Function Info(d As DeviceStandIn) As ConnectInfo
-        Dim o = Family.Info(d.Port, SN, ConnectInfo.e_EquptType.FC532M)
-        o.Addr = 3
-        Return o
-    End Function
-
-    <Fact>
-    Public Sub IdentityAddressAndVersion()
-        Using d = Start(), l As New Link
-            Assert.Equal(CByte(3), l.Achieved(l.Main.Command(Info(d), "ReadAddr")))
-            Assert.Equal(1.02, CDbl(l.Achieved(l.Main.ReadEquptVer(Info(d)))), 3)
-        End Using
-    End Sub
+    Inherits ReaderFamilyTests
+    Protected Overrides ReadOnly Property FamilyName As String = "FC532M"
+    Protected Overrides ReadOnly Property Addr As Integer = 3
+    Protected Overrides ReadOnly Property EquptType As ConnectInfo.e_EquptType = ConnectInfo.e_EquptType.FC532M
 
     <Fact>
     Public Sub CardSelectWriteRead()
