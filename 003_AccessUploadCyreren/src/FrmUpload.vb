@@ -65,7 +65,8 @@ Public Class FrmUpload
                     ' Only the first result code decides the login outcome.
                     If srvResult.resultCodes(0).code = "1" Then
                         ' The Set-Cookie header is cut on ";" into name=value pieces. Path and
-                        ' Domain pieces are skipped, and every other piece becomes its own cookie.
+                        ' Domain pieces and flags without "=" (HttpOnly) are skipped, and every other
+                        ' piece becomes its own cookie.
                         Dim SetCookies() As String = response.Headers("Set-Cookie").SplitTrim(";")
                         mLoginCookies = New CookieCollection
                         For Each Cook In SetCookies

@@ -10,7 +10,6 @@ Public Module Program
     Public DataDir As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data")
     Public LoginUser As String = "Admin"
     Public LoginPassword As String = "123"
-    Public Trace As Boolean
     Public SchemaFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Card3500.sql")
 
     Public Function Main(args As String()) As Integer
@@ -23,10 +22,6 @@ Public Module Program
             End Select
         Next
         Directory.CreateDirectory(DataDir)
-        ' SQLSTANDIN_TRACE: every batch and each failing statement go to stderr, or to the file it names.
-        Dim traceFile = Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE")
-        Trace = traceFile IsNot Nothing
-        If Trace AndAlso traceFile.Contains("/") Then Console.SetError(TextWriter.Synchronized(New StreamWriter(traceFile, True) With {.AutoFlush = True}))
         ' The card database (made from the schema when missing) and master are there from the start, as sysdatabases lists them.
         Dim db As New SqlEngine
         db.Use(Path.GetFileNameWithoutExtension(SchemaFile))

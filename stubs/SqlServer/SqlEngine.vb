@@ -127,7 +127,6 @@ Public Class SqlEngine
 
     ''' <summary>Runs a batch: each statement's results, row counts and errors go to the writer. The last token is a DONE.</summary>
     Public Sub RunBatch(sql As String, ps As Dictionary(Of String, Object), w As TdsWriter, inProc As Boolean)
-        If Program.Trace Then Console.Error.WriteLine("batch: " & sql)
         ' Stepping over sqlite_master makes this connection see tables that other sessions altered since.
         If Not inProc Then Exec("SELECT 1 FROM sqlite_master LIMIT 1")
         Dim stmts = SqlTranslate.Split(SqlTranslate.Tokenize(sql))
@@ -151,7 +150,6 @@ Public Class SqlEngine
                 w.Done(2, 0, 0, doneToken)
                 Return False
             Catch ex As Exception
-                If Program.Trace Then Console.Error.WriteLine("error in: " & SqlTranslate.Source(s) & vbLf & "  " & ex.Message.Replace(vbLf, " "))
                 Dim msg = ex.Message.Replace("SQLite error" & vbLf, "").Replace("SQLite error" & vbCrLf, "")
                 Dim num = If(TypeOf ex Is SqliteException, 102, 50000)
                 If msg.StartsWith("no such table: ") Then num = 208 : msg = "Invalid object name '" & msg.Substring(15) & "'."

@@ -125,7 +125,7 @@ Public Class FrmDBDatabaseTests
                 ' The second click comes before the worker's first step can run: only the users are copied.
                 Dim texts = Click(f.BuTransform, boxes:=2, clicks:=2)
                 Assert.Equal("数据转换完毕！", texts.Last())
-                Assert.Equal({"UserID,UserName,UserPassword", "1,admin,123", "2,operator,456"}, Query(s, "Select * From UserList Order By UserID"))
+                Assert.Equal({"UserID,UserName,UserPassword", "1,admin,1234", "2,operator,456"}, Query(s, "Select * From UserList Order By UserID"))
                 Assert.Equal({"PersonnelID,DepartmentID,PImage,PName"}, Query(s, "Select * From Personnel"))
                 Assert.True(f.BuTransform.Enabled)
                 Assert.Equal("转换", f.BuTransform.Text)
@@ -150,7 +150,7 @@ Public Class FrmDBDatabaseTests
                     Application.DoEvents()
                 End While
                 Assert.Equal({"SystemKey,SystemValue"}, Query(s, "Select * From SystemInfo Where 1 = 0"))
-                Assert.Equal({"UserID,UserName,UserPassword", "1,admin,123"}, Query(s, "Select * From UserList"))
+                Assert.Equal({"UserID,UserName,UserPassword", "1,admin,1234"}, Query(s, "Select * From UserList"))
                 Using c As New SqliteConnection("Data Source=" & file)
                     c.Open()
                     Assert.Equal(2, c.GetSchema("Columns", {Nothing, Nothing, "SystemInfo"}).Rows.Count)
