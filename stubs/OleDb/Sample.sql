@@ -2,7 +2,7 @@
 -- Database/Card3500.sql by sample.sh: departments and locations with parent/child references, users, personnel,
 -- cards, a door and its records. Access keys differ from the new keys SQL Server will give them.
 DELETE FROM UserList; DELETE FROM Department; DELETE FROM Location;
-INSERT INTO UserList (UserID, UserName, UserPassword) VALUES (1, 'admin', '123'), (4, 'operator', '456');
+INSERT INTO UserList (UserID, UserName, UserPassword) VALUES (1, 'admin', '1234'), (4, 'operator', '456');
 INSERT INTO UserLog (UserID) VALUES (4);
 INSERT INTO SystemInfo (SystemKey, SystemValue) VALUES ('CompanyName', '示例公司');
 INSERT INTO Corporation (CorName) VALUES ('示例公司');
