@@ -43,7 +43,7 @@ Public Class CardOperate
     Private mSection As Integer
     Private mUseSecondPassword As Boolean
 
-    ''' <summary>Each request answers through its event after it returns (FrmEdit waits for the answer only then).</summary>
+    ''' <summary>Each request answers through its event, from a task of its own.</summary>
     Public Sub AutoSearchReader()
         ModMain.NewTask(Sub()
                             If mReaderFound Then

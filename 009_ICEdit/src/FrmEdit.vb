@@ -549,6 +549,7 @@ IO.Path.Combine(Application.StartupPath, "SoftData.bin")
             End If
 
             If mCmdOver Then
+                mCmdOver = False
                 Select Case mOperateStep
                     Case 0
                         mRW.AutoSearchReader()
@@ -561,7 +562,6 @@ IO.Path.Combine(Application.StartupPath, "SoftData.bin")
                             mRW.DecodeCard()
                         End If
                 End Select
-                mCmdOver = False
             End If
 
             Threading.Thread.Sleep(100)
