@@ -217,7 +217,7 @@ Public Class FrmMain
         Do
             If mStop Then Exit Do
 
-            ss = SerialPort.GetPortNames.Union(Directory.GetFiles(".", "COM*").Select(Function(f) Path.GetFileName(f))).Where(Function(n) System.Text.RegularExpressions.Regex.IsMatch(n, "^COM\d+$")).ToArray
+            DataTool.DataCheck.GetCOMList(ss, "")
             If ss.Length > 0 Then
                 Array.Sort(ss)
 
