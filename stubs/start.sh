@@ -5,10 +5,12 @@ set -euo pipefail
 cd "$(dirname "$0")/.."
 ROOT=$PWD
 export MONO_IOMAP=all
+PIDS=""
+trap 'kill $PIDS 2>/dev/null || true' EXIT
 if [ -z "${DISPLAY:-}" ]; then
-  Xvfb :97 -screen 0 1280x1024x24 >/dev/null 2>&1 &
+  Xvfb :97 -noreset -screen 0 1280x1024x24 >/dev/null 2>&1 & PIDS=$!
   export DISPLAY=:97
-  sleep 2
+  for _ in $(seq 100); do [ -e /tmp/.X11-unix/X97 ] && break; sleep 0.1; done
 fi
 case "${1:-}" in
   001) PROJ=001_part/src/part.vbproj; EXE=001_part/src/bin/Debug/net48/数据迁移工具.exe
@@ -32,9 +34,8 @@ case "${1:-}" in
   *) echo "usage: bash stubs/start.sh 001"; exit 2 ;;
 esac
 dotnet build "$PROJ"
-# Stand-ins the part NEEDs, each on a free port, stopped when the program ends; its SETUP points its settings at them.
-PIDS=""
-trap 'kill $PIDS 2>/dev/null || true' EXIT
+# Stand-ins the part NEEDs, each on a free port, stopped with the Xvfb above when the program ends; its SETUP points
+# its settings at them.
 free_port() { local p; for p in $(shuf -i 20000-60000 -n 50); do (exec 3<>/dev/tcp/127.0.0.1/$p) 2>/dev/null || { echo $p; return; }; done; }
 wait_port() { for _ in $(seq 100); do (exec 3<>/dev/tcp/127.0.0.1/$1) 2>/dev/null && return; sleep 0.1; done; }
 for s in ${NEED:-}; do

@@ -4,10 +4,10 @@ set -euo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 if [ -z "${DISPLAY:-}" ]; then
-  Xvfb :98 -screen 0 1280x1024x24 >/dev/null 2>&1 & XPID=$!
+  Xvfb :98 -noreset -screen 0 1280x1024x24 >/dev/null 2>&1 & XPID=$!
   export DISPLAY=:98
   trap 'kill $XPID 2>/dev/null || true' EXIT
-  sleep 2
+  for _ in $(seq 100); do [ -e /tmp/.X11-unix/X98 ] && break; sleep 0.1; done
 fi
 bash stubs/SerialPty/pair.sh
 dotnet build CardSystem.slnx
