@@ -42,6 +42,34 @@ Public Class ConnectionTests
     End Function
 
     <Fact>
+    Public Sub TcpClientByHostNameAnswersCommandsInARow()
+        Using d = Start("--tcp 0"), l As New Link
+            Dim oInfo = Info(d.Port, ConnectInfo.e_ConnectType.OnTCPClient)
+            oInfo.IP = "localhost"
+            For i As Integer = 1 To 5
+                Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False)))
+                Assert.IsType(Of Date)(l.Achieved(l.Main.ReadTime(oInfo)))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RefusedListenThenReleaseClosesTheRest()
+        Dim oBusy As New Net.Sockets.TcpListener(Net.IPAddress.Any, 0)
+        oBusy.Start()
+        Dim iBusy As Integer = CType(oBusy.LocalEndpoint, Net.IPEndPoint).Port
+        Dim l As New Link, iPort As Integer = FreePort()
+        Assert.True(l.Main.BeginListen(iPort))
+        Assert.False(l.Main.BeginListen(iBusy))
+        Assert.Equal("ConnectError", l.NextEvent().Item1)
+        l.Dispose()
+        oBusy.Stop()
+        Dim oAgain As New Net.Sockets.TcpListener(Net.IPAddress.Any, iPort)
+        oAgain.Start()
+        oAgain.Stop()
+    End Sub
+
+    <Fact>
     Public Sub TcpServerReceivesDevice()
         Using l As New Link
             Dim iPort As Integer = FreePort()

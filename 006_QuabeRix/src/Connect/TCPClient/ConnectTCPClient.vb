@@ -106,8 +106,8 @@ Public Class ConnectTCPClient
             Dim oIP As IPAddress = System.Net.IPAddress.Parse(Me.IP)
             Me.ConnectServer(oIP)
         Else
-            System.Net.Dns.BeginGetHostEntry(Me.IP, AddressOf DNSHostCallback, Nothing)
             Me.mState = e_ConnState.tHostDNS
+            System.Net.Dns.BeginGetHostEntry(Me.IP, AddressOf DNSHostCallback, Nothing)
         End If
 
     End Sub
@@ -219,6 +219,7 @@ Public Class ConnectTCPClient
 
         Dim sckLocal As Socket = TryCast(e.UserToken, Socket)
         If e.SocketError = SocketError.Success Then
+            If sckLocal Is Nothing OrElse Me.mState = e_ConnState.tConnClosed Then Exit Sub
             ' With 3500 and 5000, the first keep-alive probe goes out after 3.5 s without traffic,
             ' then one every 5 s until the peer answers or the connection drops.
             Me.OpenKeepAlive(3500UI, 5000UI)

@@ -237,7 +237,7 @@ Public Class ConnectTCPServer : Inherits IMConnect
     ''' <remarks></remarks>
     Protected Overrides Sub CloseChannel()
         Me.mListening = False
-        mTCPServer.Stop()
+        If mTCPServer IsNot Nothing Then mTCPServer.Stop()
         mTCPServer = Nothing
         Me.StopClient()
         mClientList = Nothing
