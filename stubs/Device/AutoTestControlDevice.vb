@@ -1,13 +1,17 @@
 ' Stand-in for an auto test control board (Reader packet family, addressed by --addr): its address,
-' version, clock (1,&H16 written, 1,&H15 read), its settings (each read index n, written at n+1) and
-' one record ring of 16-byte test records, kept in memory. Any other command is acknowledged with
-' &H21/&H01. It pushes no records.
+' version, clock (1,&H16 written, 1,&H15 read), its settings and checks (Reads, by FamilyDevice's
+' rule: each type 1 read index n, written at n+1) and one record ring of 16-byte test records, kept
+' in memory. Any other command is acknowledged with &H21/&H01. It pushes no records.
 Public Class AutoTestControlDevice
     Inherits ReaderDevice
 
     Private ReadOnly mStore As New RecordRings(1)
-    ''' <summary>Reply lengths of the setting reads: controller code, SN title, SN series, MAC series, download time, work status.</summary>
-    Private Shared ReadOnly ParLen As New Dictionary(Of Integer, Integer) From {{13, 1}, {15, 8}, {17, 10}, {19, 9}, {23, 2}, {25, 1}}
+    ''' <summary>Controller code, SN title, SN series, MAC series, download time, work status; voltage,
+    ''' temperature, reader power, relay and LED states; a UDP packet's answer.</summary>
+    Protected Overrides ReadOnly Property Reads As String = "1.13.0=1 1.15.0=8 1.17.0=10 1.19.0=9 1.23.0=2 1.25.0=1 2.1.0=7 2.2.0=10 2.4.0=8 2.6.0=1 2.7.0=1 3.4.0=3"
+    Protected Overrides Function ReadsOf(t As Integer, i As Integer, p As Integer) As String()
+        Return If(t = 1, {$"1.{i - 1}.0"}, {})
+    End Function
 
     Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.AutoTestControl
 
@@ -31,8 +35,6 @@ Public Class AutoTestControlDevice
                 Dim bData As Byte() = mStore.RecordData(1, PacketTool.ReadBE(b, 0, 4), PacketTool.ReadBE(b, 4, 2), 1, 4, n)
                 Return {Reply(d, bData), Make(d.CmdType + &H30, &H88, 0, BE(n, 2))}
         End Select
-        If d.CmdType = 1 AndAlso ParLen.ContainsKey(d.CmdIndex) Then Return {Give("Par" & d.CmdIndex, d, ParLen(d.CmdIndex))}
-        If d.CmdType = 1 AndAlso ParLen.ContainsKey(d.CmdIndex - 1) Then Return {Keep("Par" & (d.CmdIndex - 1), d)}
         Return MyBase.Answer(d)
     End Function
 End Class

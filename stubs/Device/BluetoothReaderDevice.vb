@@ -1,12 +1,19 @@
 ' Stand-in for a Bluetooth reader controller (FC8800 packet family): SN, connection password, version,
 ' clock, record mode, cards (13 bytes, number in bytes 0-3), five record rings (card records 12 bytes)
-' and the watch stream, kept in memory. Any other command is acknowledged with &H21/&H01.
+' and the watch stream, kept in memory. Its other reads (Reads) answer by FamilyDevice's rule (par 0
+' with 1, 2 with 3, ..., and SetRegFree's 3,17,2 with 3,17,1). Any other command is acknowledged with
+' &H21/&H01.
 Public Class BluetoothReaderDevice
     Inherits FamilyDevice
 
     Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.FC8800
     Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.BluetoothReader
     Protected Overrides ReadOnly Property Records As RecordRings = New RecordRings(5)
+    Protected Overrides ReadOnly Property Reads As String = "1.6.0=135 1.6.5=106 1.6.17=1+ 1.7.0=2 1.10.0=1 1.10.3=1 1.10.4=10 " &
+        "1.10.6=2 1.10.8=1 1.10.10=1 1.14.0=32 1.240.1=30 2.3.0=2 3.2.0=2 3.8.0=3 3.10.1=2 3.10.3=2 3.17.1=4"
+    Protected Overrides Function ReadsOf(t As Integer, i As Integer, p As Integer) As String()
+        Return If($"{t}.{i}.{p}" = "3.17.2", {"3.17.1"}, MyBase.ReadsOf(t, i, p))
+    End Function
 
     ''' <summary>A card record: card 4, BCD yyMMddHHmmss, reader type 1, spare.</summary>
     Protected Overrides Function CardRecord(iCard As UInteger) As Byte()
@@ -38,6 +45,6 @@ Public Class BluetoothReaderDevice
             Case "8.1.0" : Return {Reply(d, Records.Info(4))}
             Case "8.2.0", "8.3.0", "8.4.0" : Return RecordAnswer(d, 4, 2, 4)
         End Select
-        Return {Ok()}
+        Return Stored(d)
     End Function
 End Class

@@ -1,14 +1,17 @@
 ' Stand-in for an FC-532M card reader (Reader packet family, addressed by --addr): its address,
-' version and parameters (1,n written, 1,n+&H80 read), and one IC card lying on it: 40 sectors of
-' 16-byte blocks kept in memory (IC_WriteData stores, IC_ReadData returns, each with the key its sector trailer
-' holds), its card number pushed as a card-seen record every --watch-ms. Any other command is acknowledged with &H21/&H01.
+' version and parameters (Reads, by FamilyDevice's rule: 1,n written, 1,n+&H80 read), and one IC
+' card lying on it: 40 sectors of 16-byte blocks kept in memory (IC_WriteData stores, IC_ReadData
+' returns, each with the key its sector trailer holds), its card number pushed as a card-seen record every --watch-ms. Any other command is acknowledged with &H21/&H01.
 Public Class FC532MDevice
     Inherits ReaderDevice
 
     ''' <summary>The card's blocks by "sector.block".</summary>
     Private ReadOnly mBlocks As New Dictionary(Of String, Byte())
-    ''' <summary>Reply lengths of the parameter reads 1,&amp;H84..&amp;H89.</summary>
-    Private Shared ReadOnly ParLen As New Dictionary(Of Integer, Integer) From {{4, 3}, {5, 2}, {6, 2}, {7, 29}, {8, 12}, {9, 5}}
+    ''' <summary>The parameter reads 1,&amp;H84..&amp;H89.</summary>
+    Protected Overrides ReadOnly Property Reads As String = "1.132.0=3 1.133.0=2 1.134.0=2 1.135.0=29 1.136.0=12 1.137.0=5"
+    Protected Overrides Function ReadsOf(t As Integer, i As Integer, p As Integer) As String()
+        Return {$"{t}.{i + &H80}.0"}
+    End Function
     Public CardNumber As UInteger = 12345678
 
     Public Sub New()
@@ -52,8 +55,6 @@ Public Class FC532MDevice
                 Next
                 Return {Reply(d, New Byte() {1, b(0), b(1), b(2)})}
         End Select
-        If d.CmdType = 1 AndAlso ParLen.ContainsKey(d.CmdIndex) Then Return {Keep("Par" & d.CmdIndex, d)}
-        If d.CmdType = 1 AndAlso ParLen.ContainsKey(d.CmdIndex - &H80) Then Return {Give("Par" & (d.CmdIndex - &H80), d, ParLen(d.CmdIndex - &H80))}
         Return MyBase.Answer(d)
     End Function
 End Class

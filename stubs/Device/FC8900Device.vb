@@ -1,6 +1,7 @@
 ' Stand-in for an FC8900 access controller (FC8800 packet family): identity, clock, cards, record
-' rings, parameters (1,10,p written, 1,10,p+&H80 read), the watch stream and a firmware upload's
-' frames (acknowledged), kept in memory.
+' rings, the watch stream and a firmware upload's frames (acknowledged), kept in memory. Its other
+' reads (Reads) answer by FamilyDevice's rule: parameters (1,10,p written, 1,10,p+&H80 read), door
+' and other settings (par 0 with 1, 2 with 3), and states, zeros until written.
 ' Any other command is acknowledged with &H21/&H01.
 Public Class FC8900Device
     Inherits FamilyDevice
@@ -25,6 +26,12 @@ Public Class FC8900Device
 
     Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.FC8800
     Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.FC8900
+    Protected Overrides ReadOnly Property Reads As String = "1.6.0=137 1.7.0=2 1.9.0=18 1.10.255=92 1.10.129=1 1.10.130=1 " &
+        "1.10.132=4 1.10.133=1 1.10.134=1 1.10.135=2 1.10.136=10 1.10.137=1 1.10.138=1 1.10.139=1 1.10.140=40 1.10.142=13 " &
+        "1.10.143=1 1.10.144=1 1.10.145=10 1.12.2=1 1.12.18=1 1.14.0=52 1.14.1=2 1.18.1=1 1.18.3=1 1.19.1=1 1.21.1=1 1.23.1=1 " &
+        "1.240.1=30 1.240.3=2 2.3.0=2 3.1.0=4 3.2.0=4 3.5.0=281 3.6.0=229 3.7.1=226 3.8.0=3 3.9.0=3 3.10.1=2 3.11.1=7 3.12.0=2 " &
+        "3.14.0=5 3.15.0=227 3.16.0=226 3.17.1=4 3.18.3=341 3.19.1=2 3.20.1=2 3.21.1=2 3.21.3=5 3.22.1=3 3.23.1=3 3.24.1=4 " &
+        "3.24.3=3+ 3.25.1=25 3.25.3=25 5.1.0=4 10.4.0=1 10.5.0=2"
 
     ''' <summary>Stores a card record (record number 1) of the card, as swiped now.</summary>
     Private Function AddCardRecord(iCard As UInteger) As Byte()
@@ -114,14 +121,9 @@ Public Class FC8900Device
                 Dim oRecords = Enumerable.Range(lBegin, iCount).Where(Function(a) a <= oRing.Count).ToList
                 Dim bData = BE(oRecords.Count, 4).Concat(oRecords.SelectMany(Function(a) BE(a, 4).Concat(oRing(a - 1)))).ToArray
                 Return {Make(d.CmdType + &H30, 4, 0, bData), Reply(d, BE(oRecords.Count, 4), &HFF)}
-            Case "10.1.0", "3.1.0" : Return {Reply(d, {1})} ' firmware upload start and its closing CRC: accepted
+            Case "10.1.0" : Return {Reply(d, {1})} ' firmware upload start: accepted
+            Case "3.1.0" : If b.Length = 2 Then Return {Reply(d, {1})} ' the upload's closing CRC (GetReaderInfo sends none): accepted
         End Select
-        If d.CmdType = 1 AndAlso d.CmdIndex = 10 Then
-            If d.CmdPar < &H80 Then Return {Keep("Par" & d.CmdPar, d)}
-            Dim bPar As Byte() = Nothing
-            Store.TryGetValue("Par" & (d.CmdPar - &H80), bPar)
-            Return {Reply(d, If(bPar, New Byte() {0}))}
-        End If
-        Return {Ok()}
+        Return Stored(d)
     End Function
 End Class

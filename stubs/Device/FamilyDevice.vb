@@ -3,6 +3,10 @@
 ' answer, and seals each reply with the request's Code. A family is one small class (see
 ' FC8900Device.vb) that names its PacketFamily and answers its commands from a store: a write
 ' keeps its data, the matching read returns it. No device job is rebuilt beyond that store.
+' A command the family's Answer doesn't name goes by one rule (Stored): the family lists its reads
+' with the reply length their _Return checks (Reads); a read answers what its write kept, else zero
+' bytes of that length; a write keeps its data under the key of the read it pairs with (ReadsOf);
+' anything else is acknowledged with &H21/&H01.
 Public MustInherit Class FamilyDevice
     Public SN As String = "0000000000000000"
     Public Password As String = "FFFFFFFF"
@@ -133,6 +137,30 @@ Public MustInherit Class FamilyDevice
         Dim b As Byte() = Nothing
         If Not Store.TryGetValue(sKey, b) Then b = bDefault
         Return Reply(d, PacketTool.Fit(b, iLen))
+    End Function
+
+    ''' <summary>The family's reads that Answer doesn't name, "type.index.par=length" apart by spaces: the
+    ''' length its _Return checks, with "+" after it where the reply may be longer (then answered as kept).</summary>
+    Protected Overridable ReadOnly Property Reads As String = ""
+    Private mReads As Dictionary(Of String, String)
+
+    ''' <summary>The reads ("type.index.par") a write may pair with, the first one in Reads taken: by default
+    ''' the same type and index with the parameter + &amp;H80, or with its lowest bit flipped (0 with 1, 2 with 3).</summary>
+    Protected Overridable Function ReadsOf(t As Integer, i As Integer, p As Integer) As String()
+        Return {$"{t}.{i}.{p + &H80}", $"{t}.{i}.{p Xor 1}"}
+    End Function
+
+    ''' <summary>A command Answer doesn't name: a read in Reads answers what its write kept (else zeros), a
+    ''' write pairing with one keeps its data under the read's key, anything else is acknowledged.</summary>
+    Protected Function Stored(d As IMPacketData) As IEnumerable(Of IMPacketData)
+        If mReads Is Nothing Then mReads = Reads.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).ToDictionary(Function(s) s.Split("="c)(0), Function(s) s.Split("="c)(1))
+        Dim sKey As String = $"{d.CmdType}.{d.CmdIndex}.{d.CmdPar}", sLen As String = Nothing, b As Byte() = Nothing
+        If mReads.TryGetValue(sKey, sLen) Then
+            If sLen.EndsWith("+") AndAlso Store.TryGetValue(sKey, b) Then Return {Reply(d, b)}
+            Return {Give(sKey, d, CInt(sLen.TrimEnd("+"c)))}
+        End If
+        sKey = ReadsOf(d.CmdType, d.CmdIndex, d.CmdPar).FirstOrDefault(Function(k) mReads.ContainsKey(k))
+        Return {If(sKey Is Nothing, Ok(), Keep(sKey, d))}
     End Function
 
     ''' <summary>The SN read: 16 ASCII bytes.</summary>

@@ -1,7 +1,8 @@
 ' Stand-in for the controllers 007 (CardIdentification) looks for on a serial line: an FC989M (FC8800
 ' packets), a Water controller (Normal packets) and a POS (DES packets). Each answers its SN, its
 ' connection password and the IC card check sector (written by SetICCheckPassword, read back by
-' GetICCheckPassword; nothing written reads as not in use). Any other command is acknowledged.
+' GetICCheckPassword; nothing written reads as not in use). Any other command goes by FamilyDevice's
+' rule (Stored): a family's own reads, else acknowledged.
 ' A request to the null SN 0000000000000000 (how 007 searches) is taken as addressed to this device.
 Public MustInherit Class ICCheckDevice
     Inherits FamilyDevice
@@ -23,7 +24,7 @@ Public MustInherit Class ICCheckDevice
             Case 2 : Return {Keep("IC", d)}
             Case 3 : Return {Give("IC", d, ICLen)}
         End Select
-        Return {Ok()}
+        Return Stored(d)
     End Function
 End Class
 

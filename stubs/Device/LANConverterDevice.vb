@@ -1,11 +1,11 @@
 ' Stand-in for a LAN converter (DES packet family): SN, connection password (8 bytes), version and
-' its parameter blocks (1,n,1 written, 1,n,0 read: TCP, WIFI, TCP server list, wireless 485, ...),
-' kept in memory. Any other command is acknowledged with &H21/&H01. It pushes no records.
+' its reads (Reads: deadline, relay, state, TCP, WIFI, TCP server list, wireless 485, ...; by
+' FamilyDevice's rule each written at the par with its lowest bit flipped, e.g. 1,n,1 written, 1,n,0
+' read), kept in memory. Any other command is acknowledged with &H21/&H01. It pushes no records.
 Public Class LANConverterDevice
     Inherits FamilyDevice
 
-    ''' <summary>Reply lengths of the parameter reads 1,n,0.</summary>
-    Protected Overridable ReadOnly Property ParLen As Dictionary(Of Integer, Integer) = New Dictionary(Of Integer, Integer) From {{10, 31}, {11, 92}, {12, 237}, {13, 8}, {14, 5}, {15, 65}, {16, 5}}
+    Protected Overrides ReadOnly Property Reads As String = "1.3.1=4 1.5.1=8 1.6.0=21 1.10.0=31 1.11.0=92 1.12.0=237 1.13.0=8 1.14.0=5 1.15.0=65 1.16.0=5"
 
     Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.DES
     Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.LANConverter
@@ -20,11 +20,7 @@ Public Class LANConverterDevice
             Case "1.9.0" : Return {Keep("Memory", d)}
             Case "1.9.1" : Return {Give("Memory", d, 30)}
         End Select
-        If d.CmdType = 1 AndAlso ParLen.ContainsKey(d.CmdIndex) Then
-            If d.CmdPar = 1 Then Return {Keep("Par" & d.CmdIndex, d)}
-            If d.CmdPar = 0 Then Return {Give("Par" & d.CmdIndex, d, ParLen(d.CmdIndex))}
-        End If
-        Return {Ok()}
+        Return Stored(d)
     End Function
 
     ''' <summary>The connection password the frames carry.</summary>

@@ -1,14 +1,20 @@
-' Stand-in for a POS (DES packet family) as 006 drives it: SN, connection password (8 bytes),
-' version, clock, record mode, its lists (cards 8 bytes, menus 64, subsidies 16, reservations 8; each
-' item keyed by its first 4 bytes), two record rings (card records 35 bytes) and the watch stream.
-' The IC check sector 007 reads is answered in ICCheckDevice.vb.
+' Stand-in for a POS (DES packet family) as 006 drives it: SN, connection password (8 bytes, blank
+' FFFFFFFFFFFFFFFF), version, clock, record mode, its lists (cards 8 bytes, menus 64, subsidies 16,
+' reservations 8; each item keyed by its first 4 bytes), two record rings (card records 35 bytes)
+' and the watch stream. Its other reads (Reads) answer by FamilyDevice's rule (par 0 with 1, 2 with
+' 3, ...). The IC check sector 007 reads is answered in ICCheckDevice.vb.
 Partial Public Class POSDevice
     Protected Overrides ReadOnly Property Records As RecordRings = New RecordRings(2)
     ''' <summary>The lists by command type: 5 cards, 6 menus, 7 subsidies, 10 reservations.</summary>
     Private ReadOnly mLists As New Dictionary(Of Integer, SortedDictionary(Of String, Byte()))
     Private Shared ReadOnly ItemLen As New Dictionary(Of Integer, Integer) From {{5, 8}, {6, 64}, {7, 16}, {10, 8}}
+    Protected Overrides ReadOnly Property Reads As String = "1.3.1=4 1.5.1=7 1.6.0=135 1.7.1=7 1.8.1=4 1.9.1=20 1.9.3=30 " &
+        "1.9.5=100 1.9.7=60 1.9.9=5 1.9.11=1 1.11.1=2 1.12.1=13 1.13.1=2 1.13.3=198 1.14.1=6 1.14.3=2 1.15.1=4 1.17.0=86 " &
+        "1.18.1=1 1.19.1=64 1.20.1=4 1.21.1=2 1.22.1=1 1.23.1=3 1.240.1=30 2.3.0=2 3.1.1=1 3.2.1=200 3.3.1=18 3.4.1=5 " &
+        "3.5.1=2 3.6.1=2 3.7.1=2 3.8.1=3 3.9.1=5 3.10.1=17 3.11.1=3 3.12.0=392 8.1.0=4 8.3.1=8 13.1.1=4 14.1.0=1 14.2.0=1 14.3.0=16"
 
     Public Sub New()
+        Password = "FFFFFFFFFFFFFFFF"
         For Each i In ItemLen.Keys
             mLists(i) = New SortedDictionary(Of String, Byte())
         Next

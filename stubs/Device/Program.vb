@@ -4,6 +4,7 @@
 '   Device.exe --family FC8900 --sn SN [--password P] [--addr N] [--records N] [--watch-ms N]
 '              (--tcp PORT | --udp PORT | --serial PATH | --connect HOST:PORT)
 ' Port 0 takes a free port; the first line printed is "READY <port>" once the device listens.
+' The password is by default the family's blank one (FFFFFFFFFFFFFFFF for POS and SafeHouse, else FFFFFFFF).
 Imports System.Net
 Imports System.Net.Sockets
 

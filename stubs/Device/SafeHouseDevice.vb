@@ -1,13 +1,20 @@
-' Stand-in for a SafeHouse controller (DES packet family): SN, connection password (8 bytes),
-' version, clock, record mode, cards (17 bytes: begin and end card 8 bytes each, type), five record
-' rings (card records 16 bytes) and the watch stream, kept in memory. Any other command is
-' acknowledged with &H21/&H01.
+' Stand-in for a SafeHouse controller (DES packet family): SN, connection password (8 bytes, blank
+' FFFFFFFFFFFFFFFF), version, clock, record mode, cards (17 bytes: begin and end card 8 bytes each,
+' type), five record rings (card records 16 bytes) and the watch stream, kept in memory. Its other
+' reads (Reads) answer by FamilyDevice's rule (par 0 with 1, 2 with 3, &H82 with 2, ...). Any other
+' command is acknowledged with &H21/&H01.
 Public Class SafeHouseDevice
     Inherits FamilyDevice
 
     Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.DES
     Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.SafeHouse
     Protected Overrides ReadOnly Property Records As RecordRings = New RecordRings(5)
+    Protected Overrides ReadOnly Property Reads As String = "1.3.1=2 1.4.2=7 1.5.0=135 1.7.0=36 1.9.0=2 1.9.2=2+ 1.10.0=32 " &
+        "1.11.0=1 1.11.2=4 1.11.4=2 1.11.6=2 1.11.8=4 1.14.130=1 1.14.131=3 1.240.1=30 2.3.0=2 3.1.0=1 3.2.0=4 3.5.0=8"
+
+    Public Sub New()
+        Password = "FFFFFFFFFFFFFFFF"
+    End Sub
 
     ''' <summary>A card record: card 8 bytes (number in the last 4), BCD yyMMddHHmmss, event 1, spare.</summary>
     Protected Overrides Function CardRecord(iCard As UInteger) As Byte()
@@ -40,6 +47,6 @@ Public Class SafeHouseDevice
                 Return {Reply(d, Records.Rings.Keys.SelectMany(Function(i) BE(RecordRings.Size, 4).Concat(BE(0, 4)).Concat(BE(Records.Rings(i).Count, 4)).Concat(BE(Records.Upload(i), 4))).ToArray)}
             Case "8.2.0", "8.3.0", "8.4.0" : Return RecordAnswer(d, 4, 1, 4)
         End Select
-        Return {Ok()}
+        Return Stored(d)
     End Function
 End Class

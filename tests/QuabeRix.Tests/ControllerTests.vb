@@ -118,4 +118,21 @@ Public Class FC8832Tests
     Protected Overrides Function NewCard(iCard As UInteger) As Card
         Return New FC8832Card With {.ma = iCard}
     End Function
+
+    <Fact>
+    Public Sub ParametersReadFreshAndRoundTrip()
+        Using d = Start(), l As New Link
+            Dim o = Info(d.Port)
+            Assert.Equal(0, CInt(l.Run(o, "GetReaderInfo", CByte(1))("Card")))
+            Assert.Equal(New Byte(64) {}, l.Run(o, "GetRelayInfo"))
+            Assert.False(l.Run(o, "GetReaderStateCheck"))
+            l.Run(o, "SetReaderInfo", CByte(1), True, 1234UI)
+            Assert.Equal(1234, CInt(l.Run(o, "GetReaderInfo", CByte(1))("Card")))
+            Dim b = Enumerable.Range(1, 65).Select(Function(i) CByte(i)).ToArray
+            l.Run(o, "SetRelayInfo", b)
+            Assert.Equal(b, l.Run(o, "GetRelayInfo"))
+            l.Run(o, "SetReaderStateCheck", True)
+            Assert.True(l.Run(o, "GetReaderStateCheck"))
+        End Using
+    End Sub
 End Class

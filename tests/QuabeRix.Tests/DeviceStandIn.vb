@@ -60,6 +60,11 @@ Public Class Link : Implements IDisposable
         Return e.Item3
     End Function
 
+    ''' <summary>Runs a command by its name (ConnectMain.Command) and returns its achieved value.</summary>
+    Public Function Run(oInfo As Connect.ConnectInfo, sCommand As String, ParamArray oPar() As Object) As Object
+        Return Achieved(Main.Command(oInfo, sCommand, oPar))
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Main.Release()
     End Sub

@@ -32,6 +32,30 @@ Public Class FC8900Tests
     End Sub
 
     <Fact>
+    Public Sub ParametersReadFreshAndRoundTrip()
+        Using d = Start(), l As New Link
+            Dim o = Info(d.Port)
+            Assert.Equal(0US, l.Run(o, "ReadReaderIntervalTime"))
+            Assert.Equal(0, CInt(l.Run(o, "ReadTheftAlarmPar").AlarmTime))
+            Assert.Equal(92, l.Run(o, "ReadSystemPar").Data.Length)
+            Assert.Equal(New Byte(3) {}, l.Run(o, "GetReaderInfo"))
+            Assert.Equal(0US, l.Run(o, "GetTCPInfo", False).TCPPort)
+            l.Run(o, "WriteReaderIntervalTime", 7US)
+            Assert.Equal(7US, l.Run(o, "ReadReaderIntervalTime"))
+            l.Run(o, "WriteTheftAlarmPar", True, CByte(10), CByte(20), "1234", "5678", 60US)
+            Assert.Equal(60, CInt(l.Run(o, "ReadTheftAlarmPar").AlarmTime))
+            l.Run(o, "WriteEquptDeadline", 300L)
+            Assert.Equal(300, CInt(l.Run(o, "ReadEquptDeadline")))
+            l.Run(o, "WriteAutoTimeRepair", CByte(1), CByte(5))
+            Assert.Equal(CByte(5), l.Run(o, "ReadAutoTimeRepair").RepairTime)
+            l.Run(o, "SetKeepAliveInterval", 30US)
+            Assert.Equal(New Byte() {0, 30}, l.Run(o, "GetKeepAliveInterval"))
+            l.Run(o, "SetRelayHoldTime", CByte(1), 9US)
+            Assert.Equal(9, CInt(l.Run(o, "GetRelayHoldTime", CByte(1)).Times))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FirmwareUpload()
         Using d = Start(), l As New Link
             Dim bFile As Byte() = Enumerable.Range(0, 1500).Select(Function(i) CByte(i And 255)).ToArray

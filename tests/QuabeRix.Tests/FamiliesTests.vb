@@ -37,6 +37,8 @@ Public MustInherit Class FamilyControllerTests
     Protected MustOverride Function NewCard(iCard As UInteger) As Card
     ''' <summary>The password the identity job writes (DES families key their data with all 8 bytes of it).</summary>
     Protected Overridable ReadOnly Property NewPassword As String = "12345678"
+    ''' <summary>The family's blank connection password, a fresh device's.</summary>
+    Protected Overridable ReadOnly Property BlankPassword As String = "FFFFFFFF"
     ''' <summary>True when the family lists and clears its cards with a mode; False when it has no mode.</summary>
     Protected Overridable ReadOnly Property CardMode As Boolean = False
     Protected Overridable ReadOnly Property HasGetCard As Boolean = True
@@ -48,7 +50,7 @@ Public MustInherit Class FamilyControllerTests
         Return DeviceStandIn.Start("--family " & FamilyName & " --sn " & SN & " " & sMore & " --tcp 0")
     End Function
     Protected Function Info(d As DeviceStandIn) As ConnectInfo
-        Return Family.Info(d.Port, SN, EquptType)
+        Return Family.Info(d.Port, SN, EquptType, BlankPassword)
     End Function
 
     Private Function CardList(l As Link, oInfo As ConnectInfo) As List(Of Card)

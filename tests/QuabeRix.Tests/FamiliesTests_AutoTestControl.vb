@@ -41,6 +41,11 @@ Public Class FamiliesTests_AutoTestControl
     <Fact>
     Public Sub ParameterWriteAndRead()
         Using d = Start(), l As New Link
+            Assert.Equal(New Byte(7) {}, l.Run(Info(d), "GetReaderPowr"))
+            Assert.Equal(0, CInt(l.Run(Info(d), "GetVoltage").current))
+            l.Run(Info(d), "GetTemperature")
+            l.Run(Info(d), "SetControllerCode", CByte(7))
+            Assert.Equal(CByte(7), l.Run(Info(d), "GetControllerCode"))
             l.Achieved(l.Main.Command(Info(d), "SetSNTitle", "FC-8900A"))
             Assert.Equal(Text.Encoding.ASCII.GetBytes("FC-8900A"), l.Achieved(l.Main.Command(Info(d), "GetSNTitle")))
         End Using

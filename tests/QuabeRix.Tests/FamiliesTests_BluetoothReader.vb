@@ -10,4 +10,21 @@ Public Class FamiliesTests_BluetoothReader
     Protected Overrides Function NewCard(iCard As UInteger) As Card
         Return New BluetoothReader.BluetoothReaderCard With {.ma = iCard}
     End Function
+
+    <Fact>
+    Public Sub ParametersReadFreshAndRoundTrip()
+        Using d = Start(), l As New Link
+            Dim o = Info(d)
+            Assert.Equal(CByte(0), l.Run(o, "GetReaderRange"))
+            Assert.Equal(CByte(0), l.Run(o, "GetCardWorkCycle")("SendTime"))
+            l.Run(o, "SetReaderRange", CByte(4))
+            Assert.Equal(CByte(4), l.Run(o, "GetReaderRange"))
+            l.Run(o, "SetCardWorkCycle", CByte(10), CByte(20))
+            Assert.Equal(CByte(20), l.Run(o, "GetCardWorkCycle")("SendTime"))
+            l.Run(o, "SetWifi", CByte(2), "net", "pw")
+            Assert.Equal("pw", l.Run(o, "GetWifi")("WifiPWD"))
+            l.Run(o, "SetRegFree", CByte(1), True, True, CByte(3))
+            Assert.Equal(3, CInt(l.Run(o, "GetRegFree", CByte(1))("RegTimeGroup")))
+        End Using
+    End Sub
 End Class

@@ -24,6 +24,7 @@ Public Class FamiliesTests_FC532M
         Using d = Start(), l As New Link
             Dim oInfo = Info(d)
             l.Achieved(l.Main.Command(oInfo, "ActiveBuzzer", CByte(2)))
+            Assert.False(l.Run(oInfo, "GetTTLOutput").Use)
             l.Achieved(l.Main.Command(oInfo, "SetTTLOutput", True, CByte(3), CByte(0), CByte(8), CByte(1)))
             Dim o = l.Achieved(l.Main.Command(oInfo, "GetTTLOutput"))
             Assert.True(o.Use)

@@ -24,6 +24,11 @@ Public Class FamiliesTests_LANConverter
     Public Sub ParameterWriteAndRead()
         Using d = Start("LANConverter"), l As New Link
             Dim oInfo = Family.Info(d.Port, SN, ConnectInfo.e_EquptType.LANConverter)
+            Assert.False(l.Run(oInfo, "GetRelayInfo")("Relay1Use"))
+            l.Run(oInfo, "GetState")
+            Assert.Equal(Date.MinValue, l.Run(oInfo, "ReadEquptDeadline"))
+            l.Run(oInfo, "WriteEquptDeadline", New Date(2030, 1, 2))
+            Assert.Equal(New Date(2030, 1, 2), l.Run(oInfo, "ReadEquptDeadline"))
             Dim oWifi As New LANConverter.WifiTCP
             Dim bWifi As Byte() = Enumerable.Range(0, 92).Select(Function(i) CByte(i)).ToArray
             oWifi.SetByte(bWifi)
@@ -47,6 +52,8 @@ Public Class FamiliesTests_LANConverter
     Public Sub V2ParameterWriteAndRead()
         Using d = Start("LANConverterV2"), l As New Link
             Dim oInfo = Family.Info(d.Port, SN, ConnectInfo.e_EquptType.LANConverterV2)
+            Assert.False(l.Run(oInfo, "GetRelayInfo")("Relay1Use"))
+            l.Run(oInfo, "GetState")
             Dim oServer As New LANConverter.ServerTCP
             Dim bServer As Byte() = Enumerable.Range(0, 237).Select(Function(i) CByte(i)).ToArray
             oServer.SetByte(bServer)

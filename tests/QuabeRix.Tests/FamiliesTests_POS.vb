@@ -7,6 +7,7 @@ Public Class FamiliesTests_POS
     Protected Overrides ReadOnly Property SN As String = "POS0000000000001"
     Protected Overrides ReadOnly Property EquptType As ConnectInfo.e_EquptType = ConnectInfo.e_EquptType.POS
     Protected Overrides ReadOnly Property NewPassword As String = "1122334455667788"
+    Protected Overrides ReadOnly Property BlankPassword As String = "FFFFFFFFFFFFFFFF"
     Protected Overrides Function NewCard(iCard As UInteger) As Card
         Return New POSCard With {.ma = iCard}
     End Function
@@ -30,6 +31,22 @@ Public Class FamiliesTests_POS
             Assert.Equal(1001UI, CType(l.Achieved(l.Main.Command(oInfo, "GetReservationList"))("ReservationList"), List(Of POSReservationList)).Single.Card)
             l.Achieved(l.Main.Command(oInfo, "WriteSubsidyList", {New POSSubsidy With {.Card = 1002, .Money = 300, .SubsidyDate = New Date(2030, 1, 2)}}.ToList))
             Assert.Equal(300UI, CType(l.Achieved(l.Main.Command(oInfo, "GetSubsidyList"))("SubsidyList"), List(Of POSSubsidy)).Single.Money)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ParametersReadFreshAndRoundTrip()
+        Using d = Start(), l As New Link
+            Dim o = Info(d)
+            Assert.Equal(0, CInt(l.Run(o, "GetRelayInfo")("HoldTime")))
+            Assert.Equal(New Byte(19) {}, l.Run(o, "GetControllerName"))
+            l.Run(o, "SetRelayInfo", True, CByte(2), 15US)
+            Assert.Equal(15, CInt(l.Run(o, "GetRelayInfo")("HoldTime")))
+            Dim b = Enumerable.Range(1, 20).Select(Function(i) CByte(i)).ToArray
+            l.Run(o, "SetControllerName", b)
+            Assert.Equal(b, l.Run(o, "GetControllerName"))
+            l.Run(o, "SetAutoSubsidy", True, False, CByte(7))
+            Assert.Equal(CByte(7), l.Run(o, "GetAutoSubsidy")("Recharge"))
         End Using
     End Sub
 

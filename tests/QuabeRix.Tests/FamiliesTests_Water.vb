@@ -9,4 +9,19 @@ Public Class FamiliesTests_Water
     Protected Overrides Function NewCard(iCard As UInteger) As Card
         Return New Card(iCard)
     End Function
+
+    <Fact>
+    Public Sub ParametersReadFreshAndRoundTrip()
+        Using d = Start(), l As New Link
+            Dim o = Info(d)
+            Assert.Equal(0, CInt(l.Run(o, "GetPrice")("WaterML")))
+            Assert.Equal(CByte(0), l.Run(o, "GetICPar")("Section"))
+            l.Run(o, "SetPrice", 1, 500, 2.5, 30, True, False, True, 10.0, 20.0, 5)
+            Assert.Equal(500, CInt(l.Run(o, "GetPrice")("WaterML")))
+            l.Run(o, "SetICPar", 3, "112233445566")
+            Assert.Equal("112233445566", l.Run(o, "GetICPar")("Password"))
+            l.Run(o, "WriteEquptDeadline", 300L)
+            Assert.Equal(300, CInt(l.Run(o, "ReadEquptDeadline")))
+        End Using
+    End Sub
 End Class
