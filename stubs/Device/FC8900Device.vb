@@ -1,5 +1,5 @@
 ' Stand-in for an FC8900 access controller (FC8800 packet family): identity, clock, cards, record
-' rings, the watch stream and a firmware upload's frames (acknowledged), kept in memory. Its other
+' rings, week time groups, the watch stream and a firmware upload's frames (acknowledged), kept in memory. Its other
 ' reads (Reads) answer by FamilyDevice's rule: parameters (1,10,p written, 1,10,p+&H80 read), door
 ' and other settings (par 0 with 1, 2 with 3), and states, zeros until written.
 ' Any other command is acknowledged with &H21/&H01.
@@ -26,6 +26,7 @@ Public Class FC8900Device
 
     Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.FC8800
     Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.FC8900
+    Protected Overrides ReadOnly Property TimeGroups As (Type As Integer, Len As Integer, At As Integer, EndLen As Integer)? = (6, 226, 1, 4)
     Protected Overrides ReadOnly Property Reads As String = "1.6.0=137 1.7.0=2 1.9.0=18 1.10.255=92 1.10.129=1 1.10.130=1 " &
         "1.10.132=4 1.10.133=1 1.10.134=1 1.10.135=2 1.10.136=10 1.10.137=1 1.10.138=1 1.10.139=1 1.10.140=40 1.10.142=13 " &
         "1.10.143=1 1.10.144=1 1.10.145=10 1.12.2=1 1.12.18=1 1.14.0=52 1.14.1=2 1.18.1=1 1.18.3=1 1.19.1=1 1.21.1=1 1.23.1=1 " &

@@ -6,7 +6,8 @@
 ' A command the family's Answer doesn't name goes by one rule (Stored): the family lists its reads
 ' with the reply length their _Return checks (Reads); a read answers what its write kept, else zero
 ' bytes of that length; a write keeps its data under the key of the read it pairs with (ReadsOf);
-' anything else is acknowledged with &H21/&H01.
+' anything else is acknowledged with &H21/&H01. A family's week time groups (TimeGroups) are kept by
+' their number and read one or all 64 at a time.
 Public MustInherit Class FamilyDevice
     Public SN As String = "0000000000000000"
     Public Password As String = "FFFFFFFF"
@@ -153,6 +154,10 @@ Public MustInherit Class FamilyDevice
     ''' <summary>A command Answer doesn't name: a read in Reads answers what its write kept (else zeros), a
     ''' write pairing with one keeps its data under the read's key, anything else is acknowledged.</summary>
     Protected Function Stored(d As IMPacketData) As IEnumerable(Of IMPacketData)
+        If TimeGroups IsNot Nothing AndAlso d.CmdType = TimeGroups.Value.Type AndAlso d.CmdPar = 0 Then
+            If d.CmdIndex = 3 Then Return {Keep("TimeGroup" & d.CmdData(0), d)}
+            If d.CmdIndex = 2 Then Return TimeGroupAnswer(d)
+        End If
         If mReads Is Nothing Then mReads = Reads.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).ToDictionary(Function(s) s.Split("="c)(0), Function(s) s.Split("="c)(1))
         Dim sKey As String = $"{d.CmdType}.{d.CmdIndex}.{d.CmdPar}", sLen As String = Nothing, b As Byte() = Nothing
         If mReads.TryGetValue(sKey, sLen) Then
@@ -161,6 +166,26 @@ Public MustInherit Class FamilyDevice
         End If
         sKey = ReadsOf(d.CmdType, d.CmdIndex, d.CmdPar).FirstOrDefault(Function(k) mReads.ContainsKey(k))
         Return {If(sKey Is Nothing, Ok(), Keep(sKey, d))}
+    End Function
+
+    ''' <summary>The family's week time groups, or Nothing: their command type (index 3 writes a group, its
+    ''' number first; index 2 reads one or all), the reply length and where the group's number stands in it,
+    ''' and the length of the end frame (par &amp;HFF, the count) after the groups read.</summary>
+    Protected Overridable ReadOnly Property TimeGroups As (Type As Integer, Len As Integer, At As Integer, EndLen As Integer)?
+
+    ''' <summary>A time group read: group n (the first data byte) as written, else zeros with its number, or for
+    ''' group 0 (or none given) all 64; then the count.</summary>
+    Private Function TimeGroupAnswer(d As IMPacketData) As IEnumerable(Of IMPacketData)
+        Dim g = TimeGroups.Value, iGroup As Integer = If(d.CmdData.Length > 0, d.CmdData(0), 0)
+        Dim oReplies As New List(Of IMPacketData)
+        For Each i As Integer In If(iGroup = 0, Enumerable.Range(1, 64), {iGroup})
+            Dim b As Byte() = New Byte(g.Len - 1) {}, bKept As Byte() = Nothing
+            If Not Store.TryGetValue("TimeGroup" & i, bKept) Then bKept = {CByte(i)}
+            Array.Copy(bKept, 0, b, g.At, Math.Min(bKept.Length, g.Len - g.At))
+            oReplies.Add(Reply(d, b))
+        Next
+        oReplies.Add(Reply(d, BE(oReplies.Count, g.EndLen), &HFF))
+        Return oReplies
     End Function
 
     ''' <summary>The SN read: 16 ASCII bytes.</summary>

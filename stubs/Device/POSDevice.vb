@@ -1,13 +1,14 @@
 ' Stand-in for a POS (DES packet family) as 006 drives it: SN, connection password (8 bytes, blank
 ' FFFFFFFFFFFFFFFF), version, clock, record mode, its lists (cards 8 bytes, menus 64, subsidies 16,
-' reservations 8; each item keyed by its first 4 bytes), two record rings (card records 35 bytes)
-' and the watch stream. Its other reads (Reads) answer by FamilyDevice's rule (par 0 with 1, 2 with
+' reservations 8, each item keyed by its first 4 bytes; card types 8, keyed by the first), week time
+' groups, two record rings (card records 35 bytes) and the watch stream. Its other reads (Reads) answer by FamilyDevice's rule (par 0 with 1, 2 with
 ' 3, ...). The IC check sector 007 reads is answered in ICCheckDevice.vb.
 Partial Public Class POSDevice
     Protected Overrides ReadOnly Property Records As RecordRings = New RecordRings(2)
-    ''' <summary>The lists by command type: 5 cards, 6 menus, 7 subsidies, 10 reservations.</summary>
+    ''' <summary>The lists by command type: 5 cards, 6 menus, 7 subsidies, 8 card types, 10 reservations.</summary>
     Private ReadOnly mLists As New Dictionary(Of Integer, SortedDictionary(Of String, Byte()))
-    Private Shared ReadOnly ItemLen As New Dictionary(Of Integer, Integer) From {{5, 8}, {6, 64}, {7, 16}, {10, 8}}
+    Private Shared ReadOnly ItemLen As New Dictionary(Of Integer, Integer) From {{5, 8}, {6, 64}, {7, 16}, {8, 8}, {10, 8}}
+    Protected Overrides ReadOnly Property TimeGroups As (Type As Integer, Len As Integer, At As Integer, EndLen As Integer)? = (4, 113, 0, 1)
     Protected Overrides ReadOnly Property Reads As String = "1.3.1=4 1.5.1=7 1.6.0=135 1.7.1=7 1.8.1=4 1.9.1=20 1.9.3=30 " &
         "1.9.5=100 1.9.7=60 1.9.9=5 1.9.11=1 1.11.1=2 1.12.1=13 1.13.1=2 1.13.3=198 1.14.1=6 1.14.3=2 1.15.1=4 1.17.0=86 " &
         "1.18.1=1 1.19.1=64 1.20.1=4 1.21.1=2 1.22.1=1 1.23.1=3 1.240.1=30 2.3.0=2 3.1.1=1 3.2.1=200 3.3.1=18 3.4.1=5 " &
@@ -59,10 +60,11 @@ Partial Public Class POSDevice
     End Function
 
     ''' <summary>A list's commands: 1 count, 2 clear, 3.0 the list, 3.1 one item, 4 write (4.0 items, or for
-    ''' subsidies and reservations 4.0 begin a new list, 4.1 items, 4.2 end), 5 delete by key.</summary>
+    ''' subsidies and reservations 4.0 begin a new list, 4.1 items, 4.2 end), 5 delete by key (k bytes).</summary>
     Private Function ListAnswer(d As IMPacketData, oList As SortedDictionary(Of String, Byte()), iLen As Integer) As IEnumerable(Of IMPacketData)
         Dim b As Byte() = d.CmdData
         Dim bReplace As Boolean = d.CmdType = 7 OrElse d.CmdType = 10
+        Dim k As Integer = If(d.CmdType = 8, 1, 4)
         Select Case $"{d.CmdIndex}.{d.CmdPar}"
             Case "1.0" : Return {Reply(d, BE(10000, 2).Concat(BE(oList.Count, 2)).ToArray)}
             Case "2.0" : oList.Clear() : Return {Ok()}
@@ -76,17 +78,17 @@ Partial Public Class POSDevice
                 Return oReplies
             Case "3.1"
                 Dim bItem As Byte() = Nothing
-                If Not oList.TryGetValue(PacketTool.ToHex(PacketTool.Slice(b, 0, 4)), bItem) Then bItem = Enumerable.Repeat(CByte(255), iLen).ToArray
+                If Not oList.TryGetValue(PacketTool.ToHex(PacketTool.Slice(b, 0, k)), bItem) Then bItem = Enumerable.Repeat(CByte(255), iLen).ToArray
                 Return {Reply(d, bItem)}
             Case "4.0", "4.1"
                 If bReplace AndAlso d.CmdPar = 0 Then oList.Clear() : Return {Ok()}
                 For i As Integer = 0 To b(0) - 1
-                    oList(PacketTool.ToHex(PacketTool.Slice(b, 1 + i * iLen, 4))) = PacketTool.Slice(b, 1 + i * iLen, iLen)
+                    oList(PacketTool.ToHex(PacketTool.Slice(b, 1 + i * iLen, k))) = PacketTool.Slice(b, 1 + i * iLen, iLen)
                 Next
                 Return {Ok()}
             Case "5.0"
                 For i As Integer = 0 To b(0) - 1
-                    oList.Remove(PacketTool.ToHex(PacketTool.Slice(b, 1 + i * 4, 4)))
+                    oList.Remove(PacketTool.ToHex(PacketTool.Slice(b, 1 + i * k, k)))
                 Next
                 Return {Ok()}
         End Select

@@ -1,9 +1,10 @@
 ' Stand-in for a Water controller (Normal packet family) as 006 drives it: SN, connection password,
 ' version, clock, record mode, cards (8 bytes each), two record rings (card records 24 bytes, system
-' records 8) and the watch stream. Its other reads (Reads) answer by FamilyDevice's rule (par 0 with
+' records 8), week time groups and the watch stream. Its other reads (Reads) answer by FamilyDevice's rule (par 0 with
 ' 1, and SetICPar's 1,9,1 with 1,9,2). The IC check sector 007 reads is answered in ICCheckDevice.vb.
 Partial Public Class WaterDevice
     Protected Overrides ReadOnly Property Records As RecordRings = New RecordRings(2)
+    Protected Overrides ReadOnly Property TimeGroups As (Type As Integer, Len As Integer, At As Integer, EndLen As Integer)? = (6, 113, 0, 1)
     Protected Overrides ReadOnly Property Reads As String = "1.7.0=2 1.9.2=7 1.14.0=11 1.16.1=1 1.32.3=21 1.240.1=30 2.3.0=2"
     Protected Overrides Function ReadsOf(t As Integer, i As Integer, p As Integer) As String()
         Return If($"{t}.{i}.{p}" = "1.9.1", {"1.9.2"}, MyBase.ReadsOf(t, i, p))

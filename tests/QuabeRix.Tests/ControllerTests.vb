@@ -133,6 +133,7 @@ Public Class FC8832Tests
             Assert.Equal(b, l.Run(o, "GetRelayInfo"))
             l.Run(o, "SetReaderStateCheck", True)
             Assert.True(l.Run(o, "GetReaderStateCheck"))
+            Assert.Equal(1234, CInt(l.Run(o, "GetReaderInfoAll")(0)("Card")))
         End Using
     End Sub
 End Class

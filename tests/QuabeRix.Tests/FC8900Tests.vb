@@ -52,6 +52,7 @@ Public Class FC8900Tests
             Assert.Equal(New Byte() {0, 30}, l.Run(o, "GetKeepAliveInterval"))
             l.Run(o, "SetRelayHoldTime", CByte(1), 9US)
             Assert.Equal(9, CInt(l.Run(o, "GetRelayHoldTime", CByte(1)).Times))
+            TimeGroupRoundTrip(l, o, {}, False)
         End Using
     End Sub
 

@@ -13,6 +13,19 @@ Public Module Family
         Return o
     End Function
 
+    ''' <summary>Week time group 5 (08:30 to 17:45 on its first day) written, then read among all 64 (GetTimeGroup
+    ''' with oAll, or none) and, where bOne, alone; a fresh group 6 reads unset.</summary>
+    Public Sub TimeGroupRoundTrip(l As Link, o As ConnectInfo, oAll As Object(), bOne As Boolean)
+        Dim g As New WeekTimeGroup(o.EquptType)
+        g(0)(0).BeginTime = #8:30:00 AM# : g(0)(0).EndTime = #5:45:00 PM#
+        l.Run(o, "WriteTimeGroup", 5, g)
+        Dim oList As TimeGroupList = l.Run(o, "GetTimeGroup", oAll)
+        Assert.Equal(64, oList.Count)
+        Assert.Equal(g(0)(0).ToString, oList(4)(0)(0).ToString)
+        Assert.Equal(Date.MinValue, oList(5)(0)(0).EndTime)
+        If bOne Then Assert.Equal("17:45", Format(CType(l.Run(o, "GetTimeGroup", 5), WeekTimeGroup)(0)(0).EndTime, "HH:mm"))
+    End Sub
+
     ''' <summary>Waits for the next watch event and returns its record.</summary>
     Public Function WatchedRecord(l As Link) As Record
         Dim e = l.NextEvent()

@@ -25,6 +25,8 @@ Public Class FamiliesTests_BluetoothReader
             Assert.Equal("pw", l.Run(o, "GetWifi")("WifiPWD"))
             l.Run(o, "SetRegFree", CByte(1), True, True, CByte(3))
             Assert.Equal(3, CInt(l.Run(o, "GetRegFree", CByte(1))("RegTimeGroup")))
+            TimeGroupRoundTrip(l, o, {0}, True)
+            Assert.Equal(CByte(0), l.Run(o, "GetWifiStatus")("WorkMode"))
         End Using
     End Sub
 End Class

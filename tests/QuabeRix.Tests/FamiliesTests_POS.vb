@@ -47,6 +47,11 @@ Public Class FamiliesTests_POS
             Assert.Equal(b, l.Run(o, "GetControllerName"))
             l.Run(o, "SetAutoSubsidy", True, False, CByte(7))
             Assert.Equal(CByte(7), l.Run(o, "GetAutoSubsidy")("Recharge"))
+            TimeGroupRoundTrip(l, o, {0}, True)
+            Assert.Equal(0, CInt(l.Run(o, "GetCardTypeList")("uploadCount")))
+            l.Run(o, "WriteCardTypeList", New List(Of POSCardType) From {New POSCardType(3) With {.Discount = 80}})
+            Assert.Equal(CByte(80), l.Run(o, "GetCardType", CByte(3)).Discount)
+            Assert.Equal(CByte(3), l.Run(o, "GetCardTypeList")("CardTypeList")(0).CardType)
         End Using
     End Sub
 

@@ -22,6 +22,7 @@ Public Class FamiliesTests_Water
             Assert.Equal("112233445566", l.Run(o, "GetICPar")("Password"))
             l.Run(o, "WriteEquptDeadline", 300L)
             Assert.Equal(300, CInt(l.Run(o, "ReadEquptDeadline")))
+            TimeGroupRoundTrip(l, o, {0}, True)
         End Using
     End Sub
 End Class
