@@ -73,8 +73,7 @@ setup007() {
   printf '<?xml version="1.0" encoding="utf-8"?>\n<Values><Main><DBMode>SQLServer</DBMode><DBAddr>127.0.0.1,%s</DBAddr><DatabaseName>Card3500</DatabaseName><LogMode>2</LogMode><DBName>Admin</DBName><DBPW>123</DBPW></Main></Values>\n' $SQLPORT > System.XML
   dotnet build "$ROOT/stubs/Device/Device.vbproj" >/dev/null
   eval "$(bash "$ROOT/stubs/SerialPty/pair.sh" . COM3)"; PIDS="$PIDS $SOCAT_PID"
-  local pw=FFFFFFFF; [ "$FAMILY" = POS ] && pw=FFFFFFFFFFFFFFFF
-  mono "$ROOT/stubs/Device/bin/Debug/net48/Device.exe" --family $FAMILY --sn "$(printf '%-15s1' $FAMILY | tr ' ' 0)" --password $pw --serial "$PEER" & PIDS="$PIDS $!"
+  mono "$ROOT/stubs/Device/bin/Debug/net48/Device.exe" --family $FAMILY --sn "$(printf '%-15s1' $FAMILY | tr ' ' 0)" --serial "$PEER" & PIDS="$PIDS $!"
   export LD_PRELOAD=$PRELOAD
 }
 # 009: System.XML as 007's, and a card reader (bash stubs/start.sh 009 [FC502M|FC502MS]) with a blank card on it: an

@@ -91,13 +91,13 @@ Public Class FormTests
     End Sub
 
     <Theory>
-    <InlineData("FC989M", "")>
-    <InlineData("Water", "")>
-    <InlineData("POS", "--password FFFFFFFFFFFFFFFF")>
-    Public Sub MainFormFindsTheControllerAndTogglesCardControl(sFamily As String, sArgs As String)
+    <InlineData("FC989M")>
+    <InlineData("Water")>
+    <InlineData("POS")>
+    Public Sub MainFormFindsTheControllerAndTogglesCardControl(sFamily As String)
         Dim sSN As String = ("CI" & sFamily).PadRight(16, "0"c)
         Using s = SqlStandIn.Start(), p = SerialPty.Start(),
-              d = DeviceStandIn.Start($"--family {sFamily} --sn {sSN} {sArgs} --serial {p.DevicePath}")
+              d = DeviceStandIn.Start($"--family {sFamily} --sn {sSN} --serial {p.DevicePath}")
             UseDatabase(s)
             Dim f As New FrmMain
             f.Show()
