@@ -479,7 +479,7 @@ Public Class ConnectTCPClient
         ElseIf e.SocketError = SocketError.OperationAborted Then
             Exit Sub
         Else
-            If mState = e_ConnState.tConnClosed Then
+            If mState = e_ConnState.tConnClosed OrElse e.UserToken Is Nothing Then
                 Exit Sub
             End If
             If Me.IsWebSocket = True Then
