@@ -60,7 +60,7 @@ Public Class FC8900Tests
     Public Sub FirmwareUpload()
         Using d = Start(), l As New Link
             Dim bFile As Byte() = Enumerable.Range(0, 1500).Select(Function(i) CByte(i And 255)).ToArray
-            Assert.Equal(CByte(1), l.Achieved(l.Main.Command(Info(d.Port), "UploadSoftwareFile", bFile)))
+            Assert.Equal(CByte(1), l.Run(Info(d.Port), "UploadSoftwareFile", bFile))
         End Using
     End Sub
 End Class

@@ -154,7 +154,7 @@ Public MustInherit Class ReaderFamilyTests
     <Fact>
     Public Sub IdentityAddressAndVersion()
         Using d = Start(), l As New Link
-            Assert.Equal(CByte(Addr), l.Achieved(l.Main.Command(Info(d), "ReadAddr")))
+            Assert.Equal(CByte(Addr), l.Run(Info(d), "ReadAddr"))
             Assert.Equal(1.02, CDbl(l.Achieved(l.Main.ReadEquptVer(Info(d)))), 3)
         End Using
     End Sub

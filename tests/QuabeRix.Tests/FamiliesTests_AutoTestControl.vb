@@ -46,8 +46,8 @@ Public Class FamiliesTests_AutoTestControl
             l.Run(Info(d), "GetTemperature")
             l.Run(Info(d), "SetControllerCode", CByte(7))
             Assert.Equal(CByte(7), l.Run(Info(d), "GetControllerCode"))
-            l.Achieved(l.Main.Command(Info(d), "SetSNTitle", "FC-8900A"))
-            Assert.Equal(Text.Encoding.ASCII.GetBytes("FC-8900A"), l.Achieved(l.Main.Command(Info(d), "GetSNTitle")))
+            l.Run(Info(d), "SetSNTitle", "FC-8900A")
+            Assert.Equal(Text.Encoding.ASCII.GetBytes("FC-8900A"), l.Run(Info(d), "GetSNTitle"))
         End Using
     End Sub
 End Class

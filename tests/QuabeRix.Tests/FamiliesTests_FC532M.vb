@@ -11,11 +11,11 @@ Public Class FamiliesTests_FC532M
     Public Sub CardSelectWriteRead()
         Using d = Start(), l As New Link
             Dim oInfo = Info(d)
-            Assert.True(l.Achieved(l.Main.Command(oInfo, "IC_SelectCard")).IsSelected)
+            Assert.True(l.Run(oInfo, "IC_SelectCard").IsSelected)
             Dim bKey As Byte() = {255, 255, 255, 255, 255, 255}
             Dim bData As Byte() = Enumerable.Range(1, 32).Select(Function(i) CByte(i)).ToArray
-            Assert.Equal(1, CInt(l.Achieved(l.Main.Command(oInfo, "IC_WriteData", CByte(4), CByte(1), CByte(2), CByte(1), bKey, bData)).IsWrite))
-            Assert.Equal(bData, l.Achieved(l.Main.Command(oInfo, "IC_ReadData", CByte(4), CByte(1), CByte(32), CByte(1), bKey)).ReadData)
+            Assert.Equal(1, CInt(l.Run(oInfo, "IC_WriteData", CByte(4), CByte(1), CByte(2), CByte(1), bKey, bData).IsWrite))
+            Assert.Equal(bData, l.Run(oInfo, "IC_ReadData", CByte(4), CByte(1), CByte(32), CByte(1), bKey).ReadData)
         End Using
     End Sub
 
@@ -23,10 +23,10 @@ Public Class FamiliesTests_FC532M
     Public Sub BuzzerAndParameterWriteRead()
         Using d = Start(), l As New Link
             Dim oInfo = Info(d)
-            l.Achieved(l.Main.Command(oInfo, "ActiveBuzzer", CByte(2)))
+            l.Run(oInfo, "ActiveBuzzer", CByte(2))
             Assert.False(l.Run(oInfo, "GetTTLOutput").Use)
-            l.Achieved(l.Main.Command(oInfo, "SetTTLOutput", True, CByte(3), CByte(0), CByte(8), CByte(1)))
-            Dim o = l.Achieved(l.Main.Command(oInfo, "GetTTLOutput"))
+            l.Run(oInfo, "SetTTLOutput", True, CByte(3), CByte(0), CByte(8), CByte(1))
+            Dim o = l.Run(oInfo, "GetTTLOutput")
             Assert.True(o.Use)
             Assert.Equal(CByte(3), o.Baudrate)
         End Using
@@ -36,7 +36,7 @@ Public Class FamiliesTests_FC532M
     Public Sub CardSeenWatch()
         Using d = Start("--watch-ms 200"), l As New Link
             l.Main.OpenConnForcibly(Info(d))
-            l.Achieved(l.Main.Command(Info(d), "ReadAddr"))
+            l.Run(Info(d), "ReadAddr")
             Assert.Equal(12345678UI, Family.WatchedRecord(l).Card)
         End Using
     End Sub

@@ -32,8 +32,8 @@ Public Class FamiliesTests_LANConverter
             Dim oWifi As New LANConverter.WifiTCP
             Dim bWifi As Byte() = Enumerable.Range(0, 92).Select(Function(i) CByte(i)).ToArray
             oWifi.SetByte(bWifi)
-            l.Achieved(l.Main.Command(oInfo, "SetWIFIInfo", oWifi, False))
-            Assert.Equal(bWifi, CType(l.Achieved(l.Main.Command(oInfo, "GetWIFIInfo", False)), LANConverter.WifiTCP).GetBytes)
+            l.Run(oInfo, "SetWIFIInfo", oWifi, False)
+            Assert.Equal(bWifi, CType(l.Run(oInfo, "GetWIFIInfo", False), LANConverter.WifiTCP).GetBytes)
         End Using
     End Sub
 
@@ -43,8 +43,8 @@ Public Class FamiliesTests_LANConverter
             Dim oInfo = Family.Info(d.Port, SN, ConnectInfo.e_EquptType.LANConverterV2)
             Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False))("SN"))
             Assert.Equal(1.02, CDbl(l.Achieved(l.Main.ReadEquptVer(oInfo))("Software")), 3)
-            l.Achieved(l.Main.Command(oInfo, "WriteHttpLoginPassword", "1122334455667788"))
-            Assert.Equal("1122334455667788", l.Achieved(l.Main.Command(oInfo, "ReadHttpLoginPassword", "1122334455667788")))
+            l.Run(oInfo, "WriteHttpLoginPassword", "1122334455667788")
+            Assert.Equal("1122334455667788", l.Run(oInfo, "ReadHttpLoginPassword", "1122334455667788"))
         End Using
     End Sub
 
@@ -57,8 +57,8 @@ Public Class FamiliesTests_LANConverter
             Dim oServer As New LANConverter.ServerTCP
             Dim bServer As Byte() = Enumerable.Range(0, 237).Select(Function(i) CByte(i)).ToArray
             oServer.SetByte(bServer)
-            l.Achieved(l.Main.Command(oInfo, "SetTCPServer", oServer))
-            Assert.Equal(bServer, CType(l.Achieved(l.Main.Command(oInfo, "GetTCPServer")), LANConverter.ServerTCP).GetBytes)
+            l.Run(oInfo, "SetTCPServer", oServer)
+            Assert.Equal(bServer, CType(l.Run(oInfo, "GetTCPServer"), LANConverter.ServerTCP).GetBytes)
         End Using
     End Sub
 End Class

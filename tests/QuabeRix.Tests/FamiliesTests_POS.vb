@@ -16,9 +16,9 @@ Public Class FamiliesTests_POS
     Public Sub MenusWriteReadList()
         Using d = Start(), l As New Link
             Dim oInfo = Info(d)
-            l.Achieved(l.Main.Command(oInfo, "WriteMenuList", {New POSMenu("1234") With {.Money = 500}, New POSMenu("5678")}.ToList))
-            Assert.Equal(500UI, CType(l.Achieved(l.Main.Command(oInfo, "GetMenu", "1234")), POSMenu).Money)
-            Dim oMenus As List(Of POSMenu) = l.Achieved(l.Main.Command(oInfo, "GetMenuList"))("MenuList")
+            l.Run(oInfo, "WriteMenuList", {New POSMenu("1234") With {.Money = 500}, New POSMenu("5678")}.ToList)
+            Assert.Equal(500UI, CType(l.Run(oInfo, "GetMenu", "1234"), POSMenu).Money)
+            Dim oMenus As List(Of POSMenu) = l.Run(oInfo, "GetMenuList")("MenuList")
             Assert.Equal({"1234", "5678"}, oMenus.Select(Function(m) m.Code))
         End Using
     End Sub
@@ -27,10 +27,10 @@ Public Class FamiliesTests_POS
     Public Sub ReservationAndSubsidyLists()
         Using d = Start(), l As New Link
             Dim oInfo = Info(d)
-            l.Achieved(l.Main.Command(oInfo, "WriteReservationList", {New POSReservationList(1001, New Date(2030, 1, 2), New BitArray(8, True))}.ToList))
-            Assert.Equal(1001UI, CType(l.Achieved(l.Main.Command(oInfo, "GetReservationList"))("ReservationList"), List(Of POSReservationList)).Single.Card)
-            l.Achieved(l.Main.Command(oInfo, "WriteSubsidyList", {New POSSubsidy With {.Card = 1002, .Money = 300, .SubsidyDate = New Date(2030, 1, 2)}}.ToList))
-            Assert.Equal(300UI, CType(l.Achieved(l.Main.Command(oInfo, "GetSubsidyList"))("SubsidyList"), List(Of POSSubsidy)).Single.Money)
+            l.Run(oInfo, "WriteReservationList", {New POSReservationList(1001, New Date(2030, 1, 2), New BitArray(8, True))}.ToList)
+            Assert.Equal(1001UI, CType(l.Run(oInfo, "GetReservationList")("ReservationList"), List(Of POSReservationList)).Single.Card)
+            l.Run(oInfo, "WriteSubsidyList", {New POSSubsidy With {.Card = 1002, .Money = 300, .SubsidyDate = New Date(2030, 1, 2)}}.ToList)
+            Assert.Equal(300UI, CType(l.Run(oInfo, "GetSubsidyList")("SubsidyList"), List(Of POSSubsidy)).Single.Money)
         End Using
     End Sub
 

@@ -11,9 +11,9 @@ Public Class FamiliesTests_RALVIRIO
     <Fact>
     Public Sub ConnectBaudRateAndPrint()
         Using d = DeviceStandIn.Start("--family RALVIRIO --tcp 0"), l As New Link
-            l.Achieved(l.Main.Command(Info(d), "Connect"))
-            l.Achieved(l.Main.Command(Info(d), "SetBaudRate", CByte(1)))
-            l.Achieved(l.Main.Command(Info(d), "PrintString", "打印"))
+            l.Run(Info(d), "Connect")
+            l.Run(Info(d), "SetBaudRate", CByte(1))
+            l.Run(Info(d), "PrintString", "打印")
         End Using
     End Sub
 
