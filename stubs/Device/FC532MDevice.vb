@@ -1,7 +1,8 @@
-' Stand-in for an FC-532M card reader (Reader packet family, addressed by --addr): its address,
-' version and parameters (Reads, by FamilyDevice's rule: 1,n written, 1,n+&H80 read), and one IC
-' card lying on it: 40 sectors of 16-byte blocks kept in memory (IC_WriteData stores, IC_ReadData
-' returns, each with the key its sector trailer holds), its card number pushed as a card-seen record every --watch-ms. Any other command is acknowledged with &H21/&H01.
+' Stand-in for an FC-532M card reader (Reader packet family, addressed by --addr): its address, version
+' and parameters (Reads, by FamilyDevice's rule: 1,n written, 1,n+&H80 read), and one IC card lying on
+' it: 40 sectors of 16-byte blocks kept in memory (IC_WriteData stores, IC_ReadData returns, each with
+' the key its sector trailer holds), its card number pushed as a card-seen record every --watch-ms. Any
+' other command is acknowledged with &H21/&H01.
 Public Class FC532MDevice
     Inherits ReaderDevice
 

@@ -1,8 +1,8 @@
-' Stand-in for an FC8900 access controller (FC8800 packet family): identity, clock, cards, record
-' rings, week time groups, the watch stream and a firmware upload's frames (acknowledged), kept in memory. Its other
-' reads (Reads) answer by FamilyDevice's rule: parameters (1,10,p written, 1,10,p+&H80 read), door
-' and other settings (par 0 with 1, 2 with 3), and states, zeros until written.
-' Any other command is acknowledged with &H21/&H01.
+' Stand-in for an FC8900 access controller (FC8800 packet family): identity, clock, cards, record rings,
+' week time groups, the watch stream and a firmware upload's frames (acknowledged), kept in memory. Its
+' other reads (Reads) answer by FamilyDevice's rule: parameters (1,10,p written, 1,10,p+&H80 read), door
+' and other settings (par 0 with 1, 2 with 3), and states, zeros until written. Any other command is
+' acknowledged with &H21/&H01.
 Public Class FC8900Device
     Inherits FamilyDevice
 

@@ -1,8 +1,9 @@
 ' Stand-in for a POS (DES packet family) as 006 drives it: SN, connection password (8 bytes, blank
 ' FFFFFFFFFFFFFFFF), version, clock, record mode, its lists (cards 8 bytes, menus 64, subsidies 16,
 ' reservations 8, each item keyed by its first 4 bytes; card types 8, keyed by the first), week time
-' groups, two record rings (card records 35 bytes) and the watch stream. Its other reads (Reads) answer by FamilyDevice's rule (par 0 with 1, 2 with
-' 3, ...). The IC check sector 007 reads is answered in ICCheckDevice.vb.
+' groups, two record rings (card records 35 bytes) and the watch stream. Its other reads (Reads) answer
+' by FamilyDevice's rule (par 0 with 1, 2 with 3, ...). The IC check sector 007 reads is answered in
+' ICCheckDevice.vb.
 Partial Public Class POSDevice
     Protected Overrides ReadOnly Property Records As RecordRings = New RecordRings(2)
     ''' <summary>The lists by command type: 5 cards, 6 menus, 7 subsidies, 8 card types, 10 reservations.</summary>

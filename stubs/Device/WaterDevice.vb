@@ -1,7 +1,8 @@
 ' Stand-in for a Water controller (Normal packet family) as 006 drives it: SN, connection password,
 ' version, clock, record mode, cards (8 bytes each), two record rings (card records 24 bytes, system
-' records 8), week time groups and the watch stream. Its other reads (Reads) answer by FamilyDevice's rule (par 0 with
-' 1, and SetICPar's 1,9,1 with 1,9,2). The IC check sector 007 reads is answered in ICCheckDevice.vb.
+' records 8), week time groups and the watch stream. Its other reads (Reads) answer by FamilyDevice's
+' rule (par 0 with 1, and SetICPar's 1,9,1 with 1,9,2). The IC check sector 007 reads is answered in
+' ICCheckDevice.vb.
 Partial Public Class WaterDevice
     Protected Overrides ReadOnly Property Records As RecordRings = New RecordRings(2)
     Protected Overrides ReadOnly Property TimeGroups As (Type As Integer, Len As Integer, At As Integer, EndLen As Integer)? = (6, 113, 0, 1)
