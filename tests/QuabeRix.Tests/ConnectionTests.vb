@@ -53,6 +53,19 @@ Public Class ConnectionTests
         End Using
     End Sub
 
+    ''' <summary>The example (a fresh process each run, as a user runs it) against a port where nobody listens.</summary>
+    <Fact>
+    Public Sub RefusedConnectEndsInConnectErrorEveryTime()
+        Dim iPort As Integer = FreePort()
+        Dim sExample As String = DeviceStandIn.RepoPath("006_QuabeRix", "example", "bin", "Debug", "net48", "Example.exe")
+        For i As Integer = 1 To 60
+            Dim p = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("mono", $"""{sExample}"" 127.0.0.1 {iPort} {SN}") With {
+                .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+            Assert.StartsWith("connection failed", p.StandardOutput.ReadToEnd())
+            p.WaitForExit()
+        Next
+    End Sub
+
     <Fact>
     Public Sub RefusedListenThenReleaseClosesTheRest()
         Dim oBusy As New Net.Sockets.TcpListener(Net.IPAddress.Any, 0)

@@ -5,11 +5,7 @@ Public Class DeviceStandIn : Implements IDisposable
 
     ''' <summary>args e.g. "--family FC8900 --sn ... --tcp 0"; returns once the device reports READY.</summary>
     Public Shared Function Start(args As String) As DeviceStandIn
-        Dim sDir As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until IO.File.Exists(IO.Path.Combine(sDir, "CardSystem.slnx"))
-            sDir = IO.Path.GetDirectoryName(sDir.TrimEnd(IO.Path.DirectorySeparatorChar))
-        Loop
-        Dim sExe As String = IO.Path.Combine(sDir, "stubs", "Device", "bin", "Debug", "net48", "Device.exe")
+        Dim sExe As String = RepoPath("stubs", "Device", "bin", "Debug", "net48", "Device.exe")
         Dim d As New DeviceStandIn
         d.mProcess = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("mono", """" & sExe & """ " & args) With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
@@ -17,6 +13,15 @@ Public Class DeviceStandIn : Implements IDisposable
         If sLine Is Nothing OrElse Not sLine.StartsWith("READY") Then Throw New InvalidOperationException("device stand-in did not start")
         d.Port = CInt(sLine.Substring(6))
         Return d
+    End Function
+
+    ''' <summary>A path in the repository (the folder holding CardSystem.slnx).</summary>
+    Public Shared Function RepoPath(ParamArray sParts() As String) As String
+        Dim sDir As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until IO.File.Exists(IO.Path.Combine(sDir, "CardSystem.slnx"))
+            sDir = IO.Path.GetDirectoryName(sDir.TrimEnd(IO.Path.DirectorySeparatorChar))
+        Loop
+        Return IO.Path.Combine({sDir}.Concat(sParts).ToArray)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -395,7 +395,6 @@ Public Class ConnectTCPClient
             Exit Sub
         End If
         SyncLock mClient
-            Me.mState = e_ConnState.tConnClosed
             If mClient Is Nothing Then
                 Exit Sub
             End If
@@ -422,6 +421,7 @@ Public Class ConnectTCPClient
             Me.mWebSocketClient = Nothing
             ' The WebSocket callback has to be set again before the next WebSocket connect.
             Me.mWebSocketCallBlack = Nothing
+            Me.mState = e_ConnState.tConnClosed
         End SyncLock
     End Sub
     Private Sub ReReceive(ByVal e As SocketAsyncEventArgs, ByVal sck As Socket)
