@@ -1,6 +1,6 @@
 ' Stand-in for a Bluetooth reader controller (FC8800 packet family): SN, connection password, version,
 ' clock, record mode, cards (13 bytes, number in bytes 0-3), five record rings (card records 12 bytes),
-' week time groups and the watch stream, kept in memory; the Wi-Fi status reads as zeros. Its other
+' week time groups and the watch stream, kept in memory. Its other
 ' reads (Reads) answer by FamilyDevice's rule (par 0 with 1, 2 with 3, ..., and SetRegFree's 3,17,2 with
 ' 3,17,1). Any other command is acknowledged with &H21/&H01.
 Public Class BluetoothReaderDevice
@@ -10,10 +10,15 @@ Public Class BluetoothReaderDevice
     Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.BluetoothReader
     Protected Overrides ReadOnly Property Records As RecordRings = New RecordRings(5)
     Protected Overrides ReadOnly Property TimeGroups As (Type As Integer, Len As Integer, At As Integer, EndLen As Integer)? = (6, 225, 0, 1)
-    Protected Overrides ReadOnly Property Reads As String = "1.6.0=135 1.6.5=106 1.6.17=1+ 1.7.0=2 1.10.0=1 1.10.3=1 1.10.4=10 " &
+    Protected Overrides ReadOnly Property Reads As String = "1.6.0=135 1.6.5=106 1.6.17=1+ 1.6.18=46 1.7.0=2 1.10.0=1 1.10.3=1 1.10.4=10 " &
         "1.10.6=2 1.10.8=1 1.10.10=1 1.14.0=32 1.240.1=30 2.3.0=2 3.2.0=2 3.8.0=3 3.10.1=2 3.10.3=2 3.17.1=4"
     Protected Overrides Function ReadsOf(t As Integer, i As Integer, p As Integer) As String()
         Return If($"{t}.{i}.{p}" = "3.17.2", {"3.17.1"}, MyBase.ReadsOf(t, i, p))
+    End Function
+
+    ''' <summary>A net-number search's answer: the TCP block (what SetTCPInfo kept).</summary>
+    Protected Overrides Function SearchData() As Byte()
+        Return Kept("1.6.0", 135)
     End Function
 
     ''' <summary>A card record: card 4, BCD yyMMddHHmmss, reader type 1, spare.</summary>
@@ -31,7 +36,6 @@ Public Class BluetoothReaderDevice
             Case "1.4.0" : Return {Reply(d, PacketTool.PasswordBytes(Password, 4))}
             Case "1.5.0" : Password = "FFFFFFFF" : SealWith = Password : Return {Ok()}
             Case "1.8.0" : Return {Version(d)}
-            Case "1.6.18" : Return {Reply(d, New Byte(45) {}, 17)} ' the Wi-Fi status, typed as its _Return checks
             Case "1.9.1" : Return {Keep("RecordMode", d)}
             Case "1.9.0" : Return {Give("RecordMode", d, 1)}
             Case "1.11.0" : WatchOn = True : Return {Ok()}

@@ -34,6 +34,11 @@ Public Class FC8900Device
         "3.14.0=5 3.15.0=227 3.16.0=226 3.17.1=4 3.18.3=341 3.19.1=2 3.20.1=2 3.21.1=2 3.21.3=5 3.22.1=3 3.23.1=3 3.24.1=4 " &
         "3.24.3=3+ 3.25.1=25 3.25.3=25 5.1.0=4 10.4.0=1 10.5.0=2"
 
+    ''' <summary>A net-number search's answer: the TCP block (what SetTCPInfo kept).</summary>
+    Protected Overrides Function SearchData() As Byte()
+        Return Kept("1.6.0", 137)
+    End Function
+
     ''' <summary>Stores a card record (record number 1) of the card, as swiped now.</summary>
     Private Function AddCardRecord(iCard As UInteger) As Byte()
         Dim b As Byte() = New Byte(12) {}

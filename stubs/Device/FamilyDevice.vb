@@ -7,7 +7,8 @@
 ' with the reply length their _Return checks (Reads); a read answers what its write kept, else zero
 ' bytes of that length; a write keeps its data under the key of the read it pairs with (ReadsOf);
 ' anything else is acknowledged with &H21/&H01. A family's week time groups (TimeGroups) are kept by
-' their number and read one or all 64 at a time.
+' their number and read one or all 64 at a time. A search by net number answers only for the number
+' last set (SearchData).
 Public MustInherit Class FamilyDevice
     Public SN As String = "0000000000000000"
     Public Password As String = "FFFFFFFF"
@@ -154,6 +155,7 @@ Public MustInherit Class FamilyDevice
     ''' <summary>A command Answer doesn't name: a read in Reads answers what its write kept (else zeros), a
     ''' write pairing with one keeps its data under the read's key, anything else is acknowledged.</summary>
     Protected Function Stored(d As IMPacketData) As IEnumerable(Of IMPacketData)
+        If d.CmdType = 1 AndAlso d.CmdIndex = 254 Then Return NetNumAnswer(d)
         If TimeGroups IsNot Nothing AndAlso d.CmdType = TimeGroups.Value.Type AndAlso d.CmdPar = 0 Then
             If d.CmdIndex = 3 Then Return {Keep("TimeGroup" & d.CmdData(0), d)}
             If d.CmdIndex = 2 Then Return TimeGroupAnswer(d)
@@ -166,6 +168,26 @@ Public MustInherit Class FamilyDevice
         End If
         sKey = ReadsOf(d.CmdType, d.CmdIndex, d.CmdPar).FirstOrDefault(Function(k) mReads.ContainsKey(k))
         Return {If(sKey Is Nothing, Ok(), Keep(sKey, d))}
+    End Function
+
+    ''' <summary>The net number (1,254,1 sets its 2 bytes; a fresh device's is 0): a search (1,254,0) for it is
+    ''' answered with the family's SearchData, a search for another number not at all.</summary>
+    Private Function NetNumAnswer(d As IMPacketData) As IEnumerable(Of IMPacketData)
+        If d.CmdPar = 1 Then Return {Keep("NetNum", d)}
+        If d.CmdData.SequenceEqual(Kept("NetNum", 2)) Then Return {Reply(d, SearchData())}
+        Return {}
+    End Function
+
+    ''' <summary>The data of the family's answer to a search for its net number (by default none).</summary>
+    Protected Overridable Function SearchData() As Byte()
+        Return {}
+    End Function
+
+    ''' <summary>What the write paired with the read sKey kept, else zeros: iLen bytes.</summary>
+    Protected Function Kept(sKey As String, iLen As Integer) As Byte()
+        Dim b As Byte() = Nothing
+        Store.TryGetValue(sKey, b)
+        Return PacketTool.Fit(b, iLen)
     End Function
 
     ''' <summary>The family's week time groups, or Nothing: their command type (index 3 writes a group, its
@@ -190,7 +212,12 @@ Public MustInherit Class FamilyDevice
 
     ''' <summary>The SN read: 16 ASCII bytes.</summary>
     Protected Function ReplySN(d As IMPacketData) As IMPacketData
-        Return Reply(d, PacketTool.Fit(Text.Encoding.ASCII.GetBytes(SN), 16))
+        Return Reply(d, SNBytes())
+    End Function
+
+    ''' <summary>The SN as 16 ASCII bytes.</summary>
+    Protected Function SNBytes() As Byte()
+        Return PacketTool.Fit(Text.Encoding.ASCII.GetBytes(SN), 16)
     End Function
 
     ''' <summary>The SN write: 16 ASCII bytes from iAt.</summary>

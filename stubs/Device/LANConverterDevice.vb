@@ -23,6 +23,12 @@ Public Class LANConverterDevice
         Return Stored(d)
     End Function
 
+    ''' <summary>A net-number search's answer: the SN, the network type (1, LAN) and the LAN TCP block (what
+    ''' SetLANTCPInfo kept).</summary>
+    Protected Overrides Function SearchData() As Byte()
+        Return SNBytes().Concat({CByte(1)}).Concat(Kept("1.10.0", 31)).ToArray
+    End Function
+
     ''' <summary>The connection password the frames carry.</summary>
     Protected Overridable Function SetPassword(d As IMPacketData) As IMPacketData
         Password = PacketTool.ToHex(d.CmdData)

@@ -9,6 +9,11 @@ Public Class LANConverterV2Device
     Protected Overrides ReadOnly Property Packets As PacketFamily = PacketFamily.Encryption
     Protected Overrides ReadOnly Property EquptType As Integer = Connect.ConnectInfo.e_EquptType.LANConverterV2
 
+    ''' <summary>A net-number search's answer: the network type (1, LAN), then the LAN TCP block.</summary>
+    Protected Overrides Function SearchData() As Byte()
+        Return {CByte(1)}.Concat(Kept("1.10.0", 31)).ToArray
+    End Function
+
     Protected Overrides Function SetPassword(d As IMPacketData) As IMPacketData
         Return Keep("Password", d)
     End Function

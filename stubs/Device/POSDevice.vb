@@ -22,6 +22,11 @@ Partial Public Class POSDevice
         Next
     End Sub
 
+    ''' <summary>A net-number search's answer: the SN, then the TCP block (what SetTCPInfo kept).</summary>
+    Protected Overrides Function SearchData() As Byte()
+        Return SNBytes().Concat(Kept("1.6.0", 135)).ToArray
+    End Function
+
     ''' <summary>A card record: serial 3, card 8 (number in the last 4), POS type, card type, event 1,
     ''' time 4 (bit fields, little-endian), then zeros to 35 bytes.</summary>
     Protected Overrides Function CardRecord(iCard As UInteger) As Byte()

@@ -16,6 +16,11 @@ Public Class SafeHouseDevice
         Password = "FFFFFFFFFFFFFFFF"
     End Sub
 
+    ''' <summary>A net-number search's answer: the SN, then the TCP block (what SetTCPInfo kept).</summary>
+    Protected Overrides Function SearchData() As Byte()
+        Return SNBytes().Concat(Kept("1.5.0", 135)).ToArray
+    End Function
+
     ''' <summary>A card record: card 8 bytes (number in the last 4), BCD yyMMddHHmmss, event 1, spare.</summary>
     Protected Overrides Function CardRecord(iCard As UInteger) As Byte()
         Dim b As Byte() = RecordRings.CardRecord(iCard, 16)

@@ -159,3 +159,35 @@ Public MustInherit Class ReaderFamilyTests
         End Using
     End Sub
 End Class
+
+''' <summary>
+''' Each family's search by net number against the device stand-in (once over UDP): the number SetEquptNetNum set
+''' finds the device, with its SN and, where the family's answer has one, its TCP block; another number finds none.
+''' </summary>
+Public Class NetNumSearchTests
+    <Theory>
+    <InlineData("FC8900", ConnectInfo.e_EquptType.FC8900, "FFFFFFFF", True, False)>
+    <InlineData("FC8900", ConnectInfo.e_EquptType.FC8900, "FFFFFFFF", True, True)>
+    <InlineData("FC8832", ConnectInfo.e_EquptType.FC8832, "FFFFFFFF", True, False)>
+    <InlineData("BluetoothReader", ConnectInfo.e_EquptType.BluetoothReader, "FFFFFFFF", True, False)>
+    <InlineData("POS", ConnectInfo.e_EquptType.POS, "FFFFFFFFFFFFFFFF", True, False)>
+    <InlineData("SafeHouse", ConnectInfo.e_EquptType.SafeHouse, "FFFFFFFFFFFFFFFF", True, False)>
+    <InlineData("LANConverter", ConnectInfo.e_EquptType.LANConverter, "FFFFFFFF", True, False)>
+    <InlineData("LANConverterV2", ConnectInfo.e_EquptType.LANConverterV2, "FFFFFFFF", True, False)>
+    <InlineData("Water", ConnectInfo.e_EquptType.Water, "FFFFFFFF", False, False)>
+    Public Sub SetNumberFindsTheDeviceAnotherNone(sFamily As String, iType As ConnectInfo.e_EquptType, sPassword As String, bTCP As Boolean, bUdp As Boolean)
+        Const SN As String = "NETNUM0000000007"
+        Using d = DeviceStandIn.Start($"--family {sFamily} --sn {SN} --{If(bUdp, "udp", "tcp")} 0"), l As New Link
+            Dim o = Family.Info(d.Port, SN, iType, sPassword)
+            If bUdp Then o.ConnType = ConnectInfo.e_ConnectType.OnUDP
+            o.TimeOutMSEL = 300 : o.RestartCount = 0
+            l.Achieved(l.Main.SetEquptNetNum(o, 7, False))
+            Dim v = l.Achieved(l.Main.SearchEquptOnNetNum(o, 7, False))
+            Assert.Equal(SN, If(TypeOf v Is Collection, v("SN"), v.SN))
+            Assert.Equal(bTCP, If(TypeOf v Is Collection, v.Contains("TCP"), v.TCP IsNot Nothing))
+            Assert.Equal("Timeout", l.NextEvent().Item1)
+            Assert.True(l.Main.SearchEquptOnNetNum(o, 8, False))
+            Assert.Equal("Timeout", l.NextEvent().Item1)
+        End Using
+    End Sub
+End Class

@@ -332,7 +332,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     End Function
 
     Public Sub GetWifiStatus_Return(ByVal oEvents As INConnectEvent, ByVal oData As IMPacketData, ByVal oRtn As CommandReturn)
-        oRtn.Over = CheckDataType(oData, 1, 6, 17)
+        oRtn.Over = CheckDataType(oData, 1, 6, 18)
         mOver = oRtn.Over
         If oRtn.Over = False Then Exit Sub
         Dim oCol As New Collection
