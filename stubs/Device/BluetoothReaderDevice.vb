@@ -1,8 +1,8 @@
 ' Stand-in for a Bluetooth reader controller (FC8800 packet family): SN, connection password, version,
 ' clock, record mode, cards (13 bytes, number in bytes 0-3), five record rings (card records 12 bytes),
-' week time groups and the watch stream, kept in memory. Its other
-' reads (Reads) answer by FamilyDevice's rule (par 0 with 1, 2 with 3, ..., and SetRegFree's 3,17,2 with
-' 3,17,1). Any other command is acknowledged with &H21/&H01.
+' week time groups and the watch stream, kept in memory. Its other reads (Reads) answer by
+' FamilyDevice's rule (par 0 with 1, 2 with 3, ..., and SetRegFree's 3,17,2 with 3,17,1). Any other
+' command is acknowledged with &H21/&H01.
 Public Class BluetoothReaderDevice
     Inherits FamilyDevice
 

@@ -136,9 +136,7 @@ Public MustInherit Class FamilyDevice
 
     ''' <summary>A read: what the write kept under sKey (or sDefault), cut or zero padded to iLen bytes.</summary>
     Protected Function Give(sKey As String, d As IMPacketData, iLen As Integer, Optional bDefault As Byte() = Nothing) As IMPacketData
-        Dim b As Byte() = Nothing
-        If Not Store.TryGetValue(sKey, b) Then b = bDefault
-        Return Reply(d, PacketTool.Fit(b, iLen))
+        Return Reply(d, Kept(sKey, iLen, bDefault))
     End Function
 
     ''' <summary>The family's reads that Answer doesn't name, "type.index.par=length" apart by spaces: the
@@ -183,10 +181,10 @@ Public MustInherit Class FamilyDevice
         Return {}
     End Function
 
-    ''' <summary>What the write paired with the read sKey kept, else zeros: iLen bytes.</summary>
-    Protected Function Kept(sKey As String, iLen As Integer) As Byte()
+    ''' <summary>What a write kept under sKey (or bDefault, else zeros), cut or zero padded to iLen bytes.</summary>
+    Protected Function Kept(sKey As String, iLen As Integer, Optional bDefault As Byte() = Nothing) As Byte()
         Dim b As Byte() = Nothing
-        Store.TryGetValue(sKey, b)
+        If Not Store.TryGetValue(sKey, b) Then b = bDefault
         Return PacketTool.Fit(b, iLen)
     End Function
 
