@@ -1,5 +1,8 @@
 Imports QuabeRix.Connect
 
+' Mono's runtime crashes when test methods compile in parallel: one test at a time in this assembly.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>006's connections against the device stand-in (an FC8900 controller).</summary>
 Public Class ConnectionTests
     Private Const SN As String = "FC-8900A00000002"
