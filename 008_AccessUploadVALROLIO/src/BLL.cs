@@ -140,11 +140,14 @@ namespace AccessUpload_VALROLIO
             }
             catch (Exception ex)
             {
-                // Any bulk copy failure is swallowed here, so the status update that follows still
-                // runs.
+                // Any bulk copy failure is passed on to the caller, so the status update that
+                // follows does not run. The table is dropped first, as that update would have
+                // done, so that the next call can make it again.
                 ProjectData.SetProjectError(ex);
                 var error = ex;
                 ProjectData.ClearProjectError();
+                DbHelper.ExecuteNonQuery(("Drop table " + sTableName).AsCPQuery(), mDB);
+                throw;
             }
         }
 
