@@ -74,6 +74,13 @@ namespace AccessUpload_VALROLIO.Tests
                 Assert.All(d.RecordList, r => Assert.False(string.IsNullOrEmpty(r.idcode)));
                 Assert.All(d.RecordList, r => Assert.True(r.DataTime.Year > 2000));
 
+                // A bulk copy that fails is reported and marks nothing; the next call still works.
+                var bad = new DataTable();
+                bad.Columns.Add("SearchCard", typeof(string));
+                bad.Rows.Add("not a number");
+                Assert.ThrowsAny<Exception>(() => bll.UpdateRecord_UploadStatus(bad));
+                Assert.Equal(d.RecordCount, bll.CheckAutoUploadToWebData().RecordCount);
+
                 var dt = new DataTable();
                 dt.Columns.Add("SearchCard", typeof(long));
                 dt.Rows.Add(d.RecordList[0].CardRecordID);
