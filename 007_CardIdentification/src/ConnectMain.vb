@@ -507,7 +507,6 @@ Public Class ConnectMain
     ''' </summary>
     Private Sub RaiseEventEx()
         Try
-            Dim dt As Date = Now
             Do While True
                 If mUnload Then Exit Sub
                 If mEvents.Count > 0 Then
@@ -518,7 +517,6 @@ Public Class ConnectMain
                     Loop
                 End If
                 If mUnload Then Exit Sub
-                dt = Now
                 System.Threading.Thread.Sleep(10)
             Loop
         Catch ex As System.Threading.ThreadAbortException
@@ -915,7 +913,7 @@ Public Class ConnectMain
     ''' command.
     ''' </summary>
     Private Function GetAllType() As Integer()
-        Return New Integer() {33, 32, 42, 43}
+        Return New Integer() {e_EquptType.Water, e_EquptType.POS, e_EquptType.FC989M, e_EquptType.FC2816M}
     End Function
 #End Region
 
