@@ -42,11 +42,11 @@ Namespace Command
                     For index As Integer = 0 To Rlist.Count - 1
                         oPacket = Rlist(index)
 
-                        ' The reply is decoded with the sent packet's password. For command 2 with
-                        ' mNewPassword set, mNewPassword is used instead. With encryption off, an
-                        ' empty password is used.
+                        ' The reply is decoded with the sent packet's password. For
+                        ' cmdWriteConnPassword with mNewPassword set, mNewPassword is used instead.
+                        ' With encryption off, an empty password is used.
                         Dim tPsw As String = mActivityPacket.Password
-                        If mCommandCode = 2 Then
+                        If mCommandCode = ConnectMain.eCommandCode.cmdWriteConnPassword Then
                             If String.IsNullOrEmpty(mNewPassword) = False Then
                                 tPsw = mNewPassword
                             End If

@@ -163,7 +163,7 @@ Namespace Command
 						If oPacket.Code = mActivityPacket.Code Then
 							' A password-change reply is sealed with the new password, so it must
 							' be decoded with that one.
-							If mCommandCode = 2 AndAlso Not String.IsNullOrEmpty(mNewPassword) Then
+							If mCommandCode = ConnectMain.eCommandCode.cmdWriteConnPassword AndAlso Not String.IsNullOrEmpty(mNewPassword) Then
 								'修改密码命令
 								sPassword = mNewPassword
 							End If

@@ -276,21 +276,21 @@ Namespace Connect
         ''' <summary> 检查命令包是否需要过滤 </summary>
         ''' <param name="oComm">命令class_Command</param>
         Protected Sub CheckWatchCommand(ByVal oComm As INCommand)
-            ' Runs after a command is written. Codes 20 and 22 add and remove the device SN as a
-            ' watch key, and 21 and 23 add and remove the catch-all key that
+            ' Runs after a command is written. cmdBeginWatch and cmdCloseWatch add and remove the
+            ' device SN as a watch key, and their _Bro codes add and remove the catch-all key that
             ' CheckChannelWatchStatus matches for every SN.
             If oComm.ConnInfo Is Nothing Then Return
-            If oComm.CommandCode = 20 Then    '设置监控的序列号，只取命令序列的最后一个包
+            If oComm.CommandCode = ConnectMain.eCommandCode.cmdBeginWatch Then    '设置监控的序列号，只取命令序列的最后一个包
                 Me.AddWatch(oComm.ConnInfo.SN)
             End If
-            If oComm.CommandCode = 21 Then    '为WEB客户端准备的，监控该通道的所有数据
+            If oComm.CommandCode = ConnectMain.eCommandCode.cmdBeginWatch_Bro Then    '为WEB客户端准备的，监控该通道的所有数据
                 Me.AddWatch("cmdBeginWatch_Bro")
             End If
-            If oComm.CommandCode = 22 Then        '取消监控
+            If oComm.CommandCode = ConnectMain.eCommandCode.cmdCloseWatch Then        '取消监控
                 ' DeleteWatch empties the whole list when the key is "cmdCloseWatch_Bro".
                 Me.DeleteWatch(oComm.ConnInfo.SN)
             End If
-            If oComm.CommandCode = 23 Then
+            If oComm.CommandCode = ConnectMain.eCommandCode.cmdCloseWatch_Bro Then
                 Me.DeleteWatch("cmdBeginWatch_Bro")
             End If
         End Sub

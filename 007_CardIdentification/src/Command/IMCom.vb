@@ -274,9 +274,9 @@ Namespace Command
                         ' sent.
                         Dim sPassword As String = Me.mActivityPacket.Password
                         If oPck.Code = mActivityPacket.Code Then
-                            ' For command code 2 the reply is decoded with mNewPassword instead,
-                            ' unless that is empty.
-                            If Me.mCommandCode = 2 Then
+                            ' For cmdWriteConnPassword the reply is decoded with mNewPassword
+                            ' instead, unless that is empty.
+                            If Me.mCommandCode = ConnectMain.eCommandCode.cmdWriteConnPassword Then
                                 If Not String.IsNullOrEmpty(Me.mNewPassword) Then
                                     sPassword = Me.mNewPassword
                                 End If

@@ -395,22 +395,22 @@ Public MustInherit Class IMConnect
     ''' <param name="oComm">建命令</param>
     ''' <remarks></remarks>
     Protected Sub CheckWatchCommand(ByVal oComm As INCommand)
-        ' Codes 20 and 22 add and remove the device SN as a watch, and 21 and 23 add and remove
-        ' the broadcast key. Any other code leaves the list unchanged.
+        ' cmdBeginWatch and cmdCloseWatch add and remove the device SN as a watch, and their _Bro
+        ' codes add and remove the broadcast key. Any other code leaves the list unchanged.
         If oComm.ConnInfo IsNot Nothing Then
-            If oComm.CommandCode = 20 Then
+            If oComm.CommandCode = ConnectMain.eCommandCode.cmdBeginWatch Then
                 AddWatch(oComm.ConnInfo.SN)
             End If
 
-            If oComm.CommandCode = 21 Then
+            If oComm.CommandCode = ConnectMain.eCommandCode.cmdBeginWatch_Bro Then
                 AddWatch("cmdBeginWatch_Bro")
             End If
 
-            If oComm.CommandCode = 22 Then
+            If oComm.CommandCode = ConnectMain.eCommandCode.cmdCloseWatch Then
                 DeleteWatch(oComm.ConnInfo.SN)
             End If
 
-            If oComm.CommandCode = 23 Then
+            If oComm.CommandCode = ConnectMain.eCommandCode.cmdCloseWatch_Bro Then
                 DeleteWatch("cmdBeginWatch_Bro")
             End If
         End If
