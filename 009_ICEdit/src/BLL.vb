@@ -169,7 +169,7 @@ Public Class DBFactory
     End Sub
 
     Private Shared Sub ConfigClownFish()
-        ClownFish.DbHelper.DefaultCommandKind = CType(3, ClownFish.CommandKind)
+        ClownFish.DbHelper.DefaultCommandKind = ClownFish.CommandKind.SqlTextNoParams
         ClownFish.DbContextDefaultSetting.AutoRetrieveOutputValues = True
         ClownFish.DbContextDefaultSetting.ListResultCapacity = 100
 

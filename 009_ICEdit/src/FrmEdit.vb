@@ -155,7 +155,7 @@ IO.Path.Combine(Application.StartupPath, "SoftData.bin")
                 '扇区号,密码（Number,12位数字）,是否启用（Boolean）,用于（如：0:无用途,1:通用卡号，2:维根读头,3:宿舍楼，-1:无效）  
                 Dim m_Row As New SectionDetial
                 m_Row.SectionNum = i
-                m_Row.SectionPassword = "FFFFFFFFFFFF"
+                m_Row.SectionPassword = NULLCardPassword
                 m_Row.Use = False
                 m_Row.SectionType = 0 '默认是空的
 
@@ -387,9 +387,9 @@ IO.Path.Combine(Application.StartupPath, "SoftData.bin")
                 '======================================================
                 btext.Text = String.Empty
             Case 3
-                Dim comboEccno As DevComponents.DotNetBar.SuperGrid.GridComboBoxExEditControl = TryCast(e.EditControl, DevComponents.DotNetBar.SuperGrid.GridComboBoxExEditControl)
+                Dim combo As DevComponents.DotNetBar.SuperGrid.GridComboBoxExEditControl = TryCast(e.EditControl, DevComponents.DotNetBar.SuperGrid.GridComboBoxExEditControl)
                 '======================================================
-                comboEccno.SelectedIndex = loadSection.SectionType
+                combo.SelectedIndex = loadSection.SectionType
         End Select
     End Sub
 #End Region

@@ -97,13 +97,13 @@ Public Class USBRWFC502M
         Select Case iCommandCode
             Case 1 '读取地址
                 Me.SearchOver()
-            Case 307 '选卡
+            Case ConnectMain.eCommandCode.cmdIC_SelectCard '选卡
                 If mCallback Is Nothing Then Exit Sub
                 mCallback.SearchCardCallback(False, 0, ModCardEnum.eCardChipType.eUnknow)
-            Case 308 '读数据
+            Case ConnectMain.eCommandCode.cmdIC_ReadData '读数据
                 If mCallback Is Nothing Then Exit Sub
                 mCallback.ReadSectionCallback(False, ModCardEnum.e_ReaderErrCode.eReaderErrCode_ParReader, Me.mBufErr)
-            Case 309 '写数据
+            Case ConnectMain.eCommandCode.cmdIC_WriteData '写数据
                 If mCallback Is Nothing Then Exit Sub
                 mCallback.WriteSectionCallback(False, ModCardEnum.e_ReaderErrCode.eReaderErrCode_ParReader)
         End Select
@@ -117,13 +117,13 @@ Public Class USBRWFC502M
         Select Case iCommandCode
             Case 1 '读取地址
                 Me.SearchOver()
-            Case 307 '选卡
+            Case ConnectMain.eCommandCode.cmdIC_SelectCard '选卡
                 If mCallback Is Nothing Then Exit Sub
                 mCallback.SearchCardCallback(False, 0, ModCardEnum.eCardChipType.eUnknow)
-            Case 308 '读数据
+            Case ConnectMain.eCommandCode.cmdIC_ReadData '读数据
                 If mCallback Is Nothing Then Exit Sub
                 mCallback.ReadSectionCallback(False, ModCardEnum.e_ReaderErrCode.eReaderErrCode_ParReader, Me.mBufErr)
-            Case 309 '写数据
+            Case ConnectMain.eCommandCode.cmdIC_WriteData '写数据
                 If mCallback Is Nothing Then Exit Sub
                 mCallback.WriteSectionCallback(False, ModCardEnum.e_ReaderErrCode.eReaderErrCode_ParReader)
         End Select
@@ -146,11 +146,11 @@ Public Class USBRWFC502M
                 Me.SearchOver()
 
                 ICEdit.USBRW.SetReaderType(ModCardEnum.e_ReaderType.eReaderFC502M)
-            Case 307 '选卡
+            Case ConnectMain.eCommandCode.cmdIC_SelectCard '选卡
                 Me.SearchCardOver(oValue)
-            Case 308 '读数据
+            Case ConnectMain.eCommandCode.cmdIC_ReadData '读数据
                 Me.ReadMF1DataOver(oValue)
-            Case 309 '写数据
+            Case ConnectMain.eCommandCode.cmdIC_WriteData '写数据
                 Me.WriteMF1DataOver(oValue)
         End Select
     End Sub
@@ -384,14 +384,14 @@ Public Class USBRWFC502M
         End If
 
         Dim iCOMPort As Integer
-        Dim bCOMName As String
+        Dim sCOMName As String
         Dim i As Integer = 0
         Do While i < iCount
-            bCOMName = COMList(i)
+            sCOMName = COMList(i)
             ' Port names are taken as "COMn": "COM12" gives 12. A name that is not numeric after
             ' the first three characters makes CInt throw.
-            bCOMName = bCOMName.Substring(3)
-            iCOMPort = CInt(bCOMName)
+            sCOMName = sCOMName.Substring(3)
+            iCOMPort = CInt(sCOMName)
 
             mInfo = Me.GetReaderConnInfo(iCOMPort)
             Me.mSendSearchReaderCount += 1
