@@ -279,7 +279,6 @@ Public Class USBRWFC502MS
             For i As Long = 0 To ATQ.Length - 1
                 mCardType(i) = ATQ(i)
             Next
-            Dim sCardTyoe As String = String.Empty
             mCardByteData = CType(UID.Clone(), Byte()) '向上转换码 
             ' The card number is built from the reversed UID. CheckSectionPassword compares
             ' against this reversed form.
