@@ -5,8 +5,6 @@ using AccessUpload_VALROLIO.Model;
 using AccessUpload_VALROLIO.Model.HttpAPIModel;
 using System.Data;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
-using System.Text;
 using DataTool;
 
 namespace AccessUpload_VALROLIO
@@ -103,7 +101,6 @@ namespace AccessUpload_VALROLIO
             else
             {
                 List<DBRecord> oList = new List<DBRecord>(iCount);
-                Encoding gbkEncoding = Encoding.GetEncoding("gb2312");
                 while (dr.Read())
                 {
                     DBRecord oRecord = new DBRecord();
@@ -138,14 +135,11 @@ namespace AccessUpload_VALROLIO
                 cmd.WriteToServer(dt);
                 cmd.Close();
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 // Any bulk copy failure is passed on to the caller, so the status update that
                 // follows does not run. The table is dropped first, as that update would have
                 // done, so that the next call can make it again.
-                ProjectData.SetProjectError(ex);
-                var error = ex;
-                ProjectData.ClearProjectError();
                 DbHelper.ExecuteNonQuery(("Drop table " + sTableName).AsCPQuery(), mDB);
                 throw;
             }
