@@ -50,13 +50,13 @@ Public Class CRC32_C
 
         Dim crc As UInteger = &HFFFFFFFFUI
         ' crc >> 24 selects the top byte of the 32-bit register.
-        Dim byteCount As UInteger = 32
+        Dim bitCount As UInteger = 32
 
         For i As UInteger = 0 To size - 1
             ' The byte leaving the top of the register is XORed with the next data byte to choose
             ' a table entry. The left shift then drops that byte, because shifts on UInteger
             ' discard bits instead of overflowing.
-            crc = (crc << 8) Xor CRCTable(((crc >> (byteCount - 8)) And &HFFUI) Xor data(i))
+            crc = (crc << 8) Xor CRCTable(((crc >> (bitCount - 8)) And &HFFUI) Xor data(i))
         Next
 
         Return crc
