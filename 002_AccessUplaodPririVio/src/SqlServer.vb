@@ -69,12 +69,11 @@ Public Class SqlServer : Implements IDisposable
         mSqlCon = New SqlClient.SqlConnection(String.Format(mSQLConnStr, mDatabaseName))
         Try
             mSqlCon.Open()
-            mErr = 0
+            mErr = DBErrCode.CodeNull
             Return True
 
         Catch erm As System.Data.SqlClient.SqlException
             ' Handle error
-            Dim sStr As String = String.Empty
             Dim i As Integer
             For i = 0 To erm.Errors.Count - 1
                 Dim sqe As System.Data.SqlClient.SqlError = erm.Errors(i)
@@ -85,17 +84,17 @@ Public Class SqlServer : Implements IDisposable
                     Case 53
                         ' Error 53 counts as an unreachable server only when State is 0.
                         If sqe.State = 0 Then
-                            mErr = 2
+                            mErr = DBErrCode.DBConnectionErr
                         End If
 
                     Case 10061 '远程计算机拒绝
-                        mErr = 2
+                        mErr = DBErrCode.DBConnectionErr
 
                     Case 10060 '连接不上的
-                        mErr = 2
+                        mErr = DBErrCode.DBConnectionErr
 
                     Case 18470  '身份验证失败
-                        mErr = 3
+                        mErr = DBErrCode.DBSQLUserErr
 
                     Case Else '未知
                         MsgBox("连接数据库发生错误：" & erm.Message, , "提示")
@@ -108,7 +107,7 @@ Public Class SqlServer : Implements IDisposable
     Public Function Connection(ByVal lLogMode As DBLogMode, ByVal sUserName As String, ByVal sPassword As String, ByVal sDatabaseName As String, ByVal sServerPath As String) As Boolean
         ' Reset first. Any path that fails with an unlisted SQL error number returns False while
         ' mErr still reads 0.
-        mErr = 0
+        mErr = DBErrCode.CodeNull
         Try
             mSQLConnStr = GetLoginValidate(lLogMode, sUserName, sPassword, sServerPath)
             mDatabaseName = sDatabaseName
@@ -121,7 +120,6 @@ Public Class SqlServer : Implements IDisposable
                 mSqlCon.Open()
             Catch erm As System.Data.SqlClient.SqlException
                 ' Handle error
-                Dim sStr As String = String.Empty
                 Dim i As Integer
                 For i = 0 To erm.Errors.Count - 1
                     Dim sqe As System.Data.SqlClient.SqlError = erm.Errors(i)
@@ -129,18 +127,18 @@ Public Class SqlServer : Implements IDisposable
                     Select Case sqe.Number
                         Case 53
                             If sqe.State = 0 Then
-                                mErr = 2
+                                mErr = DBErrCode.DBConnectionErr
                             End If
 
                         Case 10061
-                            mErr = 2
+                            mErr = DBErrCode.DBConnectionErr
 
                         Case 10060
-                            mErr = 2
+                            mErr = DBErrCode.DBConnectionErr
 
                         Case 18470
                             '身份验证失败
-                            mErr = 3
+                            mErr = DBErrCode.DBSQLUserErr
 
                         Case Else
                             MsgBox("连接数据库发生错误：" & erm.Message, , "提示")
@@ -173,19 +171,19 @@ Public Class SqlServer : Implements IDisposable
                     mSqlCon.ConnectionString = String.Format(mSQLConnStr, sDatabaseName)
                     mSqlCon.Open()
                     If Me.mSqlCon.State = ConnectionState.Open Then
-                        mErr = 0
+                        mErr = DBErrCode.CodeNull
                         ' This shared value is written only here. GetClientDB in every instance
                         ' uses the last successful connection, and before any success it is
                         ' Nothing.
                         connectionString = String.Format(mSQLConnStr, sDatabaseName)
                         Return Me.CheckDatabase()
                     Else
-                        mErr = 4
+                        mErr = DBErrCode.DBOpenErr
                         Return False
                     End If
                 Else
                     '数据库不存在
-                    mErr = 1
+                    mErr = DBErrCode.DBDatabaseNull
                     Return False
                 End If
             Else

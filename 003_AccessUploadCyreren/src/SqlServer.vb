@@ -91,23 +91,22 @@ Public Class SqlServer
         mSqlCon = New SqlConnection(String.Format(mSQLConnStr, mDatabaseName))
         Try
             mSqlCon.Open()
-            mErr = 0
+            mErr = DBErrCode.CodeNull
             Return True
         Catch ex As SqlException
-            Dim SQLError As String = String.Empty
             For i As Integer = 0 To ex.Errors.Count - 1
                 Dim err = ex.Errors(i)
                 Select Case err.Number
                     Case 53         '服务器不响应
                         If err.State = 0 Then
-                            mErr = 2
+                            mErr = DBErrCode.DBConnectionErr
                         End If
                     Case 10061      '服务器不存在或拒绝访问
-                        mErr = 2
+                        mErr = DBErrCode.DBConnectionErr
                     Case 10060      '网络不通或服务器不响应
-                        mErr = 2
+                        mErr = DBErrCode.DBConnectionErr
                     Case 18470      'sa 用户禁用
-                        mErr = 3
+                        mErr = DBErrCode.DBSQLUserErr
                     Case Else
                         MsgBox("连接数据库发生错误：" & ex.Message, MsgBoxStyle.OkOnly, "提示")
                 End Select
@@ -136,7 +135,6 @@ Public Class SqlServer
             Try
                 mSqlCon.Open()
             Catch ex As SqlException
-                Dim SQLError As String = String.Empty
                 For i As Integer = 0 To ex.Errors.Count - 1
                     Dim err = ex.Errors(i)
                     Select Case err.Number

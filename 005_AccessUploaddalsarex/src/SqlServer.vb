@@ -102,7 +102,6 @@ Public Class SqlServer
             mErr = 0
             Return True
         Catch ex As SqlClient.SqlException
-            Dim strError As String = String.Empty
             For i As Integer = 0 To ex.Errors.Count - 1
                 With ex.Errors(i)
                     ' 53 (only when State is 0), 10060 and 10061 mean the server is unreachable,
@@ -154,7 +153,6 @@ Public Class SqlServer
             Try
                 mSqlCon.Open()
             Catch ex As SqlClient.SqlException
-                Dim strError As String = String.Empty
                 For i As Integer = 0 To ex.Errors.Count - 1
                     With ex.Errors(i)
                         Select Case .Number
@@ -176,17 +174,16 @@ Public Class SqlServer
                 Next
             End Try
 
-            ' True means the database was found, despite the name.
-            Dim bIsNotDatabase As Boolean = False
+            Dim bIsFind As Boolean = False
             If mSqlCon.State = ConnectionState.Open Then
                 Dim sqlCmd As New SqlCommand(query, mSqlCon)
                 ' Nothing becomes an empty name, which matches no row, so mErr ends as 1.
                 sqlCmd.Parameters.AddWithValue("@name", If(sDatabaseName, String.Empty))
                 Dim rdr As SqlDataReader = sqlCmd.ExecuteReader()
                 If rdr.HasRows = True Then
-                    bIsNotDatabase = True
+                    bIsFind = True
                 Else
-                    bIsNotDatabase = False
+                    bIsFind = False
                 End If
 
                 rdr.Close()
@@ -195,7 +192,7 @@ Public Class SqlServer
                 ' reopened.
                 mSqlCon.Close()
 
-                If bIsNotDatabase = True Then
+                If bIsFind = True Then
                     ' For example, Initial Catalog={0} becomes Initial Catalog=card3500 when
                     ' sDatabaseName is card3500.
                     mSqlCon.ConnectionString = String.Format(mSQLConnStr, sDatabaseName)
@@ -263,7 +260,7 @@ Public Class SqlServer
         result("Connect Timeout") = 10
         result("server") = sServerPath
         result("database") = "{0}"
-        If lLogMode = 0 Then
+        If lLogMode = DBLogMode.OnWindows Then
             result("Integrated Security") = "SSPI"
             result("Persist Security Info") = "true"
         Else
