@@ -75,7 +75,7 @@ Public Class FrmDB
         oCmd = oDBConnect.CreateCommand()
         oCmd.CommandText = "Select count(*) from CardList"
         ' The count only proves that CardList can be read; its value is not used.
-        Dim iVer As Integer = CType(oCmd.ExecuteScalar(), Integer)
+        oCmd.ExecuteScalar()
         MsgBox("连接数据库完毕！", MsgBoxStyle.Information, "提示")
 
     End Sub
@@ -115,7 +115,7 @@ Public Class FrmDB
 
         oCmd = oSQLConnect.CreateCommand()
         oCmd.CommandText = "Select count(*) from CardList"
-        Dim iVer As Integer = CType(oCmd.ExecuteScalar(), Integer)
+        oCmd.ExecuteScalar()
         oSQLConnect.Close()
         MsgBox("连接测试正常！", MsgBoxStyle.Information, "提示")
 

@@ -137,8 +137,7 @@ Module ModMain
     End Function
 
     Public Function FileToBase64(ByVal b() As Byte) As String
-        Dim bs = b
-        Dim image = Bitmap.FromStream(New MemoryStream(bs))
+        Dim image = Bitmap.FromStream(New MemoryStream(b))
         Dim ims = New MemoryStream()
         image.Save(ims, ImageFormat.Jpeg)
         Dim arr() As Byte = ims.GetBuffer()
