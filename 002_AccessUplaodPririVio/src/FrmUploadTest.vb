@@ -76,13 +76,13 @@ Public Class FrmUploadTest
         Dim osr As ServerResult = UploadUtility.POSTData("UserInfo/UserInfo.asmx/UserInfoCode", dicPost, 15000)
         ' This logs the raw reply and then each result entry serialised again. A Nothing result
         ' adds only an empty string.
-        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToDepbut(osr))
+        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToText(osr))
 
     End Sub
     ''' <summary>
     ''' Each result entry goes on its own line. A Nothing result gives an empty string.
     ''' </summary>
-    Private Function ResultToDepbut(ByVal oRs As ServerResult) As String
+    Private Function ResultToText(ByVal oRs As ServerResult) As String
         If oRs Is Nothing Then Return String.Empty
         Dim oSb As New System.Text.StringBuilder(1000)
         For Each oItem In oRs.Result
@@ -137,7 +137,7 @@ Public Class FrmUploadTest
         AddLog("发送内容：" + vbCrLf + dicPost("Json"))
 
         Dim osr As ServerResult = UploadUtility.POSTData("Group/PushGroupGo.asmx/PushGroupGoCode", dicPost, 15000)
-        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToDepbut(osr))
+        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToText(osr))
 
     End Sub
 
@@ -181,7 +181,7 @@ Public Class FrmUploadTest
         AddLog("发送内容：" + vbCrLf + dicPost("Json"))
 
         Dim osr As ServerResult = UploadUtility.POSTData("GroupUser/GroupWorkUser/PushWorkUserGo.asmx/PushWorkUserGoCode", dicPost, 15000)
-        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToDepbut(osr))
+        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToText(osr))
 
     End Sub
 
@@ -214,7 +214,7 @@ Public Class FrmUploadTest
         dicPost.Add("Json", ToJSON(oPost))
         ' Only the reply is logged here. The body carries ten base64 images.
         Dim osr As ServerResult = UploadUtility.POSTData("KaoQin/PushKaoQin.asmx/PushKaoQinCode", dicPost, 15000)
-        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToDepbut(osr))
+        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToText(osr))
 
     End Sub
 
@@ -256,7 +256,7 @@ Public Class FrmUploadTest
             Dim osr As ServerResult = UploadUtility.POSTData("UserInfo/UserInfoFile.asmx/UserInfoFileCode", dicPost, 30000)
             ' InfoID is put before each reply, so the replies for the separate photos can be told
             ' apart.
-            AddLog(UploadUtility.ResultJSON & vbCrLf & OPostPeopleFileDetial.InfoID & "--" & ResultToDepbut(osr))
+            AddLog(UploadUtility.ResultJSON & vbCrLf & OPostPeopleFileDetial.InfoID & "--" & ResultToText(osr))
 
         Next
 
@@ -284,7 +284,7 @@ Public Class FrmUploadTest
         AddLog("发送内容：" + vbCrLf + dicPost("Json"))
 
         Dim osr As ServerResult = UploadUtility.POSTData("GroupUser/GroupUserOut.asmx/GroupUserOutCode", dicPost, 15000)
-        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToDepbut(osr))
+        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToText(osr))
 
     End Sub
 
@@ -310,7 +310,7 @@ Public Class FrmUploadTest
         AddLog("发送内容：" + vbCrLf + dicPost("Json"))
 
         Dim osr As ServerResult = UploadUtility.POSTData("Group/PushGroupOut.asmx/PushGroupOutCode", dicPost, 15000)
-        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToDepbut(osr))
+        AddLog(UploadUtility.ResultJSON & vbCrLf & ResultToText(osr))
 
     End Sub
 

@@ -812,7 +812,7 @@ Public Class FrmUpload
 #End Region
 
 #Region "新增刷卡记录"
-    Private Sub butCardRecordRecord_Click(sender As Object, e As EventArgs) Handles butCardRecord.Click
+    Private Sub butCardRecord_Click(sender As Object, e As EventArgs) Handles butCardRecord.Click
         Dim url As String = mWebURL & "record/add.json"
 
         If mLoginCookies Is Nothing Then

@@ -3,7 +3,7 @@ Imports System.Text
 Imports System.Security.Cryptography
 Imports DataTool
 Public Class FrmUploadTest
-    Private Function ResultToDepbut(ByVal oRs As ServerResult) As String
+    Private Function ResultToText(ByVal oRs As ServerResult) As String
         If oRs Is Nothing Then
             Return String.Empty
         End If
@@ -154,7 +154,7 @@ Public Class FrmUploadTest
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles butUploadWorkRecord.Click
+    Private Sub butUploadWorkRecord_Click(sender As Object, e As EventArgs) Handles butUploadWorkRecord.Click
         Dim par As New SortedDictionary(Of String, String)
         SetWebPar(par)
         Dim oP As WebWorkRecord

@@ -34,7 +34,7 @@ Public Class FrmTest
         MsgBox(sTip, MsgBoxStyle.Critical, "错误")
     End Sub
 
-    Private Function ResultToDepbut(ByVal oRs As Xml.XmlDocument) As String
+    Private Function ResultToText(ByVal oRs As Xml.XmlDocument) As String
         If (oRs Is Nothing) Then
             Return String.Empty
         End If
@@ -44,7 +44,7 @@ Public Class FrmTest
         For Each node As Xml.XmlNode In oRs.DocumentElement.ChildNodes
             sResult.AppendLine(node.OuterXml)
         Next
-        ResultToDepbut = sResult.ToString()
+        ResultToText = sResult.ToString()
     End Function
 
     Private Sub ButGetAddrList_Click(sender As Object, e As EventArgs) Handles ButGetAddrList.Click
