@@ -867,7 +867,6 @@ Public Class FrmUpload
                     Dim regSystemIDs(Ist.Length - 1) As String
 
                     Dim curIndex As Integer = 0
-                    Dim arrregIndex As Integer = 0
                     For Each Ist2 In srvResult.resultCodes
                         StrBuilder.AppendLine(String.Format("code = {0}，msg={1}，systemid={2}", Ist2.code, Ist2.msg, Ist2.systemid))
                         If Ist2.code = "1" Then
@@ -875,7 +874,6 @@ Public Class FrmUpload
                             regSystemIDs(curIndex) = Ist2.systemid
                             curIndex = curIndex + 1
                         End If
-                        arrregIndex = arrregIndex + 1
                     Next
                     If curIndex = 0 Then
                         Erase regSystemIDs
