@@ -89,7 +89,7 @@ Public Class FrmTest
     ''' compare with the input.
     ''' </summary>
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        Dim addrDetial As New AddrDetial()
+        Dim addrDetial As AddrDetial
         Dim xmlStr As String = "
 <xml>
     <mjxtsqm>YOUR_ACCESS_CODE</mjxtsqm> 
@@ -115,7 +115,6 @@ Public Class FrmTest
     </item>
 </xml>
 "
-        addrDetial = Nothing
         addrDetial = XmlHelper.XmlDeserialize(Of AddrDetial)(xmlStr, System.Text.Encoding.UTF8)
 
         AddLog(ToJSON(addrDetial))
