@@ -91,7 +91,7 @@ Public Class FC8900Device
                 Return {Ok()}
             Case "7.1.0" : Return {Reply(d, BE(0, 4).Concat(BE(0, 4)).Concat(BE(100000, 4)).Concat(BE(mCards.Count, 4)).ToArray)}
             Case "7.2.0" : mCards.Clear() : Return {Ok()}
-            Case "7.3.0" ' the whole list, ten cards a packet, then the count
+            Case "7.3.0" ' the whole list, three cards a packet, then the count
                 Dim oReplies As New List(Of IMPacketData)
                 For i As Integer = 0 To mCards.Count - 1 Step 3
                     Dim oPart = mCards.Values.Skip(i).Take(3).ToList

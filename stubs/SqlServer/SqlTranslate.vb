@@ -216,7 +216,6 @@ Public Module SqlTranslate
                 ' SET T.col = ...: SQLite names the column alone.
                 Dim setAt = FindTop(s, "SET", 1)
                 Dim t = New List(Of Tok)(s)
-                Dim depth = 0
                 For i = t.Count - 4 To setAt + 1 Step -1
                     If (t(i - 1).Upper = "SET" OrElse t(i - 1).Text = ",") AndAlso t(i + 1).Text = "." AndAlso t(i + 3).Text = "=" Then
                         If TopLevel(t, i) Then t.RemoveRange(i, 2)

@@ -196,7 +196,7 @@ Public Class TdsSession
             Case 7, 8 ' commit, rollback
                 Dim commit = (msg(r.Pos - 2) = 7)
                 mEngine.Exec(If(commit, "COMMIT", "ROLLBACK"))
-                w.Byte(&HE3) : w.UShort(11) : w.Byte(If(commit, CByte(9), CByte(10))) : w.Byte(0) : w.Byte(8)
+                w.Byte(&HE3) : w.UShort(11) : w.Byte(If(commit, 9, 10)) : w.Byte(0) : w.Byte(8)
                 w.Bytes(BitConverter.GetBytes(mTranId))
         End Select
         w.Done(0, 0, 0)
