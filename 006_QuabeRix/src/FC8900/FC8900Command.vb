@@ -2876,7 +2876,6 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
         Dim bTimeGroupIndex As Byte = bPacketData(1)
         If bTimeGroupIndex > 64 Then Exit Sub
-        Dim m As Byte = CByte(mParValue)
         mProgressValue = bTimeGroupIndex
         mSendTime = Date.Now
         '------------------------------------------------

@@ -111,7 +111,6 @@ Public Class FC8900Record_CardRecord
         End If
 
         mIsPassword = False
-        Dim by(3) As Byte
         ' Unmapped codes map to eEV_Invalid, and the record is then treated as empty.
         EventCode = GetCode(bData(12))
 
@@ -123,11 +122,9 @@ Public Class FC8900Record_CardRecord
 
         ' Password events carry the number in bytes 0-3. Card events carry it in bytes 1-4.
         If mPWDCode(EventCode) = 1 Then
-            Array.Copy(bData, 0, by, 0, 4)
             Card = ModTool.ByteToInt32(bData, 0, 4)
             mIsPassword = True
         Else
-            Array.Copy(bData, 1, by, 0, 4)
             Card = ModTool.ByteToInt32(bData, 1, 4)
             mIsPassword = False
         End If

@@ -3354,8 +3354,6 @@ Namespace POS
                 ProgressAdd(oEvents, lCount)
                 Return
             ElseIf oData.CmdType = 57 And oData.CmdIndex = 4 And oData.CmdPar = 255 And oData.DataLen = 2 Then
-                Dim lCount As Int64 = ModTool.ByteToInt16(oData.CmdData)
-
                 Dim oDic As New Collection
                 Dim lR As List(Of Record) = GetRecordList()
                 oDic.Add(mParValue, "RecordType")
@@ -3550,7 +3548,7 @@ Namespace POS
             If (lReadCount Mod lPacketMaxCount) > 0 Then
                 lDataCount += 1
             End If
-            Dim imBuf As Int32 = 0, lKeyS As String = String.Empty
+            Dim imBuf As Int32 = 0
             ' The expected serial range is registered before any request is sent. Stage 2 passes
             ' each packet's first serial through CheckRecordBeginNum before storing it.
             mRecordBeginNumList = New Dictionary(Of UInt32, Byte)(mReadRecordMaxCount)

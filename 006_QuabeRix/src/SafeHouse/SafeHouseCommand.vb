@@ -194,7 +194,6 @@ Public Class SafeHouseCommand
         mOver = oRtn.Over
         If Not oRtn.Over Then Return
 
-        Dim oRtnData = New Collection
         ' The 7 reply bytes become 14 hex digits, read back as yyyyMMddHHmmss.
         Dim sTime = ByteToHex(oData.CmdData)
         Dim yy = sTime.Substring(0, 4)
@@ -1486,9 +1485,6 @@ Public Class SafeHouseCommand
             lrtn = bPar(0)
             Me.ProgressAdd(oEvents, CInt(lrtn))
         ElseIf oData.CmdType = 56 And oData.CmdIndex = 4 And oData.CmdPar = 255 And oData.DataLen = 2 Then
-            Dim lrtn As Long
-            Dim bPar() As Byte = oData.CmdData
-            lrtn = ByteToInt16(bPar)
             Dim orData = New Collection
             Dim oList As List(Of Record) = GetRecordList()
             orData.Add(mParValue, "RecordType")

@@ -1149,7 +1149,6 @@ Public Class WaterCommand
             Dim lAddr As Int64 = ByteToInt32(bData, 0, 2)
             ProgressAdd(oEvents, CInt(lAddr))
         ElseIf oData.CmdType = 56 And oData.CmdIndex = 4 And oData.CmdPar = 255 And oData.DataLen = 2 Then
-            Dim lAddr As Int64 = ByteToInt32(oData.CmdData)
             Dim oColl As New Collection
             Dim oRecordList As List(Of Record) = GetRecordList()
             oColl.Add(mParValue, "RecordType")
@@ -1297,7 +1296,6 @@ Public Class WaterCommand
         Dim iClrcle As Integer = CInt(iResult(keyBase & "Circle"))
         Dim iMaxCount As Integer = CInt(iResult(keyBase & "MaxCount"))
         Dim iEveryByLen As Integer
-        Dim iEveryReadCount As Integer
         If iNewCount = 0 Then
             oRtn.Over = True
             mOver = True
@@ -1335,7 +1333,6 @@ Public Class WaterCommand
                 Dim readCount As Integer = 0
                 Dim bData() As Byte
                 Dim bP() As Byte
-                Dim msg As String = String.Empty
                 ' Each run is registered before its frames are built. Step 2 keeps only replies
                 ' whose start address CheckRecordBeginNum accepts.
                 AddRecordNum(CUInt(iUploadAddr), CUInt(zzBakCount))
