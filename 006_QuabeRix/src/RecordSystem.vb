@@ -20,9 +20,8 @@ Public Class RecordSystem
 
         Dim i As Integer
         For i = 0 To mCodeList.Length - 1
-            ' Device codes with no mapping come back as &HFF. No eRecordEvent member has the value
-            ' 255.
-            mCodeList(i) = &HFF
+            ' Device codes with no mapping come back as eEV_Invalid.
+            mCodeList(i) = eRecordEvent.eEV_Invalid
         Next
 
 

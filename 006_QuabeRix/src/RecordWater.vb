@@ -23,7 +23,7 @@ Public Class RecordWater
 
         Dim i As Integer
         For i = 0 To mCodeList.Length - 1
-            mCodeList(i) = &HFF
+            mCodeList(i) = eRecordEvent.eEV_Invalid
         Next
 
 

@@ -551,9 +551,9 @@ Namespace POS
         ''' <returns></returns>
         Public Function SetDisplayTitle(ByVal bTitleBuf() As Byte) As Boolean
             ' Title fixed at 30 bytes, the frame length.
-            bTitleBuf = ModTool.CheckBuffLen(bTitleBuf, 30)
+            bTitleBuf = ModTool.CheckBuffLen(bTitleBuf, mTitleMax)
             mCommandCode = 121
-            CreateFrame(1, 9, 2, 30, bTitleBuf)
+            CreateFrame(1, 9, 2, mTitleMax, bTitleBuf)
             Return True
         End Function
 
@@ -569,7 +569,7 @@ Namespace POS
         End Function
 
         Public Sub GetDisplayTitle_Return(ByVal oEvents As INConnectEvent, ByVal oData As DESPacketData, ByVal oRtn As Command.CommandReturn)
-            oRtn.Over = CheckDataType(oData, 1, 9, 3, 30)
+            oRtn.Over = CheckDataType(oData, 1, 9, 3, mTitleMax)
             mOver = oRtn.Over
             If Not oRtn.Over Then Exit Sub
             oEvents.RaiseCommandAchieve(mInfo, mCommandCode, oData.CmdData)
