@@ -1325,20 +1325,20 @@ Public Class WaterCommand
                 ' still wanted. Example: MaxCount 1000, iUploadAddr 991 and 25 wanted. 10 are read
                 ' from 991, the address wraps to 1, and 15 more are read from 1, leaving
                 ' mRecordEndUploadAddr at 15.
-                Dim zzBakCount As Integer = iMaxCount - (iUploadAddr - 1)
-                If zzBakCount > mReadRecordMaxCount Then zzBakCount = mReadRecordMaxCount
+                Dim iCountToEnd As Integer = iMaxCount - (iUploadAddr - 1)
+                If iCountToEnd > mReadRecordMaxCount Then iCountToEnd = mReadRecordMaxCount
                 ' Round up to whole frames, so 95 records give frames of 40, 40 and 15.
-                Dim iThisCommandCount As Integer = zzBakCount \ iEveryByLen
-                If zzBakCount Mod iEveryByLen > 0 Then iThisCommandCount = iThisCommandCount + 1
+                Dim iThisCommandCount As Integer = iCountToEnd \ iEveryByLen
+                If iCountToEnd Mod iEveryByLen > 0 Then iThisCommandCount = iThisCommandCount + 1
                 Dim readCount As Integer = 0
                 Dim bData() As Byte
                 Dim bP() As Byte
                 ' Each run is registered before its frames are built. Step 2 keeps only replies
                 ' whose start address CheckRecordBeginNum accepts.
-                AddRecordNum(CUInt(iUploadAddr), CUInt(zzBakCount))
+                AddRecordNum(CUInt(iUploadAddr), CUInt(iCountToEnd))
                 For i As Integer = 1 To iThisCommandCount
                     readCount = iEveryByLen
-                    If readCount > zzBakCount Then readCount = zzBakCount
+                    If readCount > iCountToEnd Then readCount = iCountToEnd
                     ReDim bData(4)
                     bData(0) = mReadRecordModeByte
                     bP = Int16ToByte(CUShort(iUploadAddr))
@@ -1348,9 +1348,9 @@ Public Class WaterCommand
                     CreateFrame(8, 4, 0, 5, bData)
                     iUploadAddr = iUploadAddr + readCount
                     mReadRecordMaxCount = mReadRecordMaxCount - readCount
-                    zzBakCount = zzBakCount - readCount
+                    iCountToEnd = iCountToEnd - readCount
                     If mReadRecordMaxCount <= 0 Then Exit For
-                    If zzBakCount <= 0 Then Exit For
+                    If iCountToEnd <= 0 Then Exit For
                 Next
                 If mReadRecordMaxCount > 0 Then
                     ' The address wraps only while more records are still wanted. Otherwise the
