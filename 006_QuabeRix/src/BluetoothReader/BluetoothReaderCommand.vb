@@ -915,7 +915,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     Protected Overrides Sub UpdateWriteCmdTimeData()
         ' Overwrites the data of the frame at mActivityPacketIndex with the current BCD time, so
         ' the time sent is taken when this runs rather than when WriteTime built the frame.
-        ko(mActivityPacketIndex).CmdData = GetBCDTime(Now)
+        mPacketDataList(mActivityPacketIndex).CmdData = GetBCDTime(Now)
     End Sub
 
     Public Sub WriteTime_Return(ByVal oEvents As INConnectEvent, ByVal oData As IMPacketData, ByVal oRtn As CommandReturn)
@@ -1684,7 +1684,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
             If mProgressValue = mProgressMaxCount Then
                 oRtn.Over = True
                 mOver = True
-                ko.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 Dim oCardList As New List(Of Card)
                 Dim oCArray() As Card
@@ -1789,7 +1789,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
             If mActivityPacket.Data.CmdPar = 3 Then
                 oRtn.Over = True
                 mOver = True
-                ko.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 oEvents.RaiseCommandAchieve(mInfo, mCommandCode, mParValue)
             End If
@@ -1807,7 +1807,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
             If mProgressValue > mProgressMaxCount Then '写卡完成
                 oRtn.Over = True
                 mOver = True
-                ko.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
             End If
         End If
@@ -1850,7 +1850,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         Next
 
         ' Progress here advances once per acknowledgement, not per card.
-        mProgressMaxCount = ko.Count
+        mProgressMaxCount = mPacketDataList.Count
         mDatabuf.Clear()
         Return True
     End Function
@@ -1861,7 +1861,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
             If mProgressValue = mProgressMaxCount Then
                 oRtn.Over = True
                 mOver = True
-                ko.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 oEvents.RaiseCommandAchieve(mInfo, mCommandCode, Nothing)
             Else

@@ -24,7 +24,6 @@ Namespace Command
 		Protected mCmdData As List(Of IMPacketData) = mPacketDataList
 		Protected mPacketList As List(Of IMPacketData) = mPacketDataList
 		Protected oPacketOrder As List(Of IMPacketData) = mPacketDataList
-		Protected ko As List(Of IMPacketData) = mPacketDataList
 		Protected mPacketsByte As List(Of IMPacketData) = mPacketDataList
 
 		''' <summary>

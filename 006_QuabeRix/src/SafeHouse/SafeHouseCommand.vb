@@ -852,7 +852,7 @@ Public Class SafeHouseCommand
     Protected Overrides Sub UpdateWriteCmdTimeData()
         ' Replaces the data of the active packet with the current BCD time, so the time sent is
         ' taken from Now rather than kept from when WriteTime built the frame.
-        ko(mActivityPacketIndex).CmdData = ModDefine.GetBCDTime(Now)
+        mPacketDataList(mActivityPacketIndex).CmdData = ModDefine.GetBCDTime(Now)
     End Sub
     Public Sub WriteTime_Return(ByVal oEvents As INConnectEvent, ByVal oData As IMPacketData, ByVal oRtn As CommandReturn)
         oRtn.Over = IsOKData(oEvents, oData)
@@ -1222,7 +1222,7 @@ Public Class SafeHouseCommand
                 CreateFrame(7, 4, 0, Do_Input, ModTool.copyOfRange(iList, 0, Do_Input))
             End If
         Next i
-        mProgressMaxCount = ko.Count
+        mProgressMaxCount = mPacketDataList.Count
         mDatabuf.Clear()
         Return True
     End Function
@@ -1242,7 +1242,7 @@ Public Class SafeHouseCommand
             If mProgressValue = mProgressMaxCount Then
                 oRtn.Over = True
                 mOver = True
-                ko.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 Dim oCardList As List(Of Card) = New List(Of Card)
                 Dim oCards As SafeHouseCard()
@@ -1308,7 +1308,7 @@ Public Class SafeHouseCommand
                 CreateFrame(7, 5, 0, Do_Input, ModTool.copyOfRange(iList, 0, Do_Input))
             End If
         Next i
-        mProgressMaxCount = ko.Count
+        mProgressMaxCount = mPacketDataList.Count
         mDatabuf.Clear()
         Return True
     End Function
@@ -1321,7 +1321,7 @@ Public Class SafeHouseCommand
             If mProgressValue = mProgressMaxCount Then
                 oRtn.Over = True
                 mOver = True
-                ko.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 oEvents.RaiseCommandAchieve(mInfo, mCommandCode, Nothing)
             Else

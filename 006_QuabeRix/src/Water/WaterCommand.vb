@@ -521,7 +521,7 @@ Public Class WaterCommand
     ''' runs, not when the frame was built.
     ''' </summary>
     Protected Overrides Sub UpdateWriteCmdTimeData()
-        ko(mActivityPacketIndex).CmdData = GetBCDTime(Now)
+        mPacketDataList(mActivityPacketIndex).CmdData = GetBCDTime(Now)
     End Sub
     Sub WriteTime_Return(oEvents As INConnectEvent, oData As NormalData, oRtn As CommandReturn)
         oRtn.Over = IsOKData(oEvents, oData)
@@ -860,7 +860,7 @@ Public Class WaterCommand
                 CreateFrame(7, 4, 0, iIndex, ModTool.copyOfRange(bData, 0, iIndex))
             End If
         Next
-        mProgressMaxCount = ko.Count
+        mProgressMaxCount = mPacketDataList.Count
         mDatabuf.Clear()
         Return True
     End Function
@@ -881,7 +881,7 @@ Public Class WaterCommand
             If mProgressValue = mProgressMaxCount Then
                 oRtn.Over = True
                 mOver = True
-                ko.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 Dim oCardList As New List(Of Card)
                 Dim iCARDS() As Card
@@ -943,7 +943,7 @@ Public Class WaterCommand
                 CreateFrame(7, 5, 0, iIndex, ModTool.copyOfRange(bData, 0, iIndex))
             End If
         Next
-        mProgressMaxCount = ko.Count
+        mProgressMaxCount = mPacketDataList.Count
         mDatabuf.Clear()
         Return True
     End Function
@@ -960,7 +960,7 @@ Public Class WaterCommand
             If mProgressValue = mProgressMaxCount Then
                 oRtn.Over = True
                 mOver = True
-                ko.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 oEvents.RaiseCommandAchieve(mInfo, mCommandCode, Nothing)
             Else
