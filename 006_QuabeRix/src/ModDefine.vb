@@ -278,8 +278,6 @@ Module ModDefine
         ' A first byte of 0 or 255 marks an unwritten field. Otherwise the whole buffer is decoded
         ' with the system default code page.
         If bBuf(0) = 0 Or bBuf(0) = 255 Then Return String.Empty
-        Dim objEncoding As System.Text.Encoding
-        objEncoding = System.Text.Encoding.Default
-        Return objEncoding.GetString(bBuf)
+        Return System.Text.Encoding.Default.GetString(bBuf)
     End Function
 End Module

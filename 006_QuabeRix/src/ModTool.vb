@@ -553,11 +553,9 @@ Module ModTool
     ''' Unlike ByteToHex, a length of 0 gives an empty string.
     ''' </summary>
     Function BufToHEX(ByVal bBuf() As Byte, ByVal iLen As Integer) As String
-        Dim ilens As Integer = iLen
-
-        If ilens = 0 Then Return String.Empty
-        Dim bTemp(ilens - 1) As Byte
-        Array.Copy(bBuf, bTemp, ilens)
+        If iLen = 0 Then Return String.Empty
+        Dim bTemp(iLen - 1) As Byte
+        Array.Copy(bBuf, bTemp, iLen)
         Return ByteToHex(bTemp)
     End Function
 

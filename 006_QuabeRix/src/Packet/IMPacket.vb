@@ -284,7 +284,7 @@ Namespace Packet
 
         ''' <summary>The equipment type a pushed record of this family names.</summary>
         Public Overridable Function WatchEquptType() As Connect.ConnectInfo.e_EquptType
-            Return CType(CInt(mData.CmdPar), Connect.ConnectInfo.e_EquptType)
+            Return CType(mData.CmdPar, Connect.ConnectInfo.e_EquptType)
         End Function
     End Class
 

@@ -234,8 +234,7 @@ Public Class SafeHouseCommand
 
     Public Function SetTCPInfo(ByVal oTCP As TCPInfo, ByVal bBroadcast As Boolean) As Boolean
         mCommandCode = 9
-        Dim oNewTCP = oTCP
-        Dim bIPInfo = oNewTCP.GetByte_IPInfo
+        Dim bIPInfo = oTCP.GetByte_IPInfo
         ' The frame length follows whatever GetByte_IPInfo returns.
         CreateFrame(1, 5, 1, bIPInfo.Length, bIPInfo)
         mBroadcast = bBroadcast
@@ -260,8 +259,7 @@ Public Class SafeHouseCommand
 
     Public Function SetTCPServer(ByVal oTCP As TCPInfo, ByVal bBroadcast As Boolean) As Boolean
         mCommandCode = 11
-        Dim oNewTCP = oTCP
-        Dim bIPInfo = oNewTCP.GetByte_ServerInfo
+        Dim bIPInfo = oTCP.GetByte_ServerInfo
         CreateFrame(1, 5, 3, bIPInfo.Length, bIPInfo)
         mBroadcast = bBroadcast
         Return True
