@@ -332,7 +332,7 @@ Namespace WebSocket
 					Return
 				End If
 
-				Dim AnalyzeData As Integer
+				Dim iPayloadLen As Integer
 
 				If iPakNum = iNum Then
 					If iNum = 1 Then
@@ -351,32 +351,32 @@ Namespace WebSocket
 
 				End If
 
-				AnalyzeData = iTotalLen - iBeginLen
-				If AnalyzeData > iSendLen Then
-					AnalyzeData = iSendLen
+				iPayloadLen = iTotalLen - iBeginLen
+				If iPayloadLen > iSendLen Then
+					iPayloadLen = iSendLen
 				End If
 
-				If AnalyzeData >= 126 Then
+				If iPayloadLen >= 126 Then
 					data.Add(&H7E)
-					data.Add(CByte(AnalyzeData >> 8))
-					data.Add(CByte(AnalyzeData Mod 256))
+					data.Add(CByte(iPayloadLen >> 8))
+					data.Add(CByte(iPayloadLen Mod 256))
 				Else
-					Dim b As Byte = CByte(AnalyzeData)
+					Dim b As Byte = CByte(iPayloadLen)
 					data.Add(b)
 				End If
 
 				If iSendBuf Is Nothing Then
-					ReDim iSendBuf(AnalyzeData - 1)
+					ReDim iSendBuf(iPayloadLen - 1)
 				Else
-					If iSendBuf.Count <> AnalyzeData Then
-						ReDim iSendBuf(AnalyzeData - 1)
+					If iSendBuf.Count <> iPayloadLen Then
+						ReDim iSendBuf(iPayloadLen - 1)
 					End If
 				End If
-				Buffer.BlockCopy(bBuf, iBeginLen, iSendBuf, 0, AnalyzeData)
+				Buffer.BlockCopy(bBuf, iBeginLen, iSendBuf, 0, iPayloadLen)
 				data.AddRange(iSendBuf)
 				Call Send(data.ToArray)
 
-				iBeginLen += AnalyzeData
+				iBeginLen += iPayloadLen
 				iPakNum += 1
 
 			Loop
