@@ -114,7 +114,7 @@ Namespace AutoTestControl
 
         '读设备版本
         Public Function ReadEquptVer() As Boolean
-            mCommandCode = &H7
+            mCommandCode = ConnectMain.eCommandCode.cmdReadEquptVer
             CreateFrame(&H1, &H3)
             Return True
         End Function
@@ -134,7 +134,7 @@ Namespace AutoTestControl
 
         '上电
         Public Function PowerOn() As Boolean
-            mCommandCode = &H138
+            mCommandCode = ConnectMain.eCommandCode.cmdPowerOn
             CreateFrame(&H1, &H4)
             Return True
         End Function
@@ -145,7 +145,7 @@ Namespace AutoTestControl
 
         '断电
         Public Function PowerOff() As Boolean
-            mCommandCode = &H139
+            mCommandCode = ConnectMain.eCommandCode.cmdPowerOff
             CreateFrame(&H1, &H5)
             Return True
         End Function
@@ -156,7 +156,7 @@ Namespace AutoTestControl
 
         '设置负一屏显示SN
         Public Function LCD_ShowSN(ByVal sSN As String) As Boolean
-            Me.mCommandCode = &H13A
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdLCD_ShowSN
             Dim bCmdData() As Byte
             ' A null or empty SN sends the command with no data.
             If Not String.IsNullOrEmpty(sSN) Then
@@ -176,7 +176,7 @@ Namespace AutoTestControl
 
         '设置负一屏显示状态符号
         Public Function LCD_SetStatus(ByVal iCode As Byte) As Boolean
-            Me.mCommandCode = &H13B
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdLCD_SetStatus
             CreateFrame(&H1, &H7, 1, New Byte() {iCode})
             Return True
         End Function
@@ -187,7 +187,7 @@ Namespace AutoTestControl
 
         '电脑控制开始测试
         Public Function StartTest() As Boolean
-            Me.mCommandCode = &H13C
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdStartTest
             CreateFrame(&H1, &HB)
             Return True
         End Function
@@ -198,7 +198,7 @@ Namespace AutoTestControl
 
         '电脑控制结束测试
         Public Function StopTest() As Boolean
-            Me.mCommandCode = &H13D
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdStopTest
             CreateFrame(&H1, &HC)
             Return True
         End Function
@@ -209,7 +209,7 @@ Namespace AutoTestControl
 
         '获取对下位机的控制码只 允许写一次 掉电不丢失
         Public Function GetControllerCode() As Boolean
-            Me.mCommandCode = &H149
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdGetControllerCode
             CreateFrame(&H1, &HD)
             Return True
         End Function
@@ -223,7 +223,7 @@ Namespace AutoTestControl
 
         '设置对下位机的控制码 
         Public Function SetControllerCode(ByVal iCode As Byte) As Boolean
-            Me.mCommandCode = &H14A
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdSetControllerCode
             CreateFrame(&H1, &HE, 1, New Byte() {iCode})
             Return True
         End Function
@@ -234,7 +234,7 @@ Namespace AutoTestControl
 
         '获取SN抬头 只允许写一次 掉电不丢失
         Public Function GetSNTitle() As Boolean
-            Me.mCommandCode = &H14B
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdGetSNTitle
             CreateFrame(&H1, &HF)
             Return True
         End Function
@@ -248,7 +248,7 @@ Namespace AutoTestControl
 
         '设置SN抬头 只允许写一次 掉电不丢失
         Public Function SetSNTitle(ByVal sTitle As String) As Boolean
-            Me.mCommandCode = &H14C
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdSetSNTitle
             If String.IsNullOrEmpty(sTitle) Then Return False
             ' The title must be exactly 8 characters. ASCII encoding gives one byte per character,
             ' so the frame always carries 8 bytes. Characters outside ASCII are sent as "?".
@@ -269,7 +269,7 @@ Namespace AutoTestControl
 
         '获取SN序列号 起始值 结束值  当前值 月份前缀 掉电不丢失
         Public Function GetSNSeriesNum() As Boolean
-            Me.mCommandCode = &H14D
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdGetSNSeriesNum
             CreateFrame(&H1, &H11)
             Return True
         End Function
@@ -289,7 +289,7 @@ Namespace AutoTestControl
         '设置SN序列号 起始值 结束值  当前值 月份前缀 掉电不丢失
         Public Function SetSNSeriesNum(ByVal iBegin As Integer, ByVal iEnd As Integer, _
                                        ByVal iNext As Integer, ByVal iMonth As Byte) As Boolean
-            Me.mCommandCode = &H14E
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdSetSNSeriesNum
             ' Each value is sent as 3 bytes, so all must fit 0 to &HFFFFFF. Next may equal End +
             ' 1, which leaves no number left in the range.
             If iBegin < 0 Or iBegin > &HFFFFFF Then Return False
@@ -318,7 +318,7 @@ Namespace AutoTestControl
 
         '获取MAC序列号 起始值 结束值  当前值 掉电不丢失
         Public Function GetMACSeriesNum() As Boolean
-            Me.mCommandCode = &H14F
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdGetMACSeriesNum
             CreateFrame(&H1, &H13)
             Return True
         End Function
@@ -336,7 +336,7 @@ Namespace AutoTestControl
         '设置MAC序列号 起始值 结束值  当前值 掉电不丢失
         Public Function SetMACSeriesNum(ByVal iBegin As Integer, ByVal iEnd As Integer, _
                                        ByVal iNext As Integer) As Boolean
-            Me.mCommandCode = &H150
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdSetMACSeriesNum
             ' Same range rules as SetSNSeriesNum, without the month byte, giving a 9-byte payload.
             If iBegin < 0 Or iBegin > &HFFFFFF Then Return False
             If iEnd < iBegin Or iEnd > &HFFFFFF Then Return False
@@ -358,7 +358,7 @@ Namespace AutoTestControl
 
         '查询时间
         Public Function ReadTime() As Boolean
-            mCommandCode = &H1E
+            mCommandCode = ConnectMain.eCommandCode.cmdReadTime
             CreateFrame(&H1, &H15)
             Return True
         End Function
@@ -372,7 +372,7 @@ Namespace AutoTestControl
 
         '写时间
         Public Function WriteTime() As Boolean
-            mCommandCode = &H1F
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteTime
             ' The time string is 14 digits, read as hex pairs into 7 bytes, so each byte carries
             ' two decimal digits. For example, minute "45" becomes &H45.
             CreateFrame(&H1, &H16, 7, ModTool.HexToByte(Now.ToString("yyyyMMddHHmmss")))
@@ -391,7 +391,7 @@ Namespace AutoTestControl
 
         '读取软件最后一次下载时间
         Public Function ReadDownloadSoftwareTime() As Boolean
-            mCommandCode = &H151
+            mCommandCode = ConnectMain.eCommandCode.cmdReadDownloadSoftwareTime
             CreateFrame(&H1, &H17)
             Return True
         End Function
@@ -408,7 +408,7 @@ Namespace AutoTestControl
 
         '写软件最后一次下载时间
         Public Function WriteDownloadSoftwareTime(ByVal iTime As UInt16) As Boolean
-            mCommandCode = &H152
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteDownloadSoftwareTime
             CreateFrame(&H1, &H18, 2, Int16ToByte(iTime))
             Return True
         End Function
@@ -419,7 +419,7 @@ Namespace AutoTestControl
 
         '工作状态 掉电保存
         Public Function ReadWorkStatus() As Boolean
-            Me.mCommandCode = &H158
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdReadWorkStatus
             CreateFrame(&H1, &H19)
             Return True
         End Function
@@ -433,7 +433,7 @@ Namespace AutoTestControl
 
         '工作状态 掉电保存
         Public Function WriteWorkStatus(ByVal iType As Byte) As Boolean
-            mCommandCode = &H159
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteWorkStatus
             ' Any value other than 1 is sent as 0.
             If iType <> &H1 Then iType = 0
             CreateFrame(&H1, &H1A, 1, New Byte() {iType})
@@ -446,7 +446,7 @@ Namespace AutoTestControl
 
         '获取电压值
         Public Function GetVoltage() As Boolean
-            Me.mCommandCode = &H13E
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdGetVoltage
             CreateFrame(&H2, &H1)
             Return True
         End Function
@@ -464,7 +464,7 @@ Namespace AutoTestControl
 
         '获取温度
         Public Function GetTemperature() As Boolean
-            Me.mCommandCode = &H13F
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdGetTemperature
             CreateFrame(&H2, &H2)
             Return True
         End Function
@@ -488,7 +488,7 @@ Namespace AutoTestControl
 
         '测试系统LED指示灯
         Public Function StartCheck_SystemLED() As Boolean
-            Me.mCommandCode = &H140
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdStartCheck_SystemLED
             CreateFrame(&H2, &H3)
             Return True
         End Function
@@ -499,7 +499,7 @@ Namespace AutoTestControl
 
         '读卡器电源状态
         Public Function GetReaderPowr() As Boolean
-            Me.mCommandCode = &H141
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdGetReaderPowr
             CreateFrame(&H2, &H4)
             Return True
         End Function
@@ -515,7 +515,7 @@ Namespace AutoTestControl
 
         '测试读卡器蜂鸣
         Public Function StartCheck_ReaderBeep() As Boolean
-            Me.mCommandCode = &H142
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdStartCheck_ReaderBeep
             CreateFrame(&H2, &H5)
             Return True
         End Function
@@ -527,7 +527,7 @@ Namespace AutoTestControl
         '读继电器状态  范围 0 - 72
         Public Function GetRelayStatus(ByVal iBegin As Byte, ByVal iCount As Byte) As Boolean
             Dim bData(0 To 1) As Byte
-            Me.mCommandCode = &H143
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdGetRelayStatus
             ' The range's last item, iBegin + iCount - 1, must not pass 72. For example, a begin
             ' of 70 with a count of 3 ends at 72 and is accepted, while a count of 4 is rejected.
             If iBegin < 0 Or iBegin > 72 Then Return False
@@ -554,7 +554,7 @@ Namespace AutoTestControl
         '读指示灯状态
         Public Function GetLEDStatus(ByVal iBegin As Byte, ByVal iCount As Byte) As Boolean
             Dim bData(0 To 1) As Byte
-            Me.mCommandCode = &H144
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdGetLEDStatus
             If iBegin < 0 Or iBegin > 72 Then Return False
             If iBegin + iCount - 1 > 72 Then Return False
 
@@ -577,7 +577,7 @@ Namespace AutoTestControl
 
         '测试蜂鸣器(警报器)
         Public Function StartCheck_SoundStatus() As Boolean
-            Me.mCommandCode = &H145
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdStartCheck_SoundStatus
             CreateFrame(&H2, &H8)
             Return True
         End Function
@@ -603,7 +603,7 @@ Namespace AutoTestControl
             ' Payload is the 4-byte card number followed by the port byte.
             oList.AddRange(Int32ToByte(iCard))
             oList.Add(bPortValue(0))
-            Me.mCommandCode = &H146
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdSendWGData
             CreateFrame(&H3, &H1, 5, oList.ToArray)
 
             Return True
@@ -624,7 +624,7 @@ Namespace AutoTestControl
             bData(0) = iBegin
             bData(1) = iCount
             bData(2) = iTime
-            Me.mCommandCode = &H43
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdOpenRelay
             CreateFrame(&H3, &H2, 3, bData)
 
             Return True
@@ -644,7 +644,7 @@ Namespace AutoTestControl
             bData(0) = iNum
             bData(1) = bTemp(0)
             bData(2) = bTemp(1)
-            Me.mCommandCode = &H147
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdOpenRelayExpand
             CreateFrame(&H3, &H3, 3, bData)
 
             Return True
@@ -668,7 +668,7 @@ Namespace AutoTestControl
             oList.AddRange(Int16ToByte(CType(bSendData.Length, UInt16)))
             oList.AddRange(bSendData)
 
-            Me.mCommandCode = &H148
+            Me.mCommandCode = ConnectMain.eCommandCode.cmdSendUDPPack
             CreateFrame(&H3, &H4, oList.Count, oList.ToArray)
 
             Return True
@@ -698,7 +698,7 @@ Namespace AutoTestControl
 
         '查询记录信息
         Public Function GetRecordInfo() As Boolean
-            mCommandCode = &H2C
+            mCommandCode = ConnectMain.eCommandCode.cmdGetRecordInfo
             CreateFrame(&H4, &H1)
             Return True
         End Function
@@ -751,7 +751,7 @@ Namespace AutoTestControl
         End Function
         '清除记录
         Public Function ClearAllRecord() As Boolean
-            mCommandCode = &H2D
+            mCommandCode = ConnectMain.eCommandCode.cmdClearAllRecord
             CreateFrame(&H4, &H2)
             Return True
         End Function
@@ -761,7 +761,7 @@ Namespace AutoTestControl
         End Sub
         '近期记录起始序号归零 
         Public Function ClearRecordBeginNum() As Boolean
-            mCommandCode = &H124
+            mCommandCode = ConnectMain.eCommandCode.cmdClearRecordBeginNum
             CreateFrame(&H4, &H3)
             Return True
         End Function
@@ -772,7 +772,7 @@ Namespace AutoTestControl
 
         '近期记录起始地址归零
         Public Function ResetRecordBeginNum() As Boolean
-            mCommandCode = &H125
+            mCommandCode = ConnectMain.eCommandCode.cmdResetRecordBeginNum
             CreateFrame(&H4, &H4)
             Return True
         End Function
@@ -783,7 +783,7 @@ Namespace AutoTestControl
 
         '更新记录标记
         Public Function UpdateReocrdFlag(ByVal lUpdateAddr As UInt32) As Boolean
-            mCommandCode = &H2F
+            mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdFlag
             CreateFrame(&H4, &H5, 4, ModTool.Int32ToByte(lUpdateAddr))
             Return True
         End Function
@@ -795,7 +795,7 @@ Namespace AutoTestControl
 
         '更新记录起始序号
         Public Function UpdateReocrdBeginNum(ByVal lBeginNum As UInt32) As Boolean
-            mCommandCode = &H126
+            mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdBeginNum
             CreateFrame(&H4, &H6, 4, ModTool.Int32ToByte(lBeginNum))
             Return True
         End Function
@@ -807,7 +807,7 @@ Namespace AutoTestControl
 
         '更新记录结尾序号 
         Public Function UpdateReocrdEndNum(ByVal lBeginNum As UInt32) As Boolean
-            mCommandCode = &H132
+            mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdEndNum
             CreateFrame(&H4, &H7, 4, ModTool.Int32ToByte(lBeginNum))
             Return True
         End Function
@@ -826,7 +826,7 @@ Namespace AutoTestControl
 
 
             mProgressMaxCount = lCount
-            mCommandCode = &H31
+            mCommandCode = ConnectMain.eCommandCode.cmdReadRecordOnFlay
             CreateFrame(&H4, &H8, 6, bData)
 
             Return True
@@ -918,7 +918,7 @@ Namespace AutoTestControl
         Public Function ReadRecord(ByVal lCount As Integer) As Boolean
             ' ReadRecord starts by querying the record info. The reply drives the rest of the read
             ' in ReadRecordStep1.
-            mCommandCode = &H32
+            mCommandCode = ConnectMain.eCommandCode.cmdReadRecord
             mReadRecordMaxCount = lCount
             mReadRecordStep = 1
             ' Progress counts one for the info reply plus one per record.

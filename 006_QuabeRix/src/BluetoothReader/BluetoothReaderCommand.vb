@@ -39,7 +39,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         ' Returns False without building a frame unless sPassword matches the fixed string, so
         ' nothing is queued.
         If sPassword <> "FC61006535" Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
         ' The frame declares 16 data bytes, so sSN is expected to be 16 ASCII characters.
         Dim bySN() As Byte = gASCII.GetBytes(sSN)
@@ -57,7 +57,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '<param name="sSN">SN编码，长度为16</param>
     Public Function WriteSN_Bro(ByVal sSN As String, ByVal sPassword As String) As Boolean
         If sPassword <> "FC61006535" Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
         Dim bySN() As Byte = gASCII.GetBytes(sSN)
         ' Same as WriteSN, but with par 1 and broadcast set.
@@ -75,7 +75,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '读取设备SN
     '<param name="bBroadcast">是否为广播操作</param>
     Public Function ReadSN(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 1
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSN
         CreateFrame(1, 2, 0)
         mBroadcast = bBroadcast
         Return True
@@ -95,7 +95,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '写入连接密码
     '<param name="sPassword">密码，八位16进制编码字符串或4字节字节数组</param>
     Public Function WriteConnPassword(ByVal sPassword As String) As Boolean
-        mCommandCode = 2
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteConnPassword
         mParValue = CheckHexLen(sPassword, 8)
         ' The checked hex string is kept in mNewPassword as well as in mParValue.
         mNewPassword = mParValue
@@ -113,7 +113,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '读取连接密码
     '<param name="bBroadcast">是否为广播操作</param>
     Public Function ReadConnPassword(ByVal sCheckPassword As String, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 3
+        mCommandCode = ConnectMain.eCommandCode.cmdReadConnPassword
         ' The current password is sent as 4 bytes along with the read request.
         Dim byPassword() As Byte = HexToByte(CheckHexLen(sCheckPassword, 8))
         CreateFrame(1, 4, 0, 4, byPassword)
@@ -134,7 +134,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '<param name="sCheckPassword">密码，八位16进制编码字符串或4字节字节数组</param>
     '<param name="bBroadcast">是否为广播操作</param>
     Public Function DeleteConnPassword(ByVal sCheckPassword As String, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 4
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteConnPassword
         ' Eight 'F' characters, which are four bytes of 0xFF.
         mNewPassword = New String("F"c, 8)
         Dim byPassword() As Byte = HexToByte(CheckHexLen(sCheckPassword, 8))
@@ -151,7 +151,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取TCP信息
     Public Function GetTCPInfo(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 8
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTCPInfo
         CreateFrame(1, 6, 0)
         mBroadcast = bBroadcast
         Return True
@@ -170,7 +170,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置TCP信息
     Public Function SetTCPInfo(ByVal oTCP As TCPInfo, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 9
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPInfo
         With oTCP
             Dim byDate As Byte() = .GetByte_IPInfo()
             CreateFrame(1, 6, 1, byDate.Length, byDate)
@@ -187,7 +187,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置TCP MAC
     Public Function SetTCPMAC(ByVal sMAC As String, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 10
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPMAC
         Dim byDate As Byte() = TCPInfo.MACToByte(sMAC)
         CreateFrame(1, 6, 2, 6, byDate)
         mBroadcast = bBroadcast
@@ -202,7 +202,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置TCP服务器信息
     Public Function SetTCPServer(ByVal oTCP As TCPInfo, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 11
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPServer
         With oTCP
             Dim byDate As Byte() = .GetByte_ServerInfo()
             CreateFrame(1, 6, 3, byDate.Length, byDate)
@@ -219,7 +219,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置TCP服务器信息EX
     Public Function SetTCPServerEx(ByVal iNum As Byte, ByVal bUse As Boolean, ByVal oTCP As TCPInfo) As Boolean
-        mCommandCode = 190
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPServerEx
         With oTCP
             Dim byDate As Byte() = .GetByte_ServerInfoEx()
             ' The request mirrors that reply: number, use flag, then GetByte_ServerInfoEx. 106 is
@@ -245,7 +245,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取TCP服务器信息EX
     Public Function GetTCPServerEx(ByVal iNum As Byte) As Boolean
-        mCommandCode = 191
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTCPServerEx
         CreateFrame(1, 6, 5, 1, New Byte() {iNum})
         Return True
     End Function
@@ -269,7 +269,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置wifi
     Public Function SetWifi(ByVal iWorkMode As Byte, ByVal sWifiName As String, ByVal sWifiPWD As String) As Boolean
-        mCommandCode = 145
+        mCommandCode = ConnectMain.eCommandCode.cmdSetWIFI
         Dim l As New List(Of Byte)(106)
         l.Add(iWorkMode)
         ' Only work mode 2 carries a name and password, joined as "name,pwd"; other modes send the
@@ -293,7 +293,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取wifi
     Public Function GetWifi() As Boolean
-        mCommandCode = 146
+        mCommandCode = ConnectMain.eCommandCode.cmdGetWIFI
         CreateFrame(1, 6, 17)
         Return True
     End Function
@@ -326,7 +326,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取wifi状态
     Public Function GetWifiStatus() As Boolean
-        mCommandCode = 147
+        mCommandCode = ConnectMain.eCommandCode.cmdGetWIFIStatus
         CreateFrame(1, 6, 18)
         Return True
     End Function
@@ -355,7 +355,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取设备注册截止日期
     Public Function ReadEquptDeadline() As Boolean
-        mCommandCode = 5
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptDeadline
         CreateFrame(1, 7, 0)
         Return True
     End Function
@@ -374,7 +374,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '写入设备注册截止日期
     '<param name="lDeadline">注册截至日期</param>
     Public Function WriteEquptDeadline(ByVal lDeadline As Int64) As Boolean
-        mCommandCode = 6
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteEquptDeadline
         ' The deadline must fit 0 to 65535 for the 2-byte field.
         CreateFrame(1, 7, 1, 2, Int16ToByte(CType(lDeadline, UInt16)))
         Return True
@@ -388,7 +388,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取设备固件版本
     Public Function ReadEquptVer() As Boolean
-        mCommandCode = 7
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptVer
         CreateFrame(1, 8, 0)
         Return True
     End Function
@@ -407,7 +407,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取设备记录模式
     Public Function ReadRecordMode() As Boolean
-        mCommandCode = 17
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecordMode
         CreateFrame(1, 9, 0)
         Return True
     End Function
@@ -425,7 +425,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         Dim bData() As Byte
         ReDim bData(0)
         bData(0) = lMode
-        mCommandCode = 16
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteRecordMode
         CreateFrame(1, 9, 1, 1, bData)
         Return True
     End Function
@@ -438,7 +438,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取识读器感应距离
     Public Function GetReaderRange() As Boolean
-        mCommandCode = 72
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReaderRange
         CreateFrame(1, 10, 0)
         Return True
     End Function
@@ -453,7 +453,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置识读器感应距离
     Public Function SetReaderRange(ByVal iValue As Byte) As Boolean
-        mCommandCode = 73
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderRange
         CreateFrame(1, 10, 1, 1, New Byte() {iValue})
         Return True
     End Function
@@ -466,7 +466,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置识读器输出信息
     Public Function SetReaderOutput(ByVal iValue As Byte) As Boolean
-        mCommandCode = 74
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderOutput
         CreateFrame(1, 10, 2, 1, New Byte() {iValue})
         Return True
     End Function
@@ -479,7 +479,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取识读器输出信息
     Public Function GetReaderOutput() As Boolean
-        mCommandCode = 75
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReaderOutput
         CreateFrame(1, 10, 3)
         Return True
     End Function
@@ -494,7 +494,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取读同卡间隔时间
     Public Function GetReaderInterval() As Boolean
-        mCommandCode = 76
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReaderInterval
         CreateFrame(1, 10, 4)
         Return True
     End Function
@@ -523,7 +523,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置读同卡间隔时间
     Public Function SetReaderInterval(ByVal bUse As Boolean, ByVal iMode As Byte, ByVal iPort1ExpireTime As UInt16, ByVal iPort1ProtectTime As UInt16, ByVal iPort2ExpireTime As UInt16, ByVal iPort2ProtectTime As UInt16) As Boolean
-        mCommandCode = 77
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderInterval
         Dim i As Byte()
         ' 10 bytes, in the layout GetReaderInterval_Return reads: use flag, mode, then four UInt16
         ' values at offsets 2, 4, 6 and 8.
@@ -551,7 +551,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取设备的工作时间
     Public Function GetCardWorkCycle() As Boolean
-        mCommandCode = 88
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCardWorkCycle
         CreateFrame(1, 10, 6)
         Return True
     End Function
@@ -571,7 +571,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置设备的工作时间
     Public Function SetCardWorkCycle(ByVal iSleepTime As Byte, ByVal iSendTime As Byte) As Boolean
-        mCommandCode = 89
+        mCommandCode = ConnectMain.eCommandCode.cmdSetCardWorkCycle
         ' Both values are capped at 60.
         If iSleepTime > 60 Then iSleepTime = 60
         If iSendTime > 60 Then iSendTime = 60
@@ -587,7 +587,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取识读器的工作类型
     Public Function GetReaderWorkType() As Boolean
-        mCommandCode = 90
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReaderWorkType
         CreateFrame(1, 10, 8)
         Return True
     End Function
@@ -602,7 +602,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置识读器的工作类型
     Public Function SetReaderWorkType(ByVal iValue As Byte) As Boolean
-        mCommandCode = 91
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderWorkType
         CreateFrame(1, 10, 9, 1, New Byte() {iValue})
         Return True
     End Function
@@ -615,7 +615,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取是否仅允许合法卡发送刷卡信息
     Public Function GetSendAdjudgeOnly() As Boolean
-        mCommandCode = 78
+        mCommandCode = ConnectMain.eCommandCode.cmdGetSendAdjudgeOnly
         CreateFrame(1, 10, 10)
         Return True
     End Function
@@ -630,7 +630,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置是否仅允许合法卡发送刷卡信息
     Public Function SetSendAdjudgeOnly(ByVal iValue As Byte) As Boolean
-        mCommandCode = 79
+        mCommandCode = ConnectMain.eCommandCode.cmdSetSendAdjudgeOnly
         CreateFrame(1, 10, 11, 1, New Byte() {iValue})
         Return True
     End Function
@@ -644,7 +644,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '启动监控信息上传
     '<param name="bBroadcast">是否广播设置</param>
     Public Function BeginWatch(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 20
+        mCommandCode = ConnectMain.eCommandCode.cmdBeginWatch
         CreateFrame(1, 11, 0)
         mBroadcast = bBroadcast
         Return True
@@ -659,7 +659,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '关闭监控信息上传
     '<param name="bBroadcast">是否广播设置</param>
     Public Function CloseWatch(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 22
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseWatch
         CreateFrame(1, 11, 1)
         mBroadcast = bBroadcast
         Return True
@@ -673,7 +673,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取设备当前状态
     Public Function GetState() As Boolean
-        mCommandCode = 51
+        mCommandCode = ConnectMain.eCommandCode.cmdGetState
         CreateFrame(1, 14, 0)
         Return True
     End Function
@@ -739,7 +739,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '关闭报警
     Public Function CloseAlarm(ByVal bPorts As BitArray, ByVal bAlarmFlg As BitArray) As Boolean
-        mCommandCode = 62
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseAlarm
         ' The frame is 3 bytes: a port byte, then the alarm flags with their two bytes swapped.
         ' BitArray bit 0 is the lowest bit of its first byte, so with only flag bit 0 set the
         ' frame is {port, 0, 1}.
@@ -764,7 +764,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '初始化设备参数
     Public Function IniEqupt() As Boolean
-        mCommandCode = 25
+        mCommandCode = ConnectMain.eCommandCode.cmdIniEqupt
         CreateFrame(1, 15, 0)
         Return True
     End Function
@@ -777,7 +777,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '清空工作计数器
     Public Function ClearWorkCounter() As Boolean
-        mCommandCode = 93
+        mCommandCode = ConnectMain.eCommandCode.cmdClearWorkCounter
         CreateFrame(1, 15, 1)
         Return True
     End Function
@@ -795,7 +795,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         Dim bDate() As Byte
         ' The net number must fit 0 to 65535 for the 2-byte field.
         bDate = Int16ToByte(CType(lNetNum, UInt16))
-        mCommandCode = 26
+        mCommandCode = ConnectMain.eCommandCode.cmdSearchEquptOnNetNum
         CreateFrame(1, 254, 0, 2, bDate)
         mBroadcast = bBroadcast
         Return True
@@ -832,7 +832,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         Dim bDate() As Byte
         ' The net number must fit 0 to 65535 for the 2-byte field.
         bDate = Int16ToByte(CType(lNetNum, UInt16))
-        mCommandCode = 27
+        mCommandCode = ConnectMain.eCommandCode.cmdSetEquptNetNum
         CreateFrame(1, 254, 1, 2, bDate)
         mBroadcast = bBroadcast
         Return True
@@ -858,7 +858,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
             iLen = bData.Length
         End If
         Array.Copy(bHex, bData, iLen)
-        mCommandCode = 28
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteMemory
         CreateFrame(1, 240, 0, 30, bData)
         Return True
     End Function
@@ -871,7 +871,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '读取设备数据  ＯＫ
     Public Function ReadMemory() As Boolean
-        mCommandCode = 29
+        mCommandCode = ConnectMain.eCommandCode.cmdReadMemory
         CreateFrame(1, 240, 1)
         Return True
     End Function
@@ -886,7 +886,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '读取当前时间  ＯＫ
     Public Function ReadTime() As Boolean
-        mCommandCode = 30
+        mCommandCode = ConnectMain.eCommandCode.cmdReadTime
         CreateFrame(2, 1, 0)
         Return True
     End Function
@@ -906,7 +906,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '<param name="bBroadcast">是否广播设置</param>
     Public Function WriteTime(ByVal bBroadcast As Boolean) As Boolean
         Dim bDate() As Byte = ModDefine.GetBCDTime()
-        mCommandCode = 31
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTime
         CreateFrame(2, 2, 0, 7, bDate)
         mBroadcast = bBroadcast
         Return True
@@ -929,7 +929,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     Public Function WriteTimeDefine(ByVal oDate As DateTime) As Boolean
         ' Same frame as WriteTime, but carrying the caller's time.
         Dim bDate() As Byte = ModDefine.GetBCDTime(oDate)
-        mCommandCode = 32
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTimeDefine
         CreateFrame(2, 2, 0, 7, bDate)
         Return True
     End Function
@@ -942,7 +942,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '读取时间自动校准见时间设置  ＯＫ
     Public Function ReadAutoTimeRepair() As Boolean
-        mCommandCode = 33
+        mCommandCode = ConnectMain.eCommandCode.cmdReadAutoTimeRepair
         CreateFrame(2, 3, 0)
         Return True
     End Function
@@ -969,7 +969,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         ' Both values must fit in a byte.
         bDate(0) = CType(iAutoRepair, Byte)
         bDate(1) = CType(iRepairTime, Byte)
-        mCommandCode = 34
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteAutoTimeRepair
         CreateFrame(2, 3, 1, 2, bDate)
         Return True
     End Function
@@ -982,7 +982,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取继电器信息  ＯＫ
     Public Function GetRelayInfo() As Boolean
-        mCommandCode = 65
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRelayInfo
         CreateFrame(3, 2, 0)
         Return True
     End Function
@@ -998,7 +998,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '设置继电器信息  ＯＫ
     Public Function SetRelayInfo(ByVal bRelayPar() As Byte) As Boolean
-        mCommandCode = 66
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRelayInfo
         Dim bDate() As Byte
         ReDim bDate(1)
         ' bRelayPar needs at least two bytes; only the first two are sent.
@@ -1031,7 +1031,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '强制打开继电器  ＯＫ
     Public Function OpenRelay(ByVal iPorts() As Byte) As Boolean
 
-        mCommandCode = 67
+        mCommandCode = ConnectMain.eCommandCode.cmdOpenRelay
         Dim bPorts() As Byte = GetPortValue(iPorts)
         CreateFrame(3, 3, 0, 2, bPorts)
         Return True
@@ -1043,7 +1043,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     End Sub
 
     Public Function OpenRelay(ByVal iPort() As Byte, ByVal iNum As Byte) As Boolean
-        mCommandCode = 67
+        mCommandCode = ConnectMain.eCommandCode.cmdOpenRelay
         Dim bPorts() As Byte = GetPortValue(iPort)
         Dim byData(2) As Byte
         Array.Copy(bPorts, byData, 2)
@@ -1056,7 +1056,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '强制关闭继电器   ＯＫ
     Public Function CloseRelay(ByVal iPorts() As Byte) As Boolean
-        mCommandCode = 68
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseRelay
         Dim bPorts() As Byte = GetPortValue(iPorts)
         CreateFrame(3, 3, 1, 2, bPorts)
         Return True
@@ -1071,7 +1071,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '强制保持打开继电器  未检查
     Public Function HoldRelay(ByVal iPorts() As Byte) As Boolean
 
-        mCommandCode = 69
+        mCommandCode = ConnectMain.eCommandCode.cmdHoldRelay
         Dim bPorts() As Byte = GetPortValue(iPorts)
         CreateFrame(3, 3, 2, 2, bPorts)
         Return True
@@ -1085,7 +1085,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '锁定继电器工作状态
     Public Function LockRelay(ByVal iPorts() As Byte) As Boolean
-        mCommandCode = 70
+        mCommandCode = ConnectMain.eCommandCode.cmdLockRelay
         Dim bPorts() As Byte = GetPortValue(iPorts)
         CreateFrame(3, 4, 0, 2, bPorts)
         Return True
@@ -1099,7 +1099,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '解锁继电器工作状态
     Public Function UnlockRelay(ByVal iPorts() As Byte) As Boolean
-        mCommandCode = 71
+        mCommandCode = ConnectMain.eCommandCode.cmdUnlockRelay
         Dim bPorts() As Byte = GetPortValue(iPorts)
         CreateFrame(3, 4, 1, 2, bPorts)
         Return True
@@ -1114,7 +1114,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '获取继电器工作时间  ＯＫ
     '<param name="iPort">继电器端口号</param>
     Public Function GetRelayHoldTime(ByVal iPort As Integer) As Boolean
-        mCommandCode = 80
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRelayHoldTime
         CreateFrame(3, 8, 0, 1, New Byte() {CType(iPort, Byte)})
         Return True
     End Function
@@ -1138,7 +1138,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '<param name="iPort">继电器端口号</param>
     '<param name="iTime">工作时长，单位毫秒</param>
     Public Function SetRelayHoldTime(ByVal iPort As Integer, ByVal iTime As UInt16) As Boolean
-        mCommandCode = 81
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRelayHoldTime
         Dim byPar(2) As Byte
         Dim byTime() As Byte = Int16ToByte(iTime)
         ' Byte 0 is the port and bytes 1 to 2 the time, the same layout GetRelayHoldTime_Return
@@ -1158,7 +1158,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '获取输入口无效卡报警动作  ＯＫ
     '<param name="iPort">感应头端口号</param>
     Public Function GetInvalidCardAlarmOpt(ByVal iPort As Integer) As Boolean
-        mCommandCode = 82
+        mCommandCode = ConnectMain.eCommandCode.cmdGetInvalidCardAlarmOpt
         CreateFrame(3, 10, 1, 1, New Byte() {CType(iPort, Byte)})
         Return True
     End Function
@@ -1180,7 +1180,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '<param name="iPort">感应头端口号</param>
     '<param name="bUse">是否使用</param>
     Public Function SetInvalidCardAlarmOpt(ByVal iPort As Integer, ByVal bUse As Boolean) As Boolean
-        mCommandCode = 83
+        mCommandCode = ConnectMain.eCommandCode.cmdSetInvalidCardAlarmOpt
         Dim byTmp(1) As Byte
         byTmp(0) = CType(iPort, Byte)
         If bUse Then byTmp(1) = 1
@@ -1198,7 +1198,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '获取黑名单内卡报警动作  ＯＫ
     '<param name="iPort">感应头端口号</param>
     Public Function GetBalcklistAlarmOpt(ByVal iPort As Integer) As Boolean
-        mCommandCode = 84
+        mCommandCode = ConnectMain.eCommandCode.cmdGetBalcklistAlarmOpt
         CreateFrame(3, 10, 3, 1, New Byte() {CType(iPort, Byte)})
         Return True
     End Function
@@ -1220,7 +1220,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '<param name="iPort">感应头端口号</param>
     '<param name="bUse">是否使用</param>
     Public Function SetBalcklistAlarmOpt(ByVal iPort As Integer, ByVal bUse As Boolean) As Boolean
-        mCommandCode = 85
+        mCommandCode = ConnectMain.eCommandCode.cmdSetBalcklistAlarmOpt
         Dim byTmp(1) As Byte
         byTmp(0) = CType(iPort, Byte)
         If bUse Then byTmp(1) = 1
@@ -1238,7 +1238,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '获取登记免刷卡设置
     '<param name="iPort">感应头端口号</param>
     Public Function GetRegFree(ByVal iPort As Integer) As Boolean
-        mCommandCode = 86
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRegFree
         CreateFrame(3, 17, 1, 1, New Byte() {CType(iPort, Byte)})
         Return True
     End Function
@@ -1264,7 +1264,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '<param name="bRegUse">设置是否登记免刷卡</param>
     '<param name="iRegTimeGroup">登记成功后执行的事件组</param>
     Public Function SetRegFree(ByVal iPort As Integer, ByVal bUse As Boolean, ByVal bRegUse As Boolean, ByVal iRegTimeGroup As Byte) As Boolean
-        mCommandCode = 87
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRegFree
         Dim byTmp(3) As Byte
         byTmp(0) = CType(iPort, Byte)
         If bUse Then byTmp(1) = 1
@@ -1284,7 +1284,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '清空事件组  OK
     Public Function ClearTimeGroup() As Boolean
-        mCommandCode = 35
+        mCommandCode = ConnectMain.eCommandCode.cmdClearTimeGroup
         CreateFrame(6, 1, 0)
         Return True
     End Function
@@ -1308,7 +1308,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
             mProgressMaxCount = 64
         End If
         mDatabuf.Clear()
-        mCommandCode = 36
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTimeGroup
         CreateFrame(6, 2, 0, 1, bytDate)
         Return True
     End Function
@@ -1429,7 +1429,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         ' Byte 0 is the group index (1 to 64), followed by the 224 bytes from GetBytes.
         bytDate(0) = CType(iGroupIndex, Byte)
         Array.Copy(oWeekTimeGroup.GetBytes, 0, bytDate, 1, 224)
-        mCommandCode = 37
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTimeGroup
         CreateFrame(6, 3, 0, 225, bytDate)
         Return True
     End Function
@@ -1442,7 +1442,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取设备卡信息   OK
     Public Function ReadCardInfo() As Boolean
-        mCommandCode = 38
+        mCommandCode = ConnectMain.eCommandCode.cmdReadCardInfo
         CreateFrame(7, 1, 0)
         Return True
     End Function
@@ -1471,7 +1471,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '清空所有卡
     '<param name="iMode">清空模式，1单算法卡，2多算法卡，3全部</param>
     Public Function ClearCard(ByVal iMode As Byte) As Boolean
-        mCommandCode = 39
+        mCommandCode = ConnectMain.eCommandCode.cmdClearCard
         mParValue = iMode
         CreateFrame(7, 2, 0, 1, New Byte() {iMode})
         Return True
@@ -1489,7 +1489,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     Public Function GetCardList(ByVal iMode As Byte) As Boolean
         ' Works in two stages. Card info comes first to learn how many cards are stored, then the
         ' list request carrying the mode byte.
-        mCommandCode = 40
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCardList
         If iMode < 0 Or iMode > 3 Then Return False
         mParValue = iMode
         mProgressMaxCount = 2
@@ -1587,7 +1587,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '读取设备卡信息
     Public Function GetCard(ByVal iCard As UInt32) As Boolean
-        mCommandCode = 41
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCard
         CreateFrame(7, 3, 1, 4, Int32ToByte(iCard))
         mParValue = iCard
         Return True
@@ -1621,7 +1621,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         ' Splits the list into frames of up to 10 cards: byte 0 is the count, then 13 bytes per
         ' card. Example: 23 cards give frames of 131, 131 and 1 + 3 × 13 = 40 bytes. An empty list
         ' queues no frame.
-        mCommandCode = 42
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteCardList
         mParValue = oCardList
         Dim iSingleFrameCardNum As Integer = 10
         Dim singleCardLen As Integer = 13
@@ -1720,7 +1720,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     Public Function WriteSortCardList(ByVal oCardList As List(Of Card)) As Boolean
         ' Sends a start frame (par 1), data frames of up to 10 cards (par 2) and an end frame (par
         ' 3). The caller's list is sorted in place before the frames are built.
-        mCommandCode = 92
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSortCardList
         mParValue = oCardList
         oCardList.Sort()
         CreateFrame(7, 6, 1)
@@ -1818,7 +1818,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     Public Function DeleteCardList(ByVal oCardList As List(Of Card)) As Boolean
         ' Uses the same framing as WriteCardList but with 4-byte card numbers taken from Card.ma,
         ' so full frames are 1 + 40 = 41 bytes. An empty list queues no frame.
-        mCommandCode = 43
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteCardList
         mParValue = oCardList
         Dim iSingleFrameCardNum As Integer = 10
         Dim singleCardLen As Integer = 4
@@ -1897,7 +1897,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '获取记录信息
     Public Function GetRecordInfo() As Boolean
-        mCommandCode = 44
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRecordInfo
         CreateFrame(8, 1, 0)
         Return True
     End Function
@@ -2010,7 +2010,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '********************************************************************
     '清空所有记录
     Public Function ClearAllRecord() As Boolean
-        mCommandCode = 45
+        mCommandCode = ConnectMain.eCommandCode.cmdClearAllRecord
         CreateFrame(8, 2, 0)
         Return True
     End Function
@@ -2024,7 +2024,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     '清空记录
     '<param name="iRecordMode">记录编码，1刷卡记录，2按钮记录，3软件命令记录，4报警记录，5系统状态记录，10全部记录</param>
     Public Function ClearRecordOnly(ByVal iRecordMode As Record.eRecordType) As Boolean
-        mCommandCode = 46
+        mCommandCode = ConnectMain.eCommandCode.cmdClearRecordOnly
         mParValue = iRecordMode
         CreateFrame(8, 2, 1, 1, New Byte() {GetRecordNumOnType(iRecordMode)})
         Return True
@@ -2047,7 +2047,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         If bCircle Then
             bArg(5) = 1
         End If
-        mCommandCode = 47
+        mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdFlag
         mParValue = iRecordMode
         CreateFrame(8, 3, 0, 6, bArg)
         Return True
@@ -2066,7 +2066,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         Dim bArg(4) As Byte
         bArg(0) = GetRecordNumOnType(iRecordMode)
         Array.Copy(Int32ToByte(CType(lRecordAddr, UInt32)), 0, bArg, 1, 4)
-        mCommandCode = 48
+        mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdEndFlag
         mParValue = iRecordMode
         CreateFrame(8, 3, 1, 5, bArg)
         Return True
@@ -2089,7 +2089,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         Array.Copy(Int32ToByte(lBeginAddr), 0, bArg, 1, 4)
         Array.Copy(Int16ToByte(lCount), 0, bArg, 5, 2)
         mProgressMaxCount = lCount
-        mCommandCode = 49
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecordOnFlay
         mParValue = iRecordMode
         CreateFrame(8, 4, 0, 7, bArg)
         Return True
@@ -2199,7 +2199,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
     Public Function ReadRecord(ByVal iRecordMode As Record.eRecordType, ByVal lCount As Integer) As Boolean
         ' Step 1 only asks for record info. The read frames are queued once the info reply shows
         ' how many records are new.
-        mCommandCode = 50
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecord
         mReadRecordMode = iRecordMode
         mReadRecordMaxCount = lCount
         mReadRecordStep = 1

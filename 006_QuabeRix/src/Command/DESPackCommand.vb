@@ -42,7 +42,7 @@ Namespace Command
 
 			If mActivityPacket Is Nothing Then
 				' Command 0x1F refreshes its time data just before its frame is built.
-				If mCommandCode = &H1F Then
+				If mCommandCode = ConnectMain.eCommandCode.cmdWriteTime Then
 					UpdateWriteCmdTimeData()
 				End If
 

@@ -28,7 +28,7 @@ Namespace Command
 			If mActivityPacket Is Nothing Then
 				' Command 0x1F refreshes its time data just before its frame is built. A resend
 				' reuses the built frame and the time in it.
-				If mCommandCode = &H1F Then
+				If mCommandCode = ConnectMain.eCommandCode.cmdWriteTime Then
 					UpdateWriteCmdTimeData()
 				End If
 

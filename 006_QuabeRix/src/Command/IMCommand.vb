@@ -341,9 +341,9 @@ Namespace Command
 
 					Return False
 				Else
-					' A resend of command 40 drops the data collected so far and restarts progress
-					' at 2.
-					If mCommandCode = 40 Then
+					' A resend of cmdGetCardList drops the data collected so far and restarts
+					' progress at 2.
+					If mCommandCode = ConnectMain.eCommandCode.cmdGetCardList Then
 						mDatabuf.Clear()
 						mProgressValue = 2
 					End If

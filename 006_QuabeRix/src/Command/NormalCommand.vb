@@ -26,7 +26,7 @@ Namespace Command
             If mActivityPacket Is Nothing Then
                 ' Command &H1F runs UpdateWriteCmdTimeData only when the packet is first built;
                 ' resends reuse that packet.
-                If mCommandCode = &H1F Then UpdateWriteCmdTimeData()
+                If mCommandCode = ConnectMain.eCommandCode.cmdWriteTime Then UpdateWriteCmdTimeData()
                 mActivityPacket = New QuabeRix.Packet.NormalPacket.NormalPacket(mInfo, mCmdData.Item(mActivityPacketIndex))
             End If
             Return mActivityPacket.PacketData

@@ -37,7 +37,7 @@ Namespace Command
 
             If mActivityPacket Is Nothing Then
                 ' Command &H1F runs UpdateWriteCmdTimeData just before the packet is first built.
-                If mCommandCode = &H1F Then UpdateWriteCmdTimeData()
+                If mCommandCode = ConnectMain.eCommandCode.cmdWriteTime Then UpdateWriteCmdTimeData()
                 Dim oData As QuabeRix.Packet.ReaderPacket.ReaderPacketData = mCmdData.Item(mActivityPacketIndex)
                 ' A broadcast packet is made through CreatePacket with &HFFFF, not through the
                 ' constructor that takes mInfo alone.

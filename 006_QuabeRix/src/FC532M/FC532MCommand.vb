@@ -72,7 +72,7 @@ Public Class FC532MCommand
 
 #Region "读取设备硬件版本号"
     Public Function ReadEquptVer() As Boolean
-        MyBase.mCommandCode = 7
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdReadEquptVer
         MyBase.CreateFrame(1, 3)
         Return True
     End Function
@@ -91,7 +91,7 @@ Public Class FC532MCommand
 #Region "基础命令"
 #Region "写入创建日期"
     Public Function WriteCreateDate(ByVal oDate As Date) As Boolean
-        MyBase.mCommandCode = 300
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdWriteCreateDate
         Dim bData(2) As Byte
         ' The year is sent as an offset from 2000, so year 2000+n is sent as n. A year below 2000
         ' gives a negative value that a byte cannot hold.
@@ -109,7 +109,7 @@ Public Class FC532MCommand
 #End Region
 #Region "读取创建日期"
     Public Function ReadCreateDate() As Boolean
-        MyBase.mCommandCode = 301
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdReadCreateDate
         ' Read commands use the matching write index with 0x80 added: 0x04/0x84, 0x05/0x85, and so
         ' on up to 0x09/0x89.
         MyBase.CreateFrame(1, &H84S)
@@ -134,7 +134,7 @@ Public Class FC532MCommand
 #End Region
 #Region "写入读卡器能操作的卡类型"
     Public Function SetReaderInfo(ByVal iCardType As BitArray) As Boolean
-        MyBase.mCommandCode = 64
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdSetReaderInfo
         Dim oCmdData(1) As Byte
         iCardType.CopyTo(oCmdData, 0)
         ' BitArray.CopyTo puts bit 0 in the low bit of byte 0. The reverse sends bits 8–15 first.
@@ -150,7 +150,7 @@ Public Class FC532MCommand
 #End Region
 #Region "读取读卡器能操作的卡类型"
     Public Function GetReaderInfo() As Boolean
-        MyBase.mCommandCode = 63
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdGetReaderInfo
         MyBase.CreateFrame(1, &H85S)
         Return True
     End Function
@@ -168,7 +168,7 @@ Public Class FC532MCommand
 #End Region
 #Region "设置读卡器输出的卡号"
     Public Function SetReaderOutput(ByVal iCardByteType As Byte, ByVal iCardDataOrder As Byte) As Boolean
-        MyBase.mCommandCode = 74
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdSetReaderOutput
         Dim oCmdData As Byte() = {iCardByteType, iCardDataOrder}
         MyBase.CreateFrame(1, 6, 2, oCmdData)
         Return True
@@ -180,7 +180,7 @@ Public Class FC532MCommand
 #End Region
 #Region "读取读卡器输出的卡号定义"
     Public Function GetReaderOutput() As Boolean
-        MyBase.mCommandCode = 75
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdGetReaderOutput
         MyBase.CreateFrame(1, &H86S)
         Return True
     End Function
@@ -193,7 +193,7 @@ Public Class FC532MCommand
 #End Region
 #Region "设置所有卡的认证密码"
     Public Function SetICCheckPassword(ByVal iUse As Boolean, ByVal iSection As Byte, ByVal iSectionCheckType As Byte, ByVal sPassword As String, ByVal iPasswordType As Byte, ByVal iCheckBlockUse As Boolean, ByVal iBlockDataIndex As Byte, ByVal iCheckDataLen As Byte, ByVal sCheckBlock As String) As Boolean
-        MyBase.mCommandCode = 112
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdSetICCheckPassword
         sPassword = CheckHexLen(sPassword, ICPasswordLen)
         ' When the check block is disabled, its length is forced to 0 and sCheckBlock is ignored,
         ' so all 16 block bytes are sent as zeros.
@@ -236,7 +236,7 @@ Public Class FC532MCommand
 #End Region
 #Region "获得所有卡的认证密码"
     Public Function GetICCheckPassword() As Boolean
-        MyBase.mCommandCode = 113
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdGetICCheckPassword
         MyBase.CreateFrame(1, &H87S)
         Return True
     End Function
@@ -265,7 +265,7 @@ Public Class FC532MCommand
 #End Region
 #Region "设置IC卡数据规则"
     Public Function SetICCardDataRule(ByVal iUse As Boolean, ByVal iSection As Byte, ByVal iSectionCheckType As Byte, ByVal sPassword As String, ByVal iPasswordType As Byte, ByVal iCardByteLen As Byte, ByVal iCardDataIndex As Byte) As Boolean
-        MyBase.mCommandCode = 303
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdSetICCardDataRule
         sPassword = CheckHexLen(sPassword, ICPasswordLen)
         Dim iList As New List(Of Byte)(30)
         If iUse = True Then iList.Add(&H1S) Else iList.Add(0)
@@ -288,7 +288,7 @@ Public Class FC532MCommand
 #End Region
 #Region "读取IC卡数据规则"
     Public Function GetICCardDataRule() As Boolean
-        MyBase.mCommandCode = 302
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdGetICCardDataRule
         MyBase.CreateFrame(1, &H88S)
         Return True
     End Function
@@ -329,7 +329,7 @@ Public Class FC532MCommand
 
 #Region "TTL输出功能"
     Public Function SetTTLOutput(ByVal bUse As Boolean, ByVal iBaudrate As Byte, ByVal iParity As Byte, ByVal iDataBit As Byte, ByVal iStopBit As Byte) As Boolean
-        MyBase.mCommandCode = 304
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdSetTTLOutput
         ' The enable flag is 1 or 0, and the other four values are passed to the device unchanged
         ' as its own setting codes.
         Dim oCmdData(4) As Byte
@@ -348,7 +348,7 @@ Public Class FC532MCommand
 #End Region
 #Region "TTL输出获取"
     Public Function GetTTLOutput() As Boolean
-        MyBase.mCommandCode = 305
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdGetTTLOutput
         MyBase.CreateFrame(1, &H89S)
         Return True
     End Function
@@ -369,7 +369,7 @@ Public Class FC532MCommand
 
 #Region "格式化"
     Public Function Format() As Boolean
-        MyBase.mCommandCode = 25
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdIniEqupt
         MyBase.CreateFrame(1, &HFFS)
         Return True
     End Function
@@ -381,7 +381,7 @@ Public Class FC532MCommand
 
 #Region "设置蜂鸣器"
     Public Function ActiveBuzzer(ByVal iCount As Byte) As Boolean
-        MyBase.mCommandCode = 310
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdActiveBuzzer
         ' Counts above 10 return False and no frame is built.
         If iCount > 10 Then Return False
         MyBase.CreateFrame(1, 10, 1, New Byte() {iCount})
@@ -395,7 +395,7 @@ Public Class FC532MCommand
 
 #Region "设置指示灯"
     Public Function ActiveLED(ByVal iType As Byte) As Boolean
-        MyBase.mCommandCode = 311
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdActiveLED
         MyBase.CreateFrame(1, 11, 1, New Byte() {iType})
         Return True
     End Function
@@ -409,7 +409,7 @@ Public Class FC532MCommand
 #Region "型_卡片相关命令"
 #Region "选卡"
     Public Function IC_SelectCard() As Boolean
-        MyBase.mCommandCode = 307
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdIC_SelectCard
         MyBase.CreateFrame(2, 0)
         Return True
     End Function
@@ -432,7 +432,7 @@ Public Class FC532MCommand
 
 #Region "读卡数据"
     Public Function IC_ReadData(ByVal iSection As Byte, ByVal iBlock As Byte, ByVal iReadCount As Byte, ByVal iPasswordType As Byte, ByVal iPassword As Byte()) As Boolean
-        MyBase.mCommandCode = 308
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdIC_ReadData
         Dim iList As New List(Of Byte)(10)
         ' Sections 0–31 allow blocks 0–3, and sections 32–39 allow blocks 0–15. Out-of-range input
         ' returns False without building a frame.
@@ -482,7 +482,7 @@ Public Class FC532MCommand
 #End Region
 #Region "写入数据卡"
     Public Function IC_WriteData(ByVal iSection As Byte, ByVal iBlock As Byte, ByVal iWriteBlockCount As Byte, ByVal iPasswordType As Byte, ByVal iPassword As Byte(), ByVal bWriteData As Byte()) As Boolean
-        MyBase.mCommandCode = 309
+        MyBase.mCommandCode = ConnectMain.eCommandCode.cmdIC_WriteData
         Dim iList As New List(Of Byte)(90)
         If iSection > 39 Then Return False
         If iSection <= 31 Then

@@ -74,7 +74,7 @@ Public Class FC8832Command
         ' 7. The serial must encode to at least 16 ASCII bytes or Array.Copy throws, and bytes
         ' past 16 are dropped.
         If sPassword <> "D7634671401A4011" Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
 
         Dim bPW() As Byte = ModTool.HexToByte("D7634671401A4011")
@@ -92,7 +92,7 @@ Public Class FC8832Command
     End Sub
     Public Function WriteSN_Bro(sSN As String, sPassword As String) As Boolean
         If sPassword <> "9F15C42A8DA467D3" Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
 
         Dim bPW() As Byte = ModTool.HexToByte("D7634671401A4011")
@@ -116,7 +116,7 @@ Public Class FC8832Command
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function ReadSN(bBroadcast As Boolean) As Boolean
-        mCommandCode = 1
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSN
         CreateFrame(&H1, &H2, &H0)
 
         mBroadcast = bBroadcast
@@ -135,7 +135,7 @@ Public Class FC8832Command
 #Region "通信密码"
 
     Public Function WriteConnPassword(sPassword As String) As Boolean
-        mCommandCode = 2
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteConnPassword
         ' The password is sent as 4 bytes, and mNewPassword keeps the hex text.
         mParValue = ModTool.CheckHexLen(sPassword, 8)
         mNewPassword = CStr(mParValue)
@@ -149,7 +149,7 @@ Public Class FC8832Command
     End Sub
 
     Public Function ReadConnPassword(sCheckPassword As String, bBroadcast As Boolean) As Boolean
-        mCommandCode = 3
+        mCommandCode = ConnectMain.eCommandCode.cmdReadConnPassword
         ' The check password is sent as 7 bytes (14 hex digits).
         Dim bData() As Byte = ModTool.HexToByte(ModTool.CheckHexLen(sCheckPassword, 14))
         CreateFrame(&H1, &H4, &H0, 7, bData)
@@ -165,7 +165,7 @@ Public Class FC8832Command
     End Sub
 
     Public Function DeleteConnPassword(sCheckPassword As String, bBroadcast As Boolean) As Boolean
-        mCommandCode = 4
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteConnPassword
         ' mNewPassword is set to eight 'F' characters.
         mNewPassword = New String("F"c, 8)
         Dim bData() As Byte = ModTool.HexToByte(ModTool.CheckHexLen(sCheckPassword, 14))
@@ -182,7 +182,7 @@ Public Class FC8832Command
 #Region "TCP"
 
     Public Function GetTCPInfo(bBroadcast As Boolean) As Boolean
-        mCommandCode = 8
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTCPInfo
         CreateFrame(&H1, &H6, &H0)
         mBroadcast = bBroadcast
         Return True
@@ -201,7 +201,7 @@ Public Class FC8832Command
     End Sub
 
     Public Function SetTCPInfo(oTCP As TCPInfo, bBroadcast As Boolean) As Boolean
-        mCommandCode = 9
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPInfo
 
         ' The argument must be a TCPInfo_FC8000 or the cast throws. SetTCPMAC sends the same
         ' payload with parameter 0xF1.
@@ -218,7 +218,7 @@ Public Class FC8832Command
     End Sub
 
     Public Function SetTCPMAC(oTCP As TCPInfo, bBroadcast As Boolean) As Boolean
-        mCommandCode = 10
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPMAC
 
         Dim oFC As TCPInfo_FC8000 = oTCP
         Dim iPar() As Byte = oFC.GetBytes
@@ -242,7 +242,7 @@ Public Class FC8832Command
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function ReadEquptDeadline() As Boolean
-        mCommandCode = 5
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptDeadline
         CreateFrame(&H1, &H7, &H0)
         Return True
     End Function
@@ -256,7 +256,7 @@ Public Class FC8832Command
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, iValue)
     End Sub
     Public Function WriteEquptDeadline(lDeadline As Long) As Boolean
-        mCommandCode = 6
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteEquptDeadline
         ' The deadline is sent as 2 bytes, and the read reply is also 2 bytes.
         CreateFrame(&H1, &H7, &H1, 2, ModTool.Int16ToByte(lDeadline))
         Return True
@@ -272,7 +272,7 @@ Public Class FC8832Command
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function ReadEquptVer() As Boolean
-        mCommandCode = 7
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptVer
         CreateFrame(&H1, &H8, &H0)
         Return True
     End Function
@@ -292,7 +292,7 @@ Public Class FC8832Command
     ''' 读取控制器状态信息
     ''' </summary>
     Public Function ReadSystemState() As Boolean
-        mCommandCode = 95
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSystemState
         CreateFrame(&H1, &H9, &H0)
         Return True
     End Function
@@ -346,7 +346,7 @@ Public Class FC8832Command
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function ReadRecordMode() As Boolean
-        mCommandCode = 17
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecordMode
         CreateFrame(&H1, &HA, &H81)
         Return True
     End Function
@@ -367,7 +367,7 @@ Public Class FC8832Command
     Public Function WriteRecordMode(lMode As Byte) As Boolean
         Dim bData(0) As Byte
         bData(0) = lMode
-        mCommandCode = 16
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteRecordMode
         CreateFrame(&H1, &HA, &H1, 1, bData)
         Return True
     End Function
@@ -381,7 +381,7 @@ Public Class FC8832Command
     ''' </summary>
     ''' <returns></returns>
     Public Function BeginWatch(bBroadcast As Boolean) As Boolean
-        mCommandCode = 20
+        mCommandCode = ConnectMain.eCommandCode.cmdBeginWatch
         CreateFrame(&H1, &HB, &H0)
 
         Return True
@@ -397,7 +397,7 @@ Public Class FC8832Command
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function CloseWatch(bBroadcast As Boolean) As Boolean
-        mCommandCode = 22
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseWatch
         CreateFrame(&H1, &HB, &H1)
         Return True
     End Function
@@ -412,7 +412,7 @@ Public Class FC8832Command
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function GetState() As Boolean
-        mCommandCode = 51
+        mCommandCode = ConnectMain.eCommandCode.cmdGetState
         CreateFrame(&H1, &HE, &H0)
         Return True
     End Function
@@ -478,7 +478,7 @@ Public Class FC8832Command
         ' The alarm flags fill two bytes, with bit 0 in the low bit of the first byte, and the
         ' bytes are then swapped. Example: only bit 0 set gives {0x01, 0x00}, which is sent as
         ' {0x00, 0x01}.
-        mCommandCode = 62
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseAlarm
         Dim bData(1) As Byte
         bAlarmFlg.CopyTo(bData, 0)
         Array.Reverse(bData)
@@ -494,7 +494,7 @@ Public Class FC8832Command
     ''' 恢复出厂设置
     ''' </summary>
     Public Function IniEqupt() As Boolean
-        mCommandCode = 25
+        mCommandCode = ConnectMain.eCommandCode.cmdIniEqupt
         CreateFrame(&H1, &HF, &H0)
         Return True
     End Function
@@ -513,7 +513,7 @@ Public Class FC8832Command
     ''' <remarks></remarks>
     Public Function SearchEquptOnNetNum(lNetNum As Long, bBroadcast As Boolean) As Boolean
         Dim bData() As Byte = ModTool.Int16ToByte(lNetNum)
-        mCommandCode = 26
+        mCommandCode = ConnectMain.eCommandCode.cmdSearchEquptOnNetNum
         MyBase.CreateFrame(&H1, &HFE, &H0, 2, bData)
         mBroadcast = bBroadcast
         Return True
@@ -549,7 +549,7 @@ Public Class FC8832Command
     ''' <remarks></remarks>
     Public Function SetEquptNetNum(lNetNum As Long, bBroadcast As Boolean) As Boolean
         Dim Data() As Byte = ModTool.Int16ToByte(lNetNum)
-        mCommandCode = 27
+        mCommandCode = ConnectMain.eCommandCode.cmdSetEquptNetNum
         MyBase.CreateFrame(&H1, &HFE, &H1, 2, Data)
         mBroadcast = bBroadcast
         Return True
@@ -563,7 +563,7 @@ Public Class FC8832Command
 #Region "巡检"
 
     Public Function SetReaderStateCheck(bUse As Boolean) As Boolean
-        mCommandCode = 96
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderStateCheck
         Dim iData(0) As Byte
         If bUse = True Then iData(0) = 1
         Me.CreateFrame(&H1, &H81, &H0, 1, iData)
@@ -575,7 +575,7 @@ Public Class FC8832Command
     End Sub
 
     Public Function GetReaderStateCheck() As Boolean
-        mCommandCode = 97
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReaderStateCheck
         Me.CreateFrame(&H1, &H81, &H1)
         Return True
     End Function
@@ -592,7 +592,7 @@ Public Class FC8832Command
         iData(0) = iAddr
         If bUse = True Then iData(1) = 1
         Array.Copy(ModTool.Int32ToByte(dCard), 0, iData, 2, 4)
-        mCommandCode = 64
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderInfo
         Me.CreateFrame(&H1, &H82, &H0, 6, iData)
         Return True
 
@@ -605,7 +605,7 @@ Public Class FC8832Command
     Public Function GetReaderInfo(iAddr As Byte) As Boolean
         Dim iData(0) As Byte
         iData(0) = iAddr
-        mCommandCode = 63
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReaderInfo
         Me.CreateFrame(&H1, &H82, &H1, 1, iData)
         Return True
     End Function
@@ -632,7 +632,7 @@ Public Class FC8832Command
     End Function
 
     Public Function GetReaderInfoAll() As Boolean
-        mCommandCode = 98
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReaderInfoAll
         CreateFrame(&H1, &H82, &H2)
         mProgressMaxCount = 64
         Return True
@@ -682,7 +682,7 @@ Public Class FC8832Command
     Public Function CheckReaderState(iAddr As Byte) As Boolean
         Dim iData(0) As Byte
         iData(0) = iAddr
-        mCommandCode = 99
+        mCommandCode = ConnectMain.eCommandCode.cmdCheckReaderState
         Me.CreateFrame(&H1, &H82, &H3, 1, iData)
         Return True
     End Function
@@ -709,7 +709,7 @@ Public Class FC8832Command
     ''' </summary>
     ''' <returns></returns>
     Public Function ReadTime() As Boolean
-        mCommandCode = 30
+        mCommandCode = ConnectMain.eCommandCode.cmdReadTime
         CreateFrame(&H2, &H1, &H0)
         Return True
     End Function
@@ -730,7 +730,7 @@ Public Class FC8832Command
     ''' <remarks></remarks>
     Public Function WriteTime(bBroadcast As Boolean) As Boolean
         Dim bData() As Byte = ModTool.DateToBCD(DateTime.Now)
-        mCommandCode = 31
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTime
         CreateFrame(&H2, &H2, &H0, 7, bData)
         Return True
     End Function
@@ -749,7 +749,7 @@ Public Class FC8832Command
 
     Public Function WriteTimeDefine(oDate As DateTime) As Boolean
         Dim bData() As Byte = ModTool.DateToBCD(oDate)
-        mCommandCode = 32
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTimeDefine
         CreateFrame(&H2, &H2, &H0, 7, bData)
         Return True
     End Function
@@ -764,7 +764,7 @@ Public Class FC8832Command
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function ReadAutoTimeRepair() As Boolean
-        mCommandCode = 33
+        mCommandCode = ConnectMain.eCommandCode.cmdReadAutoTimeRepair
         CreateFrame(&H2, &H3, &H0)
         Return True
     End Function
@@ -785,7 +785,7 @@ Public Class FC8832Command
         Dim bData(1) As Byte
         bData(0) = iAutoRepair
         bData(1) = iRepairTime
-        mCommandCode = 34
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteAutoTimeRepair
         CreateFrame(&H2, &H3, &H1, 2, bData)
         Return True
     End Function
@@ -807,7 +807,7 @@ Public Class FC8832Command
     ''' </summary>
     ''' <returns></returns>
     Public Function GetRelayInfo() As Boolean
-        mCommandCode = 65
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRelayInfo
         CreateFrame(&H3, &H1, &H0)
         Return True
     End Function
@@ -828,7 +828,7 @@ Public Class FC8832Command
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function SetRelayInfo(bRelayPar() As Byte) As Boolean
-        mCommandCode = 66
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRelayInfo
         ' The relay table must be exactly 65 (0x41) bytes; other lengths are refused before any
         ' frame is built. The clone keeps later changes to the caller's array out of the packet.
         If bRelayPar.Length <> &H41 Then Return False
@@ -876,7 +876,7 @@ Public Class FC8832Command
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function OpenRelay(iPorts() As Byte) As Boolean
-        mCommandCode = 67
+        mCommandCode = ConnectMain.eCommandCode.cmdOpenRelay
         Dim bPorts() As Byte = GetPortValue(iPorts)
         CreateFrame(&H3, &H2, &H0, 9, bPorts)
         Return True
@@ -893,7 +893,7 @@ Public Class FC8832Command
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function OpenRelay(iPort() As Byte, iNum As Byte) As Boolean
-        mCommandCode = 67
+        mCommandCode = ConnectMain.eCommandCode.cmdOpenRelay
 
         Dim bPorts() As Byte = GetPortValue(iPort)
         ' Single-port form: byte 0 is the port number and bytes 1 to 9 hold the port bits, 10
@@ -915,7 +915,7 @@ Public Class FC8832Command
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function CloseRelay(iPorts() As Byte) As Boolean
-        mCommandCode = 68
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseRelay
         Dim bPorts() As Byte = GetPortValue(iPorts)
         CreateFrame(&H3, &H2, &H1, 9, bPorts)
         Return True
@@ -931,7 +931,7 @@ Public Class FC8832Command
     ''' <param name="iPorts"></param>
     ''' <returns></returns>
     Public Function HoldRelay(iPorts() As Byte) As Boolean
-        mCommandCode = 69
+        mCommandCode = ConnectMain.eCommandCode.cmdHoldRelay
         Dim bPorts() As Byte = GetPortValue(iPorts)
         CreateFrame(&H3, &H2, &H2, 9, bPorts)
         Return True
@@ -946,7 +946,7 @@ Public Class FC8832Command
     ''' </summary>
     ''' <returns></returns>
     Public Function LockRelay(iPorts() As Byte) As Boolean
-        mCommandCode = 70
+        mCommandCode = ConnectMain.eCommandCode.cmdLockRelay
         Dim bPorts() As Byte = GetPortValue(iPorts)
         CreateFrame(&H3, &H3, &H0, 8, bPorts)
         Return True
@@ -957,7 +957,7 @@ Public Class FC8832Command
     End Sub
 
     Public Function UnlockRelay(iPorts() As Byte) As Boolean
-        mCommandCode = 71
+        mCommandCode = ConnectMain.eCommandCode.cmdUnlockRelay
         Dim bPorts() As Byte = GetPortValue(iPorts)
         CreateFrame(&H3, &H3, &H1, 8, bPorts)
         Return True
@@ -971,7 +971,7 @@ Public Class FC8832Command
     'Car///////////////////////////////////////////////////////////////////////////////////////
 #Region "卡"
     Public Function ReadCardInfo() As Boolean
-        mCommandCode = 38
+        mCommandCode = ConnectMain.eCommandCode.cmdReadCardInfo
         CreateFrame(&H7, &H1, &H0)
         Return True
     End Function
@@ -998,7 +998,7 @@ Public Class FC8832Command
     End Function
 
     Public Function ClearCard(iMode As Byte) As Boolean
-        mCommandCode = 39
+        mCommandCode = ConnectMain.eCommandCode.cmdClearCard
         mParValue = iMode
         CreateFrame(&H7, &H2, &H0, 1, New Byte() {iMode})
         Return True
@@ -1018,7 +1018,7 @@ Public Class FC8832Command
     ''' </summary>
     ''' <returns></returns>
     Public Function GetCardList(iMode As Byte) As Boolean
-        mCommandCode = 40
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCardList
         ' Only modes 0 to 3 are accepted.
         If iMode < 0 Or iMode > 3 Then Return False
         mParValue = iMode
@@ -1115,7 +1115,7 @@ Public Class FC8832Command
     End Sub
 
     Public Function GetCard(iCard As UInt32) As Boolean
-        mCommandCode = 41
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCard
         ' Byte 0 stays 0. The card number goes in bytes 1 to 4.
         Dim iData() As Byte = New Byte(4) {}
         Array.Copy(ModTool.Int32ToByte(iCard), 0, iData, 1, 4)
@@ -1160,7 +1160,7 @@ Public Class FC8832Command
         ' records, so a full frame is 307 bytes. Example: 7 cards give frames of 307, 307 and 105
         ' bytes. Every list item must be an FC8832Card or the cast throws. An empty list creates
         ' no frame.
-        mCommandCode = 42
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteCardList
         mParValue = oCardList
         Dim iMaxCount As Integer = 3
         Dim iLen As Integer = 101
@@ -1257,7 +1257,7 @@ Public Class FC8832Command
     ''' and an end frame (par 2), so the progress maximum is the card count + 2.
     ''' </summary>
     Public Function WriteSortCardList(oCardList As List(Of Card)) As Boolean
-        mCommandCode = 92
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSortCardList
         mParValue = oCardList
 
         oCardList.Sort()
@@ -1360,7 +1360,7 @@ Public Class FC8832Command
         ' Sends up to 10 cards per frame. Each frame has a 4-byte count followed by 5-byte
         ' entries: byte 0 is 0 and bytes 1 to 4 hold the card number. A full frame is 54 bytes.
         ' Example: 25 cards give frames of 54, 54 and 29 bytes.
-        mCommandCode = 43
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteCardList
         mParValue = oCardList
         Dim iMaxCount As Integer = 10
         Dim iLen As Integer = 5
@@ -1440,7 +1440,7 @@ Public Class FC8832Command
     ''' </summary>
     ''' <returns></returns>
     Public Function GetRecordInfo() As Boolean
-        mCommandCode = 44
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRecordInfo
         CreateFrame(&H8, &H1, &H0)
         Return True
     End Function
@@ -1559,7 +1559,7 @@ Public Class FC8832Command
     ''' </summary>
     ''' <returns></returns>
     Public Function ClearAllRecord() As Boolean
-        mCommandCode = 45
+        mCommandCode = ConnectMain.eCommandCode.cmdClearAllRecord
         CreateFrame(&H8, &H2, &H0)
         Return True
     End Function
@@ -1572,7 +1572,7 @@ Public Class FC8832Command
     ''' </summary>
     ''' <returns></returns>
     Public Function ClearRecordOnly(iRecordMode As Record.eRecordType) As Boolean
-        mCommandCode = 46
+        mCommandCode = ConnectMain.eCommandCode.cmdClearRecordOnly
         mParValue = iRecordMode
         CreateFrame(&H8, &H2, &H1, 1, New Byte() {GetRecordNumOnType(iRecordMode)})
         Return True
@@ -1594,7 +1594,7 @@ Public Class FC8832Command
         bData(0) = GetRecordNumOnType(iRecordMode)
         Array.Copy(Int32ToByte(lUpdateAddr), 0, bData, 1, 4)
         If bCircle = True Then bData(5) = 1
-        mCommandCode = 47
+        mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdFlag
         mParValue = iRecordMode
         CreateFrame(&H8, &H3, &H0, 6, bData)
         Return True
@@ -1617,7 +1617,7 @@ Public Class FC8832Command
 
         Array.Copy(Int32ToByte(lRecordAddr), 0, bData, 1, 4)
 
-        mCommandCode = 48
+        mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdEndFlag
         mParValue = iRecordMode
         CreateFrame(&H8, &H3, &H1, 5, bData)
         Return True
@@ -1642,7 +1642,7 @@ Public Class FC8832Command
         Array.Copy(Int32ToByte(lBeginAddr), 0, bData, 1, 4)
         Array.Copy(Int32ToByte(lCount), 0, bData, 5, 4)
         mProgressMaxCount = lCount
-        mCommandCode = 49
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecordOnFlay
         mParValue = iRecordMode
         CreateFrame(&H8, &H4, &H0, 9, bData)
         Return True
@@ -1754,7 +1754,7 @@ Public Class FC8832Command
     ''' <param name="lCount"></param>
     ''' <returns></returns>
     Public Function ReadRecord(iRecordMode As Record.eRecordType, lCount As Integer) As Boolean
-        mCommandCode = 50
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecord
         mReadRecordMode = iRecordMode
         mReadRecordMaxCount = lCount
         mReadRecordStep = 1

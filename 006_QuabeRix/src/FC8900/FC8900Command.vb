@@ -53,7 +53,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Dim tPassword As Byte() = ModTool.HexToByte("03A0F900988B20A5")
         Dim tSN As Byte() = ModTool.gASCII.GetBytes(sSN)
         If tSN.Length <> 16 Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
         Dim bData() As Byte = New Byte(23) {}
         Array.Copy(tPassword, bData, 5)
@@ -77,7 +77,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Dim tPassword As Byte() = ModTool.HexToByte("FC656533FFCF3592")
         Dim tSN As Byte() = ModTool.gASCII.GetBytes(sSN)
         If tSN.Length <> 16 Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
         Dim bData() As Byte = New Byte(23) {}
         Array.Copy(tPassword, bData, 5)
@@ -93,7 +93,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function ReadSN(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 1
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSN
         CreateFrame(1, 2, 0)
         mBroadcast = bBroadcast
         Return True
@@ -113,7 +113,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' mNewPassword and mParValue.
     ''' </summary>
     Public Overloads Function WriteConnPassword(ByVal sPassword As String) As Boolean
-        mCommandCode = 2
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteConnPassword
         mNewPassword = ModTool.CheckHexLen(sPassword, 8)
         mParValue = mNewPassword
         Dim bPasswordByte() As Byte = ModTool.HexToByte(mNewPassword)
@@ -130,7 +130,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' 7 bytes the frame declares.
     ''' </summary>
     Public Overloads Function ReadConnPassword(ByVal sCheckPassword As String, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 3
+        mCommandCode = ConnectMain.eCommandCode.cmdReadConnPassword
         Dim bPasswordByte() As Byte = ModTool.HexToByte(ModTool.CheckHexLen(sCheckPassword, 14))
         CreateFrame(1, 4, 0, 7, bPasswordByte)
         mBroadcast = bBroadcast
@@ -145,7 +145,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function DeleteConnPassword(ByVal sCheckPassword As String, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 4
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteConnPassword
         ' mNewPassword becomes eight 'F' digits, which is four 0xFF bytes.
         mNewPassword = New String("F"c, 8)
         Dim bPasswordByte() As Byte = ModTool.HexToByte(ModTool.CheckHexLen(sCheckPassword, 14))
@@ -159,7 +159,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
     '---------------------------------------------------------------------------
     Public Overloads Function GetTCPInfo(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 8
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTCPInfo
         CreateFrame(1, 6, 0)
         mBroadcast = bBroadcast
         Return True
@@ -178,7 +178,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' InvalidCastException for any other TCPInfo.
     ''' </summary>
     Public Overloads Function SetTCPInfo(ByVal oTCP As TCPInfo, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 9
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPInfo
         Dim tTCP As TCPInfo_FC8000 = oTCP
         Dim bData() As Byte = tTCP.GetBytes()
         CreateFrame(1, 6, 1, bData.Length, bData)
@@ -193,7 +193,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "设备注册"
     Public Overloads Function ReadEquptDeadline() As Boolean
-        mCommandCode = 5
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptDeadline
         CreateFrame(1, 7, 0)
         Return True
     End Function
@@ -210,7 +210,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' bytes.
     ''' </summary>
     Public Overloads Function WriteEquptDeadline(ByVal lDeadline As Long) As Boolean
-        mCommandCode = 6
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteEquptDeadline
         CreateFrame(1, 7, 1, 2, ModTool.Int16ToByte(CUShort(lDeadline)))
         Return True
     End Function
@@ -222,7 +222,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "设备信息"
     Public Overloads Function ReadEquptVer() As Boolean
-        mCommandCode = 7
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptVer
         CreateFrame(1, 8, 0)
         Return True
     End Function
@@ -237,7 +237,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function ReadSystemState() As Boolean
-        mCommandCode = 95
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSystemState
         CreateFrame(1, 9, 0)
         Return True
     End Function
@@ -286,7 +286,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "系统参数设置"
     Public Overloads Function ReadSystemPar() As Boolean
-        mCommandCode = 207
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSystemPar
         CreateFrame(1, 10, &HFF)
         Return True
     End Function
@@ -326,7 +326,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     '---------------------------------------------------------------------------------
     Public Overloads Function WriteRecordMode(ByVal lMode As Byte) As Boolean
         Dim bData() As Byte = {lMode}
-        mCommandCode = 16
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteRecordMode
         CreateFrame(1, 10, 1, 1, bData)
         Return True
     End Function
@@ -335,7 +335,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadRecordMode() As Boolean
-        mCommandCode = 17
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecordMode
         CreateFrame(1, 10, &H81)
         Return True
     End Function
@@ -348,7 +348,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     '---------------------------------------------------------------------------------
     Public Overloads Function WriteKeyboard(ByVal iPar As Byte) As Boolean
         Dim bData() As Byte = {iPar}
-        mCommandCode = 208
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteKeyboard
         CreateFrame(1, 10, 2, 1, bData)
         Return True
     End Function
@@ -357,7 +357,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadKeyboard() As Boolean
-        mCommandCode = 209
+        mCommandCode = ConnectMain.eCommandCode.cmdReadKeyboard
         CreateFrame(1, 10, &H82)
         Return True
     End Function
@@ -375,7 +375,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         For i As Integer = 0 To 3
             bData(i) = ModTool.BoolToByte(bDoors(i))
         Next
-        mCommandCode = 210
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteLockInteraction
         CreateFrame(1, 10, 4, 4, bData)
         Return True
     End Function
@@ -384,7 +384,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadLockInteraction() As Boolean
-        mCommandCode = 211
+        mCommandCode = ConnectMain.eCommandCode.cmdReadLockInteraction
         CreateFrame(1, 10, &H84)
         Return True
     End Function
@@ -397,7 +397,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     '---------------------------------------------------------------------------------
     Public Overloads Function WriteFireAlarm(ByVal lMode As Byte) As Boolean
         Dim bData() As Byte = {lMode}
-        mCommandCode = 212
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteFireAlarm
         CreateFrame(1, 10, 5, 1, bData)
         Return True
     End Function
@@ -406,7 +406,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadFireAlarm() As Boolean
-        mCommandCode = 213
+        mCommandCode = ConnectMain.eCommandCode.cmdReadFireAlarm
         CreateFrame(1, 10, &H85)
         Return True
     End Function
@@ -419,7 +419,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     '---------------------------------------------------------------------------------
     Public Overloads Function WriteOpenAlarm(ByVal lMode As Byte) As Boolean
         Dim bData() As Byte = {lMode}
-        mCommandCode = 214
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteOpenAlarm
         CreateFrame(1, 10, &H6, 1, bData)
         Return True
     End Function
@@ -428,7 +428,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadOpenAlarm() As Boolean
-        mCommandCode = 215
+        mCommandCode = ConnectMain.eCommandCode.cmdReadOpenAlarm
         CreateFrame(1, 10, &H86)
         Return True
     End Function
@@ -441,7 +441,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     '---------------------------------------------------------------------------------
     Public Overloads Function WriteReaderIntervalTime(ByVal iTime As UShort) As Boolean
         Dim bData() As Byte = ModTool.Int16ToByte(iTime)
-        mCommandCode = 216
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteReaderIntervalTime
         CreateFrame(1, 10, &H7, 2, bData)
         Return True
     End Function
@@ -450,7 +450,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadReaderIntervalTime() As Boolean
-        mCommandCode = 217
+        mCommandCode = ConnectMain.eCommandCode.cmdReadReaderIntervalTime
         CreateFrame(1, 10, &H87)
         Return True
     End Function
@@ -473,7 +473,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 bPacketData.Add(0)
             Next
         End If
-        mCommandCode = 218
+        mCommandCode = ConnectMain.eCommandCode.cmdSetBroadcast
         CreateFrame(1, 10, 8, 10, bPacketData.ToArray)
         Return True
     End Function
@@ -482,7 +482,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function GetBroadcast() As Boolean
-        mCommandCode = 219
+        mCommandCode = ConnectMain.eCommandCode.cmdGetBroadcast
         CreateFrame(1, 10, &H88)
         Return True
     End Function
@@ -496,7 +496,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     '---------------------------------------------------------------------------------
     Public Overloads Function SetReaderCheckMode(ByVal lMode As Byte) As Boolean
         Dim bData() As Byte = {lMode}
-        mCommandCode = 220
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderCheckMode
         CreateFrame(1, 10, 9, 1, bData)
         Return True
     End Function
@@ -505,7 +505,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadReaderCheckMode() As Boolean
-        mCommandCode = 221
+        mCommandCode = ConnectMain.eCommandCode.cmdReadReaderCheckMode
         CreateFrame(1, 10, &H89)
         Return True
     End Function
@@ -519,7 +519,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     '---------------------------------------------------------------------------------
     Public Overloads Function SetBuzzer(ByVal lMode As Byte) As Boolean
         Dim bData() As Byte = {lMode}
-        mCommandCode = 143
+        mCommandCode = ConnectMain.eCommandCode.cmdSetBuzzer
         CreateFrame(1, 10, &HA, 1, bData)
         Return True
     End Function
@@ -529,7 +529,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function GetBuzzer() As Boolean
-        mCommandCode = 144
+        mCommandCode = ConnectMain.eCommandCode.cmdGetBuzzer
         CreateFrame(1, 10, &H8A)
         Return True
     End Function
@@ -543,7 +543,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     '---------------------------------------------------------------------------------
     Public Overloads Function WriteSmogAlarmMode(ByVal lMode As Byte) As Boolean
         Dim bData() As Byte = {lMode}
-        mCommandCode = 222
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSmogAlarmMode
         CreateFrame(1, 10, &HB, 1, bData)
         Return True
     End Function
@@ -553,7 +553,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function ReadSmogAlarmMode() As Boolean
-        mCommandCode = 223
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSmogAlarmMode
         CreateFrame(1, 10, &H8B)
         Return True
     End Function
@@ -577,7 +577,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         For i As Integer = 0 To 3
             bData.AddRange(ModTool.Int32ToByte(iEnterTotal(i)))
         Next
-        mCommandCode = 224
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteEnterDoorLimit
         CreateFrame(1, 10, 12, 36, bData.ToArray)
         Return True
     End Function
@@ -587,7 +587,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function ReadEnterDoorLimit() As Boolean
-        mCommandCode = 225
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEnterDoorLimit
         CreateFrame(1, 10, &H8C)
         Return True
     End Function
@@ -667,7 +667,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         bData.AddRange(ModTool.HexToByte(sBeginPassword))
         bData.AddRange(ModTool.HexToByte(sClosePassword))
         bData.AddRange(ModTool.Int16ToByte(lAlarmTime))
-        mCommandCode = 226
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTheftAlarmPar
         CreateFrame(1, 10, 14, 13, bData.ToArray)
         Return True
     End Function
@@ -686,7 +686,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function ReadTheftAlarmPar() As Boolean
-        mCommandCode = 227
+        mCommandCode = ConnectMain.eCommandCode.cmdReadTheftAlarmPar
         CreateFrame(1, 10, &H8E)
         Return True
     End Function
@@ -715,7 +715,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     '---------------------------------------------------------------------------------
     Public Overloads Function WriteCheckInOutPar(ByVal lMode As Byte) As Boolean
         Dim bData() As Byte = {lMode}
-        mCommandCode = 228
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteCheckInOutPar
         CreateFrame(1, 10, &HF, 1, bData)
         Return True
     End Function
@@ -724,7 +724,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadCheckInOutPar() As Boolean
-        mCommandCode = 229
+        mCommandCode = ConnectMain.eCommandCode.cmdReadCheckInOutPar
         CreateFrame(1, 10, &H8F)
         Return True
     End Function
@@ -738,7 +738,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     '---------------------------------------------------------------------------------
     Public Overloads Function WriteCardPeriodSpeak(ByVal lMode As Byte) As Boolean
         Dim bData() As Byte = {lMode}
-        mCommandCode = 230
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteCardPeriodSpeak
         CreateFrame(1, 10, &H10, 1, bData)
         Return True
     End Function
@@ -748,7 +748,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function ReadCardPeriodSpeak() As Boolean
-        mCommandCode = 231
+        mCommandCode = ConnectMain.eCommandCode.cmdReadCardPeriodSpeak
         CreateFrame(1, 10, &H90)
         Return True
     End Function
@@ -777,7 +777,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         bData.Add(lMsgIndex)
         bData.AddRange(ModTool.HexToByte(sBeginSecond))
         bData.AddRange(ModTool.HexToByte(sEndSecond))
-        mCommandCode = 232
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteReadCardSpeak
         CreateFrame(1, 10, 17, 10, bData.ToArray)
         Return True
     End Function
@@ -790,7 +790,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadReadCardSpeak() As Boolean
-        mCommandCode = 233
+        mCommandCode = ConnectMain.eCommandCode.cmdReadReadCardSpeak
         CreateFrame(1, 10, &H91)
         Return True
     End Function
@@ -833,7 +833,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "视频监控"
     Public Overloads Function BeginWatch(Optional ByVal bBroadcast As Boolean = False) As Boolean
-        mCommandCode = 20
+        mCommandCode = ConnectMain.eCommandCode.cmdBeginWatch
         CreateFrame(1, 11, 0)
         mBroadcast = bBroadcast
         Return True
@@ -844,7 +844,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function CloseWatch(Optional ByVal bBroadcast As Boolean = False) As Boolean
-        mCommandCode = 22
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseWatch
         CreateFrame(1, 11, 1)
         mBroadcast = bBroadcast
         Return True
@@ -854,7 +854,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadWatchState() As Boolean
-        mCommandCode = 24
+        mCommandCode = ConnectMain.eCommandCode.cmdReadWatchState
         CreateFrame(1, 11, 2)
         Return True
     End Function
@@ -866,7 +866,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
     '-------------------------------------------------------------------------
     Public Overloads Function BeginWatch_Bro() As Boolean
-        mCommandCode = 21
+        mCommandCode = ConnectMain.eCommandCode.cmdBeginWatch_Bro
         CreateFrame(1, 11, 16)
         mBroadcast = True
         ' mOver is set True here, before any reply arrives, unlike BeginWatch.
@@ -879,7 +879,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function CloseWatch_Bro() As Boolean
-        mCommandCode = 23
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseWatch_Bro
         CreateFrame(1, 11, 17)
         mBroadcast = True
         mOver = True
@@ -893,7 +893,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "报警状态"
     Public Overloads Function SendFireAlarm() As Boolean
-        mCommandCode = 234
+        mCommandCode = ConnectMain.eCommandCode.cmdSendFireAlarm
         CreateFrame(1, 12, 0)
         Return True
     End Function
@@ -902,7 +902,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function CloseFireAlarm() As Boolean
-        mCommandCode = 235
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseFireAlarm
         CreateFrame(1, 12, 1)
         Return True
     End Function
@@ -911,7 +911,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadFireAlarmState() As Boolean
-        mCommandCode = 236
+        mCommandCode = ConnectMain.eCommandCode.cmdReadFireAlarmState
         CreateFrame(1, 12, 2)
         Return True
     End Function
@@ -923,7 +923,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
     '-----------------------------------------------------------------------------
     Public Overloads Function SendSmogAlarm() As Boolean
-        mCommandCode = 237
+        mCommandCode = ConnectMain.eCommandCode.cmdSendSmogAlarm
         CreateFrame(1, 12, 16)
         Return True
     End Function
@@ -932,7 +932,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function CloseSmogAlarm() As Boolean
-        mCommandCode = 238
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseSmogAlarm
         CreateFrame(1, 12, 17)
         Return True
     End Function
@@ -941,7 +941,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadSmogAlarmState() As Boolean
-        mCommandCode = 239
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSmogAlarmState
         CreateFrame(1, 12, 18)
         Return True
     End Function
@@ -958,7 +958,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         ' packs bits 0-7 into the first byte, bit 0 lowest, and bits 8-15 into the second. The
         ' reverse then puts bits 8-15 first. For example, with only bit 0 set the body is {door,
         ' 0x00, 0x01}. A BitArray longer than 16 bits makes CopyTo throw ArgumentException.
-        mCommandCode = 62
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseAlarm
         Dim bData As New List(Of Byte)(3)
         Dim bNewValue As Byte() = New Byte(1) {}
         bData.Add(iDoor)
@@ -976,7 +976,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "取设备状态"
     Public Overloads Function GetState() As Boolean
-        mCommandCode = 51
+        mCommandCode = ConnectMain.eCommandCode.cmdGetState
         CreateFrame(1, 14, 0)
         Return True
     End Function
@@ -1005,7 +1005,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' 取防盗标志
     ''' </summary>
     Public Overloads Function GetTheftAlarmState() As Boolean
-        mCommandCode = 240
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTheftAlarmState
         CreateFrame(1, 14, 1)
         Return True
     End Function
@@ -1020,7 +1020,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "设备及数据初始化"
     Public Overloads Function IniEqupt() As Boolean
-        mCommandCode = 25
+        mCommandCode = ConnectMain.eCommandCode.cmdIniEqupt
         CreateFrame(1, 15, 0)
         Return True
     End Function
@@ -1034,7 +1034,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     Public Overloads Function SearchEquptOnNetNum(ByVal lNetNum As UInt16, _
                                                   ByVal bBroadcast As Boolean) As Boolean
         Dim bData() As Byte = ModTool.Int16ToByte(lNetNum)
-        mCommandCode = 26
+        mCommandCode = ConnectMain.eCommandCode.cmdSearchEquptOnNetNum
         MyBase.CreateFrame(1, &HFE, 0, 2, bData)
         mBroadcast = bBroadcast
         Return True
@@ -1066,7 +1066,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     Public Overloads Function SetEquptNetNum(ByVal lNetNum As UInt16, _
                                              ByVal bBroadcast As Boolean) As Boolean
         Dim bData() As Byte = ModTool.Int16ToByte(lNetNum)
-        mCommandCode = 27
+        mCommandCode = ConnectMain.eCommandCode.cmdSetEquptNetNum
         MyBase.CreateFrame(1, &HFE, 1, 2, bData)
         mBroadcast = bBroadcast
         Return True
@@ -1091,7 +1091,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
             i = 30
         End If
         Array.Copy(b, bData, i)
-        mCommandCode = 28
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteMemory
         CreateFrame(1, &HF0, 0, 30, bData)
         Return True
     End Function
@@ -1100,7 +1100,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function ReadMemory() As Boolean
-        mCommandCode = 29
+        mCommandCode = ConnectMain.eCommandCode.cmdReadMemory
         CreateFrame(1, &HF0, 1)
         Return True
     End Function
@@ -1114,7 +1114,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "设备联机判定和不活动判定参数"
     Public Overloads Function SetKeepAliveInterval(ByVal iOnlineInterval As UInt16) As Boolean
-        mCommandCode = 197
+        mCommandCode = ConnectMain.eCommandCode.cmdSetKeepAliveInterval
         CreateFrame(1, &HF0, 2, 2, ModTool.Int16ToByte(iOnlineInterval))
         Return True
     End Function
@@ -1124,7 +1124,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function GetKeepAliveInterval() As Boolean
-        mCommandCode = 198
+        mCommandCode = ConnectMain.eCommandCode.cmdGetKeepAliveInterval
         CreateFrame(1, &HF0, 3)
         Return True
     End Function
@@ -1140,7 +1140,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "防盗布防、撤防"
     Public Overloads Function SetTheftFortify() As Boolean
-        mCommandCode = 241
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTheftFortify
         CreateFrame(1, &H11, 1)
         Return True
     End Function
@@ -1150,7 +1150,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetTheftDisarming() As Boolean
-        mCommandCode = 242
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTheftDisarming
         CreateFrame(1, &H11, 2)
         Return True
     End Function
@@ -1162,7 +1162,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "黑名单报警光控"
     Public Overloads Function SetBalcklistAlarmOpt(ByVal bOpen As Boolean) As Boolean
-        mCommandCode = 85
+        mCommandCode = ConnectMain.eCommandCode.cmdSetBalcklistAlarmOpt
         Dim bData(0) As Byte
         bData(0) = ModTool.BoolToByte(bOpen)
         CreateFrame(1, 18, 0, 1, bData)
@@ -1174,7 +1174,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function GetBalcklistAlarmOpt() As Boolean
-        mCommandCode = 84
+        mCommandCode = ConnectMain.eCommandCode.cmdGetBalcklistAlarmOpt
         CreateFrame(1, 18, 1)
         Return True
     End Function
@@ -1188,7 +1188,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "手动锁控模式"
     Public Overloads Function SetExploreLockMode(ByVal bOpen As Boolean) As Boolean
-        mCommandCode = 243
+        mCommandCode = ConnectMain.eCommandCode.cmdSetExploreLockMode
         Dim bData(0) As Byte
         bData(0) = ModTool.BoolToByte(bOpen)
         CreateFrame(1, 18, 2, 1, bData)
@@ -1200,7 +1200,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function GetExploreLockMode() As Boolean
-        mCommandCode = 244
+        mCommandCode = ConnectMain.eCommandCode.cmdGetExploreLockMode
         CreateFrame(1, 18, 3)
         Return True
     End Function
@@ -1214,7 +1214,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "485线带打开校对"
     Public Overloads Function SetCheck485Line(ByVal bOpen As Boolean) As Boolean
-        mCommandCode = 245
+        mCommandCode = ConnectMain.eCommandCode.cmdSetCheck485Line
         Dim bData(0) As Byte
         bData(0) = ModTool.BoolToByte(bOpen)
         CreateFrame(1, &H13, 0, 1, bData)
@@ -1226,7 +1226,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function GetCheck485Line() As Boolean
-        mCommandCode = 246
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCheck485Line
         CreateFrame(1, &H13, 1)
         Return True
     End Function
@@ -1240,7 +1240,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "卡片到期提前提示天数设置"
     Public Overloads Function SetCardDeadlineTipDay(ByVal iDays As Byte) As Boolean
-        mCommandCode = 247
+        mCommandCode = ConnectMain.eCommandCode.cmdSetCardDeadlineTipDay
         Dim bData(0) As Byte
         bData(0) = iDays
         CreateFrame(1, &H15, 0, 1, bData)
@@ -1251,7 +1251,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function GetCardDeadlineTipDay() As Boolean
-        mCommandCode = 248
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCardDeadlineTipDay
         CreateFrame(1, &H15, 1)
         Return True
     End Function
@@ -1265,7 +1265,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "数据加密采用RC4"
     Public Overloads Function SetUseRC4(ByVal bUse As Boolean) As Boolean
-        mCommandCode = 348
+        mCommandCode = ConnectMain.eCommandCode.cmdSetUseRC4
         Dim bData(0) As Byte
         bData(0) = 0
         If bUse Then bData(0) = 1
@@ -1277,7 +1277,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mOver = oRtn.Over
     End Sub
     Public Overloads Function GetUseRC4() As Boolean
-        mCommandCode = 349
+        mCommandCode = ConnectMain.eCommandCode.cmdGetUseRC4
         CreateFrame(1, &H17, 1)
         Return True
     End Function
@@ -1291,7 +1291,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "时间修正设置"
     Public Overloads Function ReadTime() As Boolean
-        mCommandCode = 30
+        mCommandCode = ConnectMain.eCommandCode.cmdReadTime
         CreateFrame(2, 1, 0)
         Return True
     End Function
@@ -1308,7 +1308,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         ' The clock is read when the frame is built; UpdateWriteCmdTimeData later replaces this
         ' payload.
         Dim bData() As Byte = ModTool.DateToBCD(Date.Now)
-        mCommandCode = 31
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTime
         CreateFrame(2, 2, 0, 7, bData)
         Return True
     End Function
@@ -1329,7 +1329,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' </summary>
     Public Overloads Function WriteTimeDefine(ByVal oDate As DateTime) As Boolean
         Dim bData() As Byte = ModTool.DateToBCD(oDate)
-        mCommandCode = 32
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTimeDefine
         CreateFrame(2, 2, 0, 7, bData)
         Return True
     End Function
@@ -1341,7 +1341,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "自动校正时间"
     Public Overloads Function ReadAutoTimeRepair() As Boolean
-        mCommandCode = 33
+        mCommandCode = ConnectMain.eCommandCode.cmdReadAutoTimeRepair
         CreateFrame(2, 3, 0)
         Return True
     End Function
@@ -1358,7 +1358,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Dim bData(1) As Byte
         bData(0) = iAutoRepair
         bData(1) = iRepairTime
-        mCommandCode = 34
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteAutoTimeRepair
         CreateFrame(2, 3, 1, 2, bData)
         Return True
     End Function
@@ -1370,7 +1370,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "读卡器参数设置"
     Public Overloads Function GetReaderInfo() As Boolean
-        mCommandCode = 63
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReaderInfo
         CreateFrame(3, 1, 0)
         Return True
     End Function
@@ -1383,7 +1383,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetReaderInfo(ByVal iReaderByte() As Byte) As Boolean
-        mCommandCode = 64
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderInfo
         If iReaderByte.Length <> 4 Then Return False
         CreateFrame(3, 1, 1, 4, iReaderByte)
         Return True
@@ -1396,7 +1396,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "继电器参数设置"
     Public Overloads Function GetRelayInfo() As Boolean
-        mCommandCode = 65
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRelayInfo
         CreateFrame(3, 2, 0)
         Return True
     End Function
@@ -1409,7 +1409,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetRelayInfo(ByVal bRelayPar() As Byte) As Boolean
-        mCommandCode = 66
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRelayInfo
         If bRelayPar.Length <> 4 Then Return False
         CreateFrame(3, 2, 1, 4, bRelayPar)
         Return True
@@ -1426,7 +1426,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' frame.
     ''' </summary>
     Public Overloads Function OpenRelay(ByVal bDoors() As Boolean) As Boolean
-        mCommandCode = 67
+        mCommandCode = ConnectMain.eCommandCode.cmdOpenRelay
         If bDoors.Length <> 4 Then Return False
         CreateFrame(3, 3, 0, 4, ModTool.BoolToByte(bDoors))
         Return True
@@ -1440,7 +1440,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' sent with par 128.
     ''' </summary>
     Public Overloads Function OpenRelay(ByVal bDoors() As Boolean, ByVal iNum As Byte) As Boolean
-        mCommandCode = 67
+        mCommandCode = ConnectMain.eCommandCode.cmdOpenRelay
         If bDoors.Length <> 4 Then Return False
         Dim bDoorsByte() As Byte = ModTool.BoolToByte(bDoors)
         Dim bData As New List(Of Byte)(5)
@@ -1451,7 +1451,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Function
 
     Public Overloads Function CloseRelay(ByVal bDoors() As Boolean) As Boolean
-        mCommandCode = 68
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseRelay
         If bDoors.Length <> 4 Then Return False
         CreateFrame(3, 3, 1, 4, ModTool.BoolToByte(bDoors))
         Return True
@@ -1462,7 +1462,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function HoldRelay(ByVal bDoors() As Boolean) As Boolean
-        mCommandCode = 69
+        mCommandCode = ConnectMain.eCommandCode.cmdHoldRelay
         If bDoors.Length <> 4 Then Return False
         CreateFrame(3, 3, 2, 4, ModTool.BoolToByte(bDoors))
         Return True
@@ -1475,7 +1475,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "继电器锁定"
     Public Overloads Function LockRelay(ByVal bDoors() As Boolean) As Boolean
-        mCommandCode = 70
+        mCommandCode = ConnectMain.eCommandCode.cmdLockRelay
         If bDoors.Length <> 4 Then Return False
         CreateFrame(3, 4, 0, 4, ModTool.BoolToByte(bDoors))
         Return True
@@ -1486,7 +1486,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function UnlockRelay(ByVal bDoors() As Boolean) As Boolean
-        mCommandCode = 71
+        mCommandCode = ConnectMain.eCommandCode.cmdUnlockRelay
         If bDoors.Length <> 4 Then Return False
         CreateFrame(3, 4, 1, 4, ModTool.BoolToByte(bDoors))
         Return True
@@ -1499,7 +1499,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "获取进出控制方向"
     Public Overloads Function GetReaderWorkType(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 90
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReaderWorkType
         CreateFrame(3, 5, 0, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -1518,7 +1518,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' oTimes must produce 280 bytes to match the declared length of 281.
     ''' </summary>
     Public Overloads Function SetReaderWorkType(ByVal iDoor As Byte, ByVal oTimes As ReaderWorkWeekTimeGroup) As Boolean
-        mCommandCode = 91
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderWorkType
         Dim bData As New List(Of Byte)(281)
         bData.Add(iDoor)
         bData.AddRange(oTimes.GetBytes())
@@ -1526,7 +1526,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function SetReaderWorkTypeByBuf(ByVal iDoor As Byte, ByVal oTimes() As Byte) As Boolean
-        mCommandCode = 91
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderWorkType
         Dim bData As New List(Of Byte)(281)
         bData.Add(iDoor)
         bData.AddRange(oTimes)
@@ -1541,7 +1541,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "获取开门工作方式"
     Public Overloads Function GetDoorWorkType(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 249
+        mCommandCode = ConnectMain.eCommandCode.cmdGetDoorWorkType
         CreateFrame(3, 6, 0, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -1566,7 +1566,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     Public Overloads Function SetDoorWorkType(ByVal iDoor As Byte, ByVal bUse As Boolean, _
                                               ByVal lOpenMode As Byte, ByVal lLongOpenMode As Byte, _
                                               ByVal oTimes As WeekTimeGroup) As Boolean
-        mCommandCode = 250
+        mCommandCode = ConnectMain.eCommandCode.cmdSetDoorWorkType
         Dim bData As New List(Of Byte)(229)
         bData.Add(iDoor)
         bData.Add(ModTool.BoolToByte(bUse))
@@ -1581,7 +1581,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' bBuf supplies everything after the door byte, 228 bytes including the one at offset 4.
     ''' </summary>
     Public Overloads Function SetDoorWorkTypeByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 250
+        mCommandCode = ConnectMain.eCommandCode.cmdSetDoorWorkType
         Dim bData As New List(Of Byte)(229)
         bData.Add(iDoor)
         bData.AddRange(bBuf)
@@ -1600,7 +1600,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' Several door settings below follow the same pattern.
     ''' </summary>
     Public Overloads Function GetAutoLockedPar(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 251
+        mCommandCode = ConnectMain.eCommandCode.cmdGetAutoLockedPar
         CreateFrame(3, 7, 1, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -1619,7 +1619,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetAutoLockedPar(ByVal iDoor As Byte, ByVal bUse As Boolean, ByVal oTimes As WeekTimeGroup) As Boolean
-        mCommandCode = 252
+        mCommandCode = ConnectMain.eCommandCode.cmdSetAutoLockedPar
         Dim bData As New List(Of Byte)(226)
         bData.Add(iDoor)
         bData.Add(ModTool.BoolToByte(bUse))
@@ -1628,7 +1628,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function SetAutoLockedParByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 252
+        mCommandCode = ConnectMain.eCommandCode.cmdSetAutoLockedPar
         Dim bData As New List(Of Byte)(226)
         bData.Add(iDoor)
         bData.AddRange(bBuf)
@@ -1643,7 +1643,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "继电器吸合时间"
     Public Overloads Function GetRelayHoldTime(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 80
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRelayHoldTime
         CreateFrame(3, 8, 0, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -1663,7 +1663,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetRelayHoldTime(ByVal iDoor As Byte, ByVal iTimes As UInt16) As Boolean
-        mCommandCode = 81
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRelayHoldTime
         Dim bData As New List(Of Byte)(3)
         bData.Add(iDoor)
         bData.AddRange(ModTool.Int16ToByte(iTimes))
@@ -1678,7 +1678,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "读卡间隔"
     Public Overloads Function GetReaderInterval(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 76
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReaderInterval
         CreateFrame(3, 9, 0, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -1697,7 +1697,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
     Public Overloads Function SetReaderInterval(ByVal iDoor As Byte, ByVal bUse As Boolean, _
                                                 ByVal iRecordMode As Byte) As Boolean
-        mCommandCode = 77
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderInterval
         Dim bData(2) As Byte
         bData(0) = iDoor
         bData(1) = ModTool.BoolToByte(bUse)
@@ -1709,7 +1709,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' Only the first two bytes of bBuf are read, the use flag and the record mode.
     ''' </summary>
     Public Overloads Function SetReaderIntervalByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 77
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderInterval
         Dim bData(2) As Byte
         bData(0) = iDoor
         bData(1) = bBuf(0)
@@ -1725,7 +1725,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "非法卡请求报警时继电器不动作"
     Public Overloads Function GetInvalidCardAlarmOpt(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 82
+        mCommandCode = ConnectMain.eCommandCode.cmdGetInvalidCardAlarmOpt
         CreateFrame(3, 10, 1, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -1742,7 +1742,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetInvalidCardAlarmOpt(ByVal iDoor As Byte, ByVal bUse As Boolean) As Boolean
-        mCommandCode = 83
+        mCommandCode = ConnectMain.eCommandCode.cmdSetInvalidCardAlarmOpt
         Dim bData(1) As Byte
         bData(0) = iDoor
         bData(1) = ModTool.BoolToByte(bUse)
@@ -1757,7 +1757,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "报警密码"
     Public Overloads Function GetAlarmPassword(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 253
+        mCommandCode = ConnectMain.eCommandCode.cmdGetAlarmPassword
         CreateFrame(3, 11, 1, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -1780,7 +1780,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' non-numeric password returns False with no frame queued.
     ''' </summary>
     Public Overloads Function SetAlarmPassword(ByVal iDoor As Byte, ByVal bUse As Boolean, ByVal Password As String, ByVal iAlarmMode As Byte) As Boolean
-        mCommandCode = 254
+        mCommandCode = ConnectMain.eCommandCode.cmdSetAlarmPassword
         If ModTool.IsNum(Password) = False Then Return False
         Password = ModTool.CheckHexLen(Password, 8)
 
@@ -1793,7 +1793,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function SetAlarmPasswordByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 254
+        mCommandCode = ConnectMain.eCommandCode.cmdSetAlarmPassword
         Dim bData As List(Of Byte) = New List(Of Byte)(7)
         bData.Add(iDoor)
         bData.AddRange(bBuf)
@@ -1808,7 +1808,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "刷卡进出控制方向获取及设置"
     Public Overloads Function ReadDoorCheckInOutPar(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 256
+        mCommandCode = ConnectMain.eCommandCode.cmdReadDoorCheckInOutPar
         CreateFrame(3, 12, 0, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -1825,7 +1825,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function WriteDoorCheckInOutPar(ByVal iDoor As Byte, ByVal bUse As Boolean) As Boolean
-        mCommandCode = 255
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteDoorCheckInOutPar
         Dim bData(1) As Byte
         bData(0) = iDoor
         bData(1) = ModTool.BoolToByte(bUse)
@@ -1840,7 +1840,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "长开报警时间参数"
     Public Overloads Function GetLongOpenAlarmPar(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 257
+        mCommandCode = ConnectMain.eCommandCode.cmdGetLongOpenAlarmPar
         CreateFrame(3, 14, 0, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -1864,7 +1864,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' </summary>
     Public Overloads Function SetLongOpenAlarmPar(ByVal iDoor As Byte, ByVal bUse As Boolean,
                                                   ByVal iOpenTime As UInt16, ByVal bAlarmOutput As Boolean) As Boolean
-        mCommandCode = 258
+        mCommandCode = ConnectMain.eCommandCode.cmdSetLongOpenAlarmPar
         Dim bData As List(Of Byte) = New List(Of Byte)(5)
         bData.Add(iDoor)
         bData.Add(ModTool.BoolToByte(bUse))
@@ -1874,7 +1874,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function SetLongOpenAlarmParByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 258
+        mCommandCode = ConnectMain.eCommandCode.cmdSetLongOpenAlarmPar
         Dim bData As List(Of Byte) = New List(Of Byte)(5)
         bData.Add(iDoor)
         bData.AddRange(bBuf)
@@ -1889,7 +1889,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "开关按钮操作方式"
     Public Overloads Function GetButtonPar(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 259
+        mCommandCode = ConnectMain.eCommandCode.cmdGetButtonPar
         CreateFrame(3, 15, 0, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -1912,7 +1912,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' The 227-byte body is door, use flag, long-open flag, then the 224-byte schedule.
     ''' </summary>
     Public Overloads Function SetButtonPar(ByVal iDoor As Byte, ByVal bUse As Boolean, ByVal bLongOpen As Boolean, ByVal oTimes As WeekTimeGroup) As Boolean
-        mCommandCode = 260
+        mCommandCode = ConnectMain.eCommandCode.cmdSetButtonPar
         Dim bData As New List(Of Byte)(227)
         bData.Add(iDoor)
         bData.Add(ModTool.BoolToByte(bUse))
@@ -1922,7 +1922,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function SetButtonParByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 260
+        mCommandCode = ConnectMain.eCommandCode.cmdSetButtonPar
         Dim bData As New List(Of Byte)(227)
         bData.Add(iDoor)
         bData.AddRange(bBuf)
@@ -1937,7 +1937,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "开门状态监视"
     Public Overloads Function GetDoorStateAlarmPar(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 261
+        mCommandCode = ConnectMain.eCommandCode.cmdGetDoorStateAlarmPar
         CreateFrame(3, 16, 0, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -1956,7 +1956,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetDoorStateAlarmPar(ByVal iDoor As Byte, ByVal bUse As Boolean, ByVal oTimes As WeekTimeGroup) As Boolean
-        mCommandCode = 262
+        mCommandCode = ConnectMain.eCommandCode.cmdSetDoorStateAlarmPar
         Dim bData As New List(Of Byte)(226)
         bData.Add(iDoor)
         bData.Add(ModTool.BoolToByte(bUse))
@@ -1965,7 +1965,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function SetDoorStateAlarmParByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 262
+        mCommandCode = ConnectMain.eCommandCode.cmdSetDoorStateAlarmPar
         Dim bData As New List(Of Byte)(226)
         bData.Add(iDoor)
         bData.AddRange(bBuf)
@@ -1980,7 +1980,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "注册免按钮"
     Public Overloads Function GetRegFree(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 86
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRegFree
         CreateFrame(3, 17, 1, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -2002,7 +2002,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                                          ByVal bUse As Boolean, _
                                          ByVal bAutoReg As Boolean, _
                                          ByVal iRegTimeGroup As Byte) As Boolean
-        mCommandCode = 87
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRegFree
         Dim bData As New List(Of Byte)(4)
         bData.Add(iDoor)
         bData.Add(ModTool.BoolToByte(bUse))
@@ -2012,7 +2012,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function SetRegFreeByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 87
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRegFree
         Dim bData As New List(Of Byte)(4)
         bData.Add(iDoor)
         bData.AddRange(bBuf)
@@ -2027,7 +2027,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "多卡合一参数"
     Public Overloads Function GetMuchCardFixedGroup(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 281
+        mCommandCode = ConnectMain.eCommandCode.cmdGetMuchCardFixedGroup
         CreateFrame(3, 18, 3, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -2070,7 +2070,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' by 20 zero bytes.
     ''' </summary>
     Public Overloads Function SetMuchCardFixedGroup(ByVal iDoor As Byte, ByVal iGroupNum As Byte, ByVal iWorkType As Byte, ByVal Cards As List(Of UInteger)) As Boolean
-        mCommandCode = 282
+        mCommandCode = ConnectMain.eCommandCode.cmdSetMuchCardFixedGroup
         Dim iCount As Byte = Cards.Count
         If iCount > 8 Then iCount = 8
         Dim bData As New List(Of Byte)(36)
@@ -2096,7 +2096,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "语音信息参数"
     Public Overloads Function GetVoiceInfo(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 55
+        mCommandCode = ConnectMain.eCommandCode.cmdGetVoiceInfo
         CreateFrame(3, 19, 1, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -2113,7 +2113,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetVoiceInfo(ByVal iDoor As Byte, ByVal bUse As Boolean) As Boolean
-        mCommandCode = 54
+        mCommandCode = ConnectMain.eCommandCode.cmdSetVoiceInfo
         Dim bData(1) As Byte
         bData(0) = iDoor
         bData(1) = ModTool.BoolToByte(bUse)
@@ -2128,7 +2128,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "双向验证"
     Public Overloads Function GetBothWayCheck(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 263
+        mCommandCode = ConnectMain.eCommandCode.cmdGetBothWayCheck
         CreateFrame(3, 20, 1, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -2145,7 +2145,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetBothWayCheck(ByVal iDoor As Byte, ByVal bUse As Boolean) As Boolean
-        mCommandCode = 264
+        mCommandCode = ConnectMain.eCommandCode.cmdSetBothWayCheck
         Dim bData(1) As Byte
         bData(0) = iDoor
         bData(1) = ModTool.BoolToByte(bUse)
@@ -2160,7 +2160,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "键盘出入管理"
     Public Overloads Function GetKeyboardManage(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 265
+        mCommandCode = ConnectMain.eCommandCode.cmdGetKeyboardManage
         CreateFrame(3, 21, 1, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -2177,7 +2177,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetKeyboardManage(ByVal iDoor As Byte, ByVal bUse As Boolean) As Boolean
-        mCommandCode = 266
+        mCommandCode = ConnectMain.eCommandCode.cmdSetKeyboardManage
         Dim bData(1) As Byte
         bData(0) = iDoor
         bData(1) = ModTool.BoolToByte(bUse)
@@ -2190,7 +2190,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function GetKeyboardManagePassword(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 267
+        mCommandCode = ConnectMain.eCommandCode.cmdGetKeyboardManagePassword
         CreateFrame(3, 21, 3, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -2207,7 +2207,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetKeyboardManagePassword(ByVal iDoor As Byte, ByVal Password As String) As Boolean
-        mCommandCode = 268
+        mCommandCode = ConnectMain.eCommandCode.cmdSetKeyboardManagePassword
         If ModTool.IsNum(Password) = False Then Return False
         Password = ModTool.CheckHexLen(Password, 8)
 
@@ -2218,7 +2218,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function SetKeyboardManagePasswordByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 268
+        mCommandCode = ConnectMain.eCommandCode.cmdSetKeyboardManagePassword
         Dim bData As List(Of Byte) = New List(Of Byte)(5)
         bData.Add(iDoor)
         bData.AddRange(bBuf)
@@ -2233,7 +2233,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "首卡模式"
     Public Overloads Function GetFirstCheckMode(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 269
+        mCommandCode = ConnectMain.eCommandCode.cmdGetFirstCheckMode
         CreateFrame(3, 22, 1, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -2251,7 +2251,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetFirstCheckMode(ByVal iDoor As Byte, ByVal bCheckUser As Boolean, ByVal bCheckPIN As Boolean) As Boolean
-        mCommandCode = 270
+        mCommandCode = ConnectMain.eCommandCode.cmdSetFirstCheckMode
         Dim bData(2) As Byte
         bData(0) = iDoor
         bData(1) = ModTool.BoolToByte(bCheckUser)
@@ -2260,7 +2260,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function SetFirstCheckModeByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 270
+        mCommandCode = ConnectMain.eCommandCode.cmdSetFirstCheckMode
         Dim bData(2) As Byte
         bData(0) = iDoor
         bData(1) = bBuf(0)
@@ -2276,7 +2276,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "多卡合一验证方式"
     Public Overloads Function GetMuchCardCheckMode(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 271
+        mCommandCode = ConnectMain.eCommandCode.cmdGetMuchCardCheckMode
         CreateFrame(3, 23, 1, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -2294,7 +2294,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetMuchCardCheckMode(ByVal iDoor As Byte, ByVal bErrCardExit As Boolean, ByVal bCloseCheckInOut As Boolean) As Boolean
-        mCommandCode = 272
+        mCommandCode = ConnectMain.eCommandCode.cmdSetMuchCardCheckMode
         Dim bData(2) As Byte
         bData(0) = iDoor
         bData(1) = ModTool.BoolToByte(bErrCardExit)
@@ -2303,7 +2303,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function SetMuchCardCheckModeByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 272
+        mCommandCode = ConnectMain.eCommandCode.cmdSetMuchCardCheckMode
         Dim bData(2) As Byte
         bData(0) = iDoor
         bData(1) = bBuf(0)
@@ -2319,7 +2319,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "多卡合一工作方式"
     Public Overloads Function GetMuchCardWorkType(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 273
+        mCommandCode = ConnectMain.eCommandCode.cmdGetMuchCardWorkType
         CreateFrame(3, 24, 1, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -2338,7 +2338,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Sub
 
     Public Overloads Function SetMuchCardWorkType(ByVal iDoor As Byte, ByVal iWorkType As Byte, ByVal iGroupAMax As Byte, ByVal iGroupBMax As Byte) As Boolean
-        mCommandCode = 274
+        mCommandCode = ConnectMain.eCommandCode.cmdSetMuchCardWorkType
         Dim bData(3) As Byte
         bData(0) = iDoor
         bData(1) = iWorkType
@@ -2348,7 +2348,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function SetMuchCardWorkTypeByBuf(ByVal iDoor As Byte, ByVal bBuf() As Byte) As Boolean
-        mCommandCode = 274
+        mCommandCode = ConnectMain.eCommandCode.cmdSetMuchCardWorkType
         Dim bData(3) As Byte
         bData(0) = iDoor
         bData(1) = bBuf(0)
@@ -2367,7 +2367,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' body is type, group, count, then count 4-byte cards.
     ''' </summary>
     Public Overloads Function GetMuchCardABGroup(ByVal iType As Byte, ByVal iGroupNum As Byte) As Boolean
-        mCommandCode = 279
+        mCommandCode = ConnectMain.eCommandCode.cmdGetMuchCardABGroup
         CreateFrame(3, 24, 3, 2, New Byte() {iType, iGroupNum})
         Return True
     End Function
@@ -2397,7 +2397,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' The body is 3 bytes plus 4 per card, so 5 cards give 23 bytes.
     ''' </summary>
     Public Overloads Function SetMuchCardABGroup(ByVal iGroupType As Byte, ByVal iGroupNum As Byte, ByVal Cards As List(Of UInteger)) As Boolean
-        mCommandCode = 280
+        mCommandCode = ConnectMain.eCommandCode.cmdSetMuchCardABGroup
         Dim iCount As Byte = Cards.Count
         Dim bData As New List(Of Byte)(3 + iCount * 4)
         bData.Add(iGroupType)
@@ -2417,7 +2417,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "分区进出记录"
     Public Overloads Function GetAreaCheckInOut(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 275
+        mCommandCode = ConnectMain.eCommandCode.cmdGetAreaCheckInOut
         CreateFrame(3, 25, 1, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -2447,7 +2447,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' </summary>
     Public Overloads Function SetAreaCheckInOut(ByVal iDoor As Byte, ByVal bUse As Boolean, _
                                                 ByVal IsServer As Boolean, ByVal sServerSN As String, ByVal sServerIP As String, ByVal iServerPort As UInt16) As Boolean
-        mCommandCode = 276
+        mCommandCode = ConnectMain.eCommandCode.cmdSetAreaCheckInOut
         Dim bSN As Byte() = ModTool.gASCII.GetBytes(sServerSN)
         If bSN.Length <> 16 Then Return False
         Dim bData As New List(Of Byte)(25)
@@ -2468,7 +2468,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "分区手动操作"
     Public Overloads Function GetAreaLockInteraction(ByVal iDoor As Byte) As Boolean
-        mCommandCode = 277
+        mCommandCode = ConnectMain.eCommandCode.cmdGetAreaLockInteraction
         CreateFrame(3, 25, 3, 1, New Byte() {iDoor})
         Return True
     End Function
@@ -2491,7 +2491,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
     Public Overloads Function SetAreaLockInteraction(ByVal iDoor As Byte, ByVal bUse As Boolean, _
                                                      ByVal IsServer As Boolean, ByVal sServerSN As String, ByVal sServerIP As String, ByVal iServerPort As UInt16) As Boolean
-        mCommandCode = 276
+        mCommandCode = ConnectMain.eCommandCode.cmdSetAreaCheckInOut
         Dim bSN As Byte() = ModTool.gASCII.GetBytes(sServerSN)
         If bSN.Length <> 16 Then Return False
         Dim bData As New List(Of Byte)(25)
@@ -2512,7 +2512,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "通行密码信息"
     Public Overloads Function ReadDoorPasswordInfo() As Boolean
-        mCommandCode = 283
+        mCommandCode = ConnectMain.eCommandCode.cmdReadDoorPasswordInfo
         CreateFrame(5, 1, 0)
         Return True
     End Function
@@ -2532,7 +2532,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Function
     '-----------------------------------
     Public Overloads Function ClearDoorPassword() As Boolean
-        mCommandCode = 284
+        mCommandCode = ConnectMain.eCommandCode.cmdClearDoorPassword
         CreateFrame(5, 2, 0)
         Return True
     End Function
@@ -2544,7 +2544,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     '-----------------------------------------------------------------------
     Public Overloads Function GetDoorPasswordList() As Boolean
         ' A progress limit of 2 covers the info request until the real count is known.
-        mCommandCode = 285
+        mCommandCode = ConnectMain.eCommandCode.cmdGetDoorPasswordList
         mProgressMaxCount = 2
         CreateFrame(5, 1, 0)
         Return True
@@ -2625,7 +2625,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' empty list queues nothing.
     ''' </summary>
     Public Overloads Function WriteDoorPasswordList(ByVal oDoorPasswordList As List(Of DoorPassword)) As Boolean
-        mCommandCode = 286
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteDoorPasswordList
         mParValue = oDoorPasswordList
         Dim iPacketMaxLen As Integer = 60
         Dim iSingleLen As Integer = 5
@@ -2725,7 +2725,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' after a 4-byte count. Progress counts passwords.
     ''' </summary>
     Public Overloads Function DeleteDoorPasswordList(ByVal oDoorPasswordList As List(Of DoorPassword)) As Boolean
-        mCommandCode = 287
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteDoorPasswordList
         mParValue = oDoorPasswordList
         Dim iPacketMaxLen As Integer = 60
         Dim iSingleLen As Integer = 5
@@ -2790,7 +2790,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "时间组织方式获取及设置"
     Public Overloads Function ClearTimeGroup() As Boolean
-        mCommandCode = 35
+        mCommandCode = ConnectMain.eCommandCode.cmdClearTimeGroup
         CreateFrame(6, 1, 0)
         Return True
     End Function
@@ -2806,7 +2806,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     Public Overloads Function GetTimeGroup() As Boolean
         mProgressMaxCount = 64
         mDatabuf.Clear()
-        mCommandCode = 36
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTimeGroup
         CreateFrame(6, 2, 0)
         Return True
     End Function
@@ -2900,7 +2900,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Dim bData() As Byte = New Byte(225) {}
         bData(0) = iGroupIndex
         Array.Copy(oWeekTimeGroup.GetBytes(), 0, bData, 1, 224)
-        mCommandCode = 37
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTimeGroup
         CreateFrame(6, 3, 0, 225, bData)
         Return True
     End Function
@@ -2912,7 +2912,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "卡信息处理及设置"
     Public Overloads Function ReadCardInfo() As Boolean
-        mCommandCode = 38
+        mCommandCode = ConnectMain.eCommandCode.cmdReadCardInfo
         CreateFrame(7, 1, 0)
         Return True
     End Function
@@ -2934,7 +2934,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Function
     '-----------------------------------
     Public Overloads Function ClearCard(ByVal iMode As Byte) As Boolean
-        mCommandCode = 39
+        mCommandCode = ConnectMain.eCommandCode.cmdClearCard
         mParValue = iMode
         CreateFrame(7, 2, 0, 1, New Byte() {iMode})
         Return True
@@ -2953,7 +2953,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     Public Overloads Function GetCardList(ByVal iMode As Byte) As Boolean
         ' iMode is a Byte, so only the upper bound matters. Modes 0..3 pass, and 4 or above
         ' returns False with no frame queued.
-        mCommandCode = 40
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCardList
         If iMode < 0 Or iMode > 3 Then
             Return False
         End If
@@ -3041,7 +3041,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' The 5-byte body leaves byte 0 at 0 and puts the card number in bytes 1-4.
     ''' </summary>
     Public Overloads Function GetCard(ByVal iCard As UInteger) As Boolean
-        mCommandCode = 41
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCard
         Dim bData() As Byte = New Byte(4) {}
         Array.Copy(ModTool.Int32ToByte(iCard), 0, bData, 1, 4)
         CreateFrame(7, 3, 1, 5, bData)
@@ -3077,7 +3077,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         ' 334 bytes and the last one is 4 + 33n. Example: 25 cards go out as frames of 10, 10 and
         ' 5 cards, the last one 169 bytes. An empty list queues no frame and sets the progress
         ' limit to 0.
-        mCommandCode = 42
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteCardList
         mParValue = oCardList
         Dim iPacketMaxLen As Integer = 10
         Dim iSingleLen As Integer = 33
@@ -3185,7 +3185,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         ' of its first card and bytes 4-7 its card count. The header is followed by 33-byte cards,
         ' ten per frame. Example with 25 cards: the frames start at positions 1, 11 and 21 with
         ' counts 10, 10 and 5, and the last frame is 8 + 5 * 33 = 173 bytes.
-        mCommandCode = 92
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSortCardList
         mParValue = oCardList
         ' The caller's list is sorted in place with its default comparer before packing, so the
         ' caller sees the new order afterwards.
@@ -3284,7 +3284,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     Public Overloads Function DeleteCardList(ByVal oCardList As List(Of Card)) As Boolean
         ' Packs card numbers ten per frame (7,5,0): a 4-byte count, then 5-byte slots. The first
         ' byte of each slot stays 0 and the last four hold CardData, so a full frame is 54 bytes.
-        mCommandCode = 43
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteCardList
         mParValue = oCardList
         Dim iPacketMaxLen As Integer = 10
         Dim iSingleLen As Integer = 5
@@ -3362,7 +3362,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "获取记录处理信息"
     Public Overloads Function GetRecordInfo() As Boolean
-        mCommandCode = 44
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRecordInfo
         CreateFrame(8, 1, 0)
         Return True
     End Function
@@ -3462,7 +3462,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "清空所有记录"
     Public Overloads Function ClearAllRecord() As Boolean
-        mCommandCode = 45
+        mCommandCode = ConnectMain.eCommandCode.cmdClearAllRecord
         CreateFrame(8, 2, 0)
         Return True
     End Function
@@ -3477,7 +3477,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' The record type goes out as its device number 1..6 from GetRecordNumOnType.
     ''' </summary>
     Public Overloads Function ClearRecordOnly(ByVal iRecordMode As Record.eRecordType) As Boolean
-        mCommandCode = 46
+        mCommandCode = ConnectMain.eCommandCode.cmdClearRecordOnly
         mRecordMode = iRecordMode
         Dim bNum As Byte = GetRecordNumOnType(iRecordMode)
         CreateFrame(8, 2, 1, 1, New Byte() {bNum})
@@ -3501,7 +3501,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         If bCircle Then
             bData(5) = 1
         End If
-        mCommandCode = 47
+        mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdFlag
         mRecordMode = iRecordMode
         CreateFrame(8, 3, 0, 6, bData)
         Return True
@@ -3521,7 +3521,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Dim bData(4) As Byte
         bData(0) = GetRecordNumOnType(iRecordMode)
         Array.Copy(ModTool.Int32ToByte(CUInt(lRecordAddr)), 0, bData, 1, 4)
-        mCommandCode = 48
+        mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdEndFlag
         mRecordMode = iRecordMode
         CreateFrame(8, 3, 1, 5, bData)
         Return True
@@ -3545,7 +3545,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Array.Copy(ModTool.Int32ToByte(lBeginAddr), 0, bData, 1, 4)
         Array.Copy(ModTool.Int32ToByte(lCount), 0, bData, 5, 4)
         mProgressMaxCount = lCount
-        mCommandCode = 49
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecordOnFlay
         mRecordMode = iRecordMode
         CreateFrame(8, 4, 0, 9, bData)
 
@@ -3665,7 +3665,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         ' pointer. An lCount of 0 reads every new record. This overload fixes 20 records per read
         ' frame. The first frame only asks for the record info; the read frames are queued later
         ' by ReadRecordStep1.
-        mCommandCode = 50
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecord
         mRecordMode = iRecordMode
         mReadRecordMaxCount = lCount
         mReadRecordStep = 1
@@ -3684,7 +3684,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' </summary>
     Public Overloads Function ReadRecord(ByVal iRecordMode As Record.eRecordType, _
                                          ByVal lCount As Integer, ByVal iSinglePacketMax As Integer) As Boolean
-        mCommandCode = 50
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecord
         mRecordMode = iRecordMode
         mReadRecordMaxCount = lCount
         mReadRecordStep = 1
@@ -3923,7 +3923,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' to 3 + length \ 512, so 2000 bytes give 6.
     ''' </summary>
     Public Overloads Function UploadSoftwareFile(ByVal bFileBuf() As Byte) As Boolean
-        mCommandCode = 196
+        mCommandCode = ConnectMain.eCommandCode.cmdUploadFile
         mFileBuf = bFileBuf
         mFileIndex = 1
         mFileLen = bFileBuf.Length
@@ -4008,7 +4008,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "软件升级"
     Public Overloads Function UpdateSoftWare() As Boolean
-        mCommandCode = 346
+        mCommandCode = ConnectMain.eCommandCode.cmdUpdateSoftWare
         CreateFrame(10, 4, 0)
         Return True
     End Function
@@ -4022,7 +4022,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
 
 #Region "获取软件通讯文件CRC16"
     Public Overloads Function GetSoftWareFileCRC16() As Boolean
-        mCommandCode = 347
+        mCommandCode = ConnectMain.eCommandCode.cmdGetSoftWareFileCRC16
         CreateFrame(10, 5, 0)
         Return True
     End Function

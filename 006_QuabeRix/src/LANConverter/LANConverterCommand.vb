@@ -34,7 +34,7 @@ Public Class LANConverterCommand
     ''' 设备序列号
     ''' </summary>
     Public Function ReadSN(bBroadcast As Boolean) As Boolean
-        mCommandCode = 1
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSN
         CreateFrame(1, 1, &H0)
         mBroadcast = bBroadcast
         Return True
@@ -53,7 +53,7 @@ Public Class LANConverterCommand
         ' Returns False without building a frame unless the password equals the fixed value this
         ' method expects.
         If sPassword <> "A428E78EC87338B7" Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
         Dim bData() As Byte
         With New List(Of Byte)
@@ -72,7 +72,7 @@ Public Class LANConverterCommand
     End Sub
     Public Function WriteSN_Bro(sSN As String, sPassword As String) As Boolean
         If sPassword <> "87C8839A4480807B" Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
         Dim bData() As Byte
         With New List(Of Byte)
@@ -96,7 +96,7 @@ Public Class LANConverterCommand
     ''' 设定设备连接密码
     ''' </summary>
     Public Function WriteConnPassword(ByVal sPassword As String) As Boolean
-        mCommandCode = 2
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteConnPassword
         ' The password is passed through CheckHexLen to 16 hex characters, so HexToByte yields the
         ' 8 bytes declared in the frame.
         mParValue = CheckHexLen(sPassword, 16)
@@ -113,7 +113,7 @@ Public Class LANConverterCommand
     ''' 验证设备连接密码
     ''' </summary>
     Public Function ReadConnPassword(ByVal sCheckPassword As String, bBroadcast As Boolean) As Boolean
-        mCommandCode = 3
+        mCommandCode = ConnectMain.eCommandCode.cmdReadConnPassword
         ' Same 8-byte password form as WriteConnPassword. The reply carries 8 bytes back as a hex
         ' string.
         Dim bData() As Byte = ModTool.HexToByte(CheckHexLen(sCheckPassword, 16))
@@ -134,7 +134,7 @@ Public Class LANConverterCommand
     ''' 删除设备连接密码
     ''' </summary>
     Public Function DeleteConnPassword(ByVal sCheckPassword As String, bBroadcast As Boolean) As Boolean
-        mCommandCode = 4
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteConnPassword
         Dim bData() As Byte = ModTool.HexToByte(CheckHexLen(sCheckPassword, 16))
         CreateFrame(1, 2, 2, 8, bData)
         mBroadcast = bBroadcast
@@ -149,7 +149,7 @@ Public Class LANConverterCommand
     ''' 设备到期时间
     ''' </summary>
     Public Function WriteEquptDeadline(ByVal oDeadline As Date) As Boolean
-        mCommandCode = 6
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteEquptDeadline
         ' Each pair of decimal digits in "yyyyMMdd" is read as one hex byte, so the 8 digits give
         ' the 4 bytes declared.
         Dim bData() As Byte = ModTool.HexToByte(oDeadline.ToString("yyyyMMdd"))
@@ -161,7 +161,7 @@ Public Class LANConverterCommand
         mOver = oRtn.Over
     End Sub
     Public Function ReadEquptDeadline() As Boolean
-        mCommandCode = 5
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptDeadline
         CreateFrame(1, 3, 1)
         Return True
     End Function
@@ -191,7 +191,7 @@ Public Class LANConverterCommand
     ''' 设备软件版本号
     ''' </summary>
     Public Function ReadEquptVer() As Boolean
-        mCommandCode = 7
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptVer
         CreateFrame(1, 4, 0)
         Return True
     End Function
@@ -218,7 +218,7 @@ Public Class LANConverterCommand
     ''' 继电器参数
     ''' </summary>
     Public Function SetRelayInfo(iRelayNum As Byte, iUse As Boolean, iRelayType As Byte, iHoldTime As UInt16) As Boolean
-        mCommandCode = &H42
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRelayInfo
         ' The 5-byte payload is relay number, enable flag (1 or 0), relay type, and hold time in
         ' two bytes.
         Dim bData(4) As Byte
@@ -237,7 +237,7 @@ Public Class LANConverterCommand
         mOver = oRtn.Over
     End Sub
     Public Function GetRelayInfo() As Boolean
-        mCommandCode = &H41
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRelayInfo
         CreateFrame(1, 5, &H1)
         Return True
     End Function
@@ -270,7 +270,7 @@ Public Class LANConverterCommand
         End If
     End Sub
     Public Function OpenRelay(iRelayNum As Byte) As Boolean
-        mCommandCode = &H43
+        mCommandCode = ConnectMain.eCommandCode.cmdOpenRelay
         ' Byte 2 of the payload selects the action: 1 opens, 3 closes and 2 holds. Open, close and
         ' hold share frame code &H2.
         CreateFrame(1, 5, &H2, 2, New Byte() {iRelayNum, &H1})
@@ -281,7 +281,7 @@ Public Class LANConverterCommand
         mOver = oRtn.Over
     End Sub
     Public Function CloseRelay(iRelayNum As Byte) As Boolean
-        mCommandCode = &H44
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseRelay
         CreateFrame(1, 5, &H2, 2, New Byte() {iRelayNum, &H3})
         Return True
     End Function
@@ -290,7 +290,7 @@ Public Class LANConverterCommand
         mOver = oRtn.Over
     End Sub
     Public Function HoldRelay(iRelayNum As Byte) As Boolean
-        mCommandCode = &H45
+        mCommandCode = ConnectMain.eCommandCode.cmdHoldRelay
         CreateFrame(1, 5, &H2, 2, New Byte() {iRelayNum, &H2})
         Return True
     End Function
@@ -303,7 +303,7 @@ Public Class LANConverterCommand
     ''' 设备当前状态
     ''' </summary>
     Public Function GetState() As Boolean
-        mCommandCode = &H33
+        mCommandCode = ConnectMain.eCommandCode.cmdGetState
         CreateFrame(1, 6, 0)
         Return True
     End Function
@@ -342,7 +342,7 @@ Public Class LANConverterCommand
     ''' 设备初始化
     ''' </summary>
     Public Function IniEqupt() As Boolean
-        mCommandCode = &H19
+        mCommandCode = ConnectMain.eCommandCode.cmdIniEqupt
         CreateFrame(1, 7, 0)
         Return True
     End Function
@@ -356,7 +356,7 @@ Public Class LANConverterCommand
     ''' </summary>
     Public Function SearchEquptOnNetNum(ByVal lNetNum As UInt16, bBroadcast As Boolean) As Boolean
         Dim bBuf() As Byte = ModTool.Int16ToByte(lNetNum)
-        mCommandCode = &H1A
+        mCommandCode = ConnectMain.eCommandCode.cmdSearchEquptOnNetNum
         ' Sends the 16-bit number under frame code 254/0. Replies are handled by
         ' SearchEquptOnNetNum_Return.
         CreateFrame(1, 254, 0, 2, bBuf)
@@ -403,7 +403,7 @@ Public Class LANConverterCommand
     End Sub
     Public Function SetEquptNetNum(ByVal lNetNum As UInt16, bBroadcast As Boolean) As Boolean
         Dim bBuf() As Byte = ModTool.Int16ToByte(lNetNum)
-        mCommandCode = &H1B
+        mCommandCode = ConnectMain.eCommandCode.cmdSetEquptNetNum
         ' Same frame code 254 as the search, with sub-code 1 to set the number.
         CreateFrame(1, 254, &H1, 2, bBuf)
         mBroadcast = bBroadcast
@@ -425,7 +425,7 @@ Public Class LANConverterCommand
         ' fresh array, so "A1B2" sends 2 bytes plus 28 zero bytes.
         If 30 > bBuf.Length Then iLen = bBuf.Length Else iLen = 30
         Array.Copy(bBuf, bData, iLen)
-        mCommandCode = 28
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteMemory
         ' The length is always 30, whatever the input size.
         CreateFrame(1, 9, &H0, 30, bData)
         Return True
@@ -435,7 +435,7 @@ Public Class LANConverterCommand
         mOver = oRtn.Over
     End Sub
     Public Function ReadMemory() As Boolean
-        mCommandCode = 29
+        mCommandCode = ConnectMain.eCommandCode.cmdReadMemory
         CreateFrame(1, 9, &H1)
         Return True
     End Function
@@ -451,7 +451,7 @@ Public Class LANConverterCommand
     ''' 一体机TCP信息
     ''' </summary>
     Public Function GetLANTCPInfo(bBroadcast As Boolean) As Boolean
-        mCommandCode = &H8
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTCPInfo
         CreateFrame(1, 10, 0)
         mBroadcast = bBroadcast
         Return True
@@ -467,7 +467,7 @@ Public Class LANConverterCommand
         End If
     End Sub
     Public Function SetLANTCPInfo(oTCP As LANTCP, bBroadcast As Boolean) As Boolean
-        mCommandCode = &H9
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPInfo
         Dim bData() As Byte = oTCP.GetBytes
         CreateFrame(1, 10, 1, bData.Length, bData)
         mBroadcast = bBroadcast
@@ -478,7 +478,7 @@ Public Class LANConverterCommand
         mOver = oRtn.Over
     End Sub
     Public Function SetLANTCPMAC(oTCP As LANTCP, bBroadcast As Boolean) As Boolean
-        mCommandCode = &HA
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPMAC
         Dim bData() As Byte = oTCP.GetBytes
         ' Sends the same full LANTCP payload as SetLANTCPInfo. Only frame code 2 differs.
         CreateFrame(1, 10, 2, bData.Length, bData)
@@ -494,7 +494,7 @@ Public Class LANConverterCommand
     ''' 无线TCP信息
     ''' </summary>
     Public Function GetWIFIInfo(bBroadcast As Boolean) As Boolean
-        mCommandCode = &H92
+        mCommandCode = ConnectMain.eCommandCode.cmdGetWIFI
         CreateFrame(1, 11, 0)
         mBroadcast = bBroadcast
         Return True
@@ -510,7 +510,7 @@ Public Class LANConverterCommand
         End If
     End Sub
     Public Function SetWIFIInfo(oTCP As WifiTCP, bBroadcast As Boolean) As Boolean
-        mCommandCode = &H91
+        mCommandCode = ConnectMain.eCommandCode.cmdSetWIFI
         Dim bData() As Byte = oTCP.GetBytes
         CreateFrame(1, 11, 1, bData.Length, bData)
         mBroadcast = bBroadcast
@@ -525,7 +525,7 @@ Public Class LANConverterCommand
     ''' TCP服务终端列表
     ''' </summary>
     Public Function GetTCPServer() As Boolean
-        mCommandCode = &HBF
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTCPServerEx
         CreateFrame(1, 12, &H0)
         Return True
     End Function
@@ -540,7 +540,7 @@ Public Class LANConverterCommand
         End If
     End Sub
     Public Function SetTCPServer(oTCP As ServerTCP) As Boolean
-        mCommandCode = &HBE
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPServerEx
         Dim bData() As Byte = oTCP.GetBytes
         CreateFrame(1, 12, &H1, bData.Length, bData)
         Return True
@@ -554,7 +554,7 @@ Public Class LANConverterCommand
     ''' 无线共网参数
     ''' </summary>
     Public Function GetWireless485() As Boolean
-        mCommandCode = &HC7
+        mCommandCode = ConnectMain.eCommandCode.cmdGetWireless485
         CreateFrame(1, 13, 0)
         Return True
     End Function
@@ -569,7 +569,7 @@ Public Class LANConverterCommand
         End If
     End Sub
     Public Function SetWireless485(o485 As Wireless485) As Boolean
-        mCommandCode = &HC8
+        mCommandCode = ConnectMain.eCommandCode.cmdSetWireless485
         Dim bData() As Byte = o485.GetBytes
         CreateFrame(1, 13, 1, bData.Length, bData)
         Return True
@@ -583,7 +583,7 @@ Public Class LANConverterCommand
     ''' 超时时间
     ''' </summary>
     Public Function GetReceiveTimeout() As Boolean
-        mCommandCode = &HCD
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReceiveTimeout
         CreateFrame(1, 14, 0)
         Return True
     End Function
@@ -596,7 +596,7 @@ Public Class LANConverterCommand
         End If
     End Sub
     Public Function SetReceiveTimeout(ByVal iBuf() As Byte) As Boolean
-        mCommandCode = &HCE
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReceiveTimeout
         ' The buffer goes through CheckBuffLen to the 5 bytes declared in the frame.
         iBuf = ModTool.CheckBuffLen(iBuf, 5)
         CreateFrame(1, 14, 1, 5, iBuf)
@@ -608,7 +608,7 @@ Public Class LANConverterCommand
     End Sub
 
     Public Function GetTestButton() As Boolean
-        mCommandCode = &HC9
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTestButton
         CreateFrame(1, 15, 0)
         Return True
     End Function
@@ -626,7 +626,7 @@ Public Class LANConverterCommand
         End If
     End Sub
     Public Function SetTestButton(ByVal bUse As Boolean, ByVal iBuf() As Byte) As Boolean
-        mCommandCode = &HCA
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTestButton
         ' The payload is 1 flag byte plus the buffer brought to 64 bytes by CheckBuffLen, giving
         ' the declared 65.
         Dim bData As New List(Of Byte)(65)
@@ -645,7 +645,7 @@ Public Class LANConverterCommand
     ''' 转发
     ''' </summary>
     Public Function GetTransmit() As Boolean
-        mCommandCode = &HCB
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTransmit
         CreateFrame(1, 16, 0)
         Return True
     End Function
@@ -658,7 +658,7 @@ Public Class LANConverterCommand
         End If
     End Sub
     Public Function SetTransmit(ByVal iBuf() As Byte) As Boolean
-        mCommandCode = &HCC
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTransmit
         ' Brought to the 5 bytes declared in the frame, the same size as the GetTransmit reply.
         iBuf = ModTool.CheckBuffLen(iBuf, 5)
         CreateFrame(1, 16, 1, 5, iBuf)

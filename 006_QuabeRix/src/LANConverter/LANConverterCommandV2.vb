@@ -32,7 +32,7 @@ Public Class LANConverterCommandV2
 
     '取联网转换器序列号
     Public Function ReadSN(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 1
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSN
         ' No payload. The serial number comes back as &H10 (16) bytes.
         CreateFrame(&H1, &H1, &H0)
         mBroadcast = bBroadcast
@@ -54,7 +54,7 @@ Public Class LANConverterCommandV2
         ' Unless the check value matches, this returns False before mCommandCode is set or any
         ' frame is built.
         If sPassword <> "A428E78EC87338B7" Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
         Dim bySend() As Byte = Nothing
         Dim oVec As New List(Of Byte)
@@ -77,7 +77,7 @@ Public Class LANConverterCommandV2
         ' Same as WriteSN, but with its own check value, parameter &HFF, and mBroadcast always
         ' True.
         If sPassword <> "87C8839A4480807B" Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
         Dim bySend() As Byte = Nothing
         Dim oVec As New List(Of Byte)
@@ -96,7 +96,7 @@ Public Class LANConverterCommandV2
 
     '写入登录密码
     Public Function WriteHttpLoginPassword(ByVal sPassword As String) As Boolean
-        mCommandCode = &H15E
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteHttpLoginPassword
         ' CheckHexLen fixes the text at &H10 hex digits, so the bytes match the declared length 8.
         sPassword = QuabeRix.CheckHexLen(sPassword, &H10)
         Dim bySend() As Byte = QuabeRix.HexToByte(sPassword)
@@ -109,7 +109,7 @@ Public Class LANConverterCommandV2
     End Sub
     '读取登录密码
     Public Function ReadHttpLoginPassword(ByVal sCheckPassword As String) As Boolean
-        mCommandCode = &H15F
+        mCommandCode = ConnectMain.eCommandCode.cmdReadHttpLoginPassword
         ' The check password is sent the same way as a written one: set to &H10 hex digits, which
         ' gives 8 bytes.
         Dim bySend() As Byte = QuabeRix.HexToByte(QuabeRix.CheckHexLen(sCheckPassword, &H10))
@@ -127,7 +127,7 @@ Public Class LANConverterCommandV2
 
     '读取设备版本
     Public Function ReadEquptVer() As Boolean
-        mCommandCode = 7
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptVer
         CreateFrame(&H1, &H4, &H0)
         Return True
     End Function
@@ -150,7 +150,7 @@ Public Class LANConverterCommandV2
 
     '设置继电器信息
     Public Function SetRelayInfo(ByVal iRelayNum As Byte, ByVal iUse As Boolean, ByVal iRelayType As Byte, ByVal iHoldTime As UShort) As Boolean
-        mCommandCode = 66
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRelayInfo
         ' Five bytes: relay number, use flag (1 or 0), relay type, then the hold time in the two
         ' bytes from Int16ToByte.
         Dim bySend() As Byte = New Byte(4) {}
@@ -169,7 +169,7 @@ Public Class LANConverterCommandV2
     End Sub
     '获取继电器信息
     Public Function GetRelayInfo() As Boolean
-        mCommandCode = 65
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRelayInfo
         CreateFrame(&H1, &H5, &H1)
         Return True
     End Function
@@ -200,7 +200,7 @@ Public Class LANConverterCommandV2
 
     '打开继电器
     Public Function OpenRelay(ByVal iRelayNum As Byte) As Boolean
-        mCommandCode = 67
+        mCommandCode = ConnectMain.eCommandCode.cmdOpenRelay
         ' All relay actions share type 1, index 5 and parameter 2. Only the second byte differs: 1
         ' opens, 3 closes, 2 holds.
         CreateFrame(&H1, &H5, &H2, &H2, New Byte() {iRelayNum, &H1})
@@ -212,7 +212,7 @@ Public Class LANConverterCommandV2
     End Sub
     '关闭继电器
     Public Function CloseRelay(ByVal iRelayNum As Byte) As Boolean
-        mCommandCode = 68
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseRelay
         CreateFrame(&H1, &H5, &H2, &H2, New Byte() {iRelayNum, &H3})
         Return True
     End Function
@@ -222,7 +222,7 @@ Public Class LANConverterCommandV2
     End Sub
     '保持继电器
     Public Function HoldRelay(ByVal iRelayNum As Byte) As Boolean
-        mCommandCode = 69
+        mCommandCode = ConnectMain.eCommandCode.cmdHoldRelay
         CreateFrame(&H1, &H5, &H2, &H2, New Byte() {iRelayNum, &H2})
         Return True
     End Function
@@ -233,7 +233,7 @@ Public Class LANConverterCommandV2
 
     '取设备状态
     Public Function GetState() As Boolean
-        mCommandCode = 51
+        mCommandCode = ConnectMain.eCommandCode.cmdGetState
         CreateFrame(&H1, &H6, &H0)
         Return True
     End Function
@@ -266,7 +266,7 @@ Public Class LANConverterCommandV2
     End Sub
     '初始化设备
     Public Function IniEqupt() As Boolean
-        mCommandCode = 25
+        mCommandCode = ConnectMain.eCommandCode.cmdIniEqupt
         CreateFrame(&H1, &H7, &H0)
         Return True
     End Function
@@ -277,7 +277,7 @@ Public Class LANConverterCommandV2
     '查找指定设备号的设备
     Public Function SearchEquptOnNetNum(ByVal lNetNum As UShort, ByVal bBroadcast As Boolean) As Boolean
         Dim bySend() As Byte = QuabeRix.Int16ToByte(lNetNum)
-        mCommandCode = 26
+        mCommandCode = ConnectMain.eCommandCode.cmdSearchEquptOnNetNum
         CreateFrame(&H1, &HFE, &H0, &H2, bySend)
         mBroadcast = bBroadcast
         Return True
@@ -306,7 +306,7 @@ Public Class LANConverterCommandV2
     '设置设备号
     Public Function SetEquptNetNum(ByVal lNetNum As UShort, ByVal bBroadcast As Boolean) As Boolean
         Dim bySend() As Byte = QuabeRix.Int16ToByte(lNetNum)
-        mCommandCode = 27
+        mCommandCode = ConnectMain.eCommandCode.cmdSetEquptNetNum
         CreateFrame(&H1, &HFE, &H1, &H2, bySend)
         mBroadcast = bBroadcast
         Return True
@@ -323,7 +323,7 @@ Public Class LANConverterCommandV2
         Dim bySend(&H1D) As Byte, heCode() As Byte = HexToByte(sHex), minLen As Integer
         minLen = IIf(&H1E > heCode.Length, heCode.Length, &H1E)
         Array.Copy(heCode, bySend, minLen)
-        mCommandCode = 28
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteMemory
         CreateFrame(&H1, &H9, &H0, &H1E, bySend)
         Return True
     End Function
@@ -334,7 +334,7 @@ Public Class LANConverterCommandV2
 
     '读用户存储器
     Public Function ReadMemory() As Boolean
-        mCommandCode = 29
+        mCommandCode = ConnectMain.eCommandCode.cmdReadMemory
         CreateFrame(&H1, &H9, &H1)
         Return True
     End Function
@@ -348,7 +348,7 @@ Public Class LANConverterCommandV2
 
     '取联网转换器TCP信息('名字,版本,MAC,IP,端口,网关,掩码,服务器IP,服务器端口
     Public Function GetLANTCPInfo(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 8
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTCPInfo
         CreateFrame(&H1, &HA, &H0)
         mBroadcast = bBroadcast
         Return True
@@ -364,7 +364,7 @@ Public Class LANConverterCommandV2
     End Sub
     '设置联网转换器TCP信息('名字,版本,MAC,IP,端口,网关,掩码,服务器IP,服务器端口
     Public Function SetLANTCPInfo(ByVal oTCP As LANTCP, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 9
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPInfo
         Dim bySend() As Byte = oTCP.GetBytes
         ' The length comes from GetBytes rather than a constant, so LANTCP sets the frame size.
         CreateFrame(&H1, &HA, &H1, bySend.Length, bySend)
@@ -377,7 +377,7 @@ Public Class LANConverterCommandV2
     End Sub
     '设置联网转换器TCP信息MAC
     Public Function SetLANTCPMAC(ByVal oTCP As LANTCP, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 10
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPMAC
         Dim bySend() As Byte = oTCP.GetBytes
         ' Same payload as SetLANTCPInfo. Only parameter 2 differs.
         CreateFrame(&H1, &HA, &H2, bySend.Length, bySend)
@@ -391,7 +391,7 @@ Public Class LANConverterCommandV2
 
     '取WIFI信息
     Public Function GetWIFIInfo(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = &H92
+        mCommandCode = ConnectMain.eCommandCode.cmdGetWIFI
         CreateFrame(&H1, &HB, &H0)
         mBroadcast = bBroadcast
         Return True
@@ -407,7 +407,7 @@ Public Class LANConverterCommandV2
     End Sub
     '设置WIFI信息
     Public Function SetWIFIInfo(ByVal oTCP As WifiTCP, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = &H91
+        mCommandCode = ConnectMain.eCommandCode.cmdSetWIFI
         Dim bySend() As Byte = oTCP.GetBytes
         CreateFrame(&H1, &HB, &H1, bySend.Length, bySend)
         mBroadcast = bBroadcast
@@ -420,7 +420,7 @@ Public Class LANConverterCommandV2
 
     '取TCP服务器数据
     Public Function GetTCPServer() As Boolean
-        mCommandCode = 191
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTCPServerEx
         CreateFrame(&H1, &HC, &H0)
         Return True
     End Function
@@ -435,7 +435,7 @@ Public Class LANConverterCommandV2
     End Sub
     '设置TCP服务器数据
     Public Function SetTCPServer(ByVal oTCP As ServerTCP) As Boolean
-        mCommandCode = 190
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPServerEx
         Dim bySend() As Byte = oTCP.GetBytes
         CreateFrame(&H1, &HC, &H1, bySend.Length, bySend)
         Return True
@@ -447,7 +447,7 @@ Public Class LANConverterCommandV2
 
     '取接收超时
     Public Function GetReceiveTimeout() As Boolean
-        mCommandCode = 205
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReceiveTimeout
         CreateFrame(&H1, &HE, &H0)
         Return True
     End Function
@@ -461,7 +461,7 @@ Public Class LANConverterCommandV2
     End Sub
     '设置接收超时
     Public Function SetReceiveTimeout(ByVal iBuf() As Byte) As Boolean
-        mCommandCode = 206
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReceiveTimeout
         ' CheckBuffLen sets the buffer to 2 bytes to match the declared length.
         iBuf = CheckBuffLen(iBuf, &H2)
         CreateFrame(&H1, &HE, &H1, &H2, iBuf)
@@ -474,7 +474,7 @@ Public Class LANConverterCommandV2
 
     '取测试按钮数据
     Public Function GetTestButton() As Boolean
-        mCommandCode = 201
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTestButton
         CreateFrame(&H1, &HF, &H0)
         Return True
     End Function
@@ -492,7 +492,7 @@ Public Class LANConverterCommandV2
     '设置测试按钮
     '直接进入测试数据由两部分组成：Data1[0：0]:0-不使用，1-使用；Data[63:0]测试数据
     Public Function SetTestButton(ByVal bUse As Boolean, ByVal iBuf() As Byte) As Boolean
-        mCommandCode = 202
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTestButton
         ' One flag byte plus 64 data bytes makes 65, the declared length &H41.
         Dim a As New List(Of Byte)(&H41)
         a.Add(QuabeRix.BoolToByte(bUse))
@@ -508,7 +508,7 @@ Public Class LANConverterCommandV2
 
     '取联网方式
     Public Function GetNETType() As Boolean
-        mCommandCode = &H162
+        mCommandCode = ConnectMain.eCommandCode.cmdGetNETType
         CreateFrame(1, &H10, &H0)
         Return True
     End Function
@@ -522,7 +522,7 @@ Public Class LANConverterCommandV2
     End Sub
     '设置联网方式
     Public Function SetNETType(ByVal iType As Byte) As Boolean
-        mCommandCode = &H163
+        mCommandCode = ConnectMain.eCommandCode.cmdSetNETType
         CreateFrame(1, &H10, &H1, 1, New Byte() {iType})
         Return True
     End Function
@@ -533,7 +533,7 @@ Public Class LANConverterCommandV2
 
     '取联网方式对应的服务器类型
     Public Function GetNETServerType() As Boolean
-        mCommandCode = &H160
+        mCommandCode = ConnectMain.eCommandCode.cmdGetNETServerType
         CreateFrame(1, &H11, &H0)
         Return True
     End Function
@@ -554,7 +554,7 @@ Public Class LANConverterCommandV2
     End Sub
     '设置联网方式对应的服务器类型
     Public Function SetNETServerType(ByVal TCPClient As Boolean, ByVal TCPServer As Boolean, ByVal UDPServer As Boolean, ByVal HTTPServer As Boolean, ByVal HTTPPort As UInt16) As Boolean
-        mCommandCode = &H161
+        mCommandCode = ConnectMain.eCommandCode.cmdSetNETServerType
         ' Same 6-byte layout that GetNETServerType decodes.
         Dim bySend(5) As Byte
         bySend(0) = QuabeRix.BoolToByte(TCPClient)
@@ -574,7 +574,7 @@ Public Class LANConverterCommandV2
 
     '取加密包设置
     Public Function GetEncryptionPacket() As Boolean
-        mCommandCode = &H164
+        mCommandCode = ConnectMain.eCommandCode.cmdGetEncryptionPacket
         CreateFrame(1, &H12, &H0)
         Return True
     End Function
@@ -591,7 +591,7 @@ Public Class LANConverterCommandV2
     End Sub
     '设置加密包设置
     Public Function SetEncryptionPacket(ByVal iUse As Boolean, ByVal sKey As String) As Boolean
-        mCommandCode = &H165
+        mCommandCode = ConnectMain.eCommandCode.cmdSetEncryptionPacket
         Dim oVec As New List(Of Byte)(9)
         If iUse Then
             oVec.Add(1)
@@ -611,7 +611,7 @@ Public Class LANConverterCommandV2
 
     '取485波特率
     Public Function GetRS485Baudrate() As Boolean
-        mCommandCode = &H166
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRS485Baudrate
         CreateFrame(1, &H13, &H0)
         Return True
     End Function
@@ -629,7 +629,7 @@ Public Class LANConverterCommandV2
     Public Function SetRS485Baudrate(ByVal iBaudrate As Byte, ByVal iParity As Byte, ByVal iDataBit As Byte, ByVal iStopBit As Byte) As Boolean
         ' 359 is &H167, following &H166 for the read. The byte order matches what GetRS485Baudrate
         ' decodes.
-        mCommandCode = 359
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRS485Baudrate
         Dim bySend() As Byte = {iBaudrate, iParity, iDataBit, iStopBit}
         CreateFrame(1, &H13, &H1, 4, bySend)
         Return True

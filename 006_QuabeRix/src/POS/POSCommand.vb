@@ -59,7 +59,7 @@ Namespace POS
         ''' <returns></returns>
         Public Function ReadSN(ByVal bBroadcast As Boolean) As Boolean
             ' No data bytes. mBroadcast is set after the frame is queued.
-            mCommandCode = 1
+            mCommandCode = ConnectMain.eCommandCode.cmdReadSN
             CreateFrame(1, 1, 0)
             mBroadcast = bBroadcast
             Return True
@@ -86,7 +86,7 @@ Namespace POS
             ' Returns False and queues nothing unless the password equals the one fixed value this
             ' call accepts.
             If sPassword <> "0000000000000000" Then Return False
-            mCommandCode = 0
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
             Me.mParValue = sSN
             Dim mCmdData() As Byte
             Dim lBuf As New List(Of Byte)
@@ -113,7 +113,7 @@ Namespace POS
             ' The broadcast variant checks a different fixed password, uses parameter &HFF and
             ' always sets broadcast.
             If sPassword <> "FFFFFFFFFFFFFFFF" Then Return False
-            mCommandCode = 0
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
             Me.mParValue = sSN
             Dim mCmdData() As Byte
             Dim lBuf As New List(Of Byte)
@@ -137,7 +137,7 @@ Namespace POS
         ''' <param name="sPassword"></param>
         ''' <returns></returns>
         Public Function WriteConnPassword(ByVal sPassword As String) As Boolean
-            mCommandCode = 2
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteConnPassword
             ' CheckHexLen brings the password to 16 hex digits, giving 8 bytes. The normalized
             ' text is kept in mParValue.
             mParValue = ModTool.CheckHexLen(sPassword, 16)
@@ -158,7 +158,7 @@ Namespace POS
         ''' <param name="bBroadcast"></param>
         ''' <returns></returns>
         Public Function ReadConnPassword(ByVal sCheckPassword As String, ByVal bBroadcast As Boolean) As Boolean
-            mCommandCode = 3
+            mCommandCode = ConnectMain.eCommandCode.cmdReadConnPassword
             ' The current password must be supplied to read it back.
             Dim bCheckPassword() As Byte = ModTool.HexToByte(ModTool.CheckHexLen(sCheckPassword, 16))
             CreateFrame(1, 2, 1, 8, bCheckPassword)
@@ -180,7 +180,7 @@ Namespace POS
         ''' <param name="sCheckPassword"></param>
         ''' <returns></returns>
         Public Function DeleteConnPassword(ByVal sCheckPassword As String, ByVal bBroadcast As Boolean) As Boolean
-            mCommandCode = 4
+            mCommandCode = ConnectMain.eCommandCode.cmdDeleteConnPassword
             Dim sPassword() As Byte = ModTool.HexToByte(ModTool.CheckHexLen(sCheckPassword, 16))
             CreateFrame(1, 2, 2, 8, sPassword)
             mBroadcast = bBroadcast
@@ -198,7 +198,7 @@ Namespace POS
         ''' <param name="oDeadline"></param>
         ''' <returns></returns>
         Public Function WriteEquptDeadline(ByVal oDeadline As Date) As Boolean
-            mCommandCode = 6
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteEquptDeadline
             ' The date goes out as 4 BCD bytes of "yyyyMMdd", two decimal digits per byte.
             CreateFrame(1, 3, 0, 4, ModTool.HexToByte(oDeadline.ToString("yyyyMMdd")))
             Return True
@@ -214,7 +214,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function ReadEquptDeadline() As Boolean
-            mCommandCode = 5
+            mCommandCode = ConnectMain.eCommandCode.cmdReadEquptDeadline
             CreateFrame(1, 3, 1)
             Return True
         End Function
@@ -245,7 +245,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function ReadEquptVer() As Boolean
-            mCommandCode = 7
+            mCommandCode = ConnectMain.eCommandCode.cmdReadEquptVer
             CreateFrame(1, 4, 0)
             Return True
         End Function
@@ -275,7 +275,7 @@ Namespace POS
         ''' <param name="sPassword">IC卡密码</param>
         ''' <returns></returns>
         Public Function SetICPassword(ByVal iSection As Byte, ByVal sPassword As String) As Boolean
-            mCommandCode = 110
+            mCommandCode = ConnectMain.eCommandCode.cmdSetICPassword
             ' 12 hex digits give 6 bytes; the 7-byte frame puts the section byte first.
             sPassword = ModTool.CheckHexLen(sPassword, ICPasswordLen)
             Dim lBuf As New List(Of Byte)
@@ -294,7 +294,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function GetICPassword() As Boolean
-            mCommandCode = 111
+            mCommandCode = ConnectMain.eCommandCode.cmdGetICPassword
             CreateFrame(1, 5, 1)
             Return True
         End Function
@@ -319,7 +319,7 @@ Namespace POS
         ''' <param name="sCheckBlock">比对密码块</param>
         ''' <returns></returns>
         Public Function SetICCheckPassword(ByVal iUse As Boolean, ByVal iSection As Byte, ByVal sPassword As String, ByVal sCheckBlock As String) As Boolean
-            mCommandCode = 112
+            mCommandCode = ConnectMain.eCommandCode.cmdSetICCheckPassword
             ' 16-byte frame: use flag, section, 6-byte password and 8-byte check block (16 hex
             ' digits).
             sPassword = ModTool.CheckHexLen(sPassword, ICPasswordLen)
@@ -342,7 +342,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetICCheckPassword() As Boolean
-            mCommandCode = 113
+            mCommandCode = ConnectMain.eCommandCode.cmdGetICCheckPassword
             CreateFrame(1, 5, 3)
             Return True
         End Function
@@ -364,7 +364,7 @@ Namespace POS
         End Sub
 
         Public Function GetTCPInfo(ByVal bBroadcast As Boolean) As Boolean
-            mCommandCode = 8
+            mCommandCode = ConnectMain.eCommandCode.cmdGetTCPInfo
             CreateFrame(1, 6, 0)
             mBroadcast = bBroadcast
             Return True
@@ -381,7 +381,7 @@ Namespace POS
         End Sub
 
         Public Function SetTCPInfo(ByVal oTCP As TCPInfo, ByVal bBroadcast As Boolean) As Boolean
-            mCommandCode = 9
+            mCommandCode = ConnectMain.eCommandCode.cmdSetTCPInfo
             Dim buf() As Byte = oTCP.GetBytes()
             ' The frame length follows TCPInfo.GetBytes rather than a constant.
             CreateFrame(1, 6, 1, buf.Length, buf)
@@ -395,7 +395,7 @@ Namespace POS
         End Sub
 
         Public Function SetTCPMAC(ByVal oTCP As TCPInfo, ByVal bBroadcast As Boolean) As Boolean
-            mCommandCode = 10
+            mCommandCode = ConnectMain.eCommandCode.cmdSetTCPMAC
             Dim buf() As Byte = oTCP.GetBytes()
             CreateFrame(1, 6, 2, buf.Length, buf)
             mBroadcast = bBroadcast
@@ -415,7 +415,7 @@ Namespace POS
         ''' <param name="iErrMax">错误锁定次数。</param>
         ''' <returns></returns>
         Public Function SetMenuPassword(ByVal iUse As Boolean, ByVal sPassword As String, ByVal iErrMax As Byte) As Boolean
-            mCommandCode = 114
+            mCommandCode = ConnectMain.eCommandCode.cmdSetMenuPassword
             Dim lBuf As New List(Of Byte)
             If iUse Then
                 lBuf.Add(1)
@@ -440,7 +440,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function GetMenuPassword() As Boolean
-            mCommandCode = 115
+            mCommandCode = ConnectMain.eCommandCode.cmdGetMenuPassword
             CreateFrame(1, 7, 1)
             Return True
         End Function
@@ -465,7 +465,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function MenuUnlock() As Boolean
-            mCommandCode = 116
+            mCommandCode = ConnectMain.eCommandCode.cmdMenuUnlock
             CreateFrame(1, 7, 10)
             Return True
         End Function
@@ -481,7 +481,7 @@ Namespace POS
         ''' <param name="sPassword">管理员密码</param>
         ''' <returns></returns>
         Public Function SetAdminPassword(ByVal sPassword As String) As Boolean
-            mCommandCode = 117
+            mCommandCode = ConnectMain.eCommandCode.cmdSetAdminPassword
             sPassword = ModTool.CheckHexLen(sPassword, 8)
             CreateFrame(1, 8, 0, 4, ModTool.HexToByte(sPassword))
             Return True
@@ -497,7 +497,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function GetAdminPassword() As Boolean
-            mCommandCode = 118
+            mCommandCode = ConnectMain.eCommandCode.cmdGetAdminPassword
             CreateFrame(1, 8, 1)
             Return True
         End Function
@@ -518,7 +518,7 @@ Namespace POS
             ' CheckBuffLen brings the name to 20 bytes (mNameMax), matching the fixed frame
             ' length.
             bNameBuf = ModTool.CheckBuffLen(bNameBuf, mNameMax)
-            mCommandCode = 119
+            mCommandCode = ConnectMain.eCommandCode.cmdSetControllerName
             CreateFrame(1, 9, 0, mNameMax, bNameBuf)
             Return True
         End Function
@@ -532,7 +532,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function GetControllerName() As Boolean
-            mCommandCode = 120
+            mCommandCode = ConnectMain.eCommandCode.cmdGetControllerName
             CreateFrame(1, 9, 1)
             Return True
         End Function
@@ -552,7 +552,7 @@ Namespace POS
         Public Function SetDisplayTitle(ByVal bTitleBuf() As Byte) As Boolean
             ' Title fixed at 30 bytes, the frame length.
             bTitleBuf = ModTool.CheckBuffLen(bTitleBuf, mTitleMax)
-            mCommandCode = 121
+            mCommandCode = ConnectMain.eCommandCode.cmdSetDisplayTitle
             CreateFrame(1, 9, 2, mTitleMax, bTitleBuf)
             Return True
         End Function
@@ -563,7 +563,7 @@ Namespace POS
         End Sub
         '获取特殊屏幕标题。
         Public Function GetDisplayTitle() As Boolean
-            mCommandCode = 122
+            mCommandCode = ConnectMain.eCommandCode.cmdGetDisplayTitle
             CreateFrame(1, 9, 3)
             Return True
         End Function
@@ -581,7 +581,7 @@ Namespace POS
         Public Function SetDisplayMessage(ByVal bMessageBuf() As Byte) As Boolean
             ' Message fixed at 100 bytes (mMessageMax).
             bMessageBuf = ModTool.CheckBuffLen(bMessageBuf, mMessageMax)
-            mCommandCode = 123
+            mCommandCode = ConnectMain.eCommandCode.cmdSetDisplayMessage
             CreateFrame(1, 9, 4, mMessageMax, bMessageBuf)
             Return True
         End Function
@@ -591,7 +591,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetDisplayMessage() As Boolean
-            mCommandCode = 124
+            mCommandCode = ConnectMain.eCommandCode.cmdGetDisplayMessage
             CreateFrame(1, 9, 5)
             Return True
         End Function
@@ -610,7 +610,7 @@ Namespace POS
             ' Name and phone, 30 bytes each, 60 bytes in all.
             bNameBuf = ModTool.CheckBuffLen(bNameBuf, 30)
             bTelBuf = ModTool.CheckBuffLen(bTelBuf, 30)
-            mCommandCode = 125
+            mCommandCode = ConnectMain.eCommandCode.cmdSetOEMDetails
             Dim lBuf As New List(Of Byte)(60)
             lBuf.AddRange(bNameBuf)
             lBuf.AddRange(bTelBuf)
@@ -623,7 +623,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetOEMDetails() As Boolean
-            mCommandCode = 126
+            mCommandCode = ConnectMain.eCommandCode.cmdGetOEMDetails
             CreateFrame(1, 9, 7)
             Return True
         End Function
@@ -635,7 +635,7 @@ Namespace POS
             oEvents.RaiseCommandAchieve(mInfo, mCommandCode, oData.CmdData)
         End Sub
         Public Function SetDisplayDetails(ByVal bShowUserName As Boolean, ByVal iShowWorkNum As Boolean, ByVal iShowDept As Boolean, ByVal iShowRank As Boolean, ByVal iShowMoney As Boolean) As Boolean
-            mCommandCode = 127
+            mCommandCode = ConnectMain.eCommandCode.cmdSetDisplayDetails
             ' Five one-byte flags, in the order of the parameters.
             Dim mDetail(4) As Byte
             If bShowUserName Then mDetail(0) = 1
@@ -652,7 +652,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetDisplayDetails() As Boolean
-            mCommandCode = 128
+            mCommandCode = ConnectMain.eCommandCode.cmdGetDisplayDetails
             CreateFrame(1, 9, 9)
             Return True
         End Function
@@ -669,7 +669,7 @@ Namespace POS
         ''' <param name="iType"></param>
         ''' <returns></returns>
         Public Function SetDisplayType(ByVal iType As Byte) As Boolean
-            mCommandCode = 129
+            mCommandCode = ConnectMain.eCommandCode.cmdSetDisplayType
             Dim lBuf() As Byte = {iType}
             CreateFrame(1, 9, 10, 1, lBuf)
             Return True
@@ -680,7 +680,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetDisplayType() As Boolean
-            mCommandCode = 130
+            mCommandCode = ConnectMain.eCommandCode.cmdGetDisplayType
             CreateFrame(1, 9, 11)
             Return True
         End Function
@@ -699,7 +699,7 @@ Namespace POS
         Public Function WriteRecordMode(ByVal lMode As Byte) As Boolean
             Dim lBuf() As Byte = New Byte(0) {}
             lBuf(0) = lMode
-            mCommandCode = 16
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteRecordMode
             CreateFrame(1, 10, 1, 1, lBuf)
             Return True
         End Function
@@ -710,7 +710,7 @@ Namespace POS
         End Sub
 
         Public Function ReadRecordMode() As Boolean
-            mCommandCode = 17
+            mCommandCode = ConnectMain.eCommandCode.cmdReadRecordMode
             ' The read uses parameter &H81, not 1.
             CreateFrame(1, 10, &H81)
             Return True
@@ -724,7 +724,7 @@ Namespace POS
         End Sub
 
         Public Function SetReportTime(ByVal oTime As Date) As Boolean
-            mCommandCode = 131
+            mCommandCode = ConnectMain.eCommandCode.cmdSetReportTime
             ' "HHmm" becomes 2 BCD bytes; 08:30 is sent as 08 30.
             CreateFrame(1, 11, 0, 2, ModTool.HexToByte(oTime.ToString("HHmm")))
             Return True
@@ -736,7 +736,7 @@ Namespace POS
         End Sub
 
         Public Function GetReportTime() As Boolean
-            mCommandCode = 132
+            mCommandCode = ConnectMain.eCommandCode.cmdGetReportTime
             CreateFrame(1, 11, 1)
             Return True
         End Function
@@ -758,7 +758,7 @@ Namespace POS
         Public Function SetUSBDetails(ByVal iDetails() As Byte) As Boolean
             ' Brought to a fixed 13 bytes.
             iDetails = ModTool.CheckBuffLen(iDetails, 13)
-            mCommandCode = 133
+            mCommandCode = ConnectMain.eCommandCode.cmdSetUSBDetails
             CreateFrame(1, ICPasswordLen, 0, 13, iDetails)
             Return True
         End Function
@@ -772,7 +772,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function GetUSBDetails() As Boolean
-            mCommandCode = 134
+            mCommandCode = ConnectMain.eCommandCode.cmdGetUSBDetails
             CreateFrame(1, ICPasswordLen, 1)
             Return True
         End Function
@@ -794,7 +794,7 @@ Namespace POS
             Dim iData(1) As Byte
             If iUse Then iData(0) = 1
             iData(1) = iPrintCount
-            mCommandCode = 135
+            mCommandCode = ConnectMain.eCommandCode.cmdSetSalesSlipMode
             CreateFrame(1, 13, 0, 2, iData)
             Return True
         End Function
@@ -804,7 +804,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetSalesSlipMode() As Boolean
-            mCommandCode = 136
+            mCommandCode = ConnectMain.eCommandCode.cmdGetSalesSlipMode
             CreateFrame(1, 13, 1)
             Return True
         End Function
@@ -823,7 +823,7 @@ Namespace POS
         ''' Fixed 198-byte frame; POSSalesSlip.GetBytes must supply it.
         ''' </summary>
         Public Function SetSalesSlipDefined(ByVal oSalesSlip As POSSalesSlip) As Boolean
-            mCommandCode = 137
+            mCommandCode = ConnectMain.eCommandCode.cmdSetSalesSlipDefined
             CreateFrame(1, 13, 2, 198, oSalesSlip.GetBytes)
             Return True
         End Function
@@ -833,7 +833,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetSalesSlipDefined() As Boolean
-            mCommandCode = 138
+            mCommandCode = ConnectMain.eCommandCode.cmdGetSalesSlipDefined
             CreateFrame(1, 13, 3)
             Return True
         End Function
@@ -857,7 +857,7 @@ Namespace POS
             ' Broadcast bytes brought to 5 after the use flag, 6 bytes in all.
             bBroadcast = ModTool.CheckBuffLen(bBroadcast, 5)
             lBuf.AddRange(bBroadcast)
-            mCommandCode = 139
+            mCommandCode = ConnectMain.eCommandCode.cmdSetPOSBroadcast
             CreateFrame(1, 14, 0, 6, lBuf.ToArray())
             Return True
         End Function
@@ -868,7 +868,7 @@ Namespace POS
         End Sub
 
         Public Function GetPOSBroadcast() As Boolean
-            mCommandCode = 140
+            mCommandCode = ConnectMain.eCommandCode.cmdGetPOSBroadcast
             CreateFrame(1, 14, 1)
             Return True
         End Function
@@ -894,7 +894,7 @@ Namespace POS
             Dim iData(1) As Byte
             If iStartup Then iData(0) = 1
             If iOEM Then iData(1) = 1
-            mCommandCode = 141
+            mCommandCode = ConnectMain.eCommandCode.cmdSetStartupTone
             CreateFrame(1, 14, 2, 2, iData)
             Return True
         End Function
@@ -908,7 +908,7 @@ Namespace POS
         ''' </summary>
         ''' <returns>DataBytes:数据;Startup:开机提示;OEM:OEM提示</returns>
         Public Function GetStartupTone() As Boolean
-            mCommandCode = 142
+            mCommandCode = ConnectMain.eCommandCode.cmdGetStartupTone
             CreateFrame(1, 14, 3)
             Return True
         End Function
@@ -932,7 +932,7 @@ Namespace POS
         ''' <param name="iHoldTime">保持时间，用于脉冲继电器。保持时间的单位为秒。</param>
         ''' <returns></returns>
         Public Function SetRelayInfo(ByVal iUse As Boolean, ByVal iRelayType As Byte, ByVal iHoldTime As UInt16) As Boolean
-            mCommandCode = &H42
+            mCommandCode = ConnectMain.eCommandCode.cmdSetRelayInfo
             ' 4 bytes: flag, relay type and a 2-byte hold time in seconds.
             Dim mByte(3) As Byte
             If iUse Then mByte(0) = 1
@@ -953,7 +953,7 @@ Namespace POS
         ''' </summary>
         ''' <returns>ByteData:数据;Use:0-不使用，1-使用;RelayType:0-普通开与关闭；1-脉冲继电器，即开1秒后自动关闭;HoldTime:保持时间。</returns>
         Public Function GetRelayInfo() As Boolean
-            mCommandCode = &H41
+            mCommandCode = ConnectMain.eCommandCode.cmdGetRelayInfo
             CreateFrame(1, 15, 1)
             Return True
         End Function
@@ -979,7 +979,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function BeginWatch(ByVal bBroadcast As Boolean) As Boolean
-            mCommandCode = 20
+            mCommandCode = ConnectMain.eCommandCode.cmdBeginWatch
             CreateFrame(1, 16, 0)
             mBroadcast = bBroadcast
             Return True
@@ -991,7 +991,7 @@ Namespace POS
         End Sub
 
         Public Function CloseWatch(ByVal bBroadcast As Boolean) As Boolean
-            mCommandCode = 22
+            mCommandCode = ConnectMain.eCommandCode.cmdCloseWatch
             CreateFrame(1, 16, 1)
             mBroadcast = bBroadcast
             Return True
@@ -1020,7 +1020,7 @@ Namespace POS
         ''' 		        Language-显示语言。
         ''' </returns>
         Public Function GetState() As Boolean
-            mCommandCode = 51
+            mCommandCode = ConnectMain.eCommandCode.cmdGetState
             CreateFrame(1, 17, 0)
             Return True
         End Function
@@ -1068,7 +1068,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function IniEqupt(ByVal iType As Byte) As Boolean
-            mCommandCode = 25
+            mCommandCode = ConnectMain.eCommandCode.cmdIniEqupt
             CreateFrame(1, &H20, 0, 1, New Byte() {iType})
             Return True
         End Function
@@ -1076,7 +1076,7 @@ Namespace POS
         ''' Same command with type byte 1.
         ''' </summary>
         Public Function IniEqupt() As Boolean
-            mCommandCode = 25
+            mCommandCode = ConnectMain.eCommandCode.cmdIniEqupt
             CreateFrame(1, &H20, 0, 1, New Byte() {1})
             Return True
         End Function
@@ -1092,7 +1092,7 @@ Namespace POS
         ''' <returns></returns>
         Public Function SearchEquptOnNetNum(ByVal lNetNum As Int64, ByVal bBroadcast As Boolean) As Boolean
             Dim mBuf() As Byte = ModTool.Int16ToByte(lNetNum)
-            mCommandCode = 26
+            mCommandCode = ConnectMain.eCommandCode.cmdSearchEquptOnNetNum
             CreateFrame(1, &HFE, 0, 2, mBuf)
             mBroadcast = bBroadcast
             Return True
@@ -1132,7 +1132,7 @@ Namespace POS
         ''' <returns></returns>
         Public Function SetEquptNetNum(ByVal lNetNum As Int64, ByVal bBroadcast As Boolean) As Boolean
             Dim mBuf() As Byte = ModTool.Int16ToByte(lNetNum)
-            mCommandCode = 27
+            mCommandCode = ConnectMain.eCommandCode.cmdSetEquptNetNum
             CreateFrame(1, &HFE, 1, 2, mBuf)
             mBroadcast = bBroadcast
             Return True
@@ -1158,7 +1158,7 @@ Namespace POS
                 iCount = 30
             End If
             System.Array.Copy(mInputBuf, mBuf, iCount)
-            mCommandCode = 28
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteMemory
             CreateFrame(1, &HF0, 0, 30, mBuf)
             Return True
         End Function
@@ -1173,7 +1173,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function ReadMemory() As Boolean
-            mCommandCode = 29
+            mCommandCode = ConnectMain.eCommandCode.cmdReadMemory
             CreateFrame(1, &HF0, 1)
             Return True
         End Function
@@ -1190,7 +1190,7 @@ Namespace POS
         ''' <param name="iUse">是否启用。</param>
         ''' <returns></returns>
         Public Function SetBuzzer(ByVal iUse As Boolean) As Boolean
-            mCommandCode = 143
+            mCommandCode = ConnectMain.eCommandCode.cmdSetBuzzer
             Dim mByte As Byte = 0
             If iUse Then mByte = 1
             CreateFrame(1, 18, 0, 1, New Byte() {mByte})
@@ -1206,7 +1206,7 @@ Namespace POS
         ''' </summary>
         ''' <returns></returns>
         Public Function GetBuzzer() As Boolean
-            mCommandCode = 144
+            mCommandCode = ConnectMain.eCommandCode.cmdGetBuzzer
             CreateFrame(1, 18, 1)
             Return True
         End Function
@@ -1225,7 +1225,7 @@ Namespace POS
         ''' <param name="bPassword">WIFI Password。</param>
         ''' <returns></returns>
         Public Function SetWIFI(ByVal bWIFIName() As Byte, ByVal bPassword() As Byte) As Boolean
-            mCommandCode = 145
+            mCommandCode = ConnectMain.eCommandCode.cmdSetWIFI
             ' Name and password, 32 bytes each, 64 in all.
             Dim mBuf As New List(Of Byte)(64)
             bWIFIName = ModTool.CheckBuffLen(bWIFIName, 32)
@@ -1245,7 +1245,7 @@ Namespace POS
         ''' </summary>
         ''' <returns>Name:WIFI名称;Password:WIFI密码</returns>
         Public Function GetWIFI() As Boolean
-            mCommandCode = 146
+            mCommandCode = ConnectMain.eCommandCode.cmdGetWIFI
             CreateFrame(1, 19, 1)
             Return True
         End Function
@@ -1269,7 +1269,7 @@ Namespace POS
         ''' <param name="iIntervalCard">指定的间隔卡片号。 当间隔方式=1时有效。</param>
         ''' <returns></returns>
         Public Function SetReaderInterval(ByVal iIntervalType As Byte, ByVal iIntervalTime As UInt16, ByVal iIntervalCard As Byte) As Boolean
-            mCommandCode = 77
+            mCommandCode = ConnectMain.eCommandCode.cmdSetReaderInterval
             ' 4 bytes: interval type, 2-byte interval time and card byte.
             Dim lBuf As New List(Of Byte)(4)
             lBuf.Add(iIntervalType)
@@ -1288,7 +1288,7 @@ Namespace POS
         ''' </summary>
         ''' <returns>间隔设置(IntervalType):0-每个单位均需间隔X时间；1-指定的单位间隔X时间；间隔时间(IntervalTime):0-秒，1-分， 2-小时，3-天；间隔卡片号(IntervalCard):1-255。UINT8，0为任意卡片，由通讯中心设置；0xFF代表无效,可进行卡片间隔操作.</returns>
         Public Function GetReaderInterval() As Boolean
-            mCommandCode = 76
+            mCommandCode = ConnectMain.eCommandCode.cmdGetReaderInterval
             CreateFrame(1, mNameMax, 1)
             Return True
         End Function
@@ -1313,7 +1313,7 @@ Namespace POS
         ''' <param name="iByteOrder">刷卡顺序。</param>
         ''' <returns></returns>
         Public Function SetReaderOutput(ByVal iCardLen As Byte, ByVal iByteOrder As Byte) As Boolean
-            mCommandCode = 74
+            mCommandCode = ConnectMain.eCommandCode.cmdSetReaderOutput
             CreateFrame(1, &H15, 0, 2, New Byte() {iCardLen, iByteOrder})
             Return True
         End Function
@@ -1327,7 +1327,7 @@ Namespace POS
         ''' </summary>
         ''' <returns>DataBytes:读卡信息数据。</returns>
         Public Function GetReaderOutput() As Boolean
-            mCommandCode = 75
+            mCommandCode = ConnectMain.eCommandCode.cmdGetReaderOutput
             CreateFrame(1, &H15, 1)
             Return True
         End Function
@@ -1346,7 +1346,7 @@ Namespace POS
         Public Function SetDisabledMifare(ByVal bUse As Boolean) As Boolean
             Dim iData(0) As Byte
             If bUse Then iData(0) = 1
-            mCommandCode = 295
+            mCommandCode = ConnectMain.eCommandCode.cmdSetDisabledMifare
             CreateFrame(1, &H16, 0, 1, iData)
             Return True
         End Function
@@ -1356,7 +1356,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetDisabledMifare() As Boolean
-            mCommandCode = 296
+            mCommandCode = ConnectMain.eCommandCode.cmdGetDisabledMifare
             CreateFrame(1, &H16, 1)
             Return True
         End Function
@@ -1374,7 +1374,7 @@ Namespace POS
             ' to even.
             Dim iValue As Integer = CInt(iLimit * 100)
             iData = ModTool.Int32To3Byte(iValue)
-            mCommandCode = 339
+            mCommandCode = ConnectMain.eCommandCode.cmdSetSubsidyLimit
             CreateFrame(1, &H17, 0, 3, iData)
             Return True
         End Function
@@ -1384,7 +1384,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetSubsidyLimit() As Boolean
-            mCommandCode = 340
+            mCommandCode = ConnectMain.eCommandCode.cmdGetSubsidyLimit
             CreateFrame(1, &H17, 1)
             Return True
         End Function
@@ -1405,7 +1405,7 @@ Namespace POS
         ''' </summary>
         ''' <returns>控制器日期时间: 日期ByteToDateTime(x);</returns>
         Public Function ReadTime() As Boolean
-            mCommandCode = 30 '&H1E
+            mCommandCode = ConnectMain.eCommandCode.cmdReadTime '&H1E
             CreateFrame(2, 1, 0)
             Return True
         End Function
@@ -1426,7 +1426,7 @@ Namespace POS
         Public Function WriteTime(ByVal bBroadcast As Boolean) As Boolean
             ' Seven BCD bytes of the current time, taken when the frame is built.
             Dim mBuf() As Byte = ModDefine.GetBCDTime()
-            mCommandCode = 31
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteTime
             CreateFrame(2, 2, 0, 7, mBuf)
             mBroadcast = bBroadcast
             Return True
@@ -1449,7 +1449,7 @@ Namespace POS
         ''' </summary>
         Public Function WriteTimeDefine(ByVal oDate As Date) As Boolean
             Dim mBuf() As Byte = ModDefine.GetBCDTime(oDate)
-            mCommandCode = 32
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteTimeDefine
             CreateFrame(2, 2, 0, 7, mBuf)
             Return True
         End Function
@@ -1464,7 +1464,7 @@ Namespace POS
         ''' </summary>
         ''' <returns>begin:自动校时设置状态(0:不自动校时;1:自动校时);duration:自动校时设置时间(几点启动自动校时)。</returns>
         Public Function ReadAutoTimeRepair() As Boolean
-            mCommandCode = 33
+            mCommandCode = ConnectMain.eCommandCode.cmdReadAutoTimeRepair
             CreateFrame(2, 3, 0)
             Return True
         End Function
@@ -1492,7 +1492,7 @@ Namespace POS
             Dim mBuf(1) As Byte
             mBuf(0) = iAutoRepair
             mBuf(1) = iRepairTime
-            mCommandCode = 34 '设置自动校时
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteAutoTimeRepair '设置自动校时
             CreateFrame(2, 3, 1, 2, mBuf)
             Return True
         End Function
@@ -1509,7 +1509,7 @@ Namespace POS
         ''' <param name="iType"></param>
         ''' <returns></returns>
         Public Function SetPOSWorkType(ByVal iType As Byte) As Boolean
-            mCommandCode = 148
+            mCommandCode = ConnectMain.eCommandCode.cmdSetPOSWorkType
             CreateFrame(3, 1, 0, 1, New Byte() {iType})
             Return True
         End Function
@@ -1523,7 +1523,7 @@ Namespace POS
         ''' 获取应用类型:
         ''' </summary>
         Public Function GetPOSWorkType() As Boolean
-            mCommandCode = 149
+            mCommandCode = ConnectMain.eCommandCode.cmdGetPOSWorkType
             CreateFrame(3, 1, 1)
             Return True
         End Function
@@ -1538,7 +1538,7 @@ Namespace POS
 
 #Region "NEX-00:E3-00-11"
         Public Function SetFixedFeeRule(ByVal fee As FixedFee) As Boolean
-            mCommandCode = 150
+            mCommandCode = ConnectMain.eCommandCode.cmdSetFixedFeeRule
             ' Fixed 200-byte rule from FixedFee.GetBytes.
             CreateFrame(3, 2, 0, 200, fee.GetBytes)
             Return True
@@ -1549,7 +1549,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetFixedFeeRule() As Boolean
-            mCommandCode = 151
+            mCommandCode = ConnectMain.eCommandCode.cmdGetFixedFeeRule
             CreateFrame(3, 2, 1)
             Return True
         End Function
@@ -1575,7 +1575,7 @@ Namespace POS
             mByte.AddRange(ModTool.Int32ToByte(iMonthMax))
             mByte.Add(iMonthTimesMax)
             mByte.AddRange(ModTool.Int32ToByte(iBalanceMin))
-            mCommandCode = 152
+            mCommandCode = ConnectMain.eCommandCode.cmdSetPayLimit
             CreateFrame(3, 3, 0, 18, mByte.ToArray)
             Return True
         End Function
@@ -1585,7 +1585,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetPayLimit() As Boolean
-            mCommandCode = 153
+            mCommandCode = ConnectMain.eCommandCode.cmdGetPayLimit
             CreateFrame(3, 3, 1)
             Return True
         End Function
@@ -1617,7 +1617,7 @@ Namespace POS
             End If
             ' 5 bytes: flag plus a 4-byte minimum amount.
             lBuf.AddRange(ModTool.Int32ToByte(iPayMin))
-            mCommandCode = 154
+            mCommandCode = ConnectMain.eCommandCode.cmdSetPayPasswordLimit
             CreateFrame(3, 4, 0, 5, lBuf.ToArray)
             Return True
         End Function
@@ -1627,7 +1627,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetPayPasswordLimit() As Boolean
-            mCommandCode = 155
+            mCommandCode = ConnectMain.eCommandCode.cmdGetPayPasswordLimit
             CreateFrame(3, 4, 1)
             Return True
         End Function
@@ -1659,7 +1659,7 @@ Namespace POS
                 lBuf.Add(0)
             End If
 
-            mCommandCode = 156
+            mCommandCode = ConnectMain.eCommandCode.cmdSetChangeFixedFee
             CreateFrame(3, 5, 0, 2, lBuf.ToArray)
             Return True
         End Function
@@ -1669,7 +1669,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetChangeFixedFee() As Boolean
-            mCommandCode = 157
+            mCommandCode = ConnectMain.eCommandCode.cmdGetChangeFixedFee
             CreateFrame(3, 5, 1)
             Return True
         End Function
@@ -1696,7 +1696,7 @@ Namespace POS
                 lBuf.Add(0)
             End If
             lBuf.Add(iDay)
-            mCommandCode = 158
+            mCommandCode = ConnectMain.eCommandCode.cmdSetRefund
             CreateFrame(3, 6, 0, 2, lBuf.ToArray)
             Return True
         End Function
@@ -1706,7 +1706,7 @@ Namespace POS
         End Sub
 
         Public Function GetRefund() As Boolean
-            mCommandCode = 159
+            mCommandCode = ConnectMain.eCommandCode.cmdGetRefund
             CreateFrame(3, 6, 1)
             Return True
         End Function
@@ -1738,7 +1738,7 @@ Namespace POS
                 lBuf.Add(0)
             End If
 
-            mCommandCode = 160
+            mCommandCode = ConnectMain.eCommandCode.cmdSetWallet
             CreateFrame(3, 7, 0, 2, lBuf.ToArray)
             Return True
         End Function
@@ -1748,7 +1748,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetWallet() As Boolean
-            mCommandCode = 161
+            mCommandCode = ConnectMain.eCommandCode.cmdGetWallet
             CreateFrame(3, 7, 1)
             Return True
         End Function
@@ -1780,7 +1780,7 @@ Namespace POS
                 lBuf.Add(0)
             End If
             lBuf.Add(iRecharge)
-            mCommandCode = 162
+            mCommandCode = ConnectMain.eCommandCode.cmdSetAutoSubsidy
             CreateFrame(3, 8, 0, 3, lBuf.ToArray)
             Return True
         End Function
@@ -1789,7 +1789,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetAutoSubsidy() As Boolean
-            mCommandCode = 163
+            mCommandCode = ConnectMain.eCommandCode.cmdGetAutoSubsidy
             CreateFrame(3, 8, 1)
             Return True
         End Function
@@ -1818,7 +1818,7 @@ Namespace POS
             End If
             lBuf.Add(iTimes)
             lBuf.Add(0)
-            mCommandCode = 360
+            mCommandCode = ConnectMain.eCommandCode.cmdSetAdditionalCharge
             CreateFrame(3, 8, 0, 3, lBuf.ToArray)
             Return True
         End Function
@@ -1827,7 +1827,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetAdditionalCharge() As Boolean
-            mCommandCode = 361
+            mCommandCode = ConnectMain.eCommandCode.cmdGetAdditionalCharge
             CreateFrame(3, 8, 1)
             Return True
         End Function
@@ -1874,7 +1874,7 @@ Namespace POS
                 lBuf.Add(0)
             End If
 
-            mCommandCode = 164
+            mCommandCode = ConnectMain.eCommandCode.cmdSetDiscount
             CreateFrame(3, 9, 0, 5, lBuf.ToArray)
             Return True
         End Function
@@ -1885,7 +1885,7 @@ Namespace POS
         End Sub
 
         Public Function GetDiscount() As Boolean
-            mCommandCode = 165
+            mCommandCode = ConnectMain.eCommandCode.cmdGetDiscount
             CreateFrame(3, 9, 1)
             Return True
         End Function
@@ -1923,7 +1923,7 @@ Namespace POS
             mByte.AddRange(ModTool.Int32ToByte(bIntegral))
             mByte.AddRange(ModTool.Int32ToByte(iMax))
             mByte.AddRange(ModTool.Int32ToByte(iCircle))
-            mCommandCode = 166
+            mCommandCode = ConnectMain.eCommandCode.cmdSetIntegral
             CreateFrame(3, 10, 0, 17, mByte.ToArray)
             Return True
         End Function
@@ -1933,7 +1933,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetIntegral() As Boolean
-            mCommandCode = 167
+            mCommandCode = ConnectMain.eCommandCode.cmdGetIntegral
             CreateFrame(3, 10, 1)
             Return True
         End Function
@@ -1969,7 +1969,7 @@ Namespace POS
             Else
                 lBuf.Add(0)
             End If
-            mCommandCode = 168
+            mCommandCode = ConnectMain.eCommandCode.cmdSetTimesCard
             CreateFrame(3, 11, 0, 3, lBuf.ToArray)
             Return True
         End Function
@@ -1980,7 +1980,7 @@ Namespace POS
         End Sub
 
         Public Function GetTimesCard() As Boolean
-            mCommandCode = 169
+            mCommandCode = ConnectMain.eCommandCode.cmdGetTimesCard
             CreateFrame(3, 11, 1)
             Return True
         End Function
@@ -2005,7 +2005,7 @@ Namespace POS
         ''' </summary>
         Public Function SetReservation(ByVal oReservationRule As ReservationTimeGroup) As Boolean
             Dim mBuf() As Byte = oReservationRule.GetBytes
-            mCommandCode = 170
+            mCommandCode = ConnectMain.eCommandCode.cmdSetReservation
             CreateFrame(3, &HC, 1, mBuf.Length, mBuf)
             Return True
         End Function
@@ -2016,7 +2016,7 @@ Namespace POS
         End Sub
 
         Public Function GetReservation() As Boolean
-            mCommandCode = 171
+            mCommandCode = ConnectMain.eCommandCode.cmdGetReservation
             CreateFrame(3, &HC, 0)
             Return True
         End Function
@@ -2039,7 +2039,7 @@ Namespace POS
 
 #Region "NEX-00:E4-00-23"
         Public Function ClearTimeGroup() As Boolean
-            mCommandCode = 35
+            mCommandCode = ConnectMain.eCommandCode.cmdClearTimeGroup
             CreateFrame(4, 1, 0)
             Return True
         End Function
@@ -2061,7 +2061,7 @@ Namespace POS
                 mProgressMaxCount = 64
             End If
             mDatabuf.Clear()
-            mCommandCode = 36
+            mCommandCode = ConnectMain.eCommandCode.cmdGetTimeGroup
             CreateFrame(4, 2, 0, 1, mCmdData)
             Return True
         End Function
@@ -2183,7 +2183,7 @@ Namespace POS
             lBuf(0) = iGroupIndex
 
             System.Array.Copy(oWeekTimeGroup.GetBytes(), 0, lBuf, 1, 112)
-            mCommandCode = 37
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteTimeGroup
             CreateFrame(4, 3, 0, 113, lBuf)
             Return True
         End Function
@@ -2195,7 +2195,7 @@ Namespace POS
 
 #Region "NEX-00:E5-00-25"
         Public Function ReadCardInfo() As Boolean
-            mCommandCode = 38
+            mCommandCode = ConnectMain.eCommandCode.cmdReadCardInfo
             CreateFrame(5, 1, 0)
             Return True
         End Function
@@ -2223,7 +2223,7 @@ Namespace POS
 
 #Region "NEX-00:E5-00-27"
         Public Function ClearCard() As Boolean
-            mCommandCode = 39
+            mCommandCode = ConnectMain.eCommandCode.cmdClearCard
             CreateFrame(5, 2, 0)
             Return True
         End Function
@@ -2239,7 +2239,7 @@ Namespace POS
         ''' the count reply alone when the list turns out empty.
         ''' </summary>
         Public Function GetCardList() As Boolean
-            mCommandCode = 40
+            mCommandCode = ConnectMain.eCommandCode.cmdGetCardList
             mProgressMaxCount = 2
             CreateFrame(5, 1, 0)
             Return True
@@ -2332,7 +2332,7 @@ Namespace POS
         ''' Looks up one card by its 4-byte number; the reply is 8 bytes.
         ''' </summary>
         Public Function GetCard(ByVal iCard As UInt32) As Boolean
-            mCommandCode = 41
+            mCommandCode = ConnectMain.eCommandCode.cmdGetCard
             CreateFrame(5, 3, 1, 4, ModTool.Int32ToByte(iCard))
             mParValue = iCard
             Return True
@@ -2368,7 +2368,7 @@ Namespace POS
         ''' 41 bytes. An empty list queues no frame.
         ''' </summary>
         Public Function WriteCardList(ByVal oCardList As List(Of Card)) As Boolean
-            mCommandCode = 42
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteCardList
             mParValue = oCardList
             Dim iMaxCount As Int32 = mNameMax
             Dim iDataLen As Int32 = 8
@@ -2466,7 +2466,7 @@ Namespace POS
         ''' bytes.
         ''' </summary>
         Public Function DeleteCardList(ByVal oCardList As List(Of Card)) As Boolean
-            mCommandCode = 43
+            mCommandCode = ConnectMain.eCommandCode.cmdDeleteCardList
             mParValue = oCardList
             Dim iMaxCount As Int32 = mNameMax
             Dim iDataLen As Int32 = 4
@@ -2526,7 +2526,7 @@ Namespace POS
 
 #Region "NEX-00:E6-00-2F"
         Public Function ReadMenuInfo() As Boolean
-            mCommandCode = 176
+            mCommandCode = ConnectMain.eCommandCode.cmdReadMenuInfo
             CreateFrame(6, 1, 0)
             Return True
         End Function
@@ -2550,7 +2550,7 @@ Namespace POS
 
 #Region "NEX-00:E6-00-31"
         Public Function ClearMenu() As Boolean
-            mCommandCode = 177
+            mCommandCode = ConnectMain.eCommandCode.cmdClearMenu
             CreateFrame(6, 2, 0)
             Return True
         End Function
@@ -2565,7 +2565,7 @@ Namespace POS
         ''' Same two-phase read as GetCardList, for menu entries of 64 bytes each.
         ''' </summary>
         Public Function GetMenuList() As Boolean
-            mCommandCode = 178
+            mCommandCode = ConnectMain.eCommandCode.cmdGetMenuList
             mProgressMaxCount = 2
             CreateFrame(6, 1, 0)
             Return True
@@ -2650,7 +2650,7 @@ Namespace POS
         ''' all 0xFF in the first four bytes means not found, and Nothing is reported.
         ''' </summary>
         Public Function GetMenu(ByVal sMenuCode As String) As Boolean
-            mCommandCode = 179
+            mCommandCode = ConnectMain.eCommandCode.cmdGetMenu
             sMenuCode = ModTool.CheckHexLen(sMenuCode, 8)
             CreateFrame(6, 3, 1, 4, ModTool.HexToByte(sMenuCode))
             Return True
@@ -2683,7 +2683,7 @@ Namespace POS
         ''' 129 bytes. Example: 5 entries give frames of 2, 2 and 1 entries, the last 65 bytes long.
         ''' </summary>
         Public Function WriteMenuList(ByVal oMenuList As List(Of POSMenu)) As Boolean
-            mCommandCode = 180
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteMenuList
             mParValue = oMenuList
             Dim iMaxCount As Int32 = 2
             Dim iDataLen As Int32 = 64
@@ -2766,7 +2766,7 @@ Namespace POS
         ''' Deletes menu entries by their 4-byte code, 20 per frame, so a full frame is 81 bytes.
         ''' </summary>
         Public Function DeleteMenuList(ByVal oMenuList As List(Of POSMenu)) As Boolean
-            mCommandCode = 181
+            mCommandCode = ConnectMain.eCommandCode.cmdDeleteMenuList
             mParValue = oMenuList
             Dim iMaxCount As Int32 = mNameMax
             Dim iDataLen As Int32 = 4
@@ -2821,7 +2821,7 @@ Namespace POS
 
 #Region "NEX-00:E8-00-39"
         Public Function ReadCardTypeInfo() As Boolean
-            mCommandCode = 182
+            mCommandCode = ConnectMain.eCommandCode.cmdReadCardTypeInfo
             CreateFrame(8, 1, 0)
             Return True
         End Function
@@ -2845,7 +2845,7 @@ Namespace POS
 
 #Region "NEX-00:E8-00-3B"
         Public Function ClearCardType() As Boolean
-            mCommandCode = 183
+            mCommandCode = ConnectMain.eCommandCode.cmdClearCardType
             CreateFrame(8, 2, 0)
             Return True
         End Function
@@ -2860,7 +2860,7 @@ Namespace POS
         ''' Same two-phase read as GetCardList, for 8-byte card type entries.
         ''' </summary>
         Public Function GetCardTypeList() As Boolean
-            mCommandCode = 184
+            mCommandCode = ConnectMain.eCommandCode.cmdGetCardTypeList
             mProgressMaxCount = 2
             CreateFrame(8, 1, 0)
             Return True
@@ -2945,7 +2945,7 @@ Namespace POS
         ''' first four bytes means not found, and Nothing is reported.
         ''' </summary>
         Public Function GetCardType(ByVal iCardType As Byte) As Boolean
-            mCommandCode = 185
+            mCommandCode = ConnectMain.eCommandCode.cmdGetCardType
             CreateFrame(8, 3, 1, 1, New Byte() {iCardType})
             Return True
         End Function
@@ -2976,7 +2976,7 @@ Namespace POS
         ''' Sends 8-byte card type entries, 20 per frame, so a full frame is 161 bytes.
         ''' </summary>
         Public Function WriteCardTypeList(ByVal oCardTypeList As List(Of POSCardType)) As Boolean
-            mCommandCode = 186
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteCardTypeList
             mParValue = oCardTypeList
             Dim iMaxCount As Int32 = mNameMax
             Dim iDataLen As Int32 = 8
@@ -3060,7 +3060,7 @@ Namespace POS
         ''' bytes. Example: 320 types give frames of 150, 150 and 20, the last 21 bytes long.
         ''' </summary>
         Public Function DeleteCardTypeList(ByVal oCardTypeList As List(Of POSCardType)) As Boolean
-            mCommandCode = 187
+            mCommandCode = ConnectMain.eCommandCode.cmdDeleteCardTypeList
             mParValue = oCardTypeList
             Dim iMaxCount As Int32 = 150
             Dim iDataLen As Int32 = 1
@@ -3136,7 +3136,7 @@ Namespace POS
 
 #Region "NEX-00:E9-00-45"
         Public Function GetRecordInfo() As Boolean
-            mCommandCode = 44
+            mCommandCode = ConnectMain.eCommandCode.cmdGetRecordInfo
             CreateFrame(9, 1, 0)
             Return True
         End Function
@@ -3217,7 +3217,7 @@ Namespace POS
 
 #Region "NEX-00:E9-00-47"
         Public Function ClearAllRecord() As Boolean
-            mCommandCode = 45
+            mCommandCode = ConnectMain.eCommandCode.cmdClearAllRecord
             CreateFrame(9, 2, 0)
             Return True
         End Function
@@ -3232,7 +3232,7 @@ Namespace POS
         ''' The record type travels as its one-byte device number from GetRecordNumOnType.
         ''' </summary>
         Public Function ClearRecordOnly(ByVal iRecordMode As Record.eRecordType) As Boolean
-            mCommandCode = 46
+            mCommandCode = ConnectMain.eCommandCode.cmdClearRecordOnly
             mParValue = iRecordMode
             CreateFrame(9, 2, 1, 1, New Byte() {GetRecordNumOnType(iRecordMode)})
             Return True
@@ -3246,7 +3246,7 @@ Namespace POS
 
 #Region "NEX-00:E9-00-4B"
         Public Function ClearRecordBeginNum(ByVal iRecordMode As Record.eRecordType) As Boolean
-            mCommandCode = 292
+            mCommandCode = ConnectMain.eCommandCode.cmdClearRecordBeginNum
             mParValue = iRecordMode
             CreateFrame(9, 2, 2, 1, New Byte() {GetRecordNumOnType(iRecordMode)})
             Return True
@@ -3259,7 +3259,7 @@ Namespace POS
 #End Region
 
         Public Function ResetRecordBeginNum(ByVal iRecordMode As Record.eRecordType) As Boolean
-            mCommandCode = 293
+            mCommandCode = ConnectMain.eCommandCode.cmdResetRecordBeginNum
             mParValue = iRecordMode
             CreateFrame(9, 2, 3, 1, New Byte() {GetRecordNumOnType(iRecordMode)})
             Return True
@@ -3279,7 +3279,7 @@ Namespace POS
             Dim bBuf(4) As Byte
             bBuf(0) = GetRecordNumOnType(iRecordMode)
             System.Array.Copy(ModTool.Int32ToByte(lUpdateAddr), 0, bBuf, 1, 4)
-            mCommandCode = 47
+            mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdFlag
             mParValue = iRecordMode
             CreateFrame(9, 3, 0, 5, bBuf)
             Return True
@@ -3298,7 +3298,7 @@ Namespace POS
             Dim bBuf(4) As Byte
             bBuf(0) = GetRecordNumOnType(iRecordMode)
             System.Array.Copy(ModTool.Int32ToByte(lBeginNum), 0, bBuf, 1, 4)
-            mCommandCode = 294
+            mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdBeginNum
             mParValue = iRecordMode
             CreateFrame(9, 3, 1, 5, bBuf)
             Return True
@@ -3317,7 +3317,7 @@ Namespace POS
             Dim bBuf(4) As Byte
             bBuf(0) = GetRecordNumOnType(iRecordMode)
             System.Array.Copy(ModTool.Int32ToByte(lBeginNum), 0, bBuf, 1, 4)
-            mCommandCode = 306
+            mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdEndNum
             mParValue = iRecordMode
             CreateFrame(9, 3, 2, 5, bBuf)
             Return True
@@ -3339,7 +3339,7 @@ Namespace POS
             System.Array.Copy(ModTool.Int32ToByte(lBeginAddr), 0, lDataBuf, 1, 4)
             System.Array.Copy(ModTool.Int16ToByte(lCount), 0, lDataBuf, 5, 2)
             mProgressMaxCount = lCount
-            mCommandCode = 49
+            mCommandCode = ConnectMain.eCommandCode.cmdReadRecordOnFlay
             mParValue = iRecordMode
             CreateFrame(9, 4, 0, 7, lDataBuf)
             Return True
@@ -3429,7 +3429,7 @@ Namespace POS
         ''' uploaded.
         ''' </summary>
         Public Function ReadRecord(ByVal iRecordMode As Record.eRecordType, ByVal lCount As Int32) As Boolean
-            mCommandCode = 50
+            mCommandCode = ConnectMain.eCommandCode.cmdReadRecord
             mReadRecordMode = iRecordMode
             mReadRecordMaxCount = lCount
             mReadRecordStep = 1
@@ -3631,7 +3631,7 @@ Namespace POS
 
 #Region "NEX-00:C0-00-49"
         Public Function ReadReservationListInfo() As Boolean
-            mCommandCode = 192
+            mCommandCode = ConnectMain.eCommandCode.cmdReadReservationListInfo
             CreateFrame(10, 1, 0)
             Return True
         End Function
@@ -3655,7 +3655,7 @@ Namespace POS
 
 #Region "NEX-00:C0-00-4B"
         Public Function ClearReservationList() As Boolean
-            mCommandCode = 193
+            mCommandCode = ConnectMain.eCommandCode.cmdClearReservationList
             CreateFrame(10, 2, 0)
             Return True
         End Function
@@ -3670,7 +3670,7 @@ Namespace POS
         ''' Same two-phase read as GetCardList, for 8-byte reservation entries.
         ''' </summary>
         Public Function GetReservationList() As Boolean
-            mCommandCode = 194
+            mCommandCode = ConnectMain.eCommandCode.cmdGetReservationList
             mProgressMaxCount = 2
             CreateFrame(10, 1, 0)
             Return True
@@ -3756,7 +3756,7 @@ Namespace POS
         ''' still sends the start and end frames.
         ''' </summary>
         Public Function WriteReservationList(ByVal oReservationListList As List(Of POSReservationList)) As Boolean
-            mCommandCode = 195
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteReservationList
             mParValue = oReservationListList
             Dim iMaxCount As Int32 = mNameMax
             Dim iDataLen As Int32 = 8
@@ -3823,7 +3823,7 @@ Namespace POS
 
 #Region "NEX-00:C3-00-61"
         Public Function ReadSubsidyListInfo() As Boolean
-            mCommandCode = 288
+            mCommandCode = ConnectMain.eCommandCode.cmdReadSubsidyListInfo
             CreateFrame(7, 1, 0)
             Return True
         End Function
@@ -3847,7 +3847,7 @@ Namespace POS
 
 #Region "NEX-00:C3-00-63"
         Public Function ClearSubsidyList() As Boolean
-            mCommandCode = 289
+            mCommandCode = ConnectMain.eCommandCode.cmdClearSubsidyList
             CreateFrame(7, 2, 0)
             Return True
         End Function
@@ -3862,7 +3862,7 @@ Namespace POS
         ''' Same two-phase read as GetCardList, for 16-byte subsidy entries.
         ''' </summary>
         Public Function GetSubsidyList() As Boolean
-            mCommandCode = 290
+            mCommandCode = ConnectMain.eCommandCode.cmdGetSubsidyList
             mProgressMaxCount = 2
             CreateFrame(7, 1, 0)
             Return True
@@ -3946,7 +3946,7 @@ Namespace POS
         ''' data frame is 1 + 20 × 16 = 321 bytes.
         ''' </summary>
         Public Function WriteSubsidyList(ByVal oSubsidyListList As List(Of POSSubsidy)) As Boolean
-            mCommandCode = 291
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteSubsidyList
             mParValue = oSubsidyListList
             Dim iMaxCount As Int32 = mNameMax
             Dim iDataLen As Int32 = 16
@@ -4025,7 +4025,7 @@ Namespace POS
         ''' then the checksum frame.
         ''' </summary>
         Public Function UploadFile(ByVal sFileName As String, ByVal bFileData As Byte(), ByVal iFileType As Byte, ByVal iDataPacketMax As Integer) As Boolean
-            mCommandCode = 196
+            mCommandCode = ConnectMain.eCommandCode.cmdUploadFile
             mUploadData = bFileData
             mUploadDataLen = Linq.Enumerable.Count(bFileData)
             mProgressMaxCount = mUploadDataLen
@@ -4137,7 +4137,7 @@ Namespace POS
 
 #Region "保持连接时间设置"
         Public Function SetKeepAliveInterval(ByVal iOfflineInterval As UInt16, ByVal iOnlineInterval As UInt16) As Boolean
-            mCommandCode = 197
+            mCommandCode = ConnectMain.eCommandCode.cmdSetKeepAliveInterval
             Dim mBuf As New List(Of Byte)(4)
             ' Two 2-byte intervals: offline first, then online.
             mBuf.AddRange(ModTool.Int16ToByte(iOfflineInterval))
@@ -4150,7 +4150,7 @@ Namespace POS
             mOver = oRtn.Over
         End Sub
         Public Function GetKeepAliveInterval() As Boolean
-            mCommandCode = 198
+            mCommandCode = ConnectMain.eCommandCode.cmdGetKeepAliveInterval
             CreateFrame(13, 1, 1)
             Return True
         End Function
@@ -4169,7 +4169,7 @@ Namespace POS
 
 #Region "检测SD卡存在状态 2013-12-09"
         Public Function GetSDCardState() As Boolean
-            mCommandCode = 297
+            mCommandCode = ConnectMain.eCommandCode.cmdGetSDCardState
             CreateFrame(14, 1, 0)
             Return True
         End Function
@@ -4185,7 +4185,7 @@ Namespace POS
 
 #Region "格式化SD卡 2013-12-09"
         Public Function FormatSDCard() As Boolean
-            mCommandCode = 298
+            mCommandCode = ConnectMain.eCommandCode.cmdFormatSDCard
             CreateFrame(14, 2, 0)
             Return True
         End Function
@@ -4202,7 +4202,7 @@ Namespace POS
 
 #Region "获取SD卡容量 2013-12-09"
         Public Function GetSDCardSize() As Boolean
-            mCommandCode = 299
+            mCommandCode = ConnectMain.eCommandCode.cmdGetSDCardSize
             CreateFrame(14, 3, 0)
             Return True
         End Function

@@ -128,7 +128,7 @@ Public Class RALVIRIOCommand
     End Function
 
     Public Function Connect() As Boolean
-        Me.mCommandCode = 341
+        Me.mCommandCode = ConnectMain.eCommandCode.cmdConnect
         Me.CreateFrame(&H80)
         Return True
     End Function
@@ -139,7 +139,7 @@ Public Class RALVIRIOCommand
     End Sub
 
     Public Function SetBaudRate(iType As Byte) As Boolean
-        Me.mCommandCode = 342
+        Me.mCommandCode = ConnectMain.eCommandCode.cmdSetBaudRate
         ' Only 1 and 2 are accepted. Other values return False without queuing a frame.
         If iType = 0 Or iType > 2 Then Return False
         Me.CreateFrame(&H81, 1, {iType})
@@ -151,7 +151,7 @@ Public Class RALVIRIOCommand
         oEvents.RaiseCommandAchieve(Me.mInfo, Me.mCommandCode, Nothing)
     End Sub
     Public Function PrintString(sTest As String) As Boolean
-        Me.mCommandCode = 343
+        Me.mCommandCode = ConnectMain.eCommandCode.cmdPrintString
         ' Length is the GB2312 byte count. Above 65535 bytes the conversion to UInt16 throws.
         Dim B() As Byte = Text.Encoding.GetEncoding("GB2312").GetBytes(sTest)
         Me.CreateFrame(&H82, B.Length, B)
@@ -163,7 +163,7 @@ Public Class RALVIRIOCommand
         oEvents.RaiseCommandAchieve(Me.mInfo, Me.mCommandCode, Nothing)
     End Sub
     Public Function UploadFile(ByVal bFileBuf() As Byte) As Boolean
-        Me.mCommandCode = 196
+        Me.mCommandCode = ConnectMain.eCommandCode.cmdUploadFile
         mFileBuf = bFileBuf
         mFileIndex = 0
         mFileLen = bFileBuf.Length

@@ -29,7 +29,7 @@ Public Class SafeHouseCommand
 
 #Region " 运行状态 "
     Public Function ReadSN(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 1
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSN
         CreateFrame(1, 1, 0)
         mBroadcast = bBroadcast
         Return True
@@ -51,7 +51,7 @@ Public Class SafeHouseCommand
         ' Only this exact password string builds the frame. Any other value returns False and
         ' queues nothing.
         If sPassword = "<SN_WRITE_PASSWORD>" Then
-            mCommandCode = 0
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
             mParValue = sSN
             Dim bPar = gASCII.GetBytes(sSN)
             CreateFrame(1, 1, &HF0, 16, bPar)
@@ -67,7 +67,7 @@ Public Class SafeHouseCommand
     Public Function WriteSN_Bro(ByVal sSN As String, ByVal sPassword As String) As Boolean
         ' The broadcast variant uses parameter &HFF and always sets mBroadcast.
         If sPassword = "<SN_WRITE_PASSWORD>" Then
-            mCommandCode = 0
+            mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
             mParValue = sSN
             Dim bPar = gASCII.GetBytes(sSN)
             CreateFrame(1, 1, &HFF, 16, bPar)
@@ -82,7 +82,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function WriteConnPassword(ByVal sPassword As String) As Boolean
-        mCommandCode = 2
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteConnPassword
         ' CheckHexLen brings the password to 16 hex characters, i.e. 8 bytes. The result is also
         ' kept in mParValue.
         mParValue = CheckHexLen(sPassword, 16)
@@ -96,7 +96,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function ReadConnPassword(ByVal sCheckPassword As String, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 3
+        mCommandCode = ConnectMain.eCommandCode.cmdReadConnPassword
         Dim bPassword = HexToByte(CheckHexLen(sCheckPassword, 16))
         CreateFrame(1, 2, 1, 8, bPassword)
         mBroadcast = bBroadcast
@@ -111,7 +111,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function DeleteConnPassword(ByVal sCheckPassword As String, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 4
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteConnPassword
         Dim bPassword = HexToByte(CheckHexLen(sCheckPassword, 16))
         CreateFrame(1, 2, 2, 8, bPassword)
         mBroadcast = bBroadcast
@@ -123,7 +123,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function WriteEquptDeadline(ByVal lDeadline As Int64) As Boolean
-        mCommandCode = 6
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteEquptDeadline
         ' The deadline is sent as 2 bytes. CUShort rejects values outside 0 to 65535.
         CreateFrame(1, 3, 0, 2, ModTool.Int16ToByte(CUShort(lDeadline)))
         Return True
@@ -134,7 +134,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function ReadEquptDeadline() As Boolean
-        mCommandCode = 5
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptDeadline
         CreateFrame(1, 3, 1)
         Return True
     End Function
@@ -147,7 +147,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function ReadEquptVer() As Boolean
-        mCommandCode = 7
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptVer
         CreateFrame(1, 4, 0)
         Return True
     End Function
@@ -173,7 +173,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function SetCreateTime(ByVal oDate As Date) As Boolean
-        mCommandCode = 100
+        mCommandCode = ConnectMain.eCommandCode.cmdSetCreateTime
         ' The 14 formatted digits are read as hex pairs, giving the 7 bytes the frame declares.
         Dim bPar = HexToByte(Format(oDate, "yyyyMMddHHmmss"))
         CreateFrame(1, 4, 3, 7, bPar)
@@ -185,7 +185,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function GetCreateTime() As Boolean
-        mCommandCode = 101
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCreateTime
         CreateFrame(1, 4, 2)
         Return True
     End Function
@@ -216,7 +216,7 @@ Public Class SafeHouseCommand
 
 #Region " 网络设置 "
     Public Function GetTCPInfo(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 8
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTCPInfo
         CreateFrame(1, 5, 0)
         mBroadcast = bBroadcast
         Return True
@@ -233,7 +233,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function SetTCPInfo(ByVal oTCP As TCPInfo, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 9
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPInfo
         Dim bIPInfo = oTCP.GetByte_IPInfo
         ' The frame length follows whatever GetByte_IPInfo returns.
         CreateFrame(1, 5, 1, bIPInfo.Length, bIPInfo)
@@ -246,7 +246,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function SetTCPMAC(ByVal sMAC As String, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 10
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPMAC
         Dim bMAC = TCPInfo.MACToByte(sMAC)
         CreateFrame(1, 5, 2, 6, bMAC)
         mBroadcast = bBroadcast
@@ -258,7 +258,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function SetTCPServer(ByVal oTCP As TCPInfo, ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 11
+        mCommandCode = ConnectMain.eCommandCode.cmdSetTCPServer
         Dim bIPInfo = oTCP.GetByte_ServerInfo
         CreateFrame(1, 5, 3, bIPInfo.Length, bIPInfo)
         mBroadcast = bBroadcast
@@ -272,7 +272,7 @@ Public Class SafeHouseCommand
 
 #Region " 记录模式 "
     Public Function ReadRecordMode() As Boolean
-        mCommandCode = 17
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecordMode
         CreateFrame(1, 6, 0)
         Return True
     End Function
@@ -286,7 +286,7 @@ Public Class SafeHouseCommand
     Public Function WriteRecordMode(ByVal lMode As Byte) As Boolean
         Dim bData(0) As Byte
         bData(0) = lMode
-        mCommandCode = 16
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteRecordMode
         CreateFrame(1, 6, 1, 1, bData)
         Return True
     End Function
@@ -298,7 +298,7 @@ Public Class SafeHouseCommand
 
 #Region " 系统状态 "
     Public Function GetState() As Boolean
-        mCommandCode = 51
+        mCommandCode = ConnectMain.eCommandCode.cmdGetState
         CreateFrame(1, 7, 0)
         Return True
     End Function
@@ -350,7 +350,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function BeginWatch(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 20
+        mCommandCode = ConnectMain.eCommandCode.cmdBeginWatch
         CreateFrame(1, 8, 0)
         mBroadcast = bBroadcast
         Return True
@@ -361,7 +361,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function CloseWatch(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 22
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseWatch
         CreateFrame(1, 8, 1)
         mBroadcast = bBroadcast
         Return True
@@ -374,7 +374,7 @@ Public Class SafeHouseCommand
 
 #Region " LED设置 "
     Public Function GetLEDInfo() As Boolean
-        mCommandCode = 52
+        mCommandCode = ConnectMain.eCommandCode.cmdGetLEDInfo
         CreateFrame(1, 9, 0)
         Return True
     End Function
@@ -393,7 +393,7 @@ Public Class SafeHouseCommand
 
     Public Function SetLEDInfo(ByVal bUse As Boolean, ByVal iNum As Byte) As Boolean
         Dim bData(1) As Byte
-        mCommandCode = 53
+        mCommandCode = ConnectMain.eCommandCode.cmdSetLEDInfo
         If bUse Then bData(0) = 1
         bData(1) = iNum
         CreateFrame(1, 9, 1, bData.Length, bData)
@@ -405,7 +405,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function GetLEDText(ByVal iNum As Byte) As Boolean
-        mCommandCode = 172
+        mCommandCode = ConnectMain.eCommandCode.cmdGetLEDText
         CreateFrame(1, 9, 2, 1, New Byte() {iNum})
         Return True
     End Function
@@ -425,7 +425,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function SetLEDText(ByVal iNum As Byte, ByVal iTextBuf() As Byte) As Boolean
-        mCommandCode = 173
+        mCommandCode = ConnectMain.eCommandCode.cmdSetLEDText
         Dim oList As New List(Of Byte)
         oList.Capacity = 255
         oList.Add(iNum)
@@ -454,7 +454,7 @@ Public Class SafeHouseCommand
 
 #Region " 语音配置 "
     Public Function GetVoiceInfo() As Boolean
-        mCommandCode = 55
+        mCommandCode = ConnectMain.eCommandCode.cmdGetVoiceInfo
         CreateFrame(1, 10, 0)
         Return True
     End Function
@@ -470,7 +470,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function SetVoiceInfo(ByVal bONOFF As BitArray) As Boolean
-        mCommandCode = 54
+        mCommandCode = ConnectMain.eCommandCode.cmdSetVoiceInfo
         Dim bData(31) As Byte
         ' bONOFF may hold at most 256 bits, or CopyTo throws. After the reverse, bit 0 sits in the
         ' last byte sent, matching GetVoiceInfo.
@@ -487,7 +487,7 @@ Public Class SafeHouseCommand
 
 #Region " 监测设置 "
     Public Function GetBlacklist() As Boolean
-        mCommandCode = 56
+        mCommandCode = ConnectMain.eCommandCode.cmdGetBlacklist
         CreateFrame(1, 11, 0)
         Return True
     End Function
@@ -500,7 +500,7 @@ Public Class SafeHouseCommand
 
     Public Function SetBlacklist(ByVal bUse As Boolean) As Boolean
         Dim bData(0) As Byte
-        mCommandCode = 57
+        mCommandCode = ConnectMain.eCommandCode.cmdSetBlacklist
         If bUse Then bData(0) = 1
         CreateFrame(1, 11, 1, 1, bData)
         Return True
@@ -511,7 +511,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function GetOccupyAlarm() As Boolean
-        mCommandCode = 58
+        mCommandCode = ConnectMain.eCommandCode.cmdGetOccupyAlarm
         CreateFrame(1, 11, 2)
         Return True
     End Function
@@ -536,7 +536,7 @@ Public Class SafeHouseCommand
 
     Public Function SetOccupyAlarm(ByVal bUse As Boolean, ByVal iTime As UInt16, ByVal bOpenDoor As Boolean) As Boolean
         Dim bData(3) As Byte
-        mCommandCode = 59
+        mCommandCode = ConnectMain.eCommandCode.cmdSetOccupyAlarm
         If bUse Then bData(0) = 1
         Dim iTimeByte() As Byte = ModTool.Int16ToByte(iTime)
         bData(1) = iTimeByte(0)
@@ -551,7 +551,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function GetCPUCriticalValue() As Boolean
-        mCommandCode = 102
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCPUCriticalValue
         CreateFrame(1, 11, 4)
         Return True
     End Function
@@ -568,7 +568,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function SetCPUCriticalValue(ByVal ihigh As SByte, ByVal ilow As SByte) As Boolean
-        mCommandCode = 103
+        mCommandCode = ConnectMain.eCommandCode.cmdSetCPUCriticalValue
         Dim bTemp(1) As Byte
         bTemp(0) = ModTool.SBytetobyte(ihigh)
         bTemp(1) = ModTool.SBytetobyte(ilow)
@@ -581,7 +581,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function GetAirCriticalValue() As Boolean
-        mCommandCode = 104
+        mCommandCode = ConnectMain.eCommandCode.cmdGetAirCriticalValue
         CreateFrame(1, 11, 6)
         Return True
     End Function
@@ -598,7 +598,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function SetAirCriticalValue(ByVal ihigh As SByte, ByVal ilow As SByte) As Boolean
-        mCommandCode = 105
+        mCommandCode = ConnectMain.eCommandCode.cmdSetAirCriticalValue
         Dim btemp(1) As Byte
         btemp(0) = SBytetobyte(ihigh)
         btemp(1) = SBytetobyte(ilow)
@@ -611,7 +611,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function GetVoltageCriticalValue() As Boolean
-        mCommandCode = 106
+        mCommandCode = ConnectMain.eCommandCode.cmdGetVoltageCriticalValue
         CreateFrame(1, 11, 8)
         Return True
     End Function
@@ -629,7 +629,7 @@ Public Class SafeHouseCommand
 
     Public Function SetVoltageCriticalValue(ByVal ihigh As UInt16, ByVal ilow As UInt16) As Boolean
         Dim bData(3) As Byte
-        mCommandCode = 107
+        mCommandCode = ConnectMain.eCommandCode.cmdSetVoltageCriticalValue
         ' High threshold in bytes 0–1, low in bytes 2–3, the same offsets GetVoltageCriticalValue
         ' reads.
         Array.Copy(Int16ToByte(ihigh), bData, 2)
@@ -643,7 +643,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function CloseAlarm(ByVal bPorts As BitArray, ByVal bAlarmFlg As BitArray) As Boolean
-        mCommandCode = 62
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseAlarm
         Dim bPar(1) As Byte
         ' bAlarmFlg may hold at most 16 bits. After the reverse, the byte with bits 8–15 goes
         ' first, the same order as AlarmList in GetState.
@@ -660,7 +660,7 @@ Public Class SafeHouseCommand
 
 #Region " 工作模式 "
     Public Function SetWorkType(ByVal iType As Byte) As Boolean
-        mCommandCode = 108
+        mCommandCode = ConnectMain.eCommandCode.cmdSetWorkType
         CreateFrame(1, 14, 0, 1, New Byte() {iType})
         Return True
     End Function
@@ -670,7 +670,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function SetBusinessType(ByVal iType As Byte) As Boolean
-        mCommandCode = 109
+        mCommandCode = ConnectMain.eCommandCode.cmdSetBusinessType
         CreateFrame(1, 14, 1, 1, New Byte() {iType})
         Return True
     End Function
@@ -680,7 +680,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function GetConstantTemperature() As Boolean
-        mCommandCode = 174
+        mCommandCode = ConnectMain.eCommandCode.cmdGetConstantTemperature
         CreateFrame(1, 14, &H82)
         Return True
     End Function
@@ -695,7 +695,7 @@ Public Class SafeHouseCommand
 
     Public Function SetConstantTemperature(ByVal bUse As Boolean) As Boolean
         Dim bData(0) As Byte
-        mCommandCode = 175
+        mCommandCode = ConnectMain.eCommandCode.cmdSetConstantTemperature
         If bUse Then bData(0) = 1
         CreateFrame(1, 14, 2, 1, bData)
         Return True
@@ -706,7 +706,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function GetCheckTumble() As Boolean
-        mCommandCode = 188
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCheckTumble
         CreateFrame(1, 14, &H83)
         Return True
     End Function
@@ -728,7 +728,7 @@ Public Class SafeHouseCommand
         oList.Add(IIf(bUse, 1, 0))
         oList.AddRange(ModTool.Int16ToByte(iBeginAlarmTime))
 
-        mCommandCode = 189
+        mCommandCode = ConnectMain.eCommandCode.cmdSetCheckTumble
         If bUse Then oList(0) = 1
         CreateFrame(1, 14, 3, 3, oList.ToArray())
         Return True
@@ -741,7 +741,7 @@ Public Class SafeHouseCommand
 
 #Region " 调试工具 "
     Public Function IniEqupt() As Boolean
-        mCommandCode = 25
+        mCommandCode = ConnectMain.eCommandCode.cmdIniEqupt
         CreateFrame(1, 32, 0)
         Return True
     End Function
@@ -753,7 +753,7 @@ Public Class SafeHouseCommand
     Public Function SearchEquptOnNetNum(ByVal lNetNum As Int64, ByVal bBroadcast As Boolean) As Boolean
         ' The net number is sent as 2 bytes and must fit 0 to 65535.
         Dim bPar = ModTool.Int16ToByte(CUShort(lNetNum))
-        mCommandCode = 26
+        mCommandCode = ConnectMain.eCommandCode.cmdSearchEquptOnNetNum
         CreateFrame(1, 254, 0, 2, bPar)
         mBroadcast = bBroadcast
         Return True
@@ -784,7 +784,7 @@ Public Class SafeHouseCommand
 
     Public Function SetEquptNetNum(ByVal lNetNum As Int64, ByVal bBroadcast As Boolean) As Boolean
         Dim bPar = ModTool.Int16ToByte(CUShort(lNetNum))
-        mCommandCode = 27
+        mCommandCode = ConnectMain.eCommandCode.cmdSetEquptNetNum
         CreateFrame(1, 254, 1, 2, bPar)
         mBroadcast = bBroadcast
         Return True
@@ -802,7 +802,7 @@ Public Class SafeHouseCommand
         ' cut at 30.
         If 30 > bCopy.Length Then lLen = bCopy.Length Else lLen = 30
         Array.Copy(bCopy, bPar, lLen)
-        mCommandCode = 28
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteMemory
         CreateFrame(1, 240, 0, 30, bPar)
         Return True
     End Function
@@ -812,7 +812,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function ReadMemory() As Boolean
-        mCommandCode = 29
+        mCommandCode = ConnectMain.eCommandCode.cmdReadMemory
         CreateFrame(1, 240, 1)
         Return True
     End Function
@@ -827,7 +827,7 @@ Public Class SafeHouseCommand
 
 #Region " 校时管理 "
     Public Function ReadTime() As Boolean
-        mCommandCode = 30
+        mCommandCode = ConnectMain.eCommandCode.cmdReadTime
         CreateFrame(2, 1, 0)
         Return True
     End Function
@@ -842,7 +842,7 @@ Public Class SafeHouseCommand
 
     Public Function WriteTime(ByVal bBroadcast As Boolean) As Boolean
         Dim bPar() As Byte = ModDefine.GetBCDTime()
-        mCommandCode = 31
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTime
         CreateFrame(2, 2, 0, 7, bPar)
         mBroadcast = bBroadcast
         Return True
@@ -859,7 +859,7 @@ Public Class SafeHouseCommand
 
     Public Function WriteTimeDefine(ByVal oDate As Date) As Boolean
         Dim bPar() As Byte = ModDefine.GetBCDTime(oDate)
-        mCommandCode = 32
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTimeDefine
         CreateFrame(2, 2, 0, 7, bPar)
         Return True
     End Function
@@ -869,7 +869,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function ReadAutoTimeRepair() As Boolean
-        mCommandCode = 33
+        mCommandCode = ConnectMain.eCommandCode.cmdReadAutoTimeRepair
         CreateFrame(2, 3, 0)
         Return True
     End Function
@@ -889,7 +889,7 @@ Public Class SafeHouseCommand
         ' Both values must fit in a byte, because they are narrowed from Integer.
         bPar(0) = iAutoRepair
         bPar(1) = iRepairTime
-        mCommandCode = 34
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteAutoTimeRepair
         CreateFrame(2, 3, 1, 2, bPar)
         Return True
     End Function
@@ -901,7 +901,7 @@ Public Class SafeHouseCommand
 
 #Region " 感应器组 "
     Public Function GetReaderInfo() As Boolean
-        mCommandCode = 63
+        mCommandCode = ConnectMain.eCommandCode.cmdGetReaderInfo
         CreateFrame(3, 1, 0)
         Return True
     End Function
@@ -913,7 +913,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function SetReaderInfo(ByVal iReadType As Byte) As Boolean
-        mCommandCode = 64
+        mCommandCode = ConnectMain.eCommandCode.cmdSetReaderInfo
         CreateFrame(3, 1, 1, 1, New Byte() {iReadType})
         Return True
     End Function
@@ -925,7 +925,7 @@ Public Class SafeHouseCommand
 
 #Region " 继电器组 "
     Public Function GetRelayInfo(ByVal iPort As Byte) As Boolean
-        mCommandCode = 65
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRelayInfo
         CreateFrame(3, 2, 0, 1, New Byte() {iPort})
         Return True
     End Function
@@ -945,7 +945,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function SetRelayInfo(ByVal iPort As Byte, ByVal iRelayType As Byte, ByVal iHoldTime As UInt16) As Boolean
-        mCommandCode = 66
+        mCommandCode = ConnectMain.eCommandCode.cmdSetRelayInfo
         Dim bPar(3) As Byte
         bPar(0) = iPort
         bPar(1) = iRelayType
@@ -961,7 +961,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function OpenRelay(ByVal iPort() As Byte) As Boolean
-        mCommandCode = 67
+        mCommandCode = ConnectMain.eCommandCode.cmdOpenRelay
         CreateFrame(3, 3, 0, 1, iPort)
         Return True
     End Function
@@ -971,7 +971,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function OpenRelay(ByVal iPort() As Byte, ByVal iNum As Byte) As Boolean
-        mCommandCode = 67
+        mCommandCode = ConnectMain.eCommandCode.cmdOpenRelay
         ' This overload uses parameter &H80 with a count byte and only the first port, under the
         ' same command code 67.
         CreateFrame(3, 3, &H80, 2, New Byte() {iNum, iPort(0)})
@@ -979,7 +979,7 @@ Public Class SafeHouseCommand
     End Function
 
     Public Function CloseRelay(ByVal iPort() As Byte) As Boolean
-        mCommandCode = 68
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseRelay
         CreateFrame(3, 3, 1, 1, iPort)
         Return True
     End Function
@@ -989,7 +989,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function HoldRelay(ByVal iPort() As Byte) As Boolean
-        mCommandCode = 69
+        mCommandCode = ConnectMain.eCommandCode.cmdHoldRelay
         CreateFrame(3, 3, 2, 1, iPort)
         Return True
     End Function
@@ -999,7 +999,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function LockRelay(ByVal iPort() As Byte) As Boolean
-        mCommandCode = 70
+        mCommandCode = ConnectMain.eCommandCode.cmdLockRelay
         CreateFrame(3, 4, 0)
         Return True
     End Function
@@ -1009,7 +1009,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function UnlockRelay(ByVal iPort() As Byte) As Boolean
-        mCommandCode = 71
+        mCommandCode = ConnectMain.eCommandCode.cmdUnlockRelay
         CreateFrame(3, 4, 1)
         Return True
     End Function
@@ -1019,7 +1019,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function GetExtendRelayInfo(ByVal iRelay As Integer) As Boolean
-        mCommandCode = 60
+        mCommandCode = ConnectMain.eCommandCode.cmdGetExtendRelayInfo
         CreateFrame(3, 5, 0, 1, New Byte() {CByte(iRelay)})
         Return True
     End Function
@@ -1056,7 +1056,7 @@ Public Class SafeHouseCommand
 
     Public Function SetExtendRelayInfo(ByVal iRelay As Byte, ByVal iType As Byte, ByVal oBeginTime As Date, ByVal oEndTime As Date) As Boolean
         Dim bData(7) As Byte
-        mCommandCode = 61
+        mCommandCode = ConnectMain.eCommandCode.cmdSetExtendRelayInfo
         bData(0) = iRelay
         bData(1) = iType
         bData(2) = oBeginTime.Hour
@@ -1080,7 +1080,7 @@ Public Class SafeHouseCommand
 
 #Region " 卡片维护 "
     Public Function ReadCardInfo() As Boolean
-        mCommandCode = 38
+        mCommandCode = ConnectMain.eCommandCode.cmdReadCardInfo
         CreateFrame(7, 1, 0)
         Return True
     End Function
@@ -1096,7 +1096,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function ClearCard() As Boolean
-        mCommandCode = 39
+        mCommandCode = ConnectMain.eCommandCode.cmdClearCard
         CreateFrame(7, 2, 0)
         Return True
     End Function
@@ -1106,7 +1106,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function GetCardList() As Boolean
-        mCommandCode = 40
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCardList
         mProgressMaxCount = 2
         CreateFrame(7, 1, 0)
         Return True
@@ -1185,7 +1185,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function WriteCardList(ByVal oCardList As List(Of Card)) As Boolean
-        mCommandCode = 42
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteCardList
         mParValue = oCardList
         ' Cards go out 10 per frame. Each frame is a count byte followed by 17-byte cards, so a
         ' full frame is 1 + 170 = 171 bytes.
@@ -1277,7 +1277,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function DeleteCardList(ByVal oCardList As List(Of Card)) As Boolean
-        mCommandCode = 43
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteCardList
         mParValue = oCardList
         Dim ComuByte As Integer = 10
         ' Deletion sends 16 bytes per card from GetBytesOnCard, not the 17-byte full record, so a
@@ -1349,7 +1349,7 @@ Public Class SafeHouseCommand
     End Function
 
     Public Function GetRecordInfo() As Boolean
-        mCommandCode = 44
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRecordInfo
         CreateFrame(8, 1, 0)
         Return True
     End Function
@@ -1423,7 +1423,7 @@ Public Class SafeHouseCommand
     End Function
 
     Public Function ClearAllRecord() As Boolean
-        mCommandCode = 45
+        mCommandCode = ConnectMain.eCommandCode.cmdClearAllRecord
         CreateFrame(8, 2, 0)
         Return True
     End Function
@@ -1433,7 +1433,7 @@ Public Class SafeHouseCommand
     End Sub
 
     Public Function ClearRecordOnly(ByVal iRecordMode As Record.eRecordType) As Boolean
-        mCommandCode = 46
+        mCommandCode = ConnectMain.eCommandCode.cmdClearRecordOnly
         mParValue = iRecordMode
         CreateFrame(8, 2, 1, 1, New Byte() {GetRecordNumOnType(iRecordMode)})
         Return True
@@ -1450,7 +1450,7 @@ Public Class SafeHouseCommand
         Dim bPar(4) As Byte
         bPar(0) = GetRecordNumOnType(iRecordMode)
         Array.Copy(Int32ToByte(lUpdateAddr), 0, bPar, 1, 4)
-        mCommandCode = 47
+        mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdFlag
         mParValue = iRecordMode
         CreateFrame(8, 3, 0, 5, bPar)
         Return True
@@ -1467,7 +1467,7 @@ Public Class SafeHouseCommand
         Array.Copy(Int32ToByte(lBeginAddr), 0, bPar, 1, 4)
         Array.Copy(Int16ToByte(lCount), 0, bPar, 5, 2)
         mProgressMaxCount = lCount
-        mCommandCode = 49
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecordOnFlay
         mParValue = iRecordMode
         CreateFrame(8, 4, 0, 7, bPar)
         Return True
@@ -1563,7 +1563,7 @@ Public Class SafeHouseCommand
     End Function
 
     Public Function ReadRecord(ByVal iRecordMode As Record.eRecordType, ByVal lCount As Integer) As Boolean
-        mCommandCode = 50
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecord
         mReadRecordMode = iRecordMode
         mReadRecordMaxCount = lCount
         ' Step 1 expects the record info reply, so the first frame is the same request

@@ -34,7 +34,7 @@ Public Class WaterCommand
     ''' </summary>
     Public Function WriteSN(sSN As String, sPassword As String) As Boolean
         If sPassword <> "<SN_WRITE_PASSWORD>" Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
         Dim b() As Byte = gASCII.GetBytes(sSN)
         CreateFrame(1, 1, 0, 16, b)
@@ -49,7 +49,7 @@ Public Class WaterCommand
     ''' </summary>
     Public Function WriteSN_Bro(sSN As String, sPassword As String) As Boolean
         If sPassword <> "<SN_WRITE_PASSWORD>" Then Return False
-        mCommandCode = 0
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteSN
         mParValue = sSN
         Dim b() As Byte = gASCII.GetBytes(sSN)
         CreateFrame(1, 1, 1, 16, b)
@@ -60,7 +60,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Public Function ReadSN(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 1
+        mCommandCode = ConnectMain.eCommandCode.cmdReadSN
         CreateFrame(1, 2, 0)
         Return True
     End Function
@@ -75,7 +75,7 @@ Public Class WaterCommand
     ''' sPassword is converted from hex and sent as a 4-byte field.
     ''' </summary>
     Public Function WriteConnPassword(sPassword As String) As Boolean
-        mCommandCode = 2
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteConnPassword
         mParValue = sPassword
         Dim b() As Byte = HexToByte(sPassword)
         CreateFrame(1, 3, 0, 4, b)
@@ -86,7 +86,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Public Function ReadConnPassword(sCheckPassword As String, bBroadcast As Boolean) As Boolean
-        mCommandCode = 3
+        mCommandCode = ConnectMain.eCommandCode.cmdReadConnPassword
         Dim b() As Byte = HexToByte(sCheckPassword)
         CreateFrame(1, 4, 0, 4, b)
         Return True
@@ -99,7 +99,7 @@ Public Class WaterCommand
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, s)
     End Sub
     Public Function DeleteConnPassword(sCheckPassword As String, bBroadcast As Boolean) As Boolean
-        mCommandCode = 4
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteConnPassword
         Dim b() As Byte = HexToByte(sCheckPassword)
         CreateFrame(1, 5, 0, 4, b)
         Return True
@@ -109,7 +109,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Public Function ReadEquptDeadline() As Boolean
-        mCommandCode = 5
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptDeadline
         CreateFrame(1, 7, 0)
         Return True
     End Function
@@ -125,7 +125,7 @@ Public Class WaterCommand
     ''' Only 2 bytes are sent. CUShort raises OverflowException above 65535.
     ''' </summary>
     Function WriteEquptDeadline(lDeadline As Int64) As Boolean
-        mCommandCode = 6
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteEquptDeadline
         CreateFrame(1, 7, 1, 2, Int16ToByte(CUShort(lDeadline)))
         Return True
     End Function
@@ -134,7 +134,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Public Function ReadEquptVer() As Boolean
-        mCommandCode = 7
+        mCommandCode = ConnectMain.eCommandCode.cmdReadEquptVer
         CreateFrame(1, 8, 0)
         Return True
     End Function
@@ -158,7 +158,7 @@ Public Class WaterCommand
         Dim iCmdData(6) As Byte
         iCmdData(0) = CByte(iSection)
         Array.Copy(HexToByte(sPassword), 0, iCmdData, 1, 6)
-        mCommandCode = 12
+        mCommandCode = ConnectMain.eCommandCode.cmdSetIC
         CreateFrame(1, 9, 1, 7, iCmdData)
         Return True
     End Function
@@ -167,7 +167,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Function GetICPar() As Boolean
-        mCommandCode = 13
+        mCommandCode = ConnectMain.eCommandCode.cmdGetICPar
         CreateFrame(1, 9, 2)
         Return True
     End Function
@@ -191,7 +191,7 @@ Public Class WaterCommand
         iCmdData(1) = CByte(iSection)
         Array.Copy(HexToByte(sPassword), 0, iCmdData, 2, 6)
         Array.Copy(HexToByte(sCheckData), 0, iCmdData, 8, 8)
-        mCommandCode = 14
+        mCommandCode = ConnectMain.eCommandCode.cmdSetCardManagePar
         CreateFrame(1, 9, 3, 16, iCmdData)
         Return True
     End Function
@@ -200,7 +200,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Function GetCardManagePar() As Boolean
-        mCommandCode = 15
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCardManagePar
         CreateFrame(1, 9, 4)
         Return True
     End Function
@@ -227,7 +227,7 @@ Public Class WaterCommand
     Function WriteRecordMode(lMode As Byte) As Boolean
         Dim b(0) As Byte
         b(0) = lMode
-        mCommandCode = 16
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteRecordMode
         CreateFrame(1, 10, 1, 1, b)
         Return True
     End Function
@@ -236,7 +236,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Function ReadRecordMode() As Boolean
-        mCommandCode = 17
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecordMode
         CreateFrame(1, 10, 129)
         Return True
     End Function
@@ -271,7 +271,7 @@ Public Class WaterCommand
         ' same for iMode above 255.
         oB = Int16ToByte(CUShort(iWaitTime))
         Array.Copy(oB, 0, iCmdData, 19, 2)
-        mCommandCode = 18
+        mCommandCode = ConnectMain.eCommandCode.cmdSetPrice
         CreateFrame(1, 32, 2, 21, iCmdData)
         Return True
     End Function
@@ -280,7 +280,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Function GetPrice() As Boolean
-        mCommandCode = 19
+        mCommandCode = ConnectMain.eCommandCode.cmdGetPrice
         CreateFrame(1, 32, 3)
         Return True
     End Function
@@ -318,7 +318,7 @@ Public Class WaterCommand
     End Sub
 
     Public Function BeginWatch(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 20
+        mCommandCode = ConnectMain.eCommandCode.cmdBeginWatch
         CreateFrame(1, 11, 0)
         Return True
     End Function
@@ -327,7 +327,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Public Function BeginWatch_Bro() As Boolean
-        mCommandCode = 21
+        mCommandCode = ConnectMain.eCommandCode.cmdBeginWatch_Bro
         CreateFrame(1, 11, 16)
         Return True
     End Function
@@ -336,7 +336,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Public Function CloseWatch(ByVal bBroadcast As Boolean) As Boolean
-        mCommandCode = 22
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseWatch
         CreateFrame(1, 11, 1)
         Return True
     End Function
@@ -345,7 +345,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Public Function CloseWatch_Bro() As Boolean
-        mCommandCode = 23
+        mCommandCode = ConnectMain.eCommandCode.cmdCloseWatch_Bro
         CreateFrame(1, 11, 17)
         Return True
     End Function
@@ -354,7 +354,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Function ReadWatchState() As Boolean
-        mCommandCode = 24
+        mCommandCode = ConnectMain.eCommandCode.cmdReadWatchState
         CreateFrame(1, 11, 2)
         Return True
     End Function
@@ -365,7 +365,7 @@ Public Class WaterCommand
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, oData.CmdData(0) = 1)
     End Sub
     Function GetState() As Boolean
-        mCommandCode = 51
+        mCommandCode = ConnectMain.eCommandCode.cmdGetState
         CreateFrame(1, 14, 0)
         Return True
     End Function
@@ -396,7 +396,7 @@ Public Class WaterCommand
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, oColl)
     End Sub
     Public Function IniEqupt() As Boolean
-        mCommandCode = 25
+        mCommandCode = ConnectMain.eCommandCode.cmdIniEqupt
         CreateFrame(1, 15, 0)
         Return True
     End Function
@@ -406,7 +406,7 @@ Public Class WaterCommand
     End Sub
     Public Function SearchEquptOnNetNum(ByVal lNetNum As Int64, ByVal b As Boolean) As Boolean
         Dim iCmdData() As Byte = Int16ToByte(CUShort(lNetNum))
-        mCommandCode = 26
+        mCommandCode = ConnectMain.eCommandCode.cmdSearchEquptOnNetNum
         CreateFrame(1, 254, 0, 2, iCmdData)
         Return True
     End Function
@@ -426,7 +426,7 @@ Public Class WaterCommand
     End Sub
     Public Function SetEquptNetNum(ByVal lNetNum As Int64, ByVal b As Boolean) As Boolean
         Dim iCmdData() As Byte = Int16ToByte(CUShort(lNetNum))
-        mCommandCode = 27
+        mCommandCode = ConnectMain.eCommandCode.cmdSetEquptNetNum
         CreateFrame(1, 254, 1, 2, iCmdData)
         Return True
     End Function
@@ -448,7 +448,7 @@ Public Class WaterCommand
             iDefaultLen = 30
         End If
         Array.Copy(bDefaultData, bData, iDefaultLen)
-        mCommandCode = 28
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteMemory
         CreateFrame(1, 240, 0, 30, bData)
         Return True
     End Function
@@ -459,7 +459,7 @@ Public Class WaterCommand
 
 
     Function ReadMemory() As Boolean
-        mCommandCode = 29
+        mCommandCode = ConnectMain.eCommandCode.cmdReadMemory
         CreateFrame(1, 240, 1)
         Return True
     End Function
@@ -473,7 +473,7 @@ Public Class WaterCommand
     Function SetDisabledMifare(bUse As Boolean) As Boolean
         Dim b(0) As Byte
         If bUse Then b(0) = 1
-        mCommandCode = 295
+        mCommandCode = ConnectMain.eCommandCode.cmdSetDisabledMifare
         CreateFrame(1, 16, 0, 1, b)
         Return True
     End Function
@@ -482,7 +482,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Function GetDisabledMifare() As Boolean
-        mCommandCode = 296
+        mCommandCode = ConnectMain.eCommandCode.cmdGetDisabledMifare
         CreateFrame(1, 16, 1)
         Return True
     End Function
@@ -493,7 +493,7 @@ Public Class WaterCommand
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, oData.CmdData(0))
     End Sub
     Public Function ReadTime() As Boolean
-        mCommandCode = 30
+        mCommandCode = ConnectMain.eCommandCode.cmdReadTime
         CreateFrame(2, 1, 0)
         Return True
     End Function
@@ -511,7 +511,7 @@ Public Class WaterCommand
     ''' </summary>
     Public Function WriteTime(ByVal bBroadcast As Boolean) As Boolean
         Dim bData() As Byte = GetBCDTime()
-        mCommandCode = 31
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTime
         CreateFrame(2, 2, 0, 7, bData)
         mBroadcast = bBroadcast
         Return True
@@ -529,7 +529,7 @@ Public Class WaterCommand
     End Sub
     Public Function WriteTimeDefine(ByVal oDate As Date) As Boolean
         Dim bData() As Byte = GetBCDTime(oDate)
-        mCommandCode = 32
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTimeDefine
         CreateFrame(2, 2, 0, 7, bData)
         Return True
     End Function
@@ -538,7 +538,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Public Function ReadAutoTimeRepair() As Boolean
-        mCommandCode = 33
+        mCommandCode = ConnectMain.eCommandCode.cmdReadAutoTimeRepair
         CreateFrame(2, 3, 0)
         Return True
     End Function
@@ -556,7 +556,7 @@ Public Class WaterCommand
         Dim iCmdData(1) As Byte
         iCmdData(0) = CByte(iAutoRepair)
         iCmdData(1) = CByte(iRepairTime)
-        mCommandCode = 34
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteAutoTimeRepair
         CreateFrame(2, 3, 1, 2, iCmdData)
         Return True
     End Function
@@ -565,7 +565,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Public Function ClearTimeGroup() As Boolean
-        mCommandCode = 35
+        mCommandCode = ConnectMain.eCommandCode.cmdClearTimeGroup
         CreateFrame(6, 1, 0)
         Return True
     End Function
@@ -583,7 +583,7 @@ Public Class WaterCommand
         mParValue = iGroupIndex
         If iGroupIndex = 0 Then mProgressMaxCount = 64L
         mDatabuf.Clear()
-        mCommandCode = 36
+        mCommandCode = ConnectMain.eCommandCode.cmdGetTimeGroup
         CreateFrame(6, 2, 0, 1, iCmdData)
         Return True
     End Function
@@ -674,7 +674,7 @@ Public Class WaterCommand
         Dim iCmdData(113) As Byte
         iCmdData(0) = CByte(iGroupIndex)
         Array.Copy(oWeekTimeGroup.GetBytes, 0, iCmdData, 1, 112)
-        mCommandCode = 37
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTimeGroup
         CreateFrame(6, 3, 0, 113, iCmdData)
         Return True
     End Function
@@ -684,7 +684,7 @@ Public Class WaterCommand
     End Sub
 
     Public Function ReadCardInfo() As Boolean
-        mCommandCode = 38
+        mCommandCode = ConnectMain.eCommandCode.cmdReadCardInfo
         CreateFrame(7, 1, 0)
         Return True
     End Function
@@ -702,7 +702,7 @@ Public Class WaterCommand
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, oColl)
     End Sub
     Public Function ClearCard() As Boolean
-        mCommandCode = 39
+        mCommandCode = ConnectMain.eCommandCode.cmdClearCard
         CreateFrame(7, 2, 0)
         Return True
     End Function
@@ -715,7 +715,7 @@ Public Class WaterCommand
     ''' progress as that number + 2.
     ''' </summary>
     Public Function GetCardList() As Boolean
-        mCommandCode = 40
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCardList
         mProgressMaxCount = 2
         CreateFrame(7, 1, 0)
         Return True
@@ -799,7 +799,7 @@ Public Class WaterCommand
         End If
     End Sub
     Public Function GetCard(iCard As UInt32) As Boolean
-        mCommandCode = 41
+        mCommandCode = ConnectMain.eCommandCode.cmdGetCard
         CreateFrame(7, 3, 1, 4, Int32ToByte(iCard))
         mParValue = iCard
         Return True
@@ -833,7 +833,7 @@ Public Class WaterCommand
     ''' empty list builds no frame.
     ''' </summary>
     Public Function WriteCardList(oCardList As List(Of Card)) As Boolean
-        mCommandCode = 42
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteCardList
         mParValue = oCardList
         Dim iMaxCount As Integer = 10
         Dim iInterval As Integer = 5
@@ -918,7 +918,7 @@ Public Class WaterCommand
     ''' 41, 41 and 13 bytes.
     ''' </summary>
     Public Function DeleteCardList(oCardList As List(Of Card)) As Boolean
-        mCommandCode = 43
+        mCommandCode = ConnectMain.eCommandCode.cmdDeleteCardList
         mParValue = oCardList
         Dim iMaxCount As Integer = 10
         Dim iInterval As Integer = 4
@@ -991,7 +991,7 @@ Public Class WaterCommand
         End If
     End Function
     Public Function GetRecordInfo() As Boolean
-        mCommandCode = 44
+        mCommandCode = ConnectMain.eCommandCode.cmdGetRecordInfo
         CreateFrame(8, 1, 0)
         Return True
     End Function
@@ -1070,7 +1070,7 @@ Public Class WaterCommand
         Return t(CInt(iType))
     End Function
     Public Function ClearAllRecord() As Boolean
-        mCommandCode = 45
+        mCommandCode = ConnectMain.eCommandCode.cmdClearAllRecord
         CreateFrame(8, 2, 0)
         Return True
     End Function
@@ -1079,7 +1079,7 @@ Public Class WaterCommand
         mOver = oRtn.Over
     End Sub
     Public Function ClearRecordOnly(iRecordMode As Record.eRecordType) As Boolean
-        mCommandCode = 46
+        mCommandCode = ConnectMain.eCommandCode.cmdClearRecordOnly
         mParValue = iRecordMode
         Dim bData(0) As Byte
         bData(0) = GetRecordNumOnType(iRecordMode)
@@ -1099,7 +1099,7 @@ Public Class WaterCommand
         bData(0) = GetRecordNumOnType(iRecordMode)
         Array.Copy(Int16ToByte(CUShort(lUpdateAddr)), 0, bData, 1, 2)
         bData(3) = CByte(IIf(bCircle, 1, 0))
-        mCommandCode = 47
+        mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdFlag
         mParValue = iRecordMode
         CreateFrame(8, 3, 0, 4, bData)
         Return True
@@ -1115,7 +1115,7 @@ Public Class WaterCommand
         Dim bData(2) As Byte
         bData(0) = GetRecordNumOnType(iRecordMode)
         Array.Copy(Int16ToByte(CUShort(lRecordAddr)), 0, bData, 1, 2)
-        mCommandCode = 48
+        mCommandCode = ConnectMain.eCommandCode.cmdUpdateReocrdEndFlag
         mParValue = iRecordMode
         CreateFrame(8, 3, 1, 3, bData)
         Return True
@@ -1132,7 +1132,7 @@ Public Class WaterCommand
         Array.Copy(Int16ToByte(CUShort(lCount)), 0, bData, 3, 2)
         ' Progress is counted in records, not frames.
         mProgressMaxCount = lCount
-        mCommandCode = 49
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecordOnFlay
         mParValue = iRecordMode
         CreateFrame(8, 4, 0, 5, bData)
         Return True
@@ -1217,7 +1217,7 @@ Public Class WaterCommand
     ''' Starts by asking for the record info. An lCount of 0 reads all new records.
     ''' </summary>
     Public Function ReadRecord(iRecordMode As Record.eRecordType, lCount As Integer) As Boolean  '指定获取记录条数
-        mCommandCode = 50
+        mCommandCode = ConnectMain.eCommandCode.cmdReadRecord
         mReadRecordMode = CInt(iRecordMode)
         mReadRecordMaxCount = lCount
         mReadRecordStep = 1

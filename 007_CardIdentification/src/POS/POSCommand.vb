@@ -55,7 +55,7 @@ Namespace POS
         ''' <remarks></remarks>
         Public Function ReadSN() As Boolean
 
-            mCommandCode = &H1S
+            mCommandCode = ConnectMain.eCommandCode.cmdReadSN
 
             ' ReadSN_Return checks the reply against the same 1, 1, 0 triple, so change both
             ' together.
@@ -106,7 +106,7 @@ Namespace POS
             Dim pwd() As Byte
             Dim testHex As String
 
-            mCommandCode = &H3S
+            mCommandCode = ConnectMain.eCommandCode.cmdReadConnPassword
 
             testHex = "64FED8FBA304DD72"
             ' The fixed value supplies the 8-byte payload declared in the frame below.
@@ -152,7 +152,7 @@ Namespace POS
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function SetICCheckPassword(ByVal iUse As Boolean, ByVal iSection As Byte, ByVal sPassword As String, ByVal sCheckBlock As String) As Boolean
-            mCommandCode = &H70S
+            mCommandCode = ConnectMain.eCommandCode.cmdSetICCheckPassword
 
             sPassword = CheckHexLen(sPassword, ICPasswordLen)
             ' 16 hex digits give the 8-byte check block that sits at offsets 8-15.
@@ -198,7 +198,7 @@ Namespace POS
         ''' <remarks></remarks>
         Public Function GetICCheckPassword() As Boolean
 
-            mCommandCode = &H71S
+            mCommandCode = ConnectMain.eCommandCode.cmdGetICCheckPassword
 
             CreateFrame(1, 5, 3)
 
@@ -265,7 +265,7 @@ Namespace POS
 
             ' The Water driver uses the same code pair, &H127 for set and &H128 for get, for this
             ' setting.
-            mCommandCode = &H127S
+            mCommandCode = ConnectMain.eCommandCode.cmdSetDisabledMifare
             CreateFrame(1, 22, 0, 1, data)
 
             Return True
@@ -294,7 +294,7 @@ Namespace POS
         ''' <remarks></remarks>
         Public Function GetDisabledMifare() As Boolean
 
-            mCommandCode = &H128S
+            mCommandCode = ConnectMain.eCommandCode.cmdGetDisabledMifare
             CreateFrame(1, 22, 1)
 
             Return True

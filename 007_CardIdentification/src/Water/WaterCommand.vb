@@ -76,7 +76,7 @@ Namespace Water
         ''' <remarks></remarks>
         Public Function ReadSN() As Boolean
 
-            mCommandCode = &H1S
+            mCommandCode = ConnectMain.eCommandCode.cmdReadSN
 
             ' ReadSN_Return checks the SN reply against this same 1, 2, 0 triple and expects 16
             ' data bytes.
@@ -122,7 +122,7 @@ Namespace Water
 
             Dim pwd() As Byte
             Dim testHex As String = "7264597A"
-            mCommandCode = &H3S
+            mCommandCode = ConnectMain.eCommandCode.cmdReadConnPassword
             pwd = HexToByte(testHex)
             ' Fixed 4-byte payload, matching the declared length 4 and the 4-byte reply expected
             ' in ReadConnPassword_Return.
@@ -273,7 +273,7 @@ Namespace Water
                 data(0) = &H1S
             End If
 
-            mCommandCode = &H127S
+            mCommandCode = ConnectMain.eCommandCode.cmdSetDisabledMifare
             ' Reuses the POS codes &H127 and &H128, but the second frame value here is 16 where
             ' POS uses 22. The reply check in GetDisabledMifare_Return must use the same value.
             CreateFrame(1, 16, 0, 1, data)
@@ -303,7 +303,7 @@ Namespace Water
         ''' <returns></returns>
         Public Function GetDisabledMifare() As Boolean
 
-            mCommandCode = &H128S
+            mCommandCode = ConnectMain.eCommandCode.cmdGetDisabledMifare
 
             CreateFrame(1, 16, 1)
 
