@@ -505,11 +505,11 @@ Public Class ConnectMain
     ''' </summary>
     Public Sub RaiseDataArrivalEvent(ByVal oInfo As Connect.ConnectInfo, ByVal bData() As Byte) Implements INConnectEvent.RaiseDataArrivalEvent
         If Not mShowIOEvent Then Return
-        AddNewEvent(0, oInfo, 0, 0, 0, bData, Nothing)
+        AddNewEvent(ConnectEvnet.eEventType.eDataArrivalEvent, oInfo, 0, 0, 0, bData, Nothing)
     End Sub
     Public Sub RaiseSendEvent(ByVal oInfo As Connect.ConnectInfo, ByVal bData() As Byte) Implements INConnectEvent.RaiseSendEvent
         If Not mShowIOEvent Then Return
-        AddNewEvent(1, oInfo, 0, 0, 0, bData, Nothing)
+        AddNewEvent(ConnectEvnet.eEventType.eSendEvent, oInfo, 0, 0, 0, bData, Nothing)
 
     End Sub
     ''' <summary>
@@ -524,7 +524,7 @@ Public Class ConnectMain
                         oInfo.CommandTimeout(oInfo, iCommandCode, iStep, oValue)
                     End Sub)
         Else
-            AddNewEvent(2, oInfo, iCommandCode, iStep, 0, Nothing, oValue)
+            AddNewEvent(ConnectEvnet.eEventType.eCommandTimeout, oInfo, iCommandCode, iStep, 0, Nothing, oValue)
         End If
     End Sub
 
@@ -534,7 +534,7 @@ Public Class ConnectMain
                         oInfo.CommandAchieve(oInfo, iCommandCode, oValue)
                     End Sub)
         Else
-            AddNewEvent(3, oInfo, iCommandCode, 0, 0, Nothing, oValue)
+            AddNewEvent(ConnectEvnet.eEventType.eCommandAchieve, oInfo, iCommandCode, 0, 0, Nothing, oValue)
         End If
     End Sub
     Public Sub RaisePasswordError(oInfo As Connect.ConnectInfo, iCommandCode As Int32, ByVal oValue As Object) Implements INConnectEvent.RaisePasswordError
@@ -543,7 +543,7 @@ Public Class ConnectMain
                         oInfo.PasswordError(oInfo, iCommandCode, oValue)
                     End Sub)
         Else
-            AddNewEvent(8, oInfo, iCommandCode, 0, 0, Nothing, oValue)
+            AddNewEvent(ConnectEvnet.eEventType.ePasswordError, oInfo, iCommandCode, 0, 0, Nothing, oValue)
         End If
     End Sub
     Public Sub RaiseConnectError(ByVal oInfo As Connect.ConnectInfo, ByVal iCommandCode As Int32, oValue As Object) Implements INConnectEvent.RaiseConnectError
@@ -552,7 +552,7 @@ Public Class ConnectMain
                         oInfo.ConnectError(oInfo, iCommandCode, oValue)
                     End Sub)
         Else
-            AddNewEvent(5, oInfo, iCommandCode, 0, 0, Nothing, oValue)
+            AddNewEvent(ConnectEvnet.eEventType.eConnectError, oInfo, iCommandCode, 0, 0, Nothing, oValue)
         End If
     End Sub
     Public Sub RaiseSendProcess(oInfo As Connect.ConnectInfo, iCommandCode As Int32, ByVal iProcessValue As Int64, iProcessMax As Int64) Implements INConnectEvent.RaiseSendProcess
@@ -561,7 +561,7 @@ Public Class ConnectMain
                         oInfo.SendProcess(oInfo, iCommandCode, iProcessValue, iProcessMax)
                     End Sub)
         Else
-            AddNewEvent(4, oInfo, iCommandCode, iProcessValue, iProcessMax, Nothing, Nothing)
+            AddNewEvent(ConnectEvnet.eEventType.eSendProcess, oInfo, iCommandCode, iProcessValue, iProcessMax, Nothing, Nothing)
         End If
     End Sub
 
@@ -569,7 +569,7 @@ Public Class ConnectMain
         Task.Factory.StartNew(act)
     End Sub
     Public Sub RaiseDecompileText(sTxt As String) Implements INConnectEvent.RaiseDecompileText
-        AddNewEvent(6, Nothing, 0, 0, 0, Nothing, sTxt)
+        AddNewEvent(ConnectEvnet.eEventType.eDecompileText, Nothing, 0, 0, 0, Nothing, sTxt)
     End Sub
 
     ''' <summary>
@@ -580,7 +580,7 @@ Public Class ConnectMain
         Return SearchEncryptionPasswrodCallBlack(SN)
     End Function
     Public Sub RaiseWatchEvent(oInfo As Connect.ConnectInfo, iRecordCode As Int32, bData() As Byte) Implements INConnectEvent.RaiseWatchEvent
-        AddNewEvent(7, oInfo, iRecordCode, 0, 0, Nothing, bData)
+        AddNewEvent(ConnectEvnet.eEventType.eWatchEvent, oInfo, iRecordCode, 0, 0, Nothing, bData)
     End Sub
 
     Private mEvents As List(Of ConnectEvnet)
@@ -648,30 +648,30 @@ Public Class ConnectMain
 
         With oEvent
             Select Case .EventType
-                Case 3
+                Case ConnectEvnet.eEventType.eCommandAchieve
                     '执行成功
 
                     RaiseEvent CommandAchieve(.ConnInfo, .CommandCode, .ParValue)
                 ' For timeouts, the step number travels in the ProcessValue field and is handed
                 ' back as the iStep argument.
-                Case 2
+                Case ConnectEvnet.eEventType.eCommandTimeout
                     '等待超时
                     RaiseEvent CommandTimeout(.ConnInfo, .CommandCode, .ProcessValue, .ParValue)
 
-                Case 8
+                Case ConnectEvnet.eEventType.ePasswordError
                     RaiseEvent PasswordError(.ConnInfo, .CommandCode, .ParValue)
-                Case 5
+                Case ConnectEvnet.eEventType.eConnectError
                     '连接错误
                     RaiseEvent ConnectError(.ConnInfo, .CommandCode, .ParValue)
 
 
-                Case 6
+                Case ConnectEvnet.eEventType.eDecompileText
                     '执行编辑
                     RaiseEvent DecompileText(CStr(.ParValue))
 
                 ' Watch records keep their bytes in ParValue, not in EventData, so the merging of
                 ' raw IO events below never touches them.
-                Case 7
+                Case ConnectEvnet.eEventType.eWatchEvent
                     RaiseEvent WatchEvent(.ConnInfo, .CommandCode, CType(.ParValue, Byte()))
 
 
@@ -683,7 +683,7 @@ Public Class ConnectMain
         ' dequeued, and every matching entry is removed. Example: if the dequeued event is 10 of
         ' 100 and 20, 30 and 40 of 100 are still queued for the same command and connection, one
         ' SendProcess is raised with 40 of 100.
-        If oEvent.EventType = 4 Then
+        If oEvent.EventType = ConnectEvnet.eEventType.eSendProcess Then
 
             '缩减连续的SendProcess
             Dim i, j As Integer
@@ -713,7 +713,7 @@ Public Class ConnectMain
 
         End If
         '合并Connect或者Read事件
-        If (oEvent.EventType = 1) Or (oEvent.EventType = 0) Then
+        If (oEvent.EventType = ConnectEvnet.eEventType.eSendEvent) Or (oEvent.EventType = ConnectEvnet.eEventType.eDataArrivalEvent) Then
 
 
 
@@ -763,11 +763,11 @@ Public Class ConnectMain
 
             With oEvent
                 Select Case .EventType
-                    Case 1
+                    Case ConnectEvnet.eEventType.eSendEvent
                         '发送完成
                         RaiseEvent SendEvent(.ConnInfo, .EventData)
 
-                    Case 0
+                    Case ConnectEvnet.eEventType.eDataArrivalEvent
                         '读取完成
                         RaiseEvent DataArrivalEvent(.ConnInfo, .EventData)
 
