@@ -69,8 +69,8 @@ Protected mEquptType As Connect.ConnectInfo.e_EquptType
     End Property
 
     Public Overridable Function GetBytes() As Byte() Implements INData.GetBytes
-        ' 2 is FirstDayOfWeek.Monday, so the default layout starts with Monday.
-        Return GetBytes(2)
+        ' The default layout starts with Monday.
+        Return GetBytes(FirstDayOfWeek.Monday)
     End Function
 
     Public Function GetBytes(ByVal iFistWeekIndex As Integer) As Byte()
@@ -87,7 +87,7 @@ Protected mEquptType As Connect.ConnectInfo.e_EquptType
     End Function
 
     Public Sub SetBytes(ByVal bData() As Byte) Implements INData.SetBytes
-        SetBytes(2, bData)
+        SetBytes(FirstDayOfWeek.Monday, bData)
     End Sub
 
     Public Overridable Sub SetBytes(ByVal iFistWeekIndex As Integer, ByVal bData() As Byte)
@@ -153,8 +153,8 @@ Protected mEquptType As Connect.ConnectInfo.e_EquptType
 
     Public Sub CopyFrom(ByVal oSource As WeekTimeGroup)
         Dim iDayIndex As Integer
-        ' i runs from 1 to 7, which as FirstDayOfWeek values covers each day once.
-        For i As Integer = DayOfWeek.Monday To DayOfWeek.Saturday + 1
+        ' Each FirstDayOfWeek value, so each day once.
+        For i As Integer = FirstDayOfWeek.Sunday To FirstDayOfWeek.Saturday
             iDayIndex = GetWeekdayIndex(i)
             ' Copying goes through bytes, so no TimeSegment is shared with the source. The source
             ' needs at least as many segments per day as this object.

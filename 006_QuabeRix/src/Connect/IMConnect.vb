@@ -160,7 +160,7 @@ Namespace Connect
             ' Code -1 cancels every queued command of every device. Each is reported with -101
             ' "Stop Command", then the queue is cleared.
             If lCommandCode = -1 Then
-                RaiseErrEvent(oEvents, -101, "Stop Command")
+                RaiseErrEvent(oEvents, Command.INCommand.e_CommandErrCode.errStop, "Stop Command")
                 Return
             End If
             SyncLock mCommands
@@ -177,7 +177,7 @@ Namespace Connect
                         '相同设备、相同序列号、相同命令码的命令则终止执行
                         If oInf.EquptType = oInfo.EquptType And oInf.SN = oInfo.SN And lCommandCode = oComm.CommandCode Then
                             With oInf
-                                .ErrNumber = -101
+                                .ErrNumber = Command.INCommand.e_CommandErrCode.errStop
                                 .ErrDescription = "Stop Command"
                                 If .BeginTime = Date.MinValue Then .BeginTime = Date.Now
                                 .EndTime = Date.Now

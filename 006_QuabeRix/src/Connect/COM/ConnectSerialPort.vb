@@ -52,11 +52,11 @@ Namespace Connect.COM
                 ' Every queued command is reported with -100 and dropped, the port object is
                 ' discarded and the state becomes Invalid. CheckState retries only while there is
                 ' new work or a watch.
-                RaiseErrEvent(oEvents, -100, "串口已被占用")
+                RaiseErrEvent(oEvents, Command.INCommand.e_CommandErrCode.errPort, "串口已被占用")
                 CloseCOM()
                 mState = e_ConnState.tConnInvalid
             Catch ex As System.IO.IOException
-                RaiseErrEvent(oEvents, -100, "串口无效")
+                RaiseErrEvent(oEvents, Command.INCommand.e_CommandErrCode.errPort, "串口无效")
                 CloseCOM()
                 mState = e_ConnState.tConnInvalid
             End Try

@@ -276,13 +276,13 @@ Public Class ConnectTCPClient
         End If
         ' A failed name lookup is reported at once and does not go through the retry count.
         If mState = e_ConnState.tHostDNS Then
-            RaiseErrEvent(mEvents, -102, sMessage)
+            RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, sMessage)
             mState = e_ConnState.tConnInvalid
             mRestartCount = 0
             Exit Sub
         End If
         If mRestartCount > Me.mReConnectionMax Then
-            RaiseErrEvent(mEvents, -102, sMessage)
+            RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, sMessage)
             mState = e_ConnState.tConnInvalid
             mRestartCount = 0
         End If

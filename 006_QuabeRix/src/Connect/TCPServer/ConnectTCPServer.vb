@@ -64,7 +64,7 @@ Public Class ConnectTCPServer : Inherits IMConnect
             Dim mErr As String = "在绑定服务器监听端口时出现错误！" & ex.Message
             Dim mGetInfo As ConnectInfo = GetServerConninfo()
             mGetInfo.ErrDescription = mErr
-            oEvents.RaiseConnectError(mGetInfo, 94, Nothing)
+            oEvents.RaiseConnectError(mGetInfo, ConnectMain.eCommandCode.cmdTCPListen, Nothing)
             mTCPServer.Stop()
             mTCPServer = Nothing
             Return False

@@ -583,7 +583,7 @@ Public Class IOCPClient
             mWebSocketServer.Dispose()
         End If
         mWebSocketServer = Nothing
-        RaiseErrEvent(mServer.GetEventINF, -102, "Closed")
+        RaiseErrEvent(mServer.GetEventINF, Command.INCommand.e_CommandErrCode.errTCPErr, "Closed")
     End Sub
     Public Overrides Sub Release()
         MyBase.Release()

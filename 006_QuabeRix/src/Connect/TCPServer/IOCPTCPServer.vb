@@ -41,8 +41,7 @@ Namespace Connect.TCPServer
         Private mIniICOP As Boolean
         ''' <summary>
         ''' Each connection gets two buffers of m_receiveBufferSize. For example, 100 connections
-        ''' with 4096-byte buffers reserve a pool of 100 * 4096 * 2 = 819,200 bytes. Ini uses a
-        ''' literal 2 for the same count, so keep the two in step.
+        ''' with 4096-byte buffers reserve a pool of 100 * 4096 * 2 = 819,200 bytes.
         ''' </summary>
         Const opsToPreAlloc As Int32 = 2
 
@@ -140,7 +139,7 @@ Namespace Connect.TCPServer
 
         Private Sub Ini()
             Dim oArg As System.Net.Sockets.SocketAsyncEventArgs
-            For i As Int32 = 0 To Me.m_numConnections * 2 - 1
+            For i As Int32 = 0 To Me.m_numConnections * opsToPreAlloc - 1
                 oArg = GetNewSocketAsyncEventArgs()
                 ' 将该accept放到圆池子里面，该对象可以在异步accept完成后使用
                 Me.mSocketAsyncPool.Push(oArg)

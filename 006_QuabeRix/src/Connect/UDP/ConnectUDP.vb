@@ -42,12 +42,12 @@ Namespace Connect.UDP
             Catch se As SocketException
                 mUDP = Nothing
                 mState = e_ConnState.tConnError
-                RaiseErrEvent(oEvents, -102, se.Message)
+                RaiseErrEvent(oEvents, Command.INCommand.e_CommandErrCode.errTCPErr, se.Message)
                 Return
             Catch ex As Exception
                 mUDP = Nothing
                 mState = e_ConnState.tConnError
-                RaiseErrEvent(oEvents, -102, ex.Message)
+                RaiseErrEvent(oEvents, Command.INCommand.e_CommandErrCode.errTCPErr, ex.Message)
                 Return
             End Try
             mState = e_ConnState.tConnConnected
@@ -127,7 +127,7 @@ Namespace Connect.UDP
                     processReceived(e)
                     Return
             End Select
-            RaiseErrEvent(mEvents, -102, "UDP ReceiveCompleted 返回异常值：" & SocketAsyncOperation.ReceiveFrom)
+            RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, "UDP ReceiveCompleted 返回异常值：" & SocketAsyncOperation.ReceiveFrom)
         End Sub
         Private Sub processReceived(e As SocketAsyncEventArgs)
             If e.BytesTransferred > 0 And e.SocketError = SocketError.Success Then
@@ -297,19 +297,19 @@ Namespace Connect.UDP
                         Try
                             hip = System.Net.IPAddress.Parse(aAddr.Addr)
                         Catch ex As Exception
-                            RaiseErrEvent(mEvents, -102, "域名解析失败！")
+                            RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, "域名解析失败！")
                             Return
                         End Try
                     ' 11001 is the Winsock "host not found" code.
                     Case 11001
-                        RaiseErrEvent(mEvents, -102, "域名解析失败！")
+                        RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, "域名解析失败！")
                         Return
                     Case Else
-                        RaiseErrEvent(mEvents, -102, se.Message)
+                        RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, se.Message)
                         Return
                 End Select
             Catch ex As Exception
-                RaiseErrEvent(mEvents, -102, ex.Message)
+                RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, ex.Message)
                 Return
             End Try
             SendUDPData(hip)
