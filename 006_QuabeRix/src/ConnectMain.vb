@@ -612,10 +612,7 @@ Public Class ConnectMain
     ''' </summary>
     Private Sub RaiseEventEx()
 
-        Dim oLastRaiseEventTime As DateTime
         Try
-            oLastRaiseEventTime = Now
-
             While Not mUnload
                 '判断队列
                 If mEvents.Count > 0 Then
@@ -628,8 +625,6 @@ Public Class ConnectMain
                 If mUnload Then Exit While
 
                 '闲置时降低速度
-                oLastRaiseEventTime = Now
-
                 Thread.Sleep(10)
 
             End While

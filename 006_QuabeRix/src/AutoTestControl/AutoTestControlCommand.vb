@@ -877,7 +877,6 @@ Namespace AutoTestControl
             Dim lBeginAddr As Integer = 0
             Dim iSum As Integer, iIndex As Integer
             Dim oRecord() As Record
-            Dim oType As Type = GetType(Record)
 
             iSum = 16 '单个记录长度
             '遍历所有包
@@ -1040,7 +1039,6 @@ Namespace AutoTestControl
             If iReadMaxCount Mod iSendCount > 0 Then iCount += 1
 
             Dim iBuffCount As Integer = 0
-            Dim sLogString As String = String.Empty
             mRecordBeginNumList = New Dictionary(Of UInt32, Byte)(mReadRecordMaxCount)
             ' Registers the requested range in mRecordBeginNumList. Step 2 checks each incoming
             ' packet against this list through CheckRecordBeginNum and SetRecordNum.

@@ -1919,7 +1919,6 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         Dim bytValue() As Byte = oData.CmdData
 
         Dim iSingleLen As Integer = 13
-        Dim iRpLen As Integer = iSingleLen + 1
         Dim bytTmp(iSingleLen) As Byte
         Dim iIndex As Integer = 0
         Dim sMode As String = String.Empty
@@ -2318,7 +2317,6 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
 
         Dim iRemainder, iCallTimer As Integer
         Dim iCurrCount As UInt16
-        Dim bytMdx As String
         Dim bytData() As Byte
         Dim bytTmp() As Byte
 
@@ -2335,7 +2333,6 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
             iCallTimer = iRemainder \ iSetp
             If iRemainder Mod iSetp > 0 Then iCallTimer += 1
             iCurrCount = 0
-            bytMdx = String.Empty
             ' The planned range is registered with AddRecordNum before its frames are queued.
             AddRecordNum(lUploadAddr, iRemainder)
 

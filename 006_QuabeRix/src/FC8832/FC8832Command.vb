@@ -1713,7 +1713,6 @@ Public Class FC8832Command
         Dim iCmdIndex As Integer
         Dim iRecordNum As UInteger
         Dim bRecord() As Byte
-        Dim iTotalNum As UInteger = 0
         Dim oRecord() As Record
         Dim oType As Type
         oType = GetType(Record)
@@ -1882,7 +1881,6 @@ Public Class FC8832Command
         '如果没有读取的大于读取的，那么还是只读取最大要求的
         'iCount 表示一个包请求的数据条数，默认300.
         Dim max, i, c As Integer
-        Dim bKey As Byte
 
         mRecordBeginNumList = New Dictionary(Of UInteger, Byte)(mReadRecordMaxCount)
         mReadRecordModeByte = GetRecordNumOnType(mReadRecordMode)
@@ -1898,7 +1896,6 @@ Public Class FC8832Command
             If (max Mod iCount) > 0 Then c += 1
 
             i = 0
-            bKey = Nothing
             AddRecordNum(iReadIndex, max)
 
             For t = 1 To c

@@ -197,9 +197,8 @@ Namespace Connect.COM
             End Try
             oComm.BeginSend()
             mSendTime = Date.Now
-            Dim oInf As ConnectInfo = oComm.ConnInfo
             '触发发送原始数据事件
-            oEvents.RaiseSendEvent(oInf, buf)
+            oEvents.RaiseSendEvent(oInfo, buf)
             Me.CheckWatchCommand(oComm) '检查命令管理
             buf = Nothing
             mState = e_ConnState.tConnSending

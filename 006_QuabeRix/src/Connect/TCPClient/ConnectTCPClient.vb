@@ -121,7 +121,6 @@ Public Class ConnectTCPClient
                 For j = 0 To sList.Length - 1
                     bBuff(j) = Byte.Parse(sList(j))
                 Next j
-                Dim oIP As New System.Net.IPAddress(bBuff)
                 Return True
             Catch ex As Exception
                 Return False
@@ -330,7 +329,7 @@ Public Class ConnectTCPClient
         CmdBuff = ModTool.Int32ToByte(keepaliveinterval)
         Array.Reverse(CmdBuff)
         Array.Copy(CmdBuff, 0, SIO_KEEPLIVE_IN, 8, 4)
-        Dim result As Integer = mClient.IOControl(IOControlCode.KeepAliveValues, SIO_KEEPLIVE_IN, SIO_KEEPLIVE_OUT)
+        mClient.IOControl(IOControlCode.KeepAliveValues, SIO_KEEPLIVE_IN, SIO_KEEPLIVE_OUT)
     End Sub
     ''' <summary>
     ''' 根据连接信息关闭
@@ -342,7 +341,7 @@ Public Class ConnectTCPClient
         Dim SIO_KEEPLIVE_OUT(50) As Byte
         '0不开启，1开启
         SIO_KEEPLIVE_IN(0) = CByte(0)
-        Dim result As Integer = mClient.IOControl(IOControlCode.KeepAliveValues, SIO_KEEPLIVE_IN, SIO_KEEPLIVE_OUT)
+        mClient.IOControl(IOControlCode.KeepAliveValues, SIO_KEEPLIVE_IN, SIO_KEEPLIVE_OUT)
     End Sub
 #End Region
 

@@ -131,7 +131,6 @@ Namespace Connect.UDP
         End Sub
         Private Sub processReceived(e As SocketAsyncEventArgs)
             If e.BytesTransferred > 0 And e.SocketError = SocketError.Success Then
-                Dim sSN As String = String.Empty
                 Dim buf() As Byte = copyOfRange(e.Buffer, 0, e.BytesTransferred)
                 Dim rep As System.Net.IPEndPoint = e.RemoteEndPoint
                 Dim db As New DataBuf(rep, buf)
