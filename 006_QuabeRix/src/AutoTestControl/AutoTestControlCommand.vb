@@ -381,7 +381,7 @@ Namespace AutoTestControl
         Protected Overrides Sub UpdateWriteCmdTimeData()
             ' Rebuilds the active packet's data from the current clock, so the board gets the time
             ' at this point rather than when WriteTime built the frame.
-            mPacketsByte(mActivityPacketIndex).CmdData = ModTool.HexToByte(Now.ToString("yyyyMMddHHmmss"))
+            mPacketDataList(mActivityPacketIndex).CmdData = ModTool.HexToByte(Now.ToString("yyyyMMddHHmmss"))
         End Sub
         Public Sub WriteTime_Return(ByVal oEvents As INConnectEvent, ByVal oData As IMPacketData, ByVal oRtn As CommandReturn)
             oRtn.Over = IsOKData(oEvents, oData)

@@ -13,14 +13,14 @@ Namespace Command
             ' The flag is read when the frame is created, so changing CommandIsEncrypt later
             ' leaves queued frames as they were.
             oData.DataEncrypt = mInfo.CommandIsEncrypt
-            mCmdData.Add(oData)
+            mPacketDataList.Add(oData)
             Return oData
         End Function
         Public Overrides Function GetPacketBuf() As Byte()
-            If mCmdData.Count = 0 Then Return Nothing
+            If mPacketDataList.Count = 0 Then Return Nothing
             ' Unlike the other families, there is no &H1F time update here.
             If mActivityPacket Is Nothing Then
-                Dim oData As QuabeRix.Packet.Encryption.EncryptionPacketData = mCmdData.Item(mActivityPacketIndex)
+                Dim oData As QuabeRix.Packet.Encryption.EncryptionPacketData = mPacketDataList.Item(mActivityPacketIndex)
                 mActivityPacket = New QuabeRix.Packet.Encryption.EncryptionPacket(mInfo, oData)
             End If
             Return mActivityPacket.PacketData

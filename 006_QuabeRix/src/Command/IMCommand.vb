@@ -20,11 +20,6 @@ Namespace Command
 		''' 数
 		''' </summary>
 		Protected mPacketDataList As New List(Of IMPacketData)
-		' The families read the same frame list under these names.
-		Protected mCmdData As List(Of IMPacketData) = mPacketDataList
-		Protected mPacketList As List(Of IMPacketData) = mPacketDataList
-		Protected oPacketOrder As List(Of IMPacketData) = mPacketDataList
-		Protected mPacketsByte As List(Of IMPacketData) = mPacketDataList
 
 		''' <summary>
 		''' 组帧

@@ -12,7 +12,7 @@ Namespace Command
 
         Protected Overrides Function CreateFrame(ByVal iCmdType As Integer, ByVal iCmdIndex As Integer, ByVal iCmdPar As Integer, ByVal iDataLen As Integer, ByVal bDatas() As Byte) As QuabeRix.Packet.IMPacketData
             Dim oData As New QuabeRix.Packet.NormalPacket.NormalData(iCmdType, iCmdIndex, iCmdPar, iDataLen, bDatas)
-            mCmdData.Add(oData)
+            mPacketDataList.Add(oData)
             Return oData
         End Function
 
@@ -22,12 +22,12 @@ Namespace Command
         ''' </summary>
         Public Overrides Function GetPacketBuf() As Byte()
             ' Returns Nothing when no frame has been queued.
-            If mCmdData.Count = 0 Then Return Nothing
+            If mPacketDataList.Count = 0 Then Return Nothing
             If mActivityPacket Is Nothing Then
                 ' Command &H1F runs UpdateWriteCmdTimeData only when the packet is first built;
                 ' resends reuse that packet.
                 If mCommandCode = ConnectMain.eCommandCode.cmdWriteTime Then UpdateWriteCmdTimeData()
-                mActivityPacket = New QuabeRix.Packet.NormalPacket.NormalPacket(mInfo, mCmdData.Item(mActivityPacketIndex))
+                mActivityPacket = New QuabeRix.Packet.NormalPacket.NormalPacket(mInfo, mPacketDataList.Item(mActivityPacketIndex))
             End If
             Return mActivityPacket.PacketData
         End Function

@@ -11,12 +11,12 @@ Namespace Command
         End Sub
         Protected Overrides Function CreateFrame(ByVal iCmdType As Integer, ByVal iCmdIndex As Integer, ByVal iCmdPar As Integer, ByVal iDataLen As Integer, ByVal bDatas() As Byte) As QuabeRix.Packet.IMPacketData
             Dim oData As New QuabeRix.Packet.ReaderPacket.ReaderPacketData(iCmdType, iCmdIndex, iDataLen, bDatas)
-            mCmdData.Add(oData)
+            mPacketDataList.Add(oData)
             Return oData
         End Function
         Protected Overloads Function CreateFrame(ByVal iCmdType As Integer, ByVal iCmdIndex As Integer, ByVal iDataLen As Integer, ByVal bDatas() As Byte) As QuabeRix.Packet.IMPacketData
             Dim oData As New QuabeRix.Packet.ReaderPacket.ReaderPacketData(iCmdType, iCmdIndex, iDataLen, bDatas)
-            mCmdData.Add(oData)
+            mPacketDataList.Add(oData)
             Return oData
         End Function
         ''' <summary>
@@ -25,7 +25,7 @@ Namespace Command
         Protected Overloads Function CreateFrame(ByVal iCmdType As Byte, ByVal iCmdIndex As Byte) As QuabeRix.Packet.IMPacketData
 
             Dim oData As New QuabeRix.Packet.ReaderPacket.ReaderPacketData(iCmdType, iCmdIndex)
-            mCmdData.Add(oData)
+            mPacketDataList.Add(oData)
             Return oData
         End Function
 
@@ -33,12 +33,12 @@ Namespace Command
         ''' The packet is built once for the current frame and reused on resends.
         ''' </summary>
         Public Overrides Function GetPacketBuf() As Byte()
-            If mCmdData.Count = 0 Then Return Nothing
+            If mPacketDataList.Count = 0 Then Return Nothing
 
             If mActivityPacket Is Nothing Then
                 ' Command &H1F runs UpdateWriteCmdTimeData just before the packet is first built.
                 If mCommandCode = ConnectMain.eCommandCode.cmdWriteTime Then UpdateWriteCmdTimeData()
-                Dim oData As QuabeRix.Packet.ReaderPacket.ReaderPacketData = mCmdData.Item(mActivityPacketIndex)
+                Dim oData As QuabeRix.Packet.ReaderPacket.ReaderPacketData = mPacketDataList.Item(mActivityPacketIndex)
                 ' A broadcast packet is made through CreatePacket with &HFFFF, not through the
                 ' constructor that takes mInfo alone.
                 If mBroadcast = False Then

@@ -740,7 +740,7 @@ Public Class FC8832Command
     ''' time written is therefore taken at that call, not when WriteTime built the frame.
     ''' </summary>
     Protected Overrides Sub UpdateWriteCmdTimeData()
-        oPacketOrder(mActivityPacketIndex).CmdData = ModTool.DateToBCD(Now)
+        mPacketDataList(mActivityPacketIndex).CmdData = ModTool.DateToBCD(Now)
     End Sub
     Public Sub WriteTime_Return(oEvents As INConnectEvent, oData As IMPacketData, oRtn As CommandReturn)
         oRtn.Over = IsOKData(oEvents, oData)
@@ -1219,7 +1219,7 @@ Public Class FC8832Command
             If mProgressValue = mProgressMaxCount Then
                 oRtn.Over = True
                 mOver = True
-                oPacketOrder.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
 
                 Dim iList As New List(Of Card)
@@ -1322,7 +1322,7 @@ Public Class FC8832Command
             If mActivityPacket.Data.CmdPar = 2 Then
                 oRtn.Over = True
                 mOver = True
-                oPacketOrder.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 oEvents.RaiseCommandAchieve(mInfo, mCommandCode, mParValue)
             End If
@@ -1343,7 +1343,7 @@ Public Class FC8832Command
             If mProgressValue > mProgressMaxCount Then
                 oRtn.Over = True
                 mOver = True
-                oPacketOrder.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 Exit Sub
             Else
@@ -1390,9 +1390,9 @@ Public Class FC8832Command
             End If
         Next
 
-        ' The progress maximum is the number of entries in oPacketOrder at this point, not the
+        ' The progress maximum is the number of entries in mPacketDataList at this point, not the
         ' number of cards.
-        mProgressMaxCount = oPacketOrder.Count
+        mProgressMaxCount = mPacketDataList.Count
         mDatabuf.Clear()
         Return True
     End Function
@@ -1406,7 +1406,7 @@ Public Class FC8832Command
             If mProgressValue = mProgressMaxCount Then
                 oRtn.Over = True
                 mOver = True
-                oPacketOrder.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 oEvents.RaiseCommandAchieve(mInfo, mCommandCode, Nothing)
             Else

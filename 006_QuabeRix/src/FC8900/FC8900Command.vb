@@ -1317,7 +1317,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' the base class calls this, not when WriteTime built the frame.
     ''' </summary>
     Protected Overrides Sub UpdateWriteCmdTimeData()
-        mPacketList.Item(mActivityPacketIndex).CmdData = ModTool.DateToBCD(Now())
+        mPacketDataList.Item(mActivityPacketIndex).CmdData = ModTool.DateToBCD(Now())
     End Sub
     Public Overloads Sub WriteTime_Return(ByVal oEvents As INConnectEvent, ByVal oData As QuabeRix.Packet.IMPacketData, ByVal oRtn As QuabeRix.Command.CommandReturn)
         oRtn.Over = IsOKData(oEvents, oData)
@@ -2685,7 +2685,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 oRtn.Over = True
                 mOver = True
                 '-------------------结果处理-------------------
-                mPacketList.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 Dim oCardList As New List(Of DoorPassword)
 
@@ -2776,7 +2776,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 oRtn.Over = True
                 mOver = True
                 '-------------------结果处理-------------------
-                mPacketList.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 oEvents.RaiseCommandAchieve(mInfo, mCommandCode, Nothing)
             Else
@@ -3142,7 +3142,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 oRtn.Over = True
                 mOver = True
                 '-------------------结果处理-------------------
-                mPacketList.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 Dim oCardList As New List(Of Card)
 
@@ -3254,7 +3254,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 oRtn.Over = True
                 mOver = True
                 '-------------------结果处理-------------------
-                mPacketList.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 ' mParValue was set to Nothing on the line above, so this event carries Nothing.
                 oEvents.RaiseCommandAchieve(mInfo, mCommandCode, mParValue)
@@ -3274,7 +3274,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 oRtn.Over = True
                 mOver = True
                 '-------------------结果处理-------------------
-                mPacketList.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
             End If
         End If
@@ -3312,9 +3312,9 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 CreateFrame(7, 5, 0, iPacketIndex, bPacket.Copy(0, iPacketIndex))
             End If
         Next
-        ' Unlike WriteCardList, the limit comes from mPacketList.Count, and DeleteCardList_Return
+        ' Unlike WriteCardList, the limit comes from mPacketDataList.Count, and DeleteCardList_Return
         ' adds one per acknowledgement instead of a card count.
-        mProgressMaxCount = mPacketList.Count
+        mProgressMaxCount = mPacketDataList.Count
         mDatabuf.Clear()
         Return True
     End Function
@@ -3329,7 +3329,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 oRtn.Over = True
                 mOver = True
                 '-------------------结果处理-------------------
-                mPacketList.Clear()
+                mPacketDataList.Clear()
                 mParValue = Nothing
                 oEvents.RaiseCommandAchieve(mInfo, mCommandCode, Nothing)
             Else

@@ -1437,7 +1437,7 @@ Namespace POS
         ''' when the frame was queued.
         ''' </summary>
         Protected Overrides Sub UpdateWriteCmdTimeData()
-            mPacketList(mActivityPacketIndex).CmdData = ModDefine.GetBCDTime(Now)
+            mPacketDataList(mActivityPacketIndex).CmdData = ModDefine.GetBCDTime(Now)
         End Sub
 
         Public Sub WriteTime_Return(ByVal oEvents As INConnectEvent, ByVal oData As IMPacketData, ByVal oRtn As Command.CommandReturn)
@@ -2432,7 +2432,7 @@ Namespace POS
                 If mProgressValue = mProgressMaxCount Then
                     oRtn.Over = True
                     mOver = True
-                    mPacketList.Clear()
+                    mPacketDataList.Clear()
                     mParValue = Nothing
                     Dim oCardList As New List(Of Card)(mDatabuf.Count * mNameMax)
                     Dim mCard() As Card
@@ -2493,7 +2493,7 @@ Namespace POS
                 End If
             Next
             ' Here progress counts frames, not cards.
-            mProgressMaxCount = mPacketList.Count
+            mProgressMaxCount = mPacketDataList.Count
             mDatabuf.Clear()
             Return True
         End Function
@@ -2511,7 +2511,7 @@ Namespace POS
                 If mProgressValue = mProgressMaxCount Then
                     oRtn.Over = True
                     mOver = True
-                    mPacketList.Clear()
+                    mPacketDataList.Clear()
                     mParValue = Nothing
                     oEvents.RaiseCommandAchieve(mInfo, mCommandCode, Nothing)
                     Return
@@ -2732,7 +2732,7 @@ Namespace POS
                 If mProgressValue = mProgressMaxCount Then
                     oRtn.Over = True
                     mOver = True
-                    mPacketList.Clear()
+                    mPacketDataList.Clear()
                     mParValue = Nothing
                     ' Returned entries are read as 4-byte menu codes after the count byte, not as
                     ' full 64-byte entries.
@@ -2792,7 +2792,7 @@ Namespace POS
                     CreateFrame(6, 5, 0, iIndex, ModTool.copyOfRange(mBuf, 0, iIndex))
                 End If
             Next
-            mProgressMaxCount = mPacketList.Count
+            mProgressMaxCount = mPacketDataList.Count
             mDatabuf.Clear()
             Return True
         End Function
@@ -2806,7 +2806,7 @@ Namespace POS
                 If mProgressValue = mProgressMaxCount Then
                     oRtn.Over = True
                     mOver = True
-                    mPacketList.Clear()
+                    mPacketDataList.Clear()
                     mParValue = Nothing
                     oEvents.RaiseCommandAchieve(mInfo, mCommandCode, Nothing)
                     Return
@@ -3026,7 +3026,7 @@ Namespace POS
                 If mProgressValue = mProgressMaxCount Then
                     oRtn.Over = True
                     mOver = True
-                    mPacketList.Clear()
+                    mPacketDataList.Clear()
                     mParValue = Nothing
                     Dim oCardTypeList As New List(Of POSCardType)(mDatabuf.Count * mNameMax)
                     Dim mCT() As POSCardType
@@ -3086,7 +3086,7 @@ Namespace POS
                     CreateFrame(8, 5, 0, iIndex, ModTool.copyOfRange(mBuf, 0, iIndex))
                 End If
             Next
-            mProgressMaxCount = mPacketList.Count
+            mProgressMaxCount = mPacketDataList.Count
             mDatabuf.Clear()
             Return True
         End Function
@@ -3100,7 +3100,7 @@ Namespace POS
                 If mProgressValue = mProgressMaxCount Then
                     oRtn.Over = True
                     mOver = True
-                    mPacketList.Clear()
+                    mPacketDataList.Clear()
                     mParValue = Nothing
                     oEvents.RaiseCommandAchieve(mInfo, mCommandCode, Nothing)
                     Return
