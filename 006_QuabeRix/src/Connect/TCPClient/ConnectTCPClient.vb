@@ -427,8 +427,7 @@ Public Class ConnectTCPClient
         If Me.mClient Is Nothing Then
             Exit Sub
         End If
-        ' The buffer length is restored on every receive because ConnectServer shrinks it to zero
-        ' before a reconnect.
+        ' Every receive offers the whole buffer again.
         e.SetBuffer(0, Me.mBuffSize)
         Dim mRetCode As Boolean
         mRetCode = sck.ReceiveAsync(e)
