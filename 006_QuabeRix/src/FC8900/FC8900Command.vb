@@ -3999,7 +3999,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 .CmdType = 3
                 .CmdPar = 0
                 .DataLen = 2
-                .CmdData = ModTool.Int16ToByte(CUShort(CRC16_C.CreateCRC16(mFileBuf)))
+                .CmdData = ModTool.Int16ToByte(CRC16_C.CreateCRC16(mFileBuf))
             End With
             .CreatePacket()
         End With

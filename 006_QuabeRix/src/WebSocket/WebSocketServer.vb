@@ -265,12 +265,10 @@ Namespace WebSocket
 			If pak.IsMask And iLen > 0 Then
 				Dim iData() As Byte = pak.Buf.ToArray
 
-				Dim b As Integer = 0
 				Dim mask() As Byte = pak.MaskBuf
 
 				For i = 0 To iLen - 1
-					iData(b) = iData(b) Xor mask(i Mod 4)
-					b += 1
+					iData(i) = iData(i) Xor mask(i Mod 4)
 				Next
 				pak.Buf.Clear()
 				pak.Buf.AddRange(iData)
