@@ -134,7 +134,8 @@ Module ModMain
         Dim bmp As Image = Image.FromStream(New MemoryStream(File.ReadAllBytes(sFile)))
         Dim memoryStream As New MemoryStream
         bmp.Save(memoryStream, Imaging.ImageFormat.Jpeg)
-        Return HttpUtility.UrlEncode(Convert.ToBase64String(memoryStream.GetBuffer))
+        bmp.Dispose()
+        Return HttpUtility.UrlEncode(Convert.ToBase64String(memoryStream.ToArray))
     End Function
 
     Public Function FileToBase64(b() As Byte) As String
@@ -143,7 +144,7 @@ Module ModMain
         Dim bmp As Image = Image.FromStream(New MemoryStream(b))
         Dim memoryStream As New MemoryStream
         bmp.Save(memoryStream, Imaging.ImageFormat.Jpeg)
-        b = memoryStream.GetBuffer
+        b = memoryStream.ToArray
         Return HttpUtility.UrlEncode(Convert.ToBase64String(b))
     End Function
 
