@@ -24,7 +24,7 @@ Module ModZIP
             Dim zipStream As New GZipStream(ms, CompressionMode.Compress, True)
             zipStream.Write(data, 0, data.Length)
             zipStream.Close()
-            Dim outBuffer As Byte() = New Byte(CInt(ms.Length)) {}
+            Dim outBuffer As Byte() = New Byte(CInt(ms.Length) - 1) {}
             ms.Position = 0
             ms.Read(outBuffer, 0, outBuffer.Length)
             ms.Close()
