@@ -56,6 +56,15 @@ Public Class HttpWebResponseUtility
         End Using
     End Function
 
+    ''' <summary>
+    ''' The charset the server declared in its Content-Type, or UTF-8 when it declared none. Without
+    ''' one, CharacterSet is empty or a Latin-1 default.
+    ''' </summary>
+    Public Shared Function GetResponseEncoding(ByVal response As Net.HttpWebResponse) As Text.Encoding
+        If If(response.ContentType, "").IndexOf("charset", StringComparison.OrdinalIgnoreCase) < 0 OrElse String.IsNullOrEmpty(response.CharacterSet) Then Return Text.Encoding.UTF8
+        Return Text.Encoding.GetEncoding(response.CharacterSet)
+    End Function
+
     Private Shared Function CreateRequest(ByVal url As String, ByVal timeout As Integer, ByVal userAgent As String, ByVal cookies As Net.CookieCollection) As Net.HttpWebRequest
         Dim request = DirectCast(Net.WebRequest.Create(url), Net.HttpWebRequest)
         request.Method = "POST"

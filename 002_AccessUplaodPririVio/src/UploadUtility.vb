@@ -24,8 +24,8 @@ Public Class UploadUtility
 
         Try
             Using response As HttpWebResponse = HttpWebResponseUtility.CreatePostHttpResponse(sURL, iTimeout, String.Empty, par, System.Text.Encoding.UTF8, Nothing)
-                ' Decodes with the charset the server declared.
-                Dim sRes As String = HttpWebResponseUtility.GetResponseAsString(response, System.Text.Encoding.GetEncoding(response.CharacterSet))
+                ' Decodes with the charset the server declared, or UTF-8 when none is declared.
+                Dim sRes As String = HttpWebResponseUtility.GetResponseAsString(response, HttpWebResponseUtility.GetResponseEncoding(response))
                 ResultJSON = sRes
                 Dim s As ServerResult = Nothing
                 If Len(sRes) > 0 Then

@@ -46,7 +46,7 @@ Public Class FrmUpload
                 ' The reply is decoded with the charset the response declares.
                 ' Encoding.GetEncoding throws on an empty or unknown name, and that lands in the
                 ' Catch below.
-                Dim result As String = HttpWebResponseUtility.GetResponseAsString(response, Encoding.GetEncoding(response.CharacterSet))
+                Dim result As String = HttpWebResponseUtility.GetResponseAsString(response, HttpWebResponseUtility.GetResponseEncoding(response))
 
                 Dim srvResult As ServerResult = Nothing
                 ' An empty body leaves srvResult Nothing. CreateResultCodes has to run before
@@ -171,7 +171,7 @@ Public Class FrmUpload
             ' All records go as one JSON array in the single form field "datas".
             par.Add("datas", postDataStr)
             Using Response = HttpWebResponseUtility.CreatePostHttpResponse(url, 15000, String.Empty, par, Encoding.UTF8, mLoginCookies)
-                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, Encoding.GetEncoding(Response.CharacterSet))
+                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, HttpWebResponseUtility.GetResponseEncoding(Response))
                 Dim srvResult As ServerResult = Nothing
                 If Len(result) > 0 Then
                     TxtLog.Text = result
@@ -270,7 +270,7 @@ Public Class FrmUpload
             Dim par As New Dictionary(Of String, String)(1)
             par.Add("datas", postDataStr)
             Using Response = HttpWebResponseUtility.CreatePostHttpResponse(url, 15000, String.Empty, par, Encoding.UTF8, mLoginCookies)
-                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, Encoding.GetEncoding(Response.CharacterSet))
+                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, HttpWebResponseUtility.GetResponseEncoding(Response))
                 Dim srvResult As ServerResult = Nothing
                 If Len(result) > 0 Then
                     TxtLog.Text = result
@@ -334,7 +334,7 @@ Public Class FrmUpload
             Dim par As New Dictionary(Of String, String)(1)
             par.Add("datas", postDataStr)
             Using Response = HttpWebResponseUtility.CreatePostHttpResponse(url, 15000, String.Empty, par, Encoding.UTF8, mLoginCookies)
-                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, Encoding.GetEncoding(Response.CharacterSet))
+                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, HttpWebResponseUtility.GetResponseEncoding(Response))
                 Dim srvResult As ServerResult = Nothing
                 If Len(result) > 0 Then
                     TxtLog.Text = result
@@ -417,7 +417,7 @@ Public Class FrmUpload
             Dim par As New Dictionary(Of String, String)(1)
             par.Add("datas", postDataStr)
             Using Response = HttpWebResponseUtility.CreatePostHttpResponse(url, 15000, String.Empty, par, Encoding.UTF8, mLoginCookies)
-                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, Encoding.GetEncoding(Response.CharacterSet))
+                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, HttpWebResponseUtility.GetResponseEncoding(Response))
                 Dim srvResult As ServerResult = Nothing
                 If Len(result) > 0 Then
                     TxtLog.Text = result
@@ -499,7 +499,7 @@ Public Class FrmUpload
             Dim par As New Dictionary(Of String, String)(1)
             par.Add("datas", postDataStr)
             Using Response = HttpWebResponseUtility.CreatePostHttpResponse(url, 15000, String.Empty, par, Encoding.UTF8, mLoginCookies)
-                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, Encoding.GetEncoding(Response.CharacterSet))
+                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, HttpWebResponseUtility.GetResponseEncoding(Response))
                 Dim srvResult As ServerResult = Nothing
                 If Len(result) > 0 Then
                     TxtLog.Text = result
@@ -561,7 +561,7 @@ Public Class FrmUpload
             Dim par As New Dictionary(Of String, String)(1)
             par.Add("datas", postDataStr)
             Using Response = HttpWebResponseUtility.CreatePostHttpResponse(url, 15000, String.Empty, par, Encoding.UTF8, mLoginCookies)
-                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, Encoding.GetEncoding(Response.CharacterSet))
+                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, HttpWebResponseUtility.GetResponseEncoding(Response))
                 Dim srvResult As ServerResult = Nothing
                 If Len(result) > 0 Then
                     TxtLog.Text = result
@@ -629,7 +629,7 @@ Public Class FrmUpload
             Dim par As New Dictionary(Of String, String)(1)
             par.Add("datas", postDataStr)
             Using Response = HttpWebResponseUtility.CreatePostHttpResponse(url, 15000, String.Empty, par, Encoding.UTF8, mLoginCookies)
-                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, Encoding.GetEncoding(Response.CharacterSet))
+                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, HttpWebResponseUtility.GetResponseEncoding(Response))
                 Dim srvResult As ServerResult = Nothing
                 If Len(result) > 0 Then
                     TxtLog.Text = result
@@ -713,7 +713,7 @@ Public Class FrmUpload
             Dim par As New Dictionary(Of String, String)(1)
             par.Add("datas", postDataStr)
             Using Response = HttpWebResponseUtility.CreatePostHttpResponse(url, 15000, String.Empty, par, Encoding.UTF8, mLoginCookies)
-                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, Encoding.GetEncoding(Response.CharacterSet))
+                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, HttpWebResponseUtility.GetResponseEncoding(Response))
                 Dim srvResult As ServerResult = Nothing
                 If Len(result) > 0 Then
                     TxtLog.Text = result
@@ -777,7 +777,7 @@ Public Class FrmUpload
             Dim par As New Dictionary(Of String, String)(1)
             par.Add("datas", postDataStr)
             Using Response = HttpWebResponseUtility.CreatePostHttpResponse(url, 15000, String.Empty, par, Encoding.UTF8, mLoginCookies)
-                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, Encoding.GetEncoding(Response.CharacterSet))
+                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, HttpWebResponseUtility.GetResponseEncoding(Response))
                 Dim srvResult As ServerResult = Nothing
                 If Len(result) > 0 Then
                     TxtLog.Text = result
@@ -845,7 +845,7 @@ Public Class FrmUpload
             Dim par As New Dictionary(Of String, String)(1)
             par.Add("datas", postDataStr)
             Using Response = HttpWebResponseUtility.CreatePostHttpResponse(url, 15000, String.Empty, par, Encoding.UTF8, mLoginCookies)
-                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, Encoding.GetEncoding(Response.CharacterSet))
+                Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, HttpWebResponseUtility.GetResponseEncoding(Response))
                 Dim srvResult As ServerResult = Nothing
                 If Len(result) > 0 Then
                     TxtLog.Text = result
@@ -928,7 +928,7 @@ Public Class FrmUpload
                 filesItems.Add("pic", New FileItem("pic.jpg", bb, "image/jpeg"))
 
                 Using Response = HttpWebResponseUtility.CreatePostHttpResponse(url, 15000, String.Empty, par, filesItems, Encoding.UTF8, mLoginCookies)
-                    Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, Encoding.GetEncoding(Response.CharacterSet))
+                    Dim result As String = HttpWebResponseUtility.GetResponseAsString(Response, HttpWebResponseUtility.GetResponseEncoding(Response))
 
                     TxtLog.Text = result
 

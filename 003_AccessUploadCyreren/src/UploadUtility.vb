@@ -56,7 +56,7 @@ Public Class UploadUtility
                                       15000,
                                      String.Empty, _
                                      par, System.Text.Encoding.UTF8, mLoginCookies)
-                Dim json As String = HttpWebResponseUtility.GetResponseAsString(rep, System.Text.Encoding.GetEncoding(rep.CharacterSet))
+                Dim json As String = HttpWebResponseUtility.GetResponseAsString(rep, HttpWebResponseUtility.GetResponseEncoding(rep))
                 ResultJSON = json
                 Dim r As Model.ServerResult = Nothing
                 If Len(json) > 0 Then
@@ -85,7 +85,7 @@ Public Class UploadUtility
                                     15000,
                                      String.Empty, _
                                      par, parfile, System.Text.Encoding.UTF8, mLoginCookies)
-                Dim json As String = HttpWebResponseUtility.GetResponseAsString(rep, System.Text.Encoding.GetEncoding(rep.CharacterSet))
+                Dim json As String = HttpWebResponseUtility.GetResponseAsString(rep, HttpWebResponseUtility.GetResponseEncoding(rep))
                 ResultJSON = json
                 Dim r As Model.ServerResult = Nothing
                 If Len(json) > 0 Then

@@ -122,7 +122,7 @@ Public Class UploadUtility
             Dim res As HttpWebResponse = HttpWebResponseUtility.CreatePostHttpResponse(sURL, iTimeout, String.Empty, par, sBody, Encoding.UTF8, Nothing)
             Dim sReturn As String
             Using res
-                sReturn = HttpWebResponseUtility.GetResponseAsString(res, Encoding.GetEncoding(res.CharacterSet))
+                sReturn = HttpWebResponseUtility.GetResponseAsString(res, HttpWebResponseUtility.GetResponseEncoding(res))
                 ResultJSON = sReturn
                 ' A non-OK status returns Nothing, while ResultJSON still holds the reply text.
                 If res.StatusCode = HttpStatusCode.OK Then
