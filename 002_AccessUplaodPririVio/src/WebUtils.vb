@@ -27,16 +27,16 @@ Public Class WebUtils
 
             ' Detection uses header bytes in this order: GIF from bytes 0-2, PNG from 1-3, JPEG
             ' from 6-9, BMP from 0-1.
-            If fileData(0) = 71 And fileData(1) = 73 And fileData(2) = 70 Then
+            If fileData.Length >= 3 AndAlso (fileData(0) = 71 And fileData(1) = 73 And fileData(2) = 70) Then
                 Return "GIF"
             End If
-            If fileData(1) = 80 And fileData(2) = 78 And fileData(3) = 71 Then
+            If fileData.Length >= 4 AndAlso (fileData(1) = 80 And fileData(2) = 78 And fileData(3) = 71) Then
                 Return "PNG"
             End If
-            If fileData(6) = 74 And fileData(7) = 70 And fileData(8) = 73 And fileData(9) = 70 Then
+            If fileData.Length >= 10 AndAlso ((fileData(6) = 74 And fileData(7) = 70 And fileData(8) = 73 And fileData(9) = 70) OrElse (fileData(6) = 69 And fileData(7) = 120 And fileData(8) = 105 And fileData(9) = 102)) Then
                 Return "JPG"
             End If
-            If fileData(0) = 66 And fileData(1) = 77 Then
+            If fileData.Length >= 2 AndAlso (fileData(0) = 66 And fileData(1) = 77) Then
                 '66 77
                 Return "BMP"
             End If
