@@ -83,6 +83,7 @@ Public Class FileItem
 
     Public Function GetContent() As Byte()
         If mContent Is Nothing And mFileInfo IsNot Nothing Then
+            mFileInfo.Refresh()
             If mFileInfo.Exists = False Then
                 Return Nothing
             End If

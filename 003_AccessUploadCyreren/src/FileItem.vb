@@ -75,6 +75,7 @@ Public Class FileItem
 
         If mContent Is Nothing And mFileInfo IsNot Nothing Then
 
+            mFileInfo.Refresh()
             If mFileInfo.Exists Then
                 Using stream As IO.FileStream = mFileInfo.OpenRead()
                     ' The upper bound is Length - 1, so a 0-byte file gives an empty array. Files

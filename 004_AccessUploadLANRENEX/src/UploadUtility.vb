@@ -72,6 +72,7 @@ Public Class FileItem
         ' The whole file is loaded once and cached, so later changes to it are not seen. If the
         ' file is gone before the first read, Nothing is returned and nothing is cached.
         If mContent Is Nothing And mFileInfo IsNot Nothing Then
+            mFileInfo.Refresh()
             If mFileInfo.Exists Then
                 Using stream As FileStream = mFileInfo.OpenRead()
                     ReDim mContent(stream.Length - 1)

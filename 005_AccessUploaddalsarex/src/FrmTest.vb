@@ -270,6 +270,7 @@ Public Class FileItem
     ''' </summary>
     Public Function GetContent() As Byte()
         If mContent Is Nothing And mFileInfo IsNot Nothing Then
+            mFileInfo.Refresh()
             If mFileInfo.Exists Then
                 Using s = mFileInfo.OpenRead
                     ' ReDim takes the upper bound, so length minus one gives exactly the file
