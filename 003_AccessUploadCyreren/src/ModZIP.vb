@@ -19,8 +19,8 @@ Module ModZIP
             mZip.Write(sou, 0, sou.Length)
             mZip.Close()
 
-            '注意，不预分配，而是分配内存的长度加1
-            Dim dGZip() As Byte = New Byte(CInt(mStream.Length)) {}
+            '注意，不预分配，而是按内存流的长度分配
+            Dim dGZip() As Byte = New Byte(CInt(mStream.Length) - 1) {}
             mStream.Position = 0
             mStream.Read(dGZip, 0, dGZip.Length)
             mStream.Close()
