@@ -66,7 +66,7 @@ Public Class SqlServer : Implements IDisposable
     Public Function Connection() As Boolean
         If String.IsNullOrEmpty(mSQLConnStr) Then Return False
         If String.IsNullOrEmpty(mDatabaseName) Then Return False
-        mSqlCon = New SqlClient.SqlConnection(String.Format(mSQLConnStr, mDatabaseName))
+        mSqlCon = New SqlClient.SqlConnection(GetConnStr(mDatabaseName))
         Try
             mSqlCon.Open()
             mErr = DBErrCode.CodeNull
@@ -111,7 +111,7 @@ Public Class SqlServer : Implements IDisposable
         Try
             mSQLConnStr = GetLoginValidate(lLogMode, sUserName, sPassword, sServerPath)
             mDatabaseName = sDatabaseName
-            Dim sConnStr = String.Format(mSQLConnStr, "master")
+            Dim sConnStr = GetConnStr("master")
             Dim sSql As String = "SELECT name FROM master.dbo.sysdatabases WHERE name=@name;"
 
             '先打开master数据库，用于判断sDatabaseName是否存在
@@ -168,14 +168,14 @@ Public Class SqlServer : Implements IDisposable
                 mSqlCon.Close()
 
                 If IsExist Then
-                    mSqlCon.ConnectionString = String.Format(mSQLConnStr, sDatabaseName)
+                    mSqlCon.ConnectionString = GetConnStr(sDatabaseName)
                     mSqlCon.Open()
                     If Me.mSqlCon.State = ConnectionState.Open Then
                         mErr = DBErrCode.CodeNull
                         ' This shared value is written only here. GetClientDB in every instance
                         ' uses the last successful connection, and before any success it is
                         ' Nothing.
-                        connectionString = String.Format(mSQLConnStr, sDatabaseName)
+                        connectionString = GetConnStr(sDatabaseName)
                         Return Me.CheckDatabase()
                     Else
                         mErr = DBErrCode.DBOpenErr
@@ -228,9 +228,8 @@ Public Class SqlServer : Implements IDisposable
         ' The timeout is in seconds, so a connection attempt fails after 10 seconds.
         loginValue("Connect Timeout") = 10
         loginValue("server") = sServerPath
-        ' "{0}" is a placeholder that String.Format later fills with "master" or the target
-        ' database name. Because the whole string passes through String.Format, the server, user
-        ' name and password must not contain braces.
+        ' "{0}" is a placeholder that GetConnStr later replaces with "master" or the target
+        ' database name.
         loginValue("database") = "{0}"
         If lLogMode = DBLogMode.OnWindows Then
             'Windows身份验证
@@ -243,6 +242,12 @@ Public Class SqlServer : Implements IDisposable
         End If
 
         Return loginValue.ConnectionString
+    End Function
+
+    Private Function GetConnStr(ByVal sDatabase As String) As String
+        Dim sqlCB As New SqlClient.SqlConnectionStringBuilder(mSQLConnStr)
+        sqlCB.InitialCatalog = sDatabase
+        Return sqlCB.ConnectionString
     End Function
 
     Private Function CheckDatabase() As Boolean

@@ -88,7 +88,7 @@ Public Class SqlServer
         If String.IsNullOrEmpty(mDatabaseName) Then
             Return False
         End If
-        mSqlCon = New SqlConnection(String.Format(mSQLConnStr, mDatabaseName))
+        mSqlCon = New SqlConnection(GetConnStr(mDatabaseName))
         Try
             mSqlCon.Open()
             mErr = DBErrCode.CodeNull
@@ -127,10 +127,13 @@ Public Class SqlServer
             mSQLConnStr = GetLoginValidate(lLogMode, sUserName, sPassword, sServerPath)
             mDatabaseName = sDatabaseName
 
-            Dim sMasterConn As String = String.Format(mSQLConnStr, "master")
+            Dim sMasterConn As String = GetConnStr("master")
             Dim bIsFind As Boolean
             Dim sSQL As String = "SELECT name FROM master.dbo.sysdatabases WHERE name=@name;"
 
+            If mSqlCon IsNot Nothing Then
+                mSqlCon.Dispose()
+            End If
             mSqlCon = New SqlConnection(sMasterConn)
             Try
                 mSqlCon.Open()
@@ -166,12 +169,12 @@ Public Class SqlServer
                 SQLRe.Close()
                 mSqlCon.Close()
                 If bIsFind Then
-                    mSqlCon.ConnectionString = String.Format(mSQLConnStr, sDatabaseName)
+                    mSqlCon.ConnectionString = GetConnStr(sDatabaseName)
                     mSqlCon.Open()
                     If mSqlCon.State = ConnectionState.Open Then
                         mErr = DBErrCode.CodeNull
                         ' Built again: an opened connection's ConnectionString no longer holds the password.
-                        connectionString = String.Format(mSQLConnStr, sDatabaseName)
+                        connectionString = GetConnStr(sDatabaseName)
                         Return CheckDatabase()
                     Else
                         mErr = DBErrCode.DBOpenErr
@@ -185,6 +188,9 @@ Public Class SqlServer
                 Return False
             End If
         Catch ex As Exception
+            If mErr = DBErrCode.CodeNull Then
+                mErr = DBErrCode.DBOpenErr
+            End If
             Return False
         End Try
     End Function
@@ -230,6 +236,12 @@ Public Class SqlServer
             sqlCB("uid") = sUserName
             sqlCB("password") = sPassword
         End If
+        Return sqlCB.ConnectionString
+    End Function
+
+    Private Function GetConnStr(ByVal sDatabase As String) As String
+        Dim sqlCB As SqlConnectionStringBuilder = New SqlConnectionStringBuilder(mSQLConnStr)
+        sqlCB.InitialCatalog = sDatabase
         Return sqlCB.ConnectionString
     End Function
 
@@ -313,6 +325,7 @@ Public Class SqlServer
                     "CONSTRAINT [PK_EmplOfEqupt_UploadStatus] PRIMARY KEY CLUSTERED " & _
                     "([EmplOfEquptID] ASC,UploadStatus ASC))")
         stds.Add("insert into [EmplOfEqupt_UploadStatus]([EmplOfEquptID],SYSTEMID,UploadStatus) select [EmplOfEquptID],'',0 from EmplOfEqupt")
+        stds.Add("if exists (select 1 from sysobjects where id = object_id('CardRecord_UploadStatus') and type = 'U') drop table CardRecord_UploadStatus")
         stds.Add("CREATE TABLE [CardRecord_UploadStatus](" & _
                     "[CardRecordID] [bigint] NOT NULL," & _
                     "[SYSTEMID] [nchar](40) NOT NULL," & _
