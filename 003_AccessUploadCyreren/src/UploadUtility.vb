@@ -14,7 +14,7 @@ Public Class UploadUtility
     Public Shared Function LoginWeb() As Boolean
         Dim loginInfo As New Model.LoginUserInfo With {.loginId = User,
                                                        .loginPwd = Password,
-                                                       .sysTime = Now.ToString("yyyyMMddhhmmss")}
+                                                       .sysTime = Now.ToString("yyyyMMddHHmmss")}
 
         Dim oJson = ModMain.ToJSON(loginInfo)
         Dim par As New Dictionary(Of String, String)(1)
