@@ -21,7 +21,7 @@ Module ModZIP
             ' after this, and leaveOpen keeps ms2 readable.
             zipStream2.Close()
 
-            Dim readBuffer As Byte() = New Byte(CInt(ms2.Length)) {}
+            Dim readBuffer As Byte() = New Byte(CInt(ms2.Length) - 1) {}
 
             ms2.Position = 0
             ms2.Read(readBuffer, 0, readBuffer.Length)
