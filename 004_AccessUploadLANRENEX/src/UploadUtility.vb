@@ -157,21 +157,21 @@ Public Class WebUtils
     End Function
 
     ''' <summary>
-    ''' Signatures are read at fixed offsets up to index 9. And evaluates every comparison, so
-    ''' non-empty input is expected to hold at least ten bytes.
+    ''' Signatures are read at fixed offsets up to index 9. Each signature is checked only when
+    ''' the input is long enough to hold it.
     ''' </summary>
     Public Shared Function GetFileSuffix(fileData As Byte()) As String
         If fileData Is Nothing OrElse fileData.Length = 0 Then
             Return Nothing
         End If
 
-        If fileData(0) = Asc("G") And fileData(1) = Asc("I") And fileData(2) = Asc("F") Then
+        If fileData.Length >= 3 AndAlso (fileData(0) = Asc("G") And fileData(1) = Asc("I") And fileData(2) = Asc("F")) Then
             Return "GIF"
-        ElseIf fileData(1) = Asc("P") And fileData(2) = Asc("N") And fileData(3) = Asc("G") Then
+        ElseIf fileData.Length >= 4 AndAlso (fileData(1) = Asc("P") And fileData(2) = Asc("N") And fileData(3) = Asc("G")) Then
             Return "PNG"
-        ElseIf fileData(6) = Asc("J") And fileData(7) = Asc("F") And fileData(8) = Asc("I") And fileData(9) = Asc("F") Then
+        ElseIf fileData.Length >= 10 AndAlso (fileData(6) = Asc("J") And fileData(7) = Asc("F") And fileData(8) = Asc("I") And fileData(9) = Asc("F") OrElse fileData(6) = Asc("E") And fileData(7) = Asc("x") And fileData(8) = Asc("i") And fileData(9) = Asc("f")) Then
             Return "JPG"
-        ElseIf fileData(0) = Asc("B") And fileData(1) = Asc("M") Then
+        ElseIf fileData.Length >= 2 AndAlso (fileData(0) = Asc("B") And fileData(1) = Asc("M")) Then
             Return "BMP"
         Else
             Return Nothing
