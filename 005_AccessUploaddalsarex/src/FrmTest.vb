@@ -67,7 +67,7 @@ Public Class FrmTest
             .Clear()
             ' Rows are created up front so each address fills the next row by index, keeping the
             ' grid in the same order as AddrList.
-            .Add(count)
+            If count > 0 Then .Add(count)
 
             Dim rowIndex As Integer = 0
             For Each item As AddrItem In addrDetial.AddrList
