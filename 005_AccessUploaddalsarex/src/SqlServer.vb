@@ -89,14 +89,14 @@ Public Class SqlServer
 
     ''' <summary>
     ''' Reopens the database remembered from the last five-argument call. It returns False without
-    ''' trying when none has been set. The stored string holds a {0} placeholder that String.Format
-    ''' fills with the database name.
+    ''' trying when none has been set. The stored string holds a {0} placeholder that GetConnStr
+    ''' replaces with the database name.
     ''' </summary>
     Public Function Connection() As Boolean
         If String.IsNullOrEmpty(mSQLConnStr) = True Then Return False
         If String.IsNullOrEmpty(mDatabaseName) = True Then Return False
 
-        mSqlCon = New SqlConnection(String.Format(mSQLConnStr, mDatabaseName))
+        mSqlCon = New SqlConnection(GetConnStr(mDatabaseName))
         Try
             mSqlCon.Open()
             mErr = 0
@@ -146,7 +146,7 @@ Public Class SqlServer
             mDatabaseName = sDatabaseName
             ' Connects to master first because the target database may not exist. Querying master
             ' tells a missing database (mErr 1) apart from a failed connection.
-            Dim strConn As String = String.Format(mSQLConnStr, "master")
+            Dim strConn As String = GetConnStr("master")
             Dim query As String = "SELECT name FROM master.dbo.sysdatabases WHERE name=@name;"
 
             mSqlCon = New SqlConnection(strConn)
@@ -195,12 +195,12 @@ Public Class SqlServer
                 If bIsFind = True Then
                     ' For example, Initial Catalog={0} becomes Initial Catalog=card3500 when
                     ' sDatabaseName is card3500.
-                    mSqlCon.ConnectionString = String.Format(mSQLConnStr, sDatabaseName)
+                    mSqlCon.ConnectionString = GetConnStr(sDatabaseName)
                     mSqlCon.Open()
 
                     If mSqlCon.State = ConnectionState.Open Then
                         mErr = 0
-                        connectionString = mSqlCon.ConnectionString
+                        connectionString = GetConnStr(sDatabaseName)
                         Return CheckDatabase()
                     Else
                         mErr = 4
@@ -218,6 +218,7 @@ Public Class SqlServer
             End If
 
         Catch ex As Exception
+            mErr = 4
             Return False
         End Try
 
@@ -247,8 +248,8 @@ Public Class SqlServer
     End Function
 
     ''' <summary>
-    ''' Builds a connection string whose database is the literal {0}, filled later with
-    ''' String.Format. Mode 0 uses Windows authentication; any other mode uses the user name and
+    ''' Builds a connection string whose database is the literal {0}, replaced later by
+    ''' GetConnStr. Mode 0 uses Windows authentication; any other mode uses the user name and
     ''' password. Connect timeout is 10 seconds.
     ''' </summary>
     Private Function GetLoginValidate(ByVal lLogMode As DBLogMode, _
@@ -268,6 +269,12 @@ Public Class SqlServer
             result("password") = sPassword
         End If
         Return result.ConnectionString
+    End Function
+
+    Private Function GetConnStr(ByVal sDatabase As String) As String
+        Dim sqlCB As New SqlConnectionStringBuilder(mSQLConnStr)
+        sqlCB.InitialCatalog = sDatabase
+        Return sqlCB.ConnectionString
     End Function
 
     ''' <summary>
@@ -308,7 +315,7 @@ Public Class SqlServer
 
     ''' <summary>
     ''' Runs the embedded upgrade script when the stored version is below 42987, then records 42987.
-    ''' If a batch throws, the loop stops, but the new version is still written.
+    ''' If a batch throws, the loop stops and the exception passes to the caller, so the version is not written.
     ''' </summary>
     Private Sub DBUpdate_42987(ByVal oVer As Model.SystemInfo, ByVal oDB As ClownFish.DbContext)
 
@@ -327,7 +334,7 @@ Public Class SqlServer
                     DbHelper.ExecuteNonQuery(sTemp, Nothing, oDB)
                 Next
             Catch ex As Exception
-
+                Throw
             End Try
 
             oVer.SystemValue = lVer.ToString
@@ -357,7 +364,7 @@ Public Class SqlServer
                 DbHelper.ExecuteNonQuery(sTemp, Nothing, oDB)
             Next
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
