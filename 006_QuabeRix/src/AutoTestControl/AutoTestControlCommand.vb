@@ -1020,9 +1020,9 @@ Namespace AutoTestControl
 
             If lReadUploadAddr < lReadBeginAddr Then lReadUploadAddr = lReadBeginAddr
 
-            ' A requested count of 0 means every new record. The count is then capped at the
-            ' board's MaxCount.
-            If mReadRecordMaxCount = 0 Then mReadRecordMaxCount = CType(lReadRecord, Integer)
+            ' A requested count of 0, or one above the new records, means every new record. The
+            ' count is then capped at the board's MaxCount.
+            If mReadRecordMaxCount = 0 Or mReadRecordMaxCount > lReadRecord Then mReadRecordMaxCount = CType(lReadRecord, Integer)
             If mReadRecordMaxCount > mReoucrdMaxCount Then mReadRecordMaxCount = CType(mReoucrdMaxCount, Integer)
 
             Dim oData2() As Byte
