@@ -62,7 +62,7 @@ Public Class CRC32_C
         For i As UInteger = 0 To size - 1
             ' The top byte of crc XORed with the next data byte picks the table entry. Shifting
             ' left by 8 discards that byte, and UInteger shifts are not overflow-checked.
-            crc = (crc << 8) Xor CRCTable((crc >> (shift - 8) And 255) Xor data(i))
+            crc = (crc << 8) Xor CRCTable((crc >> (shift - 8) And 255) Xor data(offset + i))
         Next
         ' The register is returned as it stands, with no final XOR applied.
         Return crc
