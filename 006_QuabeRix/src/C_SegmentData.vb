@@ -61,7 +61,9 @@ Protected mEquptType As Connect.ConnectInfo.e_EquptType
                 Case Connect.ConnectInfo.e_EquptType.FC8832, Connect.ConnectInfo.e_EquptType.BluetoothReader, Connect.ConnectInfo.e_EquptType.FC8900
                     Return 224
                 Case Connect.ConnectInfo.e_EquptType.SafeHouse
+                    Return 0
                 Case Connect.ConnectInfo.e_EquptType.LANConverter
+                    Return 0
             End Select
             Return 112
         End Get
