@@ -259,7 +259,8 @@ Namespace Connect
                                 End If
                             End If
                         Catch ex As Exception
-                            MsgBox("检测到发生错误，在检查命令超时的进程中，错误描述：" & vbCrLf & ex.ToString)
+                            System.Diagnostics.Trace.TraceError("检测到发生错误，在检查命令超时的进程中，错误描述：" & vbCrLf & ex.ToString)
+                            mState = e_ConnState.tConnError
                             Exit Sub
                         End Try
                     Case e_ConnState.tConnError
@@ -340,11 +341,12 @@ Namespace Connect
         ''' <param name="lErrNum">错误代码</param>
         ''' <param name="sDesc">错误描述</param>
         Protected Sub RaiseErrEvent(ByVal oEvents As INConnectEvent, ByVal lErrNum As Integer, ByVal sDesc As String)
-            ' Every queued command must carry a ConnInfo here. Each gets the same error and is
-            ' reported, then the queue is emptied and every command released.
+            ' Commands without a ConnInfo are not reported. Each other one gets the same error and
+            ' is reported, then the queue is emptied and every command released.
             SyncLock mCommands
                 Dim oComm As INCommand
                 For Each oComm In mCommands
+                    If oComm.ConnInfo Is Nothing Then Continue For
                     With oComm.ConnInfo
                         .ErrNumber = lErrNum
                         .ErrDescription = sDesc
