@@ -231,6 +231,7 @@ Public Class IOCPClient
             If Me.IsWebSocket AndAlso mWebSocketServer IsNot Nothing Then
                 If mWebSocketServer.IsClose Then
                     '关闭状态,客户端已释放命令
+                    RemoveAsyncEvent(e)
                     Return
                 End If
 
@@ -285,6 +286,7 @@ Public Class IOCPClient
                         If mIOCPClient.mClientSN <> strSN Then
                             mIOCPClient.mClientSN = strSN
                         End If
+                        mIsVerification = True
                     End If
                 End If
 
@@ -315,7 +317,7 @@ Public Class IOCPClient
                     End If
                     mIOCPClient.mReceiveTime = Now
                     '接收处理数据
-                    If iRet > 3 Then
+                    If iRet >= 3 Then
 
                         If ClientDetils.ReceiveCallBlack IsNot Nothing Then
                             ClientDetils.ReceiveCallBlack.Invoke(ClientDetils, mReceiveBuf, iRet)
@@ -444,6 +446,10 @@ Public Class IOCPClient
         Dim sendAsync As SocketAsyncEventArgs = mServer.GetSocketAsyncEventArgs
         AddHandler sendAsync.Completed, AddressOf IO_Completed
         Dim mBuf As Byte() = sendAsync.Buffer
+        If mBuf.Length < bData.Length Then
+            mBuf = New Byte(bData.Length - 1) {}
+            sendAsync.SetBuffer(mBuf, 0, bData.Length)
+        End If
         Array.Copy(bData, mBuf, bData.Length)
         sendAsync.SetBuffer(0, bData.Length)
         sendAsync.UserToken = Nothing
