@@ -228,6 +228,10 @@ Namespace Connect.TCPServer
                 End If
             Catch ex As Exception
                 Me.CloseAcceptAsync(acceptEventArg)
+                If Me.mServer IsNot Nothing Then
+                    Me.mServer.Close()
+                    Me.mServer = Nothing
+                End If
                 Return
             End Try
         End Sub
@@ -282,7 +286,6 @@ Namespace Connect.TCPServer
                         Me.StartAccept(e)
                     Else
                         If e.UserToken IsNot Nothing Then
-                            Me.mClientPool.Push(DirectCast(e.UserToken, IOCPClient))
                             e.UserToken = Nothing
                         End If
                         e.Dispose()
@@ -342,8 +345,11 @@ Namespace Connect.TCPServer
 
         Protected Friend Sub ClientDisconnect(ByVal client As IOCPClient)
             ' Stops the counter from going below zero when a disconnect is reported twice.
-            If Me.m_numConnectedSockets = 0 Then Return
-            System.Threading.Interlocked.Decrement(Me.m_numConnectedSockets)
+            Dim iCount As Integer
+            Do
+                iCount = Me.m_numConnectedSockets
+                If iCount = 0 Then Return
+            Loop While System.Threading.Interlocked.CompareExchange(Me.m_numConnectedSockets, iCount - 1, iCount) <> iCount
             ' Returning the client lets the next accept reuse it.
             Me.mClientPool.Push(client)
             ' 释放超时的连接数量，为新客户的连接做准备，否则mClientPool中将永远无法Pop到空闲的对象，也就无法再接入新的客户端
@@ -368,7 +374,7 @@ Namespace Connect.TCPServer
         Public Sub CloseServer()
             mListening = False
             CloseAllClient()
-            mServer.Close()
+            If mServer IsNot Nothing Then mServer.Close()
             mServer = Nothing
         End Sub
 
