@@ -828,10 +828,11 @@ Public Class ConnectMain
     ''' Passes Nothing and -1 to every connection in the list.
     ''' </summary>
     Public Sub StopCommand()
-
-        For Each oConnect In mConnectList
-            oConnect.StopCommand(Me, Nothing, -1)
-        Next
+        SyncLock mConnectList
+            For Each oConnect In mConnectList
+                oConnect.StopCommand(Me, Nothing, -1)
+            Next
+        End SyncLock
     End Sub
 #End Region
 #Region "其他指令"
@@ -891,9 +892,11 @@ Public Class ConnectMain
     ''' Closes every entry, servers included.
     ''' </summary>
     Public Sub CloseConnForcibly()
-        For Each oFun In mConnectList
-            oFun.CloseConnForcibly()
-        Next
+        SyncLock mConnectList
+            For Each oFun In mConnectList
+                oFun.CloseConnForcibly()
+            Next
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -901,9 +904,11 @@ Public Class ConnectMain
     ''' </summary>
     Public Function GetCommandCount() As Int64
         Dim iCount As Int64
-        For Each oFun In mConnectList
-            iCount += oFun.GetCommandCount
-        Next
+        SyncLock mConnectList
+            For Each oFun In mConnectList
+                iCount += oFun.GetCommandCount
+            Next
+        End SyncLock
         Return iCount
     End Function
     Public Function GetCommandCount(ByVal oInfo As Connect.ConnectInfo) As Int64
@@ -1210,15 +1215,17 @@ Public Class ConnectMain
     ''' </summary>
     Private Function SearchUDPConnect(iPort As Int64) As Connect.UDP.ConnectUDP
         Dim oConnect As Connect.INConnect
-        For Each oConnect In mConnectList
-            If Connect.ConnectInfo.e_ConnectType.OnUDP = oConnect.GetConnectType Then
-                If oConnect.Port = iPort Then
-                    Dim oUDP As Connect.UDP.ConnectUDP
-                    oUDP = CType(oConnect, Connect.UDP.ConnectUDP)
-                    Return oUDP
+        SyncLock mConnectList
+            For Each oConnect In mConnectList
+                If Connect.ConnectInfo.e_ConnectType.OnUDP = oConnect.GetConnectType Then
+                    If oConnect.Port = iPort Then
+                        Dim oUDP As Connect.UDP.ConnectUDP
+                        oUDP = CType(oConnect, Connect.UDP.ConnectUDP)
+                        Return oUDP
+                    End If
                 End If
-            End If
-        Next
+            Next
+        End SyncLock
         Return Nothing
     End Function
     ''' <summary>
@@ -1270,6 +1277,8 @@ Public Class ConnectMain
 
             Return True
         End If
+        oConnect.CloseConnForcibly()
+        oConnect.Release()
         Return False
     End Function
     ''' <summary>
@@ -1403,6 +1412,7 @@ Public Class ConnectMain
     ''' </summary>
     Private Function SearchConnect(ByVal oInfo As Connect.ConnectInfo) As Connect.INConnect
         If oInfo Is Nothing Then Return Nothing
+        SyncLock mConnectList
         If oInfo.ConnType = Connect.ConnectInfo.e_ConnectType.OnIOCPClient Then
             Dim oIOCPServer As Connect.TCPServer.IOCPTCPServer
             Dim oConnect As Connect.INConnect
@@ -1445,6 +1455,7 @@ Public Class ConnectMain
                 End If
             Next
         End If
+        End SyncLock
 
         Return Nothing
     End Function
@@ -1475,8 +1486,8 @@ Public Class ConnectMain
         Dim isOK As Boolean = oCommand.RunCommand(sFunc, sPar)
         If Not isOK Then Return isOK
         Dim oConnect As Connect.INConnect
-        oConnect = SearchConnect(oInfo)
         SyncLock mConnectList
+            oConnect = SearchConnect(oInfo)
             ' Only serial, TCP client, UDP and File connections are created on demand. For any
             ' other connection type the connection must already exist; otherwise the call returns
             ' False after the command was built.
@@ -2262,8 +2273,8 @@ Public Class ConnectMain
 #Region "字节命令"
     ''' <summary>
     ''' Bypasses AddCommand, so neither the SN nor the equipment type is checked. The buffer and
-    ''' callback are attached before the connection lookup. A serial connection created here keeps
-    ''' its default baud rate because CommBaudrate is not copied. For any other connection type
+    ''' callback are attached before the connection lookup. A serial connection created here takes
+    ''' its baud rate from CommBaudrate. For any other connection type
     ''' nothing is queued.
     ''' </summary>
     Public Sub SendByteData(oInfo As Connect.ConnectInfo, bBuf As Byte(), oCallBlack As ByteDataCommand.DegReadCallBlack)
@@ -2272,14 +2283,15 @@ Public Class ConnectMain
         oDeg.SendBuf(bBuf, oCallBlack)
 
         Dim oConnect As Connect.INConnect
-        oConnect = SearchConnect(oInfo)
         SyncLock mConnectList
+            oConnect = SearchConnect(oInfo)
             If oConnect Is Nothing Then
 
                 Select Case oInfo.ConnType
                     Case Connect.ConnectInfo.e_ConnectType.OnComm
                         oConnect = New Connect.COM.ConnectSerialPort
                         oConnect.Port = oInfo.CommPort
+                        oConnect.BaudRate = oInfo.CommBaudrate
                     Case Connect.ConnectInfo.e_ConnectType.OnTCPClient
                         oConnect = New Connect.TCPClient.ConnectTCPClient
                         oConnect.IP = oInfo.IP
