@@ -83,7 +83,7 @@ Public Class FC532MCommand
         Dim iString As String = gASCII.GetString(oData.CmdData)
         ' The 4 ASCII bytes are split into two 2-digit halves. For example, "0102" becomes
         ' "01.02", which converts to 1.02.
-        Dim iCmdData As Double = Mid(iString, 1, 2) & "." & Mid(iString, 3, 2)
+        Dim iCmdData As Double = Double.Parse(Mid(iString, 1, 2) & "." & Mid(iString, 3, 2), System.Globalization.CultureInfo.InvariantCulture)
         oEvents.RaiseCommandAchieve(MyBase.mInfo, MyBase.mCommandCode, iCmdData)
     End Sub
 #End Region
