@@ -8,7 +8,7 @@ Module ModDefine
     Public Function PriceToByte(ByVal iPrice As Double) As Byte()
         Dim bPrice(3) As Byte
         Dim l0 As Int64 = Int(iPrice)
-        Dim l2 As Int64 = Int(iPrice * 100)
+        Dim l2 As Int64 = Int(Math.Round(iPrice * 100, 2))
         l2 = l2 - l0 * 100
         ' Skipping the top byte of Int32ToByte keeps only the low 24 bits, so only whole parts
         ' below 16777216 survive.
@@ -38,18 +38,18 @@ Module ModDefine
         Dim bPrice(3) As Byte
         ' Values above 999999.99 are written as zero rather than overflowing the first byte.
         If iPrice > 999999.99 Then iPrice = 0
-        bPrice(0) = CLng(iPrice) \ 10000
+        bPrice(0) = CLng(Int(iPrice)) \ 10000
         Dim l21 As Int64 = bPrice(0)
         l21 = l21 * 10000
         iPrice = iPrice - l21
-        bPrice(1) = CLng(iPrice) \ 100
+        bPrice(1) = CLng(Int(iPrice)) \ 100
         Dim l2 As Int64 = bPrice(1)
         l2 = l2 * 100
         iPrice = iPrice - l2
         Dim l0 As Int64 = Int(iPrice)
         bPrice(2) = l0 Mod 100
         iPrice = iPrice - l0
-        l2 = Int(iPrice * 100)
+        l2 = Int(Math.Round(iPrice * 100, 2))
         bPrice(3) = l2
         Return bPrice
     End Function
