@@ -523,7 +523,7 @@ Module ModTool
     ''' Decodes up to the first zero byte with the system default code page.
     ''' </summary>
     Public Function BufToStr(ByVal bBuf() As Byte) As String
-        Dim iZeroPt As Integer = 0
+        Dim iZeroPt As Integer = bBuf.Length
         For I = 0 To bBuf.Length - 1
             If bBuf(I) = 0 Then
                 iZeroPt = I
@@ -531,7 +531,7 @@ Module ModTool
             End If
         Next
 
-        ' A buffer that starts with zero gives empty text. So does one with no zero byte at all.
+        ' A buffer that starts with zero gives empty text. One with no zero byte is decoded whole.
         If iZeroPt = 0 Then Return String.Empty
         Dim bTemp(iZeroPt - 1) As Byte
         Array.Copy(bBuf, bTemp, iZeroPt)
