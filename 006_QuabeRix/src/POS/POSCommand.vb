@@ -3531,7 +3531,11 @@ Namespace POS
                 mReadRecordMaxCount = lNewRecord
             End If
 
-            ' The request is capped at the capacity the device reports for this record type.
+            ' The request is capped at the number of records not yet uploaded and at the capacity
+            ' the device reports for this record type.
+            If mReadRecordMaxCount > lNewRecord Then
+                mReadRecordMaxCount = lNewRecord
+            End If
             If mReadRecordMaxCount > lMaxCount Then
                 mReadRecordMaxCount = lMaxCount
             End If
