@@ -161,9 +161,9 @@ Public Class SafeHouseCommand
         If IsNumeric(sver) Then
             ' Eight ASCII digits form two versions. Example: "01020304" gives Software 1.02 and
             ' Control 3.04.
-            Dim dVer As Double = CDbl(Mid(sver, 1, 2) & "." & Mid(sver, 3, 2))
+            Dim dVer As Double = Double.Parse(Mid(sver, 1, 2) & "." & Mid(sver, 3, 2), System.Globalization.CultureInfo.InvariantCulture)
             oRtnData.Add(dVer, "Software")
-            dVer = CDbl(Mid(sver, 5, 2) & "." & Mid(sver, 7, 2))
+            dVer = Double.Parse(Mid(sver, 5, 2) & "." & Mid(sver, 7, 2), System.Globalization.CultureInfo.InvariantCulture)
             oRtnData.Add(dVer, "Control")
         Else
             oRtnData.Add(0, "Control")
@@ -1655,9 +1655,9 @@ Public Class SafeHouseCommand
             ' UploadAddr is the last uploaded record. If it is below the oldest kept record,
             ' reading starts after BeginAddr instead.
             If (startNum < beginNum) Then startNum = beginNum
-            ' A requested count of 0 means all new records. Any count is then capped at the buffer
-            ' size MaxCount.
-            If mReadRecordMaxCount = 0 Then mReadRecordMaxCount = maxNum
+            ' A requested count of 0, or one above the new records, means all new records. Any
+            ' count is then capped at the buffer size MaxCount.
+            If mReadRecordMaxCount = 0 OrElse mReadRecordMaxCount > maxNum Then mReadRecordMaxCount = maxNum
             If mReadRecordMaxCount > maxCount Then mReadRecordMaxCount = maxCount
 
             ' Record reads are split into frames of at most 40 records each.
