@@ -252,11 +252,13 @@ Public Class TCPInfo
 
 
     ''' <summary>
-    ''' Every array is copied, so the clone shares no buffers with this instance.
+    ''' Every array declared in TCPInfo is copied, so the clone shares none of those buffers with
+    ''' this instance. The clone has the same runtime type as this instance.
     ''' </summary>
     Public Function Clone() As Object Implements System.ICloneable.Clone
-        Dim aTemp As New TCPInfo
+        Dim aTemp As TCPInfo = DirectCast(MemberwiseClone(), TCPInfo)
         With aTemp
+            .mSetData = Nothing
             If mMac IsNot Nothing Then .mMac = DirectCast(mMac.Clone, Byte())
             .mAutoIP = mAutoIP
 
@@ -268,6 +270,7 @@ Public Class TCPInfo
             .mUDPPort = mUDPPort
 
             .mServerAddrType = mServerAddrType
+            .mServerProtocolType = mServerProtocolType
             If mServerIP IsNot Nothing Then .mServerIP = DirectCast(mServerIP.Clone, Byte())
             .mServerPort = mServerPort
             If mDNS IsNot Nothing Then .mDNS = DirectCast(mDNS.Clone, Byte())
@@ -468,14 +471,14 @@ Public Class TCPInfo_FC8000
         mAutoIP = bData(37) = 1
         Dim bC() As Byte = copyOfRange(bData, 38, 99)
         Dim iLoop As Integer
-        ' The name ends at the first zero byte. A zero at index 0, or no zero in all 99 bytes,
-        ' leaves mServerAddr at its previous value.
+        ' The name ends at the first zero byte. A zero at index 0 clears mServerAddr; no zero in
+        ' all 99 bytes leaves mServerAddr at its previous value.
         For iLoop = 0 To bC.Length - 1
             If bC(iLoop) = 0 Then
                 If iLoop > 0 Then
                     mServerAddr = copyOfRange(bC, 0, iLoop)
                 Else
-                    bC = Nothing
+                    mServerAddr = Nothing
                 End If
                 Exit For
             End If
