@@ -139,15 +139,15 @@ Public Class WaterCommand
         Return True
     End Function
     ''' <summary>
-    ''' Four ASCII digits become a version number, so "1205" reads as 12.05. CDbl uses the current
-    ''' culture's number format.
+    ''' Four ASCII digits become a version number, so "1205" reads as 12.05. The dotted string is
+    ''' parsed with the invariant culture's number format.
     ''' </summary>
     Sub ReadEquptVer_Return(oEvents As INConnectEvent, oData As NormalData, oRtn As CommandReturn)
         oRtn.Over = CheckDataType(oData, 1, 8, 0, 4)
         mOver = oRtn.Over
         If oRtn.Over = False Then Exit Sub
         Dim sVer As String = gASCII.GetString(oData.CmdData)
-        Dim dVer As Double = CDbl(Mid(sVer, 1, 2) & "." & Mid(sVer, 3, 2))
+        Dim dVer As Double = Double.Parse(Mid(sVer, 1, 2) & "." & Mid(sVer, 3, 2), System.Globalization.CultureInfo.InvariantCulture)
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, dVer)
     End Sub
     ''' <summary>
