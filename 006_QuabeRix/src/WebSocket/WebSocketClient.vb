@@ -50,7 +50,7 @@ Namespace WebSocket
 				For Each sC In s
 					Dim ss() As String = sC.Split(":".ToCharArray)
 					If ss.Length > 1 Then
-						d.Add(ss(0).Trim.ToLower, ss(1).Trim)
+						d(ss(0).Trim.ToLower) = ss(1).Trim
 					End If
 				Next
 				Dim sUp As String = String.Empty
@@ -110,6 +110,14 @@ Namespace WebSocket
 
 		Public Sub WebServerReceive(ByVal bBuf() As Byte, ByVal iBufLen As Integer)
 			Dim iBeginLen As Integer = 0
+			If mHeadBuf IsNot Nothing Then
+				Dim bAll(mHeadBuf.Length + iBufLen - 1) As Byte
+				Buffer.BlockCopy(mHeadBuf, 0, bAll, 0, mHeadBuf.Length)
+				Buffer.BlockCopy(bBuf, 0, bAll, mHeadBuf.Length, iBufLen)
+				iBufLen = bAll.Length
+				bBuf = bAll
+				mHeadBuf = Nothing
+			End If
 			Do
 				AnalyzeData(bBuf, iBeginLen, iBufLen)
 
@@ -119,6 +127,7 @@ Namespace WebSocket
 			Loop
 		End Sub
 		Private mWebSocketPacketBuf As WebSocketPackets
+		Private mHeadBuf() As Byte
 		Private Sub AnalyzeData(ByVal bBuf() As Byte, ByRef iBeginLen As Integer, ByVal iBufLen As Integer)
 			Dim iCurrBufLen As Integer = iBufLen - iBeginLen
 			Dim wp As WebSocketPackets
@@ -134,6 +143,17 @@ Namespace WebSocket
 			Dim pak As WebSocketPacket = wp.activatePacket
 			If pak Is Nothing Then
 				Dim n As Integer = iBeginLen
+				Dim iHeadLen As Integer = 2
+				If iCurrBufLen >= 2 Then
+					If (bBuf(n + 1) And &H7F) = 126 Then iHeadLen = 4
+					If (bBuf(n + 1) And &H7F) = 127 Then iHeadLen = 10
+				End If
+				If iCurrBufLen < iHeadLen Then
+					mHeadBuf = New Byte(iCurrBufLen - 1) {}
+					Buffer.BlockCopy(bBuf, n, mHeadBuf, 0, iCurrBufLen)
+					iBeginLen = iBufLen
+					Return
+				End If
 
 				Dim tmp As Integer = bBuf(n)
 				Dim IsEnd As Boolean = ((tmp >> 7) = 1)
@@ -239,7 +259,7 @@ Namespace WebSocket
 							iBeginLen = iBufLen
 							Return
 						Case &H9
-							SendPong()
+							If p.PackageLength <= 125 Then SendPongData(If(p.Buf Is Nothing, New Byte() {}, p.Buf.ToArray)) Else SendPong()
 						Case &HA
 							'对PONG暂时不做任何处理
 						Case Else
@@ -250,7 +270,7 @@ Namespace WebSocket
 				Dim bBuF2 As New List(Of Byte)(iCurrBufLen)
 				For i = 0 To wp.packet.Count - 1
 					Dim ReceiveBuffer As WebSocketPacket = wp.packet(i)
-					If ReceiveBuffer.PackageLength > 0 Then
+					If ReceiveBuffer.PackageLength > 0 AndAlso ReceiveBuffer.Opcode < &H8 Then
 						bBuF2.AddRange(ReceiveBuffer.Buf)
 					End If
 					ReceiveBuffer = Nothing
@@ -268,12 +288,16 @@ Namespace WebSocket
 		End Sub
 
 		Private Sub GetRandomBuf(ByVal bBuf() As Byte)
-			Dim rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
-			rng.GetNonZeroBytes(bBuf)
+			Using rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
+				rng.GetNonZeroBytes(bBuf)
+			End Using
 		End Sub
 		Public Sub SendPong()
 			Dim sFrame As String = "ping"
 			Dim mb() As Byte = ModTool.UTF8.GetBytes(sFrame)
+			SendPongData(mb)
+		End Sub
+		Private Sub SendPongData(ByVal mb() As Byte)
 			Dim b As New Generic.List(Of Byte)(6 + mb.Length)
 			b.AddRange(New Byte() {&H8A, CByte(&H80 + mb.Length)})
 			Dim mask() As Byte = New Byte(3) {}
@@ -288,6 +312,7 @@ Namespace WebSocket
 				Send(New Byte() {&H89, &H80, 1, 2, 3, 4})
 			Else
 				Dim mb() As Byte = ModTool.UTF8.GetBytes(sText)
+				If mb.Length > 125 Then ReDim Preserve mb(124)
 				Dim b As New Generic.List(Of Byte)(6 + mb.Length)
 				b.AddRange(New Byte() {&H89, CByte(&H80 + mb.Length)})
 				Dim mask() As Byte = New Byte(3) {}
@@ -304,6 +329,7 @@ Namespace WebSocket
 				Call Send(New Byte() {&H88, &H80, 1, 2, 3, 4})
 			Else
 				Dim mb() As Byte = ModTool.UTF8.GetBytes(sText)
+				If mb.Length > 125 Then ReDim Preserve mb(124)
 				Dim b As New Generic.List(Of Byte)(6 + mb.Length)
 				b.AddRange(New Byte() {&H88, CByte(&H80 + mb.Length)})
 				Dim mask() As Byte = New Byte(3) {}
