@@ -43,7 +43,7 @@ Namespace WebSocket
 				For Each sC In s
 					Dim ss() As String = sC.Split(":".ToCharArray)
 					If ss.Length > 1 Then
-						d.Add(ss(0).Trim.ToLower, ss(1).Trim)
+						d(ss(0).Trim.ToLower) = ss(1).Trim
 					End If
 				Next
 				Dim sUp As String = String.Empty
@@ -86,6 +86,14 @@ Namespace WebSocket
 
 		Public Sub WebServerReceive(ByVal bBuf() As Byte, ByVal iBufLen As Integer)
 			Dim iBeginLen As Integer = 0
+			If mHeaderRemain IsNot Nothing Then
+				Dim bJoin(mHeaderRemain.Length + iBufLen - 1) As Byte
+				Buffer.BlockCopy(mHeaderRemain, 0, bJoin, 0, mHeaderRemain.Length)
+				Buffer.BlockCopy(bBuf, 0, bJoin, mHeaderRemain.Length, iBufLen)
+				bBuf = bJoin
+				iBufLen = bJoin.Length
+				mHeaderRemain = Nothing
+			End If
 			Do
 				AnalyzeClientData(bBuf, iBeginLen, iBufLen)
 
@@ -95,6 +103,7 @@ Namespace WebSocket
 			Loop
 		End Sub
 		Private mWebSocketPacketBuf As WebSocketPackets
+		Private mHeaderRemain() As Byte
 		Private Sub AnalyzeClientData(ByVal bBuf() As Byte, ByRef iBeginLen As Integer, ByVal iBufLen As Integer)
 			Dim iCurrBufLen As Integer = iBufLen - iBeginLen
 			Dim wp As WebSocketPackets
@@ -109,6 +118,22 @@ Namespace WebSocket
 
 			Dim pak As WebSocketPacket = wp.activatePacket
 			If pak Is Nothing Then
+				Dim iHeadLen As Integer = 2
+				If iCurrBufLen >= 2 Then
+					Dim iLenFlag As Integer = bBuf(iBeginLen + 1)
+					If (iLenFlag And &H7F) = 126 Then
+						iHeadLen += 2
+					ElseIf (iLenFlag And &H7F) = 127 Then
+						iHeadLen += 8
+					End If
+					If (iLenFlag >> 7) = 1 Then iHeadLen += 4
+				End If
+				If iCurrBufLen < iHeadLen Then
+					ReDim mHeaderRemain(iCurrBufLen - 1)
+					Buffer.BlockCopy(bBuf, iBeginLen, mHeaderRemain, 0, iCurrBufLen)
+					iBeginLen = iBufLen
+					Return
+				End If
 				Dim n As Integer = iBeginLen
 
 				Dim tmp As Integer = bBuf(n)
@@ -228,7 +253,15 @@ Namespace WebSocket
 							iBeginLen = iBufLen
 							Return
 						Case &H9
-							SendPong()
+							If p.PackageLength <= 125 Then
+								Dim bPong As New List(Of Byte)(2 + p.PackageLength)
+								bPong.Add(&H8A)
+								bPong.Add(CByte(p.PackageLength))
+								If p.PackageLength > 0 Then bPong.AddRange(p.Buf)
+								Send(bPong.ToArray)
+							Else
+								SendPong()
+							End If
 						Case &HA
 							'对PONG暂时不做任何处理
 						Case Else
@@ -283,6 +316,7 @@ Namespace WebSocket
 				Send(New Byte() {&H89, 0})
 			Else
 				Dim mb() As Byte = ModTool.UTF8.GetBytes(sText)
+				If mb.Length > 125 Then ReDim Preserve mb(124)
 				Dim b As New Generic.List(Of Byte)(2 + mb.Length)
 
 				b.AddRange(New Byte() {&H89, CByte(mb.Length)})
@@ -298,6 +332,7 @@ Namespace WebSocket
 				CloseWebSocket("Send Close Packet")
 			Else
 				Dim mb() As Byte = ModTool.UTF8.GetBytes(sText)
+				If mb.Length > 125 Then ReDim Preserve mb(124)
 				Dim b As New Generic.List(Of Byte)(2 + mb.Length)
 
 				b.AddRange(New Byte() {&H88, CByte(mb.Length)})
