@@ -337,7 +337,7 @@ Namespace Command
                         oPck = Nothing
                         ' Packets left in the same buffer are skipped once a handler has finished
                         ' the command.
-                        If Me.mOver Then Exit For
+                        If Me.mOver OrElse bOver Then Exit For
                     Next i
                 Else
                     bOver = False
