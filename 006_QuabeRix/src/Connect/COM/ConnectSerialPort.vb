@@ -174,7 +174,7 @@ Namespace Connect.COM
             End If
             ' The port is reopened at the head command's rate, and the packet is sent on a later
             ' call.
-            If Me.mBaudRete <> oInfo.CommBaudrate Then
+            If Me.mBaudRete <> If(oInfo.CommBaudrate = 0, 19200, oInfo.CommBaudrate) Then
                 Me.ConnectChannel(oEvents)
                 Return
             End If

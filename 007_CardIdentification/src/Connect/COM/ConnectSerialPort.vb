@@ -245,7 +245,7 @@ Public Class ConnectSerialPort : Inherits IMConnect
 
         ' A different rate reopens the port at the head command's rate, and the packet is sent on
         ' a later pass.
-        If mBaudRete <> oConInfo.CommBaudrate Then
+        If mBaudRete <> If(oConInfo.CommBaudrate = 0, 19200, oConInfo.CommBaudrate) Then
             '重新启用指定连接通道
             ConnectChannel(oEvents)
             Exit Sub
