@@ -434,7 +434,7 @@ Namespace Connect
             Dim other As ConnectInfo = obj
             ' Two infos are equal only with the same connection kind, address, equipment type and
             ' SN. A serial address is the port alone, so baud rate is ignored, while TCP client
-            ' and UDP compare IP and NetPort.
+            ' and UDP compare IP and NetPort. Any other kind matches only the same instance.
             If other.ConnType = Me.ConnType Then
                 Select Case other.ConnType
                     Case e_ConnectType.OnComm
@@ -447,7 +447,7 @@ Namespace Connect
                         If Not (other.IP = Me.IP And other.NetPort = Me.NetPort) Then Return False
                         Exit Select
                     Case Else
-                        Return False
+                        Return Object.ReferenceEquals(other, Me)
                 End Select
                 If other.EquptType <> Me.EquptType Then Return False
                 If other.SN <> Me.SN Then Return False
@@ -461,9 +461,8 @@ Namespace Connect
         ''' <summary>Clone</summary>
         ''' <returns>Object</returns>
         Public Function Clone() As Object Implements ICloneable.Clone
-            ' Returns a new instance with copied values. Callbacks, UserPar, Addr,
-            ' CommandIsEncrypt and UDPBroadcast are not copied, and PacketSendInterval returns to
-            ' its default of 50.
+            ' Returns a new instance with copied values. Callbacks, UserPar, CommandIsEncrypt and
+            ' UDPBroadcast are not copied.
             Dim oInfo As New ConnectInfo
             With oInfo
                 .m_Desc = Me.m_Desc
@@ -473,6 +472,8 @@ Namespace Connect
                 .m_BeginTime = Me.m_BeginTime
                 .m_ErrDesc = Me.m_ErrDesc
                 .m_ErrNum = Me.m_ErrNum
+                .mAddr = Me.mAddr
+                .mPacketSendInterval = Me.mPacketSendInterval
                 .mSN = Me.mSN
                 .mSNHEX = Me.mSNHEX
                 .mSNIsHex = Me.mSNIsHex

@@ -538,9 +538,9 @@ Namespace Connect
                         'IP和端口是否相同
                         If Not (oInfo.IP = IP And oInfo.NetPort = NetPort) Then Return False
                     ' For OnTCPServer, OnFile, OnIOCPTCPServer and OnIOCPClient the result is
-                    ' always False, even when the instance is compared with itself.
+                    ' True only when the instance is compared with itself.
                     Case Else
-                        Return False
+                        Return Object.ReferenceEquals(oInfo, Me)
                 End Select
 
                 '设备类型是否相同
@@ -557,9 +557,9 @@ Namespace Connect
         End Function
 
         ''' <summary>
-        ''' Copies the connection and device fields and the error state. Addr, UserPar,
-        ''' PacketSendInterval, UDPBroadcast and the callback fields are not copied. The clone has
-        ''' Addr 0, PacketSendInterval 50, UDPBroadcast False, no user parameter and no callbacks.
+        ''' Copies the connection and device fields and the error state. UserPar, UDPBroadcast
+        ''' and the callback fields are not copied. The clone has UDPBroadcast False, no user
+        ''' parameter and no callbacks.
         ''' </summary>
         Public Function Clone() As Object Implements System.ICloneable.Clone
 
@@ -576,6 +576,8 @@ Namespace Connect
             oInfo.m_ErrDesc = m_ErrDesc
             oInfo.m_ErrNum = m_ErrNum
 
+            oInfo.mAddr = mAddr
+            oInfo.mPacketSendInterval = mPacketSendInterval
             oInfo.mSN = mSN
             oInfo.mSNHEX = mSNHEX
             oInfo.mSNIsHex = mSNIsHex
