@@ -372,9 +372,10 @@ Public MustInherit Class IMConnect
 
 
                         Catch ex As Exception
-                            ' An exception here is shown in a message box, which waits for the
-                            ' user on the calling thread, and is not rethrown.
-                            MsgBox("检测到发生错误，在检查命令超时的进程中，错误描述：" & vbCrLf & ex.ToString)
+                            ' An exception here is written to the trace output and is not
+                            ' rethrown. The channel is marked in error, so the next pass closes it.
+                            System.Diagnostics.Trace.TraceError("检测到发生错误，在检查命令超时的进程中，错误描述：" & vbCrLf & ex.ToString)
+                            mState = e_ConnState.tConnError
                         End Try
                     Case e_ConnState.tConnError '连接发生错误
                         CloseChannel()
@@ -506,13 +507,15 @@ Public MustInherit Class IMConnect
                 ' the queue is emptied.
                 For Each oComm As INCommand In .mCommands
                     oInfo = oComm.ConnInfo
-                    With oInfo
-                        .ErrNumber = lErrNum
-                        .ErrDescription = sDesc
-                        If (.BeginTime = Date.MinValue) Then .BeginTime = Date.Now
-                        .EndTime = Date.Now
-                    End With
-                    oEvents.RaiseConnectError(oComm.ConnInfo, oComm.CommandCode, oComm.GetParValue())
+                    If oInfo IsNot Nothing Then
+                        With oInfo
+                            .ErrNumber = lErrNum
+                            .ErrDescription = sDesc
+                            If (.BeginTime = Date.MinValue) Then .BeginTime = Date.Now
+                            .EndTime = Date.Now
+                        End With
+                        oEvents.RaiseConnectError(oComm.ConnInfo, oComm.CommandCode, oComm.GetParValue())
+                    End If
                 Next
             End SyncLock
         End With
