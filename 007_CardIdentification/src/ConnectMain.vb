@@ -670,9 +670,11 @@ Public Class ConnectMain
     ''' Passes Nothing and -1 to every connection, and each connection decides what that stops.
     ''' </summary>
     Public Sub StopCommand()
-        For Each oConn In mConnectList
-            Call oConn.StopCommand(Me, Nothing, -1)
-        Next
+        SyncLock mConnectList
+            For Each oConn In mConnectList
+                Call oConn.StopCommand(Me, Nothing, -1)
+            Next
+        End SyncLock
     End Sub
     ''' <summary>
     ''' Opens the channel even when no command is pending. A missing serial connection is created
@@ -697,6 +699,7 @@ Public Class ConnectMain
     End Sub
     Public Sub ChannelAddWatchPacketType(ByVal oInfo As ConnectInfo, ByVal iEquptType As e_EquptType)
         Dim oConnect As INConnect = SearchConnect(oInfo)
+        If oConnect Is Nothing Then Exit Sub
         oConnect.AddWatchDecompile(iEquptType)
     End Sub
     ''' <summary>
@@ -714,18 +717,22 @@ Public Class ConnectMain
         Call oConn.CloseConnForcibly()
     End Sub
     Public Sub CloseConnForcibly()
-        For Each oItem In mConnectList
-            oItem.CloseConnForcibly()
-        Next
+        SyncLock mConnectList
+            For Each oItem In mConnectList
+                oItem.CloseConnForcibly()
+            Next
+        End SyncLock
     End Sub
     ''' <summary>
     ''' Sum of pending commands over all connections.
     ''' </summary>
     Public Function GetCommandCount() As Long
         GetCommandCount = 0
-        For Each oConn As INConnect In mConnectList
-            GetCommandCount = GetCommandCount + oConn.GetCommandCount()
-        Next
+        SyncLock mConnectList
+            For Each oConn As INConnect In mConnectList
+                GetCommandCount = GetCommandCount + oConn.GetCommandCount()
+            Next
+        End SyncLock
     End Function
     Public Function GetCommandCount(ByVal oInfo As ConnectInfo) As Long
         Dim oConn As INConnect = SearchConnect(oInfo)
@@ -814,22 +821,24 @@ Public Class ConnectMain
     ''' </summary>
     Private Function SearchConnect(ByVal oInfo As ConnectInfo) As INConnect
         If oInfo Is Nothing Then Return Nothing
-        For Each oConn As INConnect In mConnectList
-            If oInfo.ConnType = oConn.GetConnectType Then
-                Select Case oConn.GetConnectType
-                    Case e_ConnectType.OnComm
-                        If oConn.Port = oInfo.CommPort Then Return oConn
-                    Case e_ConnectType.OnTCPClient
-                        If oConn.IP = oInfo.IP And oConn.Port = oInfo.NetPort Then Return oConn
-                    Case e_ConnectType.OnTCPServer, e_ConnectType.OnIOCPTCPServer
-                        If oConn.Port = oInfo.NetPort Then Return oConn
-                    Case e_ConnectType.OnUDP
-                        Return oConn
-                    Case e_ConnectType.OnFile
-                        Return oConn
-                End Select
-            End If
-        Next
+        SyncLock mConnectList
+            For Each oConn As INConnect In mConnectList
+                If oInfo.ConnType = oConn.GetConnectType Then
+                    Select Case oConn.GetConnectType
+                        Case e_ConnectType.OnComm
+                            If oConn.Port = oInfo.CommPort Then Return oConn
+                        Case e_ConnectType.OnTCPClient
+                            If oConn.IP = oInfo.IP And oConn.Port = oInfo.NetPort Then Return oConn
+                        Case e_ConnectType.OnTCPServer, e_ConnectType.OnIOCPTCPServer
+                            If oConn.Port = oInfo.NetPort Then Return oConn
+                        Case e_ConnectType.OnUDP
+                            Return oConn
+                        Case e_ConnectType.OnFile
+                            Return oConn
+                    End Select
+                End If
+            Next
+        End SyncLock
         Return Nothing
     End Function
 #Region " 添加命令 "
@@ -856,11 +865,12 @@ Public Class ConnectMain
         If bRes = False Then
             Return bRes
         End If
-        Dim oConnect As INConnect = SearchConnect(oInfo)
+        Dim oConnect As INConnect
         ' Creating the connection and queueing the command share one lock. CheckConnect can
         ' therefore never see a new connection with zero commands and remove it before the command
         ' arrives.
         SyncLock mConnectList
+            oConnect = SearchConnect(oInfo)
             If oConnect Is Nothing Then
                 ' Only serial connections are created on demand. For any other type an existing
                 ' connection must already be in the list, or the command is dropped and False is
