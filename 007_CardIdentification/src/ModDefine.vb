@@ -20,7 +20,7 @@ Module ModDefine
         ' truncates, so 25.5 gives 25 and 2550 - 2500 = 50 hundredths. Fractions below a cent are
         ' dropped.
         iTemp = Int(iPrice)
-        iDecimal = Int(iPrice * 100)
+        iDecimal = Int(Math.Round(iPrice * 100, 2))
         iDecimal = iDecimal - iTemp * 100
 
         ' Only bytes 1 to 3 of the four bytes returned by Int32ToByte are kept, and byte 0 is
@@ -73,7 +73,7 @@ Module ModDefine
         iPrice = iPrice - iTemp
 
         ' Hundredths are truncated here, not rounded.
-        iTemp = CLng(Int(iPrice * 100))
+        iTemp = CLng(Int(Math.Round(iPrice * 100, 2)))
         bPrice(3) = CByte(iTemp)
         Return bPrice
     End Function
