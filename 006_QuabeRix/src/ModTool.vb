@@ -210,14 +210,14 @@ Module ModTool
     End Function
 
     ''' <summary>
-    ''' Three BCD bytes, hh mm ss, placed on a fixed date. A zero in any field gives MinValue.
+    ''' Three BCD bytes, hh mm ss, placed on a fixed date. An out-of-range field gives MinValue.
     ''' </summary>
     Function BCDToTimeYYMMdd(ByVal bData() As Byte) As DateTime
         Dim bNum() As Byte
         bNum = BCDToByte(bData)
-        If bNum(0) > 23 Or bNum(0) = 0 Then Return Date.MinValue
-        If bNum(1) > 59 Or bNum(1) = 0 Then Return Date.MinValue
-        If bNum(2) > 59 Or bNum(2) = 0 Then Return Date.MinValue
+        If bNum(0) > 23 Then Return Date.MinValue
+        If bNum(1) > 59 Then Return Date.MinValue
+        If bNum(2) > 59 Then Return Date.MinValue
         Return New DateTime(2017, 1, 1, bNum(0), bNum(1), bNum(2))
     End Function
 
@@ -279,8 +279,8 @@ Module ModTool
         ' We're assuming that the value has 4 bytes max
 
         Dim iTemp As UInt32 = 0
-        Dim i As Byte
-        Dim iLen As Byte = bData.Length - 1
+        Dim i As Integer
+        Dim iLen As Integer = bData.Length - 1
         For i = 0 To iLen
             iTemp = iTemp << 8
             iTemp = iTemp + bData(i)
@@ -315,8 +315,8 @@ Module ModTool
         Array.Reverse(bTempData)
 
         Dim iTemp As UInt32 = 0
-        Dim i As Byte
-        Dim iLen As Byte = bTempData.Length - 1
+        Dim i As Integer
+        Dim iLen As Integer = bTempData.Length - 1
         For i = 0 To iLen
             iTemp = iTemp << 8
             iTemp = iTemp + bTempData(i)

@@ -109,14 +109,14 @@ Module ModTool
     ''' &amp;H45 gives 45. Nibbles are not checked, so &amp;H1A gives 20.
     ''' </summary>
     Public Function BCDToByte(ByVal iNum As Byte) As Byte
-        Return iNum \ 16 * 10 + iNum Mod 16
+        Return (iNum \ 16) * 10 + iNum Mod 16
     End Function
     ''' <summary>
     ''' Converts the caller's array in place, and both BCD date readers below depend on that.
     ''' </summary>
     Public Function BCDToByte(ByVal iNum As Byte()) As Byte()
         For i = 0 To iNum.Length - 1
-            iNum(i) = iNum(i) \ 16 * 10 + iNum(i) Mod 16
+            iNum(i) = (iNum(i) \ 16) * 10 + iNum(i) Mod 16
         Next
         Return iNum
     End Function
@@ -135,13 +135,13 @@ Module ModTool
 
     ''' <summary>
     ''' Reads hour, minute and second. The date part is a fixed constant, so compare only the time
-    ''' of day. A zero in any field returns Nothing.
+    ''' of day. An out-of-range field returns Nothing.
     ''' </summary>
     Public Function BCDToTimeYYMMdd(ByVal bData As Byte()) As DateTime
         bData = BCDToByte(bData)
-        If bData(0) > 23 Or bData(0) = 0 Then Return Nothing
-        If bData(1) > 59 Or bData(1) = 0 Then Return Nothing
-        If bData(2) > 59 Or bData(2) = 0 Then Return Nothing
+        If bData(0) > 23 Then Return Nothing
+        If bData(1) > 59 Then Return Nothing
+        If bData(2) > 59 Then Return Nothing
         Return New DateTime(2017, 1, 1, bData(0), bData(1), bData(2))
     End Function
 
@@ -196,7 +196,7 @@ Module ModTool
     ''' </summary>
     Public Function ByteToInt32(ByVal bData As Byte()) As UInt32
         Dim iRes As UInt32 = 0
-        For i As Byte = 0 To bData.Length - 1
+        For i As Integer = 0 To bData.Length - 1
             iRes <<= 8 : iRes += bData(i)
             If i = 3 Then Exit For
         Next
@@ -210,7 +210,7 @@ Module ModTool
         Dim bd As Object = bData.Clone
         Array.Reverse(bd)
         Dim iRes As UInt32 = 0
-        For i As Byte = 0 To bd.Length - 1
+        For i As Integer = 0 To bd.Length - 1
             iRes <<= 8 : iRes += bd(i)
             If i = 3 Then Exit For
         Next
