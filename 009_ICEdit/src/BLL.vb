@@ -79,39 +79,44 @@ Public Class BLL
 
         ' Access gets the values into a binary(200) column through a temporary table, which is
         ' dropped after the values are decoded. SQL Server does the same with CAST in one query.
-        If DBFactory.IsAccess Then
-            sql = "Create table tmpSystemInfo(SystemKey nvarchar(30),SystemValueByte binary(200))"
-            ClownFish.DbHelper.ExecuteNonQuery(sql.AsCPQuery, mDB)
+        Dim tmpCreated As Boolean = False
+        Try
+            If DBFactory.IsAccess Then
+                sql = "Create table tmpSystemInfo(SystemKey nvarchar(30),SystemValueByte binary(200))"
+                ClownFish.DbHelper.ExecuteNonQuery(sql.AsCPQuery, mDB)
+                tmpCreated = True
 
-            sql = String.Format("Insert into tmpSystemInfo(SystemKey,SystemValueByte) select SystemKey,SystemValue from SystemInfo Where SystemKey In ({0})", sKeys.ToString)
-            ClownFish.DbHelper.ExecuteNonQuery(sql.AsCPQuery, mDB)
+                sql = String.Format("Insert into tmpSystemInfo(SystemKey,SystemValueByte) select SystemKey,SystemValue from SystemInfo Where SystemKey In ({0})", sKeys.ToString)
+                ClownFish.DbHelper.ExecuteNonQuery(sql.AsCPQuery, mDB)
 
-            sql = "Select [SystemKey],[SystemValueByte] from tmpSystemInfo"
-        Else
-            sql = String.Format("Select [SystemKey],CAST([SystemValue] as binary(200)) as [SystemValueByte] from SystemInfo Where SystemKey In ({0})", sKeys.ToString)
-        End If
-        Dim lst As List(Of Model.SystemInfo) = ClownFish.DbHelper.FillList(Of Model.SystemInfo)(sql.AsCPQuery, mDB)
-        For Each item As Model.SystemInfo In lst
-            Dim arr() As Byte
-            Dim lLen As Integer = 0
+                sql = "Select [SystemKey],[SystemValueByte] from tmpSystemInfo"
+            Else
+                sql = String.Format("Select [SystemKey],CAST([SystemValue] as binary(200)) as [SystemValueByte] from SystemInfo Where SystemKey In ({0})", sKeys.ToString)
+            End If
+            Dim lst As List(Of Model.SystemInfo) = ClownFish.DbHelper.FillList(Of Model.SystemInfo)(sql.AsCPQuery, mDB)
+            For Each item As Model.SystemInfo In lst
+                Dim arr() As Byte
+                Dim lLen As Integer = 0
 
-            arr = item.SystemValueByte
-            ' Stored values begin with a 0x00 byte (see InsertSystemInfo), so byte 0 is skipped.
-            ' Reading stops at the first zero byte, and at most 199 bytes are used. For example,
-            ' 00 41 42 00 ... gives "AB". A value that contains a zero byte is cut off there.
-            For ltmp = 1 To 199
-                If arr(ltmp) = 0 Then Exit For
-                lLen = lLen + 1
+                arr = item.SystemValueByte
+                ' Stored values begin with a 0x00 byte (see InsertSystemInfo), so byte 0 is skipped.
+                ' Reading stops at the first zero byte, and at most 199 bytes are used. For example,
+                ' 00 41 42 00 ... gives "AB". A value that contains a zero byte is cut off there.
+                For ltmp = 1 To 199
+                    If arr(ltmp) = 0 Then Exit For
+                    lLen = lLen + 1
+                Next
+                arr = DataTool.ModBytesExtensions.Copy(arr, 1, lLen)
+                item.SystemValue = System.Text.Encoding.ASCII.GetString(arr)
             Next
-            arr = DataTool.ModBytesExtensions.Copy(arr, 1, lLen)
-            item.SystemValue = System.Text.Encoding.ASCII.GetString(arr)
-        Next
-        If DBFactory.IsAccess Then
-            sql = "drop table tmpSystemInfo"
-            ClownFish.DbHelper.ExecuteNonQuery(sql.AsCPQuery, mDB)
-        End If
 
-        Return lst
+            Return lst
+        Finally
+            If tmpCreated Then
+                sql = "drop table tmpSystemInfo"
+                ClownFish.DbHelper.ExecuteNonQuery(sql.AsCPQuery, mDB)
+            End If
+        End Try
     End Function
 
     Public Sub InsertSystemInfo(sKey As String, sValue As String)
