@@ -21,7 +21,7 @@ Module ModZIP
             oStream.Write(bData, 0, bData.Length)
             oStream.Close()
 
-            Dim bZip(oMS.Length) As Byte
+            Dim bZip(oMS.Length - 1) As Byte
             oMS.Position = 0
             oMS.Read(bZip, 0, bZip.Length)
             oMS.Close()
