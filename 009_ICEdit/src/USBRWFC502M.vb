@@ -433,6 +433,7 @@ Public Class USBRWFC502M
                 iCardByteLen = 4
             Else
                 bCardData = bCardData.Copy(0, 4)
+                iCardByteLen = 4
             End If
 
             Array.Reverse(bCardData)
@@ -445,7 +446,7 @@ Public Class USBRWFC502M
             Else
                 iCardNum = bCardData.Copy(iCardByteLen - iByteLen, iByteLen).ToInt32
             End If
-            ' Only a successful select sets this to True; only CloseCOM clears it.
+            ' Only a successful select sets this to True; a failed select or CloseCOM clears it.
             Me.mIsSelectCard = True
             '调整卡片类型
             If (iCardType >= 1 And iCardType <= 9) = False Then iCardType = 0
@@ -454,6 +455,7 @@ Public Class USBRWFC502M
 
             If Me.mCallback Is Nothing = False Then Me.mCallback.SearchCardCallback(True, iCardNum, iCardType)
         Else
+            Me.mIsSelectCard = False
             If Me.mCallback Is Nothing = False Then Me.mCallback.SearchCardCallback(False, 0, ModCardEnum.eCardChipType.eUnknow)
         End If
     End Sub
