@@ -246,6 +246,7 @@ Public Class USBRWFC502MS
                         If (mCallback IsNot Nothing) Then
                             mCallback.SearchReaderCallback(mSearchReader, mAddr, ModCardEnum.e_ReaderType.eReaderFC502MS, mCOMPort)
                         End If
+                        Exit For
                     Else
                         MF_CloseComm()
                     End If
