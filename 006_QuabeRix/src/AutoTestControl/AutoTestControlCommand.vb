@@ -128,7 +128,7 @@ Namespace AutoTestControl
             Dim dProtVer As Double
             ' The 4-character ASCII reply is split into two 2-character halves around a decimal
             ' point. For example, "0102" becomes 1.02.
-            dProtVer = CDbl(Mid(sCode, 1, 2) + "." + Mid(sCode, 3 + 0, 2))
+            dProtVer = Double.Parse(Mid(sCode, 1, 2) + "." + Mid(sCode, 3 + 0, 2), System.Globalization.CultureInfo.InvariantCulture)
             oEvents.RaiseCommandAchieve(mInfo, mCommandCode, dProtVer)
         End Sub
 

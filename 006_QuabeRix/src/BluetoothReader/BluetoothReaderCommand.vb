@@ -400,7 +400,7 @@ Public Class BluetoothReaderCommand : Inherits FC8800Command
         Dim sVer As String = gASCII.GetString(oData.CmdData)
         Dim dVer As Double
         ' Four ASCII digits become major and minor: "1025" gives "10.25", which converts to 10.25.
-        dVer = Mid$(sVer, 1, 2) & "." & Mid$(sVer, 3, 2)
+        dVer = Double.Parse(Mid$(sVer, 1, 2) & "." & Mid$(sVer, 3, 2), System.Globalization.CultureInfo.InvariantCulture)
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, dVer)
     End Sub
 

@@ -284,7 +284,7 @@ Public Class FC8832Command
 
         Dim sData As String = ModTool.gASCII.GetString(oData.CmdData)
         ' Four ASCII digits become major.minor. Example: "0105" reads as 1.05.
-        Dim sVer As Double = CDbl(Mid(sData, 1, 2) & "." & Mid(sData, 3, 2))
+        Dim sVer As Double = Double.Parse(Mid(sData, 1, 2) & "." & Mid(sData, 3, 2), System.Globalization.CultureInfo.InvariantCulture)
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, sVer)
     End Sub
 
@@ -334,7 +334,7 @@ Public Class FC8832Command
         bData = ModTool.copyOfRange(iCmd, 16, 2)
         ' The two bytes are joined as whole and fraction digits. Example: {12, 5} gives 12.5.
         Dim sTemp As String = String.Format("{0}.{1}", bData(0), bData(1))
-        Dim fValue As Single = Single.Parse(sTemp)
+        Dim fValue As Single = Single.Parse(sTemp, System.Globalization.CultureInfo.InvariantCulture)
         oList.Add(fValue, "Voltage")
 
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, oList)

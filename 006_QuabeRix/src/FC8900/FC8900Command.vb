@@ -232,7 +232,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         If oRtn.Over = False Then Exit Sub
         Dim sEquptVer As String = ModTool.gASCII.GetString(oData.CmdData)
         ' Four ASCII digits become major.minor, so "0102" gives 1.02.
-        Dim dEquptVer As Double = CDbl(Mid(sEquptVer, 1, 2) & "." & Mid(sEquptVer, 3, 2))
+        Dim dEquptVer As Double = Double.Parse(Mid(sEquptVer, 1, 2) & "." & Mid(sEquptVer, 3, 2), System.Globalization.CultureInfo.InvariantCulture)
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, dEquptVer)
     End Sub
 
@@ -269,7 +269,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         ' The whole and fractional parts are joined as text, so {12, 5} and {12, 50} both give
         ' 12.5. The second byte is read as digits, not as hundredths.
         Dim sVoltage As String = String.Format("{0}.{1}", tByte(0), tByte(1))
-        Dim dVoltage As Single = Single.Parse(sVoltage)
+        Dim dVoltage As Single = Single.Parse(sVoltage, System.Globalization.CultureInfo.InvariantCulture)
 
         oEvents.RaiseCommandAchieve(mInfo, mCommandCode, _
                                     New With {.Data = bData _

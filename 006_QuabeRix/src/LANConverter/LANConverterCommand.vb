@@ -204,7 +204,7 @@ Public Class LANConverterCommand
             If IsNumeric(sVer) Then
                 ' The 4 ASCII digits are split two and two, so "0315" becomes 3.15. Non-numeric
                 ' text is reported as 0.
-                Dim d As Double = CDbl(Mid(sVer, 1, 2) & "." & Mid(sVer, 3, 2))
+                Dim d As Double = Double.Parse(Mid(sVer, 1, 2) & "." & Mid(sVer, 3, 2), System.Globalization.CultureInfo.InvariantCulture)
                 oReadData.Add(d, "Software")
             Else
                 oReadData.Add(0, "Software")

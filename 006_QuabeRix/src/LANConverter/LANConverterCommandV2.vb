@@ -140,7 +140,7 @@ Public Class LANConverterCommandV2
         ' The 4 ASCII digits are read as two pairs, so "0123" gives 01.23, that is 1.23. Anything
         ' non-numeric is reported as 0.
         If IsNumeric(sVer) Then
-            Dim d As Double = CDbl(Mid(sVer, 1, 2) & "." & Mid(sVer, 3, 2))
+            Dim d As Double = Double.Parse(Mid(sVer, 1, 2) & "." & Mid(sVer, 3, 2), System.Globalization.CultureInfo.InvariantCulture)
             oReturnData.Add(d, "Software")
         Else
             oReturnData.Add(0, "Software")

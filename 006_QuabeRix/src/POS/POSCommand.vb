@@ -259,7 +259,7 @@ Namespace POS
             ' "0102" becomes 1.02. Non-numeric text gives 0.
             Dim sVer As String = gASCII.GetString(oData.CmdData)
             If IsNumeric(sVer) Then
-                Dim dVer As Double = CType(Mid(sVer, 1, 2) & "." & Mid(sVer, 3, 2), Double)
+                Dim dVer As Double = Double.Parse(Mid(sVer, 1, 2) & "." & Mid(sVer, 3, 2), System.Globalization.CultureInfo.InvariantCulture)
                 oDic.Add(dVer, "Software")
             Else
                 oDic.Add(0, "Software")
