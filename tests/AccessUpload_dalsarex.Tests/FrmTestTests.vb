@@ -11,6 +11,10 @@ Public Class FrmTestTests
             Assert.Equal("ADDR_CODE_1", f.dgvAddr.Rows(0).Cells(0).Value)
             Assert.Equal("示例省示例市示例区示例大道100号101房", f.dgvAddr.Rows(2).Cells(1).Value)
             Assert.Equal(2, f.dgvAddr.Rows(2).Cells(2).Value)
+            ' Under this address the access code is unknown, so the reply lists no address.
+            UploadUtility.URL = w.BaseUrl & "005/dzsqm/"
+            f.ButGetAddrList.PerformClick()
+            Assert.Equal(0, f.dgvAddr.Rows.Count)
         End Using
     End Sub
 
