@@ -119,6 +119,23 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
+    Public Sub IOCPServerWithoutVerificationCallbackRegistersDevice()
+        Using l As New Link
+            Dim iPort As Integer = FreePort()
+            Assert.True(l.Main.BeginListen_IOCP(New Net.IPEndPoint(Net.IPAddress.Loopback, iPort)))
+            Using d = Start("--connect 127.0.0.1:" & iPort)
+                ' The device's serial packet alone registers it (event 37), and it is not timed out.
+                Dim e = l.NextEvent()
+                Assert.Equal(Tuple.Create("Watch", 37), Tuple.Create(e.Item1, e.Item2))
+                Dim oInfo = Info(0, ConnectInfo.e_ConnectType.OnIOCPClient)
+                oInfo.ClientHandle = CType(e.Item3, Tuple(Of ConnectInfo, Byte())).Item1.ClientHandle
+                Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False)))
+            End Using
+            l.Main.StopListen_IOCP(iPort)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WebSocketClientAndServerConnect()
         Using l As New Link
             Dim iPort As Integer = FreePort()
@@ -128,6 +145,31 @@ Public Class ConnectionTests
             l.Main.WebSocketOpen("127.0.0.1", iPort, New WebSocket.WebSocketConnectCallBlack With {.OnOpen = Sub(w) oClientSide.Set()})
             Assert.True(oServerSide.WaitOne(10000), "server side")
             Assert.True(oClientSide.WaitOne(10000), "client side")
+            l.Main.StopListen_IOCP(iPort)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WebSocketServerJoinsAFrameHeaderSplitOverTwoReceives()
+        Using l As New Link
+            Dim iPort As Integer = FreePort()
+            Assert.True(l.Main.BeginListen_IOCP(New Net.IPEndPoint(Net.IPAddress.Loopback, iPort)))
+            Dim oMessages As New Concurrent.BlockingCollection(Of String)
+            l.Main.SetOpenWebSocketServer(CUShort(iPort), True, Sub(w) w.OnMessage = Sub(x As WebSocket.WebSocketDetils, ByRef s As String) oMessages.Add(s))
+            Using c As New Net.Sockets.TcpClient("127.0.0.1", iPort), st = c.GetStream()
+                Dim bHello = Text.Encoding.ASCII.GetBytes("GET / HTTP/1.1" & vbCrLf & "Upgrade: websocket" & vbCrLf & "Sec-WebSocket-Key: dGhlIHNhbXBsZSBub25jZQ==" & vbCrLf & vbCrLf)
+                st.Write(bHello, 0, bHello.Length)
+                Dim bAnswer(1023) As Byte
+                Assert.StartsWith("HTTP/1.1 101", Text.Encoding.ASCII.GetString(bAnswer, 0, st.Read(bAnswer, 0, bAnswer.Length)))
+                ' "hi" masked with 1 2 3 4; the first two header bytes arrive alone.
+                Dim bFrame As Byte() = {&H81, &H82, 1, 2, 3, 4, AscW("h"c) Xor 1, AscW("i"c) Xor 2}
+                st.Write(bFrame, 0, 2)
+                Threading.Thread.Sleep(200)
+                st.Write(bFrame, 2, bFrame.Length - 2)
+                Dim s As String = Nothing
+                Assert.True(oMessages.TryTake(s, 10000), "no message")
+                Assert.Equal("hi", s)
+            End Using
             l.Main.StopListen_IOCP(iPort)
         End Using
     End Sub

@@ -116,6 +116,16 @@ Public MustInherit Class FamilyControllerTests
     End Sub
 
     <Fact>
+    Public Sub RecordsCountAboveTheNewOnesStopsAtTheNewest()
+        Using d = Start("--records 3"), l As New Link
+            Dim oInfo = Info(d)
+            Dim oRecords As List(Of Record) = l.Achieved(l.Main.ReadRecord(oInfo, Record.eRecordType.eCardRecord, 10))("Record")
+            Assert.Equal({1UI, 2UI, 3UI}, oRecords.Select(Function(r) r.Card))
+            Assert.Equal(3, CInt(l.Achieved(l.Main.GetRecordInfo(oInfo))("CardRecordUploadAddr")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ParameterWriteAndRead()
         Using d = Start(), l As New Link
             l.Achieved(l.Main.WriteRecordMode(Info(d), 1))

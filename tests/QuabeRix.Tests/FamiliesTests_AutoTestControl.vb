@@ -29,6 +29,16 @@ Public Class FamiliesTests_AutoTestControl
     End Sub
 
     <Fact>
+    Public Sub RecordsCountAboveTheNewOnesStopsAtTheNewest()
+        Using d = Start("--records 3"), l As New Link
+            Dim oInfo = Info(d)
+            Dim oRecords As List(Of Record) = l.Achieved(l.Main.ReadRecord(oInfo, Record.eRecordType.eCardRecord, 10))("Record")
+            Assert.Equal(3, oRecords.Count)
+            Assert.Equal(3UI, CUInt(l.Achieved(l.Main.GetRecordInfo(oInfo))("UploadAddr")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RecordPointerAndReadFromAddress()
         Using d = Start("--records 3"), l As New Link
             l.Achieved(l.Main.UpdateReocrdFlag(Info(d), Record.eRecordType.eCardRecord, 2, False))

@@ -18,6 +18,9 @@ Public Class FamiliesTests_Water
             Assert.Equal(CByte(0), l.Run(o, "GetICPar")("Section"))
             l.Run(o, "SetPrice", 1, 500, 2.5, 30, True, False, True, 10.0, 20.0, 5)
             Assert.Equal(500, CInt(l.Run(o, "GetPrice")("WaterML")))
+            ' A price whose cents are not exact in binary keeps them.
+            l.Run(o, "SetPrice", 1, 500, 1.15, 30, True, False, True, 10.0, 20.0, 5)
+            Assert.Equal(1.15, CDbl(l.Run(o, "GetPrice")("Price")), 2)
             l.Run(o, "SetICPar", 3, "112233445566")
             Assert.Equal("112233445566", l.Run(o, "GetICPar")("Password"))
             l.Run(o, "WriteEquptDeadline", 300L)
