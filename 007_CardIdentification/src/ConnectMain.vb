@@ -563,9 +563,9 @@ Public Class ConnectMain
             SyncLock mEvents
                 For lPos = mEvents.Count - 1 To 0 Step -1
                     oCurr = mEvents(lPos)
-                    ' AndAlso binds looser than And, so ConnInfo.Equals is only reached when type
-                    ' and command code already match. Only progress events get that far, and those
-                    ' always carry a ConnInfo.
+                    ' And and AndAlso bind alike and group from the left, so ConnInfo.Equals is only
+                    ' reached when type and command code already match. Only progress events get
+                    ' that far, and those always carry a ConnInfo.
                     If oCurr.EventType = oEvent.EventType And _
                         oCurr.CommandCode = oEvent.CommandCode AndAlso _
                         oCurr.ConnInfo.Equals(oEvent.ConnInfo) Then
