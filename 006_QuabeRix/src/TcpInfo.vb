@@ -270,7 +270,6 @@ Public Class TCPInfo
             .mUDPPort = mUDPPort
 
             .mServerAddrType = mServerAddrType
-            .mServerProtocolType = mServerProtocolType
             If mServerIP IsNot Nothing Then .mServerIP = DirectCast(mServerIP.Clone, Byte())
             .mServerPort = mServerPort
             If mDNS IsNot Nothing Then .mDNS = DirectCast(mDNS.Clone, Byte())
