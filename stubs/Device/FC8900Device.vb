@@ -1,5 +1,5 @@
 ' Stand-in for an FC8900 access controller (FC8800 packet family): identity, clock, cards, record rings,
-' week time groups, the watch stream and a firmware upload's frames (acknowledged), kept in memory. Its
+' week time groups, the watch stream and a firmware upload (its CRC checked), kept in memory. Its
 ' other reads (Reads) answer by FamilyDevice's rule: parameters (1,10,p written, 1,10,p+&H80 read), door
 ' and other settings (par 0 with 1, 2 with 3), and states, zeros until written. Any other command is
 ' acknowledged with &H21/&H01.
@@ -11,6 +11,8 @@ Public Class FC8900Device
     ''' <summary>The six record rings (record number 1..6), records by 1-based address.</summary>
     Private ReadOnly mRings As New Dictionary(Of Integer, List(Of Byte()))
     Private ReadOnly mUpload As New Dictionary(Of Integer, UInteger)
+    ''' <summary>The firmware file received so far, by the frames' start index.</summary>
+    Private ReadOnly mFile As New List(Of Byte)
     Private mClockOffset As TimeSpan
     Private mNextCard As UInteger = 1000
     Public Const RingSize As Integer = 1000
@@ -80,6 +82,12 @@ Public Class FC8900Device
             Case "1.11.1" : WatchOn = False : Return {Ok()}
             Case "1.11.2" : Return {Reply(d, {CByte(If(WatchOn, 1, 0))})}
             Case "2.1.0"
+                If b.Length >= 8 Then ' a firmware data frame: start index, length, then the bytes
+                    Dim iAt As Integer = CInt(PacketTool.ReadBE(b, 0, 4))
+                    Do While mFile.Count < iAt + b.Length - 8 : mFile.Add(0) : Loop
+                    For i As Integer = 8 To b.Length - 1 : mFile(iAt + i - 8) = b(i) : Next
+                    Return {Ok()}
+                End If
                 Dim t As Date = Clock
                 Dim bTime As Byte() = ToBCD(t.ToString("ssmmHHddMM") & "0" & Weekday(t, FirstDayOfWeek.Monday) & t.ToString("yy"))
                 Return {Reply(d, bTime)}
@@ -127,8 +135,9 @@ Public Class FC8900Device
                 Dim oRecords = Enumerable.Range(lBegin, iCount).Where(Function(a) a <= oRing.Count).ToList
                 Dim bData = BE(oRecords.Count, 4).Concat(oRecords.SelectMany(Function(a) BE(a, 4).Concat(oRing(a - 1)))).ToArray
                 Return {Make(d.CmdType + &H30, 4, 0, bData), Reply(d, BE(oRecords.Count, 4), &HFF)}
-            Case "10.1.0" : Return {Reply(d, {1})} ' firmware upload start: accepted
-            Case "3.1.0" : If b.Length = 2 Then Return {Reply(d, {1})} ' the upload's closing CRC (GetReaderInfo sends none): accepted
+            Case "10.1.0" : mFile.Clear() : Return {Reply(d, {1})} ' firmware upload start: accepted
+            Case "3.1.0" ' the upload's closing CRC (GetReaderInfo sends none): 1 when it matches the bytes kept, else 0
+                If b.Length = 2 Then Return {Reply(d, {CByte(If(PacketTool.ReadBE(b, 0, 2) = PacketTool.CRC16(mFile.ToArray, 0, mFile.Count), 1, 0))})}
         End Select
         Return Stored(d)
     End Function

@@ -44,6 +44,11 @@ Public Class FC8900Tests
             Assert.Equal(7US, l.Run(o, "ReadReaderIntervalTime"))
             l.Run(o, "WriteTheftAlarmPar", True, CByte(10), CByte(20), "1234", "5678", 60US)
             Assert.Equal(60, CInt(l.Run(o, "ReadTheftAlarmPar").AlarmTime))
+            ' Writes from a raw buffer report their own command.
+            Assert.True(l.Main.Command(o, "WriteTheftAlarmParByBuf", New Byte(12) {}))
+            Assert.Equal(CInt(ConnectMain.eCommandCode.cmdWriteTheftAlarmPar), l.NextEvent().Item2)
+            Assert.True(l.Main.Command(o, "WriteReadCardSpeakByBuf", New Byte(9) {}))
+            Assert.Equal(CInt(ConnectMain.eCommandCode.cmdWriteReadCardSpeak), l.NextEvent().Item2)
             l.Run(o, "WriteEquptDeadline", 300L)
             Assert.Equal(300, CInt(l.Run(o, "ReadEquptDeadline")))
             l.Run(o, "WriteAutoTimeRepair", CByte(1), CByte(5))
@@ -59,8 +64,25 @@ Public Class FC8900Tests
     <Fact>
     Public Sub FirmwareUpload()
         Using d = Start(), l As New Link
-            Dim bFile As Byte() = Enumerable.Range(0, 1500).Select(Function(i) CByte(i And 255)).ToArray
+            ' The stand-in answers 1 only when the CRC matches the bytes it received, the first one included.
+            Dim bFile As Byte() = Enumerable.Range(0, 1500).Select(Function(i) CByte((i + 1) And 255)).ToArray
             Assert.Equal(CByte(1), l.Run(Info(d.Port), "UploadSoftwareFile", bFile))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeletingDoorPasswordsCountsEachFrameOnce()
+        Using d = Start(), l As New Link
+            Dim o = Info(d.Port), oProgress As New Concurrent.ConcurrentBag(Of Long)
+            o.SendProcess = Sub(i, c, v, m) oProgress.Add(v)
+            ' 121 passwords go out as frames of 60, 60 and 1.
+            Dim oList = Enumerable.Range(1, 121).Select(Function(i) New DoorPassword With {.Password = CStr(i)}).ToList
+            l.Run(o, "DeleteDoorPasswordList", oList)
+            Dim sw = Stopwatch.StartNew()
+            Do While Not oProgress.Contains(121L) AndAlso sw.ElapsedMilliseconds < 5000
+                Threading.Thread.Sleep(20)
+            Loop
+            Assert.Equal({0L, 60L, 120L, 121L}, oProgress.OrderBy(Function(v) v).Distinct)
         End Using
     End Sub
 End Class

@@ -676,6 +676,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     ''' bBuf is sent as the 13-byte body exactly as given.
     ''' </summary>
     Public Overloads Function WriteTheftAlarmParByBuf(ByVal bBuf() As Byte) As Boolean
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteTheftAlarmPar
         CreateFrame(1, 10, 14, 13, bBuf)
         Return True
     End Function
@@ -782,6 +783,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         Return True
     End Function
     Public Overloads Function WriteReadCardSpeakByBuf(ByVal bBuf() As Byte) As Boolean
+        mCommandCode = ConnectMain.eCommandCode.cmdWriteReadCardSpeak
         CreateFrame(1, 10, 17, 10, bBuf)
         Return True
     End Function
@@ -2697,11 +2699,10 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 Dim iMsgCount As Integer
 
                 For Each bSinglePacket In mDatabuf
-                    oNewCard = New DoorPassword(bSinglePacket(0) - 1) {}
                     iMsgCount = ModTool.ByteToInt32(bSinglePacket, 0, 4)
                     If iMsgCount < 0 Then iMsgCount = 0
-                    If iMsgCount > oNewCard.Length Then iMsgCount = oNewCard.Length
                     If iMsgCount > (bSinglePacket.Length - 4) \ iCardCount Then iMsgCount = Math.Max(0, (bSinglePacket.Length - 4) \ iCardCount)
+                    oNewCard = New DoorPassword(iMsgCount - 1) {}
                     i = 4
                     For j As Integer = 0 To iMsgCount - 1
                         oNewCard(j) = New DoorPassword
@@ -2782,7 +2783,6 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
             Else
                 oRtn.SendNew = True
                 CommandNex()
-                ProgressAdd(oEvents)
             End If
         End If
     End Sub
@@ -3154,13 +3154,12 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 Dim iMsgCount As Integer
 
                 For Each bSinglePacket In mDatabuf
-                    oNewCard = New FC8900Card(bSinglePacket(0) - 1) {}
                     iMsgCount = ModTool.ByteToInt32(bSinglePacket, 0, 4)
                     If iMsgCount < 0 Then iMsgCount = 0
-                    If iMsgCount > oNewCard.Length Then iMsgCount = oNewCard.Length
                     ' The count is clamped to the whole 33-byte entries after the 4-byte count, so
                     ' Copy never reads past the packet.
                     If iMsgCount > (bSinglePacket.Length - 4) \ iCardCount Then iMsgCount = Math.Max(0, (bSinglePacket.Length - 4) \ iCardCount)
+                    oNewCard = New FC8900Card(iMsgCount - 1) {}
                     i = 4
                     For j As Integer = 0 To iMsgCount - 1
                         oNewCard(j) = New FC8900Card
@@ -3925,7 +3924,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     Public Overloads Function UploadSoftwareFile(ByVal bFileBuf() As Byte) As Boolean
         mCommandCode = ConnectMain.eCommandCode.cmdUploadFile
         mFileBuf = bFileBuf
-        mFileIndex = 1
+        mFileIndex = 0
         mFileLen = bFileBuf.Length
         mFilePacketMax = 512
         mProgressMaxCount = 3 + mFileLen \ mFilePacketMax
@@ -3935,7 +3934,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
     End Function
     ''' <summary>
     ''' Step 1 turns the active packet into the first data packet. Step 2 sends further data packets
-    ''' until mFileIndex passes the length, then the CRC packet. Step 3 ends the command with the
+    ''' until mFileIndex reaches the length, then the CRC packet. Step 3 ends the command with the
     ''' first byte of the final reply. Steps 1 and 2 advance on any reply without checking its type.
     ''' </summary>
     Public Overloads Sub UploadSoftwareFile_Return(ByVal oEvents As INConnectEvent, ByVal oData As QuabeRix.Packet.IMPacketData, ByVal oRtn As QuabeRix.Command.CommandReturn)
@@ -3948,7 +3947,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
                 oRtn.SendNew = True
                 ProgressAdd(oEvents)
             Case 2
-                If mFileIndex > mFileLen Then
+                If mFileIndex >= mFileLen Then
                     CreateFileOverPacket()
                     ' The final CRC frame gets a timeout of 60000 and no restarts.
                     mInfo.TimeOutMSEL = 60000
@@ -3978,7 +3977,7 @@ Public Class FC8900Command : Inherits QuabeRix.Command.FC8800Command
         mFileSendBuf.AddRange(ModTool.Int32ToByte(iPacketLen))
         mFileSendBuf.AddRange(mFileBuf.Copy(mFileIndex, iPacketLen))
         ' The index advances by the full 512 even after a short last chunk. That pushes mFileIndex
-        ' past the length and moves step 2 on to the CRC packet.
+        ' to or past the length and moves step 2 on to the CRC packet.
         mFileIndex += mFilePacketMax
         With TryCast(mActivityPacket, FC8800Packet)
             With TryCast(.Data, FC8800PacketData)
