@@ -469,7 +469,12 @@ Public Class ConnectTCPClient
                 Else
                     ' Any received data proves the link works, so the retry count starts over.
                     Me.mRestartCount = 0
-                    Me.AnalyzeBuf(mEvents)
+                    ' A failure in the analysis or an event handler must not stop the reading.
+                    Try
+                        Me.AnalyzeBuf(mEvents)
+                    Catch ex As Exception
+                        System.Diagnostics.Trace.TraceError(ex.ToString)
+                    End Try
                     ReReceive(e, sckLocal)
                 End If
             Catch ex As Exception
@@ -602,7 +607,7 @@ Public Class ConnectTCPClient
             Exit Sub
         End If
         ' Only one send may be in flight. mSendOver stays False until IO_SendCompleted sets it
-        ' again.
+        ' again, or SendData's catch after a failed send.
         If mSendOver = False Then
             Exit Sub
         End If
@@ -658,8 +663,11 @@ Public Class ConnectTCPClient
             ' This is cleared before SendAsync so a completion arriving quickly cannot be
             ' overwritten by it.
             mSendOver = False
-            mClient.SendAsync(mSocketSendAsync)
+            ' A send that completes at once raises no Completed event, so it is finished here.
+            If Not mClient.SendAsync(mSocketSendAsync) Then IO_SendCompleted(mClient, mSocketSendAsync)
         Catch ex As Exception
+            ' Nothing is in flight after a failed send, so the next one may go.
+            mSendOver = True
             If mState = e_ConnState.tConnSending Then
                 mState = e_ConnState.tConnError
             End If
