@@ -33,6 +33,12 @@ Public Class ConnectionTests
         Using d = Start("--udp 0"), l As New Link
             Dim oInfo = Info(d.Port, ConnectInfo.e_ConnectType.OnUDP)
             Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False)))
+            ' A host with only an IPv6 address can't be reached on the IPv4 socket: reported, not thrown.
+            oInfo.IP = "::1"
+            Assert.True(l.Main.ReadSN(oInfo, False))
+            Assert.Equal("ConnectError", l.NextEvent().Item1)
+            oInfo.IP = "127.0.0.1"
+            Assert.Equal(SN, l.Achieved(l.Main.ReadSN(oInfo, False)))
         End Using
     End Sub
 

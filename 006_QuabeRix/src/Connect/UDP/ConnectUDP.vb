@@ -97,7 +97,11 @@ Namespace Connect.UDP
                 mDNSResult = Nothing
             End If
             If mUDP Is Nothing Then Return
-            mUDP.Shutdown(SocketShutdown.Both)
+            ' A socket that never sent is not connected, and Shutdown then throws; Close still runs.
+            Try
+                mUDP.Shutdown(SocketShutdown.Both)
+            Catch ex As SocketException
+            End Try
             mUDP.Close()
             mUDP = Nothing
             mState = e_ConnState.tConnClosed
@@ -285,9 +289,8 @@ Namespace Connect.UDP
             Dim hip As System.Net.IPAddress = Nothing
             Try
                 Dim ihost As IPHostEntry = Dns.EndGetHostEntry(ar)
-                If ihost.AddressList.Length > 0 Then
-                    hip = ihost.AddressList(0)
-                End If
+                ' The socket is IPv4, so the first IPv4 address is taken.
+                hip = Array.Find(ihost.AddressList, Function(a) a.AddressFamily = AddressFamily.InterNetwork)
             Catch se As SocketException
                 Select Case se.ErrorCode
                     ' 11004 is the Winsock "valid name, no data record" code. The text is then
@@ -297,20 +300,29 @@ Namespace Connect.UDP
                             hip = System.Net.IPAddress.Parse(aAddr.Addr)
                         Catch ex As Exception
                             RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, "域名解析失败！")
+                            mState = e_ConnState.tConnError
                             Return
                         End Try
                     ' 11001 is the Winsock "host not found" code.
                     Case 11001
                         RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, "域名解析失败！")
+                        mState = e_ConnState.tConnError
                         Return
                     Case Else
                         RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, se.Message)
+                        mState = e_ConnState.tConnError
                         Return
                 End Select
             Catch ex As Exception
                 RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, ex.Message)
+                mState = e_ConnState.tConnError
                 Return
             End Try
+            If hip Is Nothing OrElse hip.AddressFamily <> AddressFamily.InterNetwork Then
+                RaiseErrEvent(mEvents, Command.INCommand.e_CommandErrCode.errTCPErr, "域名解析失败！")
+                mState = e_ConnState.tConnError
+                Return
+            End If
             SendUDPData(hip)
         End Sub
         Private Sub SendUDPData(oIP As Net.IPAddress)
