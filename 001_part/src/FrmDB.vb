@@ -1325,11 +1325,13 @@ Public Class FrmDB
             Using bulkCopy As SqlBulkCopy = New SqlBulkCopy(oSQLConnect)
                 bulkCopy.DestinationTableName = "dbo." & sTableName
                 Try
-                    ' A failed bulk copy is written only to the console. The migration goes on,
-                    ' and the log still records the table as imported.
+                    ' A failed bulk copy is logged and stops the migration, as the stop button
+                    ' does, so no later step runs on the missing rows.
                     bulkCopy.WriteToServer(dbtCheck.Tables(sTableName))
                 Catch ex As System.Exception
-                    System.Console.WriteLine(ex.Message)
+                    AddLog(sLog & "导入数据库失败：" & ex.Message)
+                    mTransform = False
+                    Exit Sub
                 End Try
             End Using
         End Using
@@ -1452,7 +1454,9 @@ Public Class FrmDB
                                 bulkCopy.WriteToServer(dbtCheck.Tables(oDBName(i)))
 
                             Catch ex As Exception
-                                Console.WriteLine(ex.Message)
+                                AddLog(sLog & "导入数据库失败：" & ex.Message)
+                                mTransform = False
+                                Return dbtCheck
                             End Try
                         End Using
                     End Using

@@ -117,6 +117,27 @@ Public Class FrmDBDatabaseTests
         End Try
     End Sub
 
+    ''' <summary>A table the server refuses (a unique index the Access rows break), keyed or copied as it is:
+    ''' the log says so and the conversion stops there, as after a stop.</summary>
+    <Theory>
+    <InlineData("Personnel (PName)", "INSERT INTO Personnel (PersonnelID, DepartmentID, PImage, PName) VALUES (12, 5, 0, '李四');")>
+    <InlineData("CardList (CardNo)", "INSERT INTO CardList (CardID, CardNo, PersonnelID) VALUES (3, '00012346', 11);")>
+    Public Sub ConversionStopsAtATableThatCannotBeCopied(sIndex As String, sAccessRow As String)
+        Dim file = SampleAccessFile(AccessVersion & sAccessRow)
+        Try
+            Using s = SqlStandIn.Start(), f = Form(s, file)
+                Execute(s, SqlVersion)
+                Execute(s, "CREATE UNIQUE INDEX OnlyOnce ON " & sIndex)
+                Dim texts = Click(f.BuTransform, boxes:=2)
+                Assert.Equal("数据转换完毕！", texts.Last())
+                Assert.Contains("导入数据库失败", f.TxtLog.Text)
+                Assert.Equal({"EmplOfEquptID,PersonnelID,EquptID"}, Query(s, "Select * From EmplOfEqupt"))
+            End Using
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub StopEndsTheConversionAfterTheCurrentStepAndDropsTheTemporaryColumns()
         Dim file = SampleAccessFile()
