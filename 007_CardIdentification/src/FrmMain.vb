@@ -417,7 +417,7 @@ Public Class FrmMain
 
         oInfo.CommandTimeout = Sub(a As CardIdentification.Connect.ConnectInfo, c As Integer, d As Integer, e As Object)
 
-                                   actiontimeout()
+                                   Me.Invoke(actiontimeout)
 
                                End Sub
 
